@@ -1,0 +1,65 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports Zenletix.SpikemarkCore
+
+Namespace Authorization.CustomElements
+''' <summary>
+''' Text box enabled only while the current user holds the permission named by PermissionName.
+''' </summary>
+Public Class SecurableTextBoxPermissionable : Inherits TextBox
+
+    ''' <summary>
+    ''' Assigning the default String.Empty, or the same name again, raises no change, so no check
+    ''' runs.
+    ''' </summary>
+    Public Shared ReadOnly PermissionNameProperty As DependencyProperty = DependencyProperty.Register("PermissionName", GetType(String), GetType(SecurableTextBoxPermissionable), New PropertyMetadata(String.Empty, AddressOf OnPermissionNameChanged))
+
+    Public Sub New()
+        ' Never unsubscribed here; every user change re-runs the check.
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+    End Sub
+
+#Region "Dependency *******************************************"
+    Public Property PermissionName() As String
+        Get
+            Return MyBase.GetValue(PermissionNameProperty).ToString()
+        End Get
+        Set(value As String)
+            MyBase.SetValue(PermissionNameProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Update the value of the IsEnabled property every time the Permission Name changes.
+    ''' </summary>
+    Private Shared Sub OnPermissionNameChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
+
+        'Set the Value of the IsEnable property.
+        Dim securableButton = TryCast(d, SecurableTextBoxPermissionable)
+        If securableButton IsNot Nothing Then securableButton.UpdateIsEnabled()
+
+    End Sub
+
+    Private Sub UpdateIsEnabled()
+        Dim val = CheckUserAuthorization(PermissionName)
+        ' A local value, so it overrides an IsEnabled set or bound in XAML.
+        Me.IsEnabled = val
+    End Sub
+
+
+#End Region
+    ''' <summary>
+    ''' Receives the authorization check from the parent control
+    ''' </summary>
+    ''' <param name="permissionName"></param>
+    ''' <returns></returns>
+    Private Function CheckUserAuthorization(ByVal permissionName As String) As Boolean
+        Return AuthProvider.Instance.IsAuthorized(permissionName)
+    End Function
+
+    Private Sub OnUserChanged(ByVal sender As Object, ByVal e As EventArgs)
+        UpdateIsEnabled()
+    End Sub
+
+End Class
+End Namespace

@@ -1,0 +1,78 @@
+Imports Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkWPF.ViewModels
+Imports ZENLETIX.Logging
+Imports Zenletix.SpikemarkCore.Auth.Aspects
+Imports Zenletix.SpikemarkCore.Utils
+
+Namespace Commands.StagehandCommands
+Public Class DuplicateStagehandCommand
+    Inherits SecuredCommand
+
+    Private _selectionManager As IStagehandSelectionManager
+    Private _Name As String = "Duplicate Stagehand"
+
+    Protected Overrides ReadOnly Property Name As String
+        Get
+            Return _Name
+        End Get
+    End Property
+
+
+    Public Sub New(selectionManager As IStagehandSelectionManager)
+        _selectionManager = selectionManager
+    End Sub
+
+    Protected Overrides Function SecureCanExecute(parameter As Object) As Boolean
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Duplication is authorized under "Axis Editor", not under this command's own Name.
+    ''' </summary>
+    <AuthorizationAspect(PermissionName:="Axis Editor")>
+    Protected Overrides Sub SecureExecute(parameter As Object)
+        ActivityLog.LogInfo(Me, "Execute")
+
+        ' A Stagehand passed as the parameter is duplicated alone. Any other parameter, including
+        ' Nothing, falls back to every selected stagehand.
+        Dim selected = TryCast(parameter, Stagehand)
+        Dim toDuplicate As List(Of Stagehand)
+        If selected IsNot Nothing Then
+            toDuplicate = New List(Of Stagehand)
+            toDuplicate.Add(selected)
+        Else
+            ' ToList snapshots the selection before the loop, so stagehands added by the AddNew
+            ' calls don't change what is iterated.
+            toDuplicate = _selectionManager.SelectedStagehands.Select(Function(vm) vm.BackingStagehand).ToList()
+        End If
+
+        ' The checks are separate Ifs, not ElseIf. An object matching several TypeOf tests is
+        ' added once per match, and one matching none is skipped without notice.
+        For Each pos In toDuplicate
+
+            If TypeOf pos Is Motor Then
+                Show.Instance.Stagehands.AddNewMotor(CType(pos, Motor), False)
+            End If
+            If TypeOf pos Is MotorGroup Then
+                Show.Instance.Stagehands.AddNewMotorGroup(CType(pos, MotorGroup), False)
+            End If
+            If TypeOf pos Is Fx Then
+                Show.Instance.Stagehands.AddNewFx(CType(pos, Fx), False)
+            End If
+            If TypeOf pos Is ModbusEffect Then
+                Show.Instance.Stagehands.AddNewModbusEffect(CType(pos, ModbusEffect), False)
+            End If
+            If TypeOf pos Is Messenger Then
+                Show.Instance.Stagehands.AddNewMessenger(CType(pos, Messenger), False)
+            End If
+            If TypeOf pos Is OSCStagehand Then
+                Show.Instance.Stagehands.AddNewOSCStagehand(CType(pos, OSCStagehand), False)
+            End If
+        Next
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return "Duplicate Stagehand Command"
+    End Function
+End Class
+End Namespace

@@ -1,0 +1,36 @@
+Imports Zenletix.SpikemarkCore.Auth.Aspects
+Imports ZENLETIX.Logging
+
+Namespace Commands.StagehandCreationCommands
+''' <summary>
+''' Adds one UDP messenger by calling AddNewMessenger. It is always enabled through the base class.
+''' </summary>
+Public Class AddUdpMessengerCommand
+    Inherits BaseStagehandCreationCommand
+
+    Public Sub New(stagehandSource As SpikemarkCore.StagehandCollection)
+        MyBase.New(stagehandSource)
+    End Sub
+
+    Private _Name As String = "Add UDP Messenger"
+    Protected Overrides ReadOnly Property Name As String
+        Get
+            Return _Name
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Needs the "Axis Editor" permission. The parameter is ignored, and each run appends one new
+    ''' messenger.
+    ''' </summary>
+    <AuthorizationAspect(PermissionName:="Axis Editor")>
+    Protected Overrides Sub SecureExecute(parameter As Object)
+        ActivityLog.LogInfo(Me, "Executed")
+        _stagehandSource.AddNewMessenger()
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return "Add UDP Messenger Command"
+    End Function
+End Class
+End Namespace

@@ -1,0 +1,104 @@
+Imports System.ComponentModel
+Imports System.Windows
+Imports System.Windows.Controls
+Imports Zenletix.SpikemarkCore.Core
+Imports Zenletix.SpikemarkCore
+Imports System.Windows.Threading
+Imports System.Windows.Forms.Integration
+Imports Zenletix.SpikemarkWPF.ViewModels
+
+Namespace Controls.CueGrid
+
+Public Class CueGridControl
+    Implements ISettings
+#Region "Class Variables"
+    Private _cueGridLogic As CueGridLogic
+#End Region
+
+#Region "Public Methods"
+    Public Sub New(selectionManager As IStagehandSelectionManager)
+
+        ' This call is required by the designer.
+        InitializeComponent()
+
+        ' Add any initialization after the InitializeComponent() call.
+        _cueGridLogic = New CueGridLogic(selectionManager)
+        ' The logic is bound to the shared Show instance when the control is built.
+        _cueGridLogic.Show = Show.Instance
+
+    End Sub
+
+#End Region
+
+    Private Sub CueCellsScroller_ScrollChanged(sender As Object, e As ScrollChangedEventArgs)
+
+    End Sub
+
+    Private Sub mnuExpand_Click(sender As Object, e As RoutedEventArgs)
+        _cueGridLogic.ExpandAllCells()
+    End Sub
+
+    Private Sub mnuCollapse_Click(sender As Object, e As RoutedEventArgs)
+        _cueGridLogic.CollapseAllCells()
+    End Sub
+
+    Private Sub CueRowScroller_ScrollChanged(sender As Object, e As ScrollChangedEventArgs)
+
+    End Sub
+    Private Sub CueRowConnectorScroller_ScrollChanged(sender As Object, e As ScrollChangedEventArgs)
+
+    End Sub
+    Private Sub ScrollToCue(ByVal cue As Cue)
+
+
+    End Sub
+    Private Sub ShowChanged(sender As Object, e As PropertyChangedEventArgs)
+        If e.PropertyName = "CurrentCue" Then
+            ' The sender is cast to Show; a sender of any other type throws InvalidCastException.
+            ScrollToCue(CType(sender, Show).CueSelectionManager.CurrentCue)
+        ElseIf e.PropertyName = "SelectedCue" Then
+
+        End If
+    End Sub
+
+    Private Sub CueGridControl_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        ' The handler is attached on Loaded, so cue changes are followed only after the control is
+        ' loaded.
+        AddHandler CType(Show.Instance, BaseComponent).PropertyChanged, AddressOf ShowChanged
+    End Sub
+
+#Region "ISettings Members"
+
+    Public Sub Load(doc As XDocument) Implements ISettings.Load
+
+        ' Load gets the whole document, while Save writes only inside a cueGridLogic element.
+        _cueGridLogic.Load(doc)
+
+    End Sub
+
+    Public Sub Save(writer As System.Xml.XmlWriter) Implements ISettings.Save
+
+        ' The logic's settings are wrapped in a cueGridLogic element.
+        writer.WriteStartElement("cueGridLogic")
+
+        _cueGridLogic.Save(writer)
+
+        writer.WriteEndElement()
+
+    End Sub
+
+#End Region
+
+
+    Private Sub BtnShowstopper3_OnClick(sender As Object, e As RoutedEventArgs)
+        ' The dialog edits the current show's network settings, and ShowDialog blocks until it
+        ' closes.
+        Dim ssDialog As Showstopper3SettingsDialog = New Showstopper3SettingsDialog(Show.Instance.ShowstopperNet)
+        ssDialog.ShowDialog()
+    End Sub
+
+    Public Delegate Sub BringIntoViewDelegate(targetRect As Rect)
+    Public Delegate Sub NoParamDelegate()
+    Public Delegate Sub ScrollToVerticalOffsetDelegate(vscroll As Double)
+End Class
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Controls.CueList
+Partial Public Class SpikemarkActionEditorControl
+
+End Class
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Controls.CueList
+Partial Public Class TriggerEditorControl
+
+End Class
+End Namespace

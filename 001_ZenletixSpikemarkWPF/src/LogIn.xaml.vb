@@ -1,0 +1,84 @@
+Imports System.Windows.Forms
+Imports Zenletix.SpikemarkCore
+
+''' <summary>
+''' Interaction logic for LogIn.xaml
+''' </summary>
+Public Class LogIn
+    Private _authorization As Authorization
+    Private _disableAuth As Boolean
+    Private _wasConnected As Boolean = False
+
+    Public Sub New(disableAuth As Boolean)
+        InitializeComponent()
+
+        DataContext = Authorization.Instance
+        ' Motion is stopped and the network disconnected as soon as the form is created, before
+        ' any credentials are entered.
+        DisableMotion()
+        _disableAuth = disableAuth
+
+        _authorization = New Authorization()
+
+        UserNameTxtBx.Focus()
+    End Sub
+
+    Private Sub LoginBtn_Click(sender As Object, e As RoutedEventArgs)
+        ErrorTxt.Text = ""
+        Dim username As String = UserNameTxtBx.Text
+        Dim password As String = PasswordTxtBx.Password
+
+        Dim errorMessage As String = _authorization.LogIn(username, password)
+        If errorMessage IsNot Nothing Then
+            ErrorTxt.Text = errorMessage
+            Return
+        End If
+
+        ' VB's Or evaluates both calls even when the first returns True. Changing it to OrElse
+        ' would skip DisableAuthorization.
+        If _authorization.EnableAuthorization() Or _authorization.DisableAuthorization(_disableAuth) Then
+            Me.Close()
+            Exit Sub
+        ElseIf _authorization.NotAllowedToEnableDisableAuthorization() Then
+            ErrorTxt.Text = "You must have administrative privileges to change authentication settings."
+            Return
+        End If
+
+        ' Reached after a successful login that changed no authentication setting.
+        _authorization.SetAdmin()
+        Me.Close()
+    End Sub
+    Private Sub Cancel_Click(sender As Object, e As RoutedEventArgs)
+        'reset Show Instance RunOnlyMode to false
+        Show.Instance.RunOnlyMode = False
+
+        Me.Close()
+    End Sub
+
+    Private Sub DisableMotion()
+        If Show.Instance.ShowstopperNet.KeepConnected Then
+            ' Remembered so that closing reconnects only if the connection was being kept.
+            _wasConnected = True
+        End If
+        Show.Instance.ShowstopperNet.Disconnect()
+
+        Dim structCommand As New Commands.CueCommands.SoftStopCommand(Show.Instance.Stagehands, Show.Instance.PlaybackManager)
+        If structCommand.CanExecute(Nothing) Then
+            structCommand.Execute(Nothing)
+        End If
+
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return "Log on form"
+    End Function
+
+    ''' <summary>
+    ''' Runs on every close path: successful login, Cancel, or the title-bar close.
+    ''' </summary>
+    Private Sub LogIn_OnClosing(sender As Object, e As System.ComponentModel.CancelEventArgs)
+        If _wasConnected Then
+            Show.Instance.ShowstopperNet.Connect()
+        End If
+    End Sub
+End Class

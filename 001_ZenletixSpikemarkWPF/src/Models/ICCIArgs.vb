@@ -1,0 +1,31 @@
+Imports System.Windows
+Imports System.Windows.Input
+
+Namespace Models
+	Public Interface ICCIMouseArgs
+
+        Property Handled As Boolean
+
+        Property RawMouseButtonEventArgs As MouseButtonEventArgs
+        Property RawMouseEventArgs As MouseEventArgs
+
+        ''' <summary>
+        ''' Takes the element to measure against, as MouseEventArgs.GetPosition does in WPF.
+        ''' </summary>
+        Function GetPosition(relativeTo As IInputElement) As Point
+
+	End Interface
+
+
+	Public Interface ICCIDragArgs
+
+        Property RawDragEventArgs As DragEventArgs
+        ''' <summary>
+        ''' Effects is settable so a handler can report the drop effect back.
+        ''' </summary>
+        Property Effects As DragDropEffects
+
+	End Interface
+
+
+End Namespace

@@ -1,0 +1,6 @@
+''' <summary>
+''' Has no code-behind logic; the window shows only its XAML layout.
+''' </summary>
+Public Class MotorFirmwareUpgradeNoticeDialog
+
+End Class

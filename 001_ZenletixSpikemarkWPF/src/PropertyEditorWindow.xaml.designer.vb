@@ -1,0 +1,48 @@
+Option Strict On
+Option Explicit On
+
+
+'''<summary>
+'''PropertyEditorWindow
+'''</summary>
+<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>  _
+Partial Public Class PropertyEditorWindow
+    Inherits System.Windows.Window
+    Implements System.Windows.Markup.IComponentConnector
+    
+    '''<summary>
+    '''MotorEditor Name Field
+    '''</summary>
+    Friend WithEvents MotorEditor As Controls.MotorEditor
+    
+    Private _contentLoaded As Boolean
+    
+    '''<summary>
+    '''InitializeComponent
+    '''</summary>
+    <System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")>  _
+    Public Sub InitializeComponent() Implements System.Windows.Markup.IComponentConnector.InitializeComponent
+        If _contentLoaded Then
+            Return
+        End If
+        _contentLoaded = true
+        Dim resourceLocater As System.Uri = New System.Uri("/SpikeMark;component/propertyeditorwindow.xaml", System.UriKind.Relative)
+        
+        System.Windows.Application.LoadComponent(Me, resourceLocater)
+    End Sub
+    
+    <System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0"),  _
+     System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never),  _
+     System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Design", "CA1033:InterfaceMethodsShouldBeCallableByChildTypes"),  _
+     System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Maintainability", "CA1502:AvoidExcessiveComplexity"),  _
+     System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1800:DoNotCastUnnecessarily")>  _
+    Public Sub Connect(ByVal connectionId As Integer, ByVal target As Object) Implements System.Windows.Markup.IComponentConnector.Connect
+        If (connectionId = 1) Then
+            Me.MotorEditor = CType(target,Controls.MotorEditor)
+            Return
+        End If
+        Me._contentLoaded = true
+    End Sub
+End Class

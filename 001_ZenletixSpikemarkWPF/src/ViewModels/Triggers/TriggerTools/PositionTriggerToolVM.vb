@@ -1,0 +1,38 @@
+Imports Zenletix.SpikemarkCore
+
+Namespace ViewModels.Triggers.TriggerTools
+''' <summary>
+''' Palette tool that adds a new position trigger to a sequence step.
+''' </summary>
+Public Class PositionTriggerToolVM
+  Inherits BaseViewModel
+  Implements IAddableToSequenceStep
+
+  Private _TriggerName As String
+  Public Sub New()
+    MyBase.New(False)
+    TriggerName = "Position Trigger"
+  End Sub
+  Public Property TriggerName As String
+    Get
+      Return _TriggerName
+    End Get
+    Set(value As String)
+      _TriggerName = value
+    End Set
+  End Property
+  Public Function AddToSequenceStep(sequenceStepVM As SequenceStepVM) As IAddableToSequenceStep Implements IAddableToSequenceStep.AddToSequenceStep
+    Dim trigger = sequenceStepVM.BackingSequenceStep.AddNewPositionTrigger(Nothing)
+    ' The step's stagehand list lets the view model resolve the watched motor. No playback manager
+    ' is passed.
+    Return New PositionTriggerVM(trigger, sequenceStepVM.StagehandVMSource, Nothing)
+  End Function
+
+  ''' <summary>
+  ''' Tools are never stored in a cue, so nothing is removed. The function returns False by default.
+  ''' </summary>
+  Public Function DeleteFromCue(cue As CueVM) As Boolean Implements IAddableToSequenceStep.DeleteFromCue
+    'no-op
+  End Function
+End Class
+End Namespace

@@ -1,0 +1,6 @@
+Imports System.Windows
+Imports System.Windows.Media.Media3D
+
+Public Class WinchModelTestControl
+
+End Class

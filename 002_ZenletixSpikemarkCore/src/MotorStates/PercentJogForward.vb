@@ -1,0 +1,58 @@
+Namespace MotorStates
+    ''' <summary>
+    ''' Forward percent jog. The speed value sets the direction and the jog rate.
+    ''' </summary>
+    Public Class PercentJogForward
+        Inherits ManualForwardMotionBase
+
+
+        Public Sub New(motor As Motor)
+            MyBase.New(motor)
+            Me.ManualMotionTrait = New MotionTraits.ManualPercentJogTrait(motor)
+        End Sub
+
+        Public Overrides Sub BeginManualSpeed(speed As Integer)
+            ' Above 128 gives direction 1, exactly 128 gives -1, and below 128 gives 0. For
+            ' example, 200 gives 1, 128 gives -1, and 50 gives 0.
+            Dim direction As Integer = If(speed > 128, 1, 0)
+            direction = If(speed = 128, -1, direction)
+            ' Capped at 255 here, while the reverse and stopped states floor at 0. A 0 result
+            ' replays the request on the current state.
+            If MyBase.BeginChangeSpeed(direction, Math.Min(speed, 255)) = 0 Then
+                Me._motor.State.BeginManualSpeed(speed)
+            End If
+        End Sub
+
+        Public Overrides Sub EndManualSpeed()
+            MyBase.EndChangeSpeed()
+        End Sub
+
+        Public Overrides Sub BeginAutoMode()
+            MyBase.AbortMotion()
+        End Sub
+
+        Public Overrides Sub BeginSoftStop()
+            MyBase.AbortMotion()
+            ' The motion is aborted, SoftStopping is entered, and the trajectory is marked
+            ' incomplete.
+            SetMotorState(MotorState.MotorStateEnum.SoftStopping)
+            Me._motor.DetailStatus.SetTrajectoryToIncomplete()
+        End Sub
+
+        ''' <summary>
+        ''' Left empty, so position errors do not change state during a percent jog.
+        ''' </summary>
+        Public Overrides Sub ExcessivePositionError()
+        End Sub
+
+        Public Overrides ReadOnly Property StateName As String
+            Get
+                Return NameOf(PercentJogForward)
+            End Get
+        End Property
+
+        Public Overrides Function ToString() As String
+            Return "Percent jog forward"
+        End Function
+    End Class
+End Namespace

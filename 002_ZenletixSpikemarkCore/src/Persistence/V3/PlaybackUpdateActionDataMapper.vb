@@ -1,0 +1,111 @@
+Imports Zenletix.SpikemarkCore.SpikemarkActions
+Imports System.Xml.Linq
+
+Namespace Persistence.V3
+''' <summary>
+''' Maps an action that changes one setting on a playback, which is identified by its number.
+''' </summary>
+Public Class PlaybackUpdateActionDataMapper
+    Implements IPlaybackUpdateActionDataMapper
+    Private _executor As IGoable
+    Property Show As Show Implements IPlaybackUpdateActionDataMapper.Show
+
+    Public Sub Save(writer As Xml.XmlWriter, item As Object) Implements IDataMapper.Save
+        Dim trigger = DirectCast(item, PlaybackUpdateAction)
+
+        writer.WriteStartElement("playbackActionId")
+        writer.WriteValue(trigger.Guid.ToString)
+        writer.WriteEndElement()
+
+        writer.WriteStartElement("playbackNumber")
+        If trigger.TargetPlayback Is Nothing Then
+            ' When there is no target playback, the number is written as 0, and loading looks up 0
+            ' like any other number.
+            writer.WriteValue(0)
+        Else
+            writer.WriteValue(trigger.TargetPlayback.Number)
+        End If
+        writer.WriteEndElement()
+
+		writer.WriteStartElement("settingToChange")
+        If trigger.SetActionableName Is Nothing Then
+            writer.WriteValue("")
+        Else
+            writer.WriteValue(trigger.SetActionableName)
+        End If
+        writer.WriteEndElement()
+
+		writer.WriteStartElement("settingValue")
+        If trigger.SetPropertyValue Is Nothing Then
+            writer.WriteValue("")
+        Else
+            writer.WriteValue(trigger.SetPropertyValue)
+        End If
+        writer.WriteEndElement()
+
+        writer.WriteStartElement("settingType")
+        If trigger.SetPropertyType Is Nothing Then
+            writer.WriteValue("")
+        Else
+            ' Only FullName is stored, so Type.GetType on load finds the type only in mscorlib or
+            ' the calling assembly. For any other type the setting is not applied.
+            writer.WriteValue(trigger.SetPropertyType.FullName)
+        End If
+        writer.WriteEndElement()
+
+        trigger.IsDirty = False
+    End Sub
+
+    Public Function Load(e As Xml.Linq.XElement, executor As IGoable) As PlaybackUpdateAction Implements IPlaybackUpdateActionDataMapper.Load
+        _executor = executor
+        Return Create(e)
+    End Function
+
+    Public Function Create(e As Xml.Linq.XElement, Optional owner As Object = Nothing) As Object Implements IDataMapper.Create
+
+        Dim actionId As Guid
+        ParseGUID(actionId, e.Elements("playbackActionId").Value)
+
+        Dim playbackNumber As Integer
+
+        ParseInteger(playbackNumber, e.Elements("playbackNumber").Value)
+
+        Dim playback = Show.PlaybackManager.GetPlaybackByNumber(playbackNumber)
+
+        Dim trigger As PlaybackUpdateAction = New PlaybackUpdateAction(playback, actionId)
+
+        ' Any failure while reading, resolving, converting or applying the setting is swallowed.
+        ' The action is still created and attached, just without the setting.
+        Try
+
+            Dim settingName As String
+            Dim settingValue As String
+            Dim settingType As Type
+            Dim settingTypedValue As Object
+
+            settingName = e.Elements("settingToChange").Value
+            settingValue = e.Elements("settingValue").Value
+            settingType = System.Type.GetType(e.Elements("settingType").Value)
+            ' Convert.ChangeType parses the text with the current culture. For example, a Double
+            ' saved as "1.5" reads back correctly only where "." is the decimal separator.
+            settingTypedValue = Convert.ChangeType(settingValue, settingType)
+
+            'apply the setting
+            trigger.SetProperty(settingName, settingTypedValue)
+
+        Catch ex As Exception
+
+        End Try
+
+        'add to father  at creation time
+        trigger.Executor = _executor
+        ' Create depends on the executor that Load stores, so loading must go through Load.
+        _executor.Executees.Add(trigger)
+
+        trigger.IsDirty = False
+        Return trigger
+    End Function
+
+
+End Class
+End Namespace

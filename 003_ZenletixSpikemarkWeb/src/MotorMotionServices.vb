@@ -1,0 +1,338 @@
+Option Infer On
+
+Imports Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkCore.Jogging
+Imports Newtonsoft.Json
+Imports WebSocketSharp
+Imports WebSocketSharp.Server
+
+Public Class MotorMotionServices
+
+    Inherits WebSocketBehavior
+
+
+#Region "Properties and Constructor"
+    Public Shared ReadOnly Property Path As String = "/Motor/Motion"
+    Private Shared WithEvents SocketServer As WebSocketServer
+
+    Public Sub New(ByVal sock As WebSocketSharp.Server.WebSocketServer)
+        SocketServer = sock
+    End Sub
+
+    Public Sub New()
+    End Sub
+
+#End Region
+
+#Region "Message Handler & Models"
+
+    Protected Overrides Sub OnMessage(ByVal e As MessageEventArgs)
+
+
+        Dim json As MotorMotionSocketMessage = JsonConvert.DeserializeObject(Of MotorMotionSocketMessage)(e.Data)
+        If json.Action = "StopMotion" Then
+            Me.StopMovement()
+            Return
+        End If
+        If json.Action = "EndGroupEJog" Then
+            Me.EndGroupEncoderJog()
+            Return
+        End If
+        If json.Action = "AllowMotion" Then
+            Me.AllowMotion()
+            Return
+        End If
+        If json.Action = "SwitchToManualMode" Then
+            Me.SwitchToManualMode(json.Id)
+            Return
+        End If
+        If json.Action = "HtrPing" Then
+            Me.HtrPing()
+            Return
+        End If
+        If json.Action = "JogIt" Then
+            Me.JogIt(json.IntValue, json.Id)
+            Return
+        End If
+        If json.Action = "MoveMotorBy" Then
+            Me.MoveMotorBy(json.DoubleValue, json.Id)
+            Return
+        End If
+
+        If json.Action = "MotorIncrementIs" Then
+            Me.MotorIncrementIs(json.DoubleValue)
+            Return
+        End If
+        If json.Action = "JogMode" Then
+            JogMode(json.Mode)
+            Return
+        End If
+        If json.Action = "RunMode" Then
+            RunMode(json.Mode)
+            Return
+        End If
+        If json.Action = "SpikeMode" Then
+            SpikeMode(json.Mode)
+            Return
+        End If
+        If json.Action = "MoveToPosition" Then
+            Me.ExecuteSpike(json.Id)
+            Return
+        End If
+        If json.Action = "Success" Then
+            Sessions.Broadcast(JsonConvert.SerializeObject(New With {.Action = "Success", .Message = "You did it!"}))
+            Return
+        End If
+    End Sub
+
+    Protected Overrides Sub OnError(ByVal e As WebSocketSharp.ErrorEventArgs)
+        WebServer.Instance.Pendant.StopMotion()
+    End Sub
+
+    Public Class MotorMotionSocketMessage
+        Public Sub New(ByVal a As String, ByVal i As String, ByVal db As Double, Optional ByVal m As String = "")
+            Me.Action = a
+            Me.Id = i
+            Me.DoubleValue = db
+            Me.Mode = m
+        End Sub
+        Public Property Action As String
+        Public Property Id As String
+        Public Property DoubleValue As Double
+        Public Property Mode As String
+        Public ReadOnly Property IntValue As Integer
+            Get
+                Return Convert.ToInt32(DoubleValue)
+            End Get
+        End Property
+
+    End Class
+
+#End Region
+
+#Region "user Ui Updaters"
+    ''' <summary>
+    '''  Tells the client what the default increment is ... this set's the edit box in motor control
+    ''' </summary>
+    Public Shared Sub SetMotorIncrement(ByVal inc As Double)
+        If SocketServer Is Nothing Then Return
+        Dim tObj = New With {.Action = "SetMotorIncrament", .Amount = inc}
+
+
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+    End Sub
+    ''' <summary>
+    '''  Tells the client what the Run mode is
+    ''' </summary>
+    Public Shared Sub RunMode(ByVal mode As String)
+        If SocketServer Is Nothing Then Return
+        WebServer.Instance.Pendant.RunMode = mode
+        Dim tObj = New With {.Action = "RunMode", .Mode = mode}
+
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+    End Sub
+
+    ''' <summary>
+    '''  Tells the client what the Jog mode is
+    ''' </summary>
+    Public Shared Sub JogMode(ByVal mode As String)
+        If SocketServer Is Nothing Then Return
+        WebServer.Instance.Pendant.JogMode = mode
+        Dim tObj = New With {.Action = "JogMode", .Mode = mode}
+
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+    End Sub
+    ''' <summary>
+    '''  Tells the client what the Spike mode is
+    ''' </summary>
+    Public Shared Sub SpikeMode(ByVal mode As String)
+        If SocketServer Is Nothing Then Return
+        WebServer.Instance.Pendant.SpikeMode = mode
+        Dim tObj = New With {.Action = "SpikeMode", .Mode = mode}
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+    End Sub
+    ''' <summary>
+    '''  Updates the spiking windows when things are running
+    ''' </summary>
+    Public Shared Sub UpdateSpikeStatus(ByVal status As String)
+        If SocketServer Is Nothing Then Return
+        Dim tObj = New With {.Action = "MoveToSpikeStatus", .Status = status}
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+    End Sub
+
+    Public Shared Sub NoJogPastSoftLimit()
+        If SocketServer Is Nothing Then Return
+        Dim tObj = New With {.Action = "NoJogPastLimit"}
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+    End Sub
+
+#End Region
+
+#Region "User Motor/group/fx Controls"
+
+    Private _mtsMotor As Motor
+    Private Shared Property JogManager As BaseJogManager
+
+    Sub StopMovement()
+
+        WebServer.Instance.Pendant.StopMotion()
+        WebServer.Instance.Pendant.Watchdog.StopTimer()
+        SetMotorIncrement(0)
+
+        If JogManager IsNot Nothing Then
+            JogManager.EndJog()
+            JogManager = Nothing
+        End If
+
+    End Sub
+
+    Sub EndGroupEncoderJog()
+
+        Me.StopMovement()
+        If WebServer.Instance.Pendant.GetSelectedMotorGroup Is Nothing Then
+            Exit Sub
+        End If
+        WebServer.Instance.Pendant.MotionAllowed = False
+    End Sub
+
+    Sub AllowMotion()
+        WebServer.Instance.Pendant.MotionAllowed = True
+
+        WebServer.Instance.Pendant.Watchdog.StartTimer()
+    End Sub
+
+    ''' <summary>
+    ''' Keeps the HTR alive whenever someone changes tabs or goes to motor controls
+    ''' </summary>
+    Sub HtrPing()
+        WebServer.Instance.Pendant.Watchdog.Kick()
+
+    End Sub
+
+    Sub JogIt(ByVal speed As Integer, ByVal mid As String)
+
+        If WebServer.Instance.Pendant.SelectedStageHand = "0" Then
+            Exit Sub
+        End If
+
+
+        If WebServer.Instance.Pendant.MotionAllowed = False Then
+
+            Exit Sub
+        End If
+
+        If JogManager Is Nothing Then Exit Sub
+
+        JogManager.ChangeJogSpeed(speed)
+        ShowGroupPosition()
+
+    End Sub
+
+    ''' <summary>
+    ''' Moves a Motor or Motor Group in increments "UpOrDown"
+    ''' </summary>
+    ''' <param name="mid">"UpOrDown"</param>
+    Sub MoveMotorBy(ByVal inc As Double, ByVal mid As String)
+        If WebServer.Instance.Pendant.SelectedStageHand = "0" Then Return
+        If inc.Equals(0.0) Then Return
+
+        If WebServer.Instance.Pendant.MotionAllowed = False Then Exit Sub
+
+        If JogManager Is Nothing Then
+            CreateJogManager()
+            JogManager.PrepJog()
+        End If
+        JogManager.IncrementJogPosition(inc, 0)
+        ShowGroupPosition()
+    End Sub
+
+    Private Shared Sub ShowGroupPosition()
+        If TypeOf (WebServer.Instance.Pendant.GetSelectedStagehand()) Is MotorGroup Then
+            MotorGroupServices.ShowGroupPositionList(WebServer.Instance.Pendant.SelectedStageHand)
+        End If
+
+    End Sub
+
+
+    Private Shared Sub CreateJogManager()
+        If JogManager IsNot Nothing Then
+            JogManager.EndJog()
+            JogManager = Nothing
+        End If
+        Dim lst As IdentityStagehandList = New IdentityStagehandList(New List(Of Stagehand) From {WebServer.Instance.Pendant.GetSelectedStagehand}, New EmptyGroupProvider())
+        If lst.IsUngroupedMotors Then
+            JogManager = New MotorsJogManager(lst)
+        End If
+        If lst.IsGroups Then
+            JogManager = New GroupsJogManager(lst)
+        End If
+        If lst.IsFxs Then
+            JogManager = New FxsJogManager(lst)
+        End If
+    End Sub
+
+    Sub SwitchToManualMode(ByVal mid As String)
+        Dim tS = WebServer.Instance.Pendant.SelectedStageHand
+        If tS = "0" Then Return
+        CreateJogManager()
+        If JogManager IsNot Nothing Then
+
+            Dim x As Integer = 1
+
+            If JogManager.GetType Is GetType(FxsJogManager) Then
+                x = Integer.Parse(CStr(tS(tS.Length - 1)))
+            End If
+            JogManager.StartJog(x)
+            ShowGroupPosition()
+        End If
+    End Sub
+
+    Sub MotorIncrementIs(ByVal inc As Double)
+        If inc.Equals(0.0) Then Return
+        SetMotorIncrement(inc)
+    End Sub
+
+
+#End Region
+
+#Region "User motor running"
+    Public Sub ExecuteSpike(ByVal mId As String)
+        If WebServer.Instance.Pendant.SelectedSpike = "0" Then Exit Sub
+        If WebServer.Instance.Pendant.SelectedStageHand = "0" Then Exit Sub
+        If WebServer.Instance.Pendant.MotionAllowed = False Then Exit Sub
+        Dim tm As Motor
+        tm = WebServer.Instance.Pendant.GetSelectedMotor()
+
+        If tm Is Nothing Then Exit Sub
+
+        For Each mt As MotorMovement In tm.Movements
+            If mt.ID.Equals(Double.MinValue) Then
+                If mt.Status <> MovementStateEnum.Waiting Then
+                    UpdateSpikeStatus("stopped")
+                    Return
+                End If
+                _mtsMotor = tm
+                AddHandler _mtsMotor.PropertyChanged, AddressOf HandleMotorProperty
+
+                tm.RunMovement(mt)
+                UpdateSpikeStatus("running")
+            End If
+
+
+        Next
+    End Sub
+    Private Sub HandleMotorProperty(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        If e.PropertyName = "State" Then
+            If _mtsMotor.State Is _mtsMotor.States(MotorStates.MotorState.MotorStateEnum.StoppedMovement) Or _mtsMotor.State Is _mtsMotor.States(MotorStates.MotorState.MotorStateEnum.StoppedByUser) Then
+                UpdateSpikeStatus("stopped")
+                RemoveHandler _mtsMotor.PropertyChanged, AddressOf HandleMotorProperty
+            ElseIf _mtsMotor.State Is _mtsMotor.States(MotorStates.MotorState.MotorStateEnum.StationaryAtTargetPosition) Then
+                UpdateSpikeStatus("done")
+                RemoveHandler _mtsMotor.PropertyChanged, AddressOf HandleMotorProperty
+            End If
+        End If
+    End Sub
+
+#End Region
+
+End Class
