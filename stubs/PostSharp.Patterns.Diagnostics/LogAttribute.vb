@@ -7,7 +7,7 @@ Namespace PostSharp.Patterns.Diagnostics
     ''' Marks a class for method logging; AttributeExclude:=True (inherited from MulticastAttribute)
     ''' takes the target out of logging.
     ''' </summary>
-    Public NotInheritable Class LogAttribute
+    Public Class LogAttribute
         Inherits MulticastAttribute
 
     End Class

@@ -1,7 +1,7 @@
 Imports System
-Imports Zenletix.SpikemarkCore.Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.Simulation.Trajectory
-Imports Zenletix.SpikemarkCore.Zenletix.SpikemarkCore.Simulation
+Imports Zenletix.SpikemarkCore.Simulation
 
 Namespace Simulation
 ''' <summary>

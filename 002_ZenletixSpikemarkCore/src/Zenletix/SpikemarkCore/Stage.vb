@@ -1,4 +1,4 @@
-Namespace Zenletix.SpikemarkCore
+Namespace Global.Zenletix.SpikemarkCore
 
 
 Public Class Stage

@@ -1,4 +1,4 @@
-Namespace Zenletix.SpikemarkCore.Simulation
+Namespace Global.Zenletix.SpikemarkCore.Simulation
     Public Interface ITrajectorySimulation
 
         ''' <summary>

@@ -19,7 +19,7 @@ Public Class MovementRunningWithAnotherMovementLoaded
         End Get
     End Property
 
-    Public Sub New(motorSim As MotorSim, currentTrajectory As Global.Zenletix.SpikemarkCore.Zenletix.SpikemarkCore.Simulation.ITrajectorySimulation)
+    Public Sub New(motorSim As MotorSim, currentTrajectory As Global.Zenletix.SpikemarkCore.Simulation.ITrajectorySimulation)
         MyBase.New(motorSim, currentTrajectory)
     End Sub
 
