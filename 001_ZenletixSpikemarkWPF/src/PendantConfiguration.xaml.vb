@@ -47,7 +47,7 @@ Partial Public Class PendantConfiguration
     ''' </summary>
     Public ReadOnly Property PendantStatus As String
         Get
-            If WebServer.Instance.ServerStatus = WebServer.ServerStates.running Then Return "Enabled"
+            If WebServer.Instance.ServerStatus = WebServer.ServerStates.Enabled Then Return "Enabled"
             If WebServer.Instance.ServerStatus = WebServer.ServerStates.starting Then Return "Starting..."
             Return "Disabled"
         End Get

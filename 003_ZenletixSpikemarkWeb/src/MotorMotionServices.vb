@@ -323,10 +323,10 @@ Public Class MotorMotionServices
     End Sub
     Private Sub HandleMotorProperty(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
         If e.PropertyName = "State" Then
-            If _mtsMotor.State Is _mtsMotor.States(MotorStates.MotorState.MotorStateEnum.StoppedMovement) Or _mtsMotor.State Is _mtsMotor.States(MotorStates.MotorState.MotorStateEnum.StoppedByUser) Then
+            If _mtsMotor.State Is _mtsMotor.States(MotorStates.MotorState.MotorStateEnum.SoftStopping) Then
                 UpdateSpikeStatus("stopped")
                 RemoveHandler _mtsMotor.PropertyChanged, AddressOf HandleMotorProperty
-            ElseIf _mtsMotor.State Is _mtsMotor.States(MotorStates.MotorState.MotorStateEnum.StationaryAtTargetPosition) Then
+            ElseIf _mtsMotor.State Is _mtsMotor.States(MotorStates.MotorState.MotorStateEnum.Complete) Then
                 UpdateSpikeStatus("done")
                 RemoveHandler _mtsMotor.PropertyChanged, AddressOf HandleMotorProperty
             End If

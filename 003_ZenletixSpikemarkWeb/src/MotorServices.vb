@@ -517,11 +517,11 @@ Public Class MotorServices
         If (WebServer.Instance.Pendant.SelectedStageHand <> "0") Then
             Dim m As Motor = WebServer.Instance.Pendant.GetSelectedMotor()
             If (m IsNot Nothing) Then
-                DriveFaultTripped(m.Faults.DriveFault = Stagehand.SwitchState.Closed, m.ID, False)
+                DriveFaultTripped(m.Faults.DriveFault = Stagehand.SwitchState.Activated, m.ID, False)
                 EStopTripped(m.Faults.EStop, m.ID, False)
-                FwdLimitTriggered(m.Faults.FwdLimitSwitch = Stagehand.SwitchState.Closed, m.ID, False)
-                RevLimitTriggered(m.Faults.RevLimitSwitch = Stagehand.SwitchState.Closed, m.ID, False)
-                UltLimitTriggered(m.Faults.UltimateLimitSwitch = Stagehand.SwitchState.Closed, m.ID, False)
+                FwdLimitTriggered(m.Faults.FwdLimitSwitch = Stagehand.SwitchState.Activated, m.ID, False)
+                RevLimitTriggered(m.Faults.RevLimitSwitch = Stagehand.SwitchState.Activated, m.ID, False)
+                UltLimitTriggered(m.Faults.UltimateLimitSwitch = Stagehand.SwitchState.Activated, m.ID, False)
             End If
         End If
 

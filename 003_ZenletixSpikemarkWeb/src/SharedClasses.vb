@@ -55,11 +55,11 @@ Public Class SimpleMotor
         ' Any status other than Connected, including transitional ones, reports False.
         Connected = m.Connection.Status.Equals(ConnectionState.Connected)
         ' Only the Active switch state counts, and every other switch state reads as False.
-        DriveFault = m.Faults.DriveFault.Equals(Stagehand.SwitchState.Active)
-        BrakeFault = m.Faults.BrakeFault.Equals(Stagehand.SwitchState.Active)
-        UltimateLimit = m.Faults.UltimateLimitSwitch.Equals(Stagehand.SwitchState.Active)
-        FwdLimit = m.Faults.FwdLimitSwitch.Equals(Stagehand.SwitchState.Active)
-        RevLimit = m.Faults.RevLimitSwitch.Equals(Stagehand.SwitchState.Active)
+        DriveFault = m.Faults.DriveFault.Equals(Stagehand.SwitchState.Activated)
+        BrakeFault = m.Faults.BrakeFault.Equals(Stagehand.SwitchState.Activated)
+        UltimateLimit = m.Faults.UltimateLimitSwitch.Equals(Stagehand.SwitchState.Activated)
+        FwdLimit = m.Faults.FwdLimitSwitch.Equals(Stagehand.SwitchState.Activated)
+        RevLimit = m.Faults.RevLimitSwitch.Equals(Stagehand.SwitchState.Activated)
         EStop = m.Faults.EStop
         MaxFwd = m.Position.MaxForward
         MinRev = m.Position.MinReverse
@@ -73,12 +73,12 @@ Public Class SimpleMotor
         ' gives False. The same applies to the other state flags.
         PositionFault = m.States(MotorStates.MotorState.MotorStateEnum.PositionError) Is m.State
         GroupFault = m.States(MotorStates.MotorState.MotorStateEnum.GroupError) Is m.State
-        Stopping = m.States(MotorStates.MotorState.MotorStateEnum.Stopping) Is m.State
-        FwdInterlock = m.Faults.FwdInterlock.Equals(Stagehand.SwitchState.Active)
-        RevInterlock = m.Faults.RevInterlock.Equals(Stagehand.SwitchState.Active)
-        AllStopInterlock = m.Faults.AllStopInterlock.Equals(Stagehand.SwitchState.Active)
-        ExternalFault = m.Faults.ExternalFault.Equals(Stagehand.SwitchState.Active)
-        XGroove = m.Faults.XGrooveSwitch.Equals(Stagehand.SwitchState.Active)
+        Stopping = m.States(MotorStates.MotorState.MotorStateEnum.SoftStopping) Is m.State
+        FwdInterlock = m.Faults.FwdInterlock.Equals(Stagehand.SwitchState.Activated)
+        RevInterlock = m.Faults.RevInterlock.Equals(Stagehand.SwitchState.Activated)
+        AllStopInterlock = m.Faults.AllStopInterlock.Equals(Stagehand.SwitchState.Activated)
+        ExternalFault = m.Faults.ExternalFault.Equals(Stagehand.SwitchState.Activated)
+        XGroove = m.Faults.XGrooveSwitch.Equals(Stagehand.SwitchState.Activated)
         Overweight = m.States(MotorStates.MotorState.MotorStateEnum.Overweight) Is m.State
         Underweight = m.States(MotorStates.MotorState.MotorStateEnum.Underweight) Is m.State
     End Sub
@@ -109,7 +109,7 @@ Public Class SimpleMotor
             ' degree sign only where that page places it there.
             Case PositionUnits.Degrees : Return Chr(176)
             Case PositionUnits.Inches : Return Chr(34)
-            Case PositionUnits.Microns : Return "mm"
+            Case PositionUnits.millimeters : Return "mm"
             Case PositionUnits.Counts : Return "cts"
             Case PositionUnits.Feet : Return Chr(39)
             Case PositionUnits.Meters : Return "m"
@@ -158,11 +158,11 @@ Public Class SimpleMotorGroup
         Position = $"{m.Position.Value:N2} {Chr(177)} {m.Position.STD:N1}"
         PosUnits = PosUnitsToSymbols(m.Position.Units)
         Connected = m.Connection.Status.Equals(ConnectionState.Connected)
-        DriveFault = (m.Faults.DriveFault = Stagehand.SwitchState.Active)
-        BrakeFault = (m.Faults.BrakeFault = Stagehand.SwitchState.Active)
-        UltimateLimit = (m.Faults.UltimateLimitSwitch = Stagehand.SwitchState.Active)
-        FwdLimit = (m.Faults.FwdLimitSwitch = Stagehand.SwitchState.Active)
-        RevLimit = (m.Faults.RevLimitSwitch = Stagehand.SwitchState.Active)
+        DriveFault = (m.Faults.DriveFault = Stagehand.SwitchState.Activated)
+        BrakeFault = (m.Faults.BrakeFault = Stagehand.SwitchState.Activated)
+        UltimateLimit = (m.Faults.UltimateLimitSwitch = Stagehand.SwitchState.Activated)
+        FwdLimit = (m.Faults.FwdLimitSwitch = Stagehand.SwitchState.Activated)
+        RevLimit = (m.Faults.RevLimitSwitch = Stagehand.SwitchState.Activated)
         EStop = m.Faults.EStop
         DefaultSpeed = m.Speed.DefaultValue
         DefaultAcel = m.Speed.DefaultAccel
@@ -187,7 +187,7 @@ Public Class SimpleMotorGroup
         Select Case units
             Case PositionUnits.Degrees : Return Chr(176)
             Case PositionUnits.Inches : Return Chr(34)
-            Case PositionUnits.Microns : Return "mm"
+            Case PositionUnits.millimeters : Return "mm"
             Case PositionUnits.Counts : Return "cts"
             Case PositionUnits.Feet : Return Chr(39)
             Case PositionUnits.Meters : Return "m"

@@ -3,10 +3,7 @@ Option Strict Off
 Imports Zenletix.SpikemarkCore
 Imports WebSocketSharp
 Imports WebSocketSharp.Server
-Imports Zenletix.SpikemarkCore.Widgets
 Imports Zenletix.SpikemarkCore.Spikes
-Imports Zenletix.SpikemarkCore.Components
-Imports Zenletix.SpikemarkCore.Utility
 Imports Newtonsoft.Json
 
 Public Class SpikeService
@@ -142,7 +139,8 @@ Public Class SpikeService
             Try
                 m.RemoveTheMTSMove()
             Catch ex As Exception
-                System.Windows.Application.Current.Dispatcher.Invoke(Sub() m.RemoveTheMTSMove())
+                ' Without a WPF application (as under Mono) there is no UI thread to move to, so the retry runs here.
+                If System.Windows.Application.Current Is Nothing Then m.RemoveTheMTSMove() Else System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, New Action(Sub() m.RemoveTheMTSMove()))
             End Try
         End If
         Dim c As New Cue(_cueList, Double.MinValue)
@@ -151,10 +149,11 @@ Public Class SpikeService
         Try
             movement = New MotorMovement(m, c, False)
         Catch ex As Exception
-            System.Windows.Application.Current.Dispatcher.Invoke(Sub()
-                                                                     m.RemoveTheMTSMove()
-                                                                     movement = New MotorMovement(m, c, False)
-                                                                 End Sub)
+            Dim retry As New Action(Sub()
+                                        m.RemoveTheMTSMove()
+                                        movement = New MotorMovement(m, c, False)
+                                    End Sub)
+            If System.Windows.Application.Current Is Nothing Then retry() Else System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, retry)
         End Try
         Return movement
     End Function

@@ -66,7 +66,7 @@ Public Class WebServer
         Get
             If _instance Is Nothing Then
                 _instance = New WebServer()
-                Zenletix.SpikemarkCore.ActivityLog.Instance.AddLogItem(New Zenletix.SpikemarkCore.LogItem("Web Server", "New Instance Created", TraceEventType.Information))
+                ActivityLog.Instance.AddLogItem(New LogItem("Web Server", "New Instance Created", TraceEventType.Information))
             End If
             Return _instance
         End Get
@@ -138,7 +138,7 @@ Public Class WebServer
     End Property
 
     Private Sub WebThreadFunction()
-        Zenletix.SpikemarkCore.ActivityLog.Instance.AddLogItem(New Zenletix.SpikemarkCore.LogItem("Web Server", String.Format("Connecting to: http://{0}:{1}", LocalAddress, LocalPort), TraceEventType.Information))
+        ActivityLog.Instance.AddLogItem(New LogItem("Web Server", String.Format("Connecting to: http://{0}:{1}", LocalAddress, LocalPort), TraceEventType.Information))
 
         _bootstrapper = New CustomBootstrapper(WebShow)
         Dim _nancyConfig = New HostConfiguration With {.UrlReservations = New UrlReservations With {.CreateAutomatically = True}}
@@ -220,7 +220,7 @@ Public Class WebServer
     ''' </summary>
     Public Sub StopServer()
 
-        Zenletix.SpikemarkCore.ActivityLog.Instance.AddLogItem(New Zenletix.SpikemarkCore.LogItem(Me, "Stopping Webserver", TraceEventType.Information))
+        ActivityLog.Instance.AddLogItem(New LogItem(Me, "Stopping Webserver", TraceEventType.Information))
         RemoveShowHandlers()
         Pendant.Enabled = False
         _httpServer.Stop()
@@ -433,9 +433,9 @@ Public Class WebServer
             ' Create takes its arguments by position, so this order must stay in step with
             ' SimpleMotorGroup.Create.
             MotorGroupServices.NewGroupAdded(SimpleMotorGroup.Create(eventSender.ID, eventSender.Name, eventSender.Position.Value, eventSender.Position.STD, SimpleMotorGroup.PosUnitsToSymbols(eventSender.Position.Units),
-                eventSender.Connection.Status.Equals(Zenletix.SpikemarkCore.ConnectionState.Connected), eventSender.Faults.DriveFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered),
-                eventSender.Faults.BrakeFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), eventSender.Faults.UltimateLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered),
-                eventSender.Faults.FwdLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), eventSender.Faults.RevLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered),
+                eventSender.Connection.Status.Equals(Zenletix.SpikemarkCore.ConnectionState.Connected), eventSender.Faults.DriveFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                eventSender.Faults.BrakeFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), eventSender.Faults.UltimateLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                eventSender.Faults.FwdLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), eventSender.Faults.RevLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
                 eventSender.Faults.EStop, eventSender.Speed.DefaultValue, eventSender.Speed.DefaultAccel, eventSender.Speed.MinJoggingPercentage, eventSender.Speed.MaxJoggingPercentage, eventSender.Active, False,
                 eventSender.State.IsFaulted))
         End If
@@ -444,13 +444,13 @@ Public Class WebServer
             ' not-moving flags are true only when m.State is that exact instance from m.States.
             MotorServices.NewMotorAdded(
                 SimpleMotor.Create(m.ID, m.Name, m.Spikes, m.Position.Value, SimpleMotor.PosUnitsToSymbols(m.Position.Units),
-                                    m.Connection.Status.Equals(Zenletix.SpikemarkCore.ConnectionState.Connected), m.Faults.DriveFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered),
-                                    m.Faults.BrakeFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), m.Faults.UltimateLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered),
-                                    m.Faults.FwdLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), m.Faults.RevLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered),
-                                    m.Faults.EStop, m.Position.MaxForward, m.Position.MinReverse, m.Active, m.Speed.DefaultValue, m.Speed.DefaultAccel, m.Speed.MinJoggingPercentage, m.Speed.MaxJoggingPercentage, Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.FaultToledTriggered), m.State), Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.FaultToledNoTriggered), m.State),
-                                    m.Faults.FwdInterlock.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), m.Faults.RevInterlock.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), m.Faults.AllStopInterlock.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered),
-                                    m.Faults.ExternalFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), m.Faults.XGrooveSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.OverWeight), m.State), Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.UnderWeight), m.State),
-                                    Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.MP1000_HS_NOT_MOVING), m.State)))
+                                    m.Connection.Status.Equals(Zenletix.SpikemarkCore.ConnectionState.Connected), m.Faults.DriveFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                                    m.Faults.BrakeFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), m.Faults.UltimateLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                                    m.Faults.FwdLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), m.Faults.RevLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                                    m.Faults.EStop, m.Position.MaxForward, m.Position.MinReverse, m.Active, m.Speed.DefaultValue, m.Speed.DefaultAccel, m.Speed.MinJoggingPercentage, m.Speed.MaxJoggingPercentage, Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.PositionError), m.State), Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.GroupError), m.State),
+                                    m.Faults.FwdInterlock.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), m.Faults.RevInterlock.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), m.Faults.AllStopInterlock.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                                    m.Faults.ExternalFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), m.Faults.XGrooveSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.OverWeight), m.State), Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.UnderWeight), m.State),
+                                    Object.ReferenceEquals(m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.SoftStopping), m.State)))
 
         End If
         'if the fx unit has 4 outputs we have to send the motor add 4 times, once for each output.
@@ -498,7 +498,7 @@ Public Class WebServer
                 If fx.Active Then
                     ' An active unit in emergency stop reports the stop instead of its connection
                     ' status.
-                    If Object.ReferenceEquals(fx.FxState, fx.states(Zenletix.SpikemarkCore.FxStates.FxState.FxStateEnum.EmergencyStop)) Then
+                    If Object.ReferenceEquals(fx.FxState, fx.states(Zenletix.SpikemarkCore.FxStates.FxState.FxStateEnum.EStop)) Then
                         MotorServices.FxEStopTripped(True, fx.ID)
                     Else
                         MotorServices.UpdateFxConnection(fx.Connection.Status.Equals(Zenletix.SpikemarkCore.ConnectionState.Connected), fx.ID)
@@ -537,21 +537,21 @@ Public Class WebServer
     ''' inactive motor gets only the Active update.
     ''' </summary>
     Private Sub CheckMotorState(ByVal m As Zenletix.SpikemarkCore.Motor, ByVal isGrouped As Boolean)
-        Dim motorEStopped As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.EmergencyStop))
+        Dim motorEStopped As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.EStop))
         Dim motorDriveFault As Boolean = Object.ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.DriveFault))
-        Dim motorPBFault As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.PushbuttonsFault))
-        Dim motorFaultTriggered As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.FaultToledTriggered))
-        Dim motorMightBeFaulted As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.FaultToledNoTriggered))
+        Dim motorPBFault As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.StagehandBusyFault))
+        Dim motorFaultTriggered As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.PositionError))
+        Dim motorMightBeFaulted As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.GroupError))
         Dim motorIsConnected As Boolean = m.Connection.Status = Zenletix.SpikemarkCore.ConnectionState.Connected
 
         Dim motorOverweight As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.OverWeight))
         Dim motorUnderweight As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.UnderWeight))
-        Dim motorXGrooveTriggered As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.XGrooveTriggered))
+        Dim motorXGrooveTriggered As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.XGroove))
         Dim motorAllStopInterlock As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.AllStopInterlock))
-        Dim motorFwdInterlock As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.FwdInterlocked))
-        Dim motorRevInterlock As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.RevInterlocked))
+        Dim motorFwdInterlock As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.FwdInterlock))
+        Dim motorRevInterlock As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.RevInterlock))
         Dim motorExternalFault As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.ExternalFault))
-        Dim motorStopped As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.MP1000_HS_NOT_MOVING))
+        Dim motorStopped As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.SoftStopping))
 
         MotorServices.UpdateActive(m.Active, m.ID, isGrouped)
         If m.Active Then
@@ -591,13 +591,13 @@ Public Class WebServer
             ' Faults.Stagehand is passed as the child motor, and its ID is the one reported.
             Dim isGrouped As Boolean = _show.Stagehands.GetGroupMotorFromChildMotor(faults.Stagehand) IsNot Nothing
             If e.PropertyName = "UltimateLimitSwitch" Then
-                MotorServices.UltLimitTriggered(faults.UltimateLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), faults.Stagehand.ID, isGrouped)
+                MotorServices.UltLimitTriggered(faults.UltimateLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), faults.Stagehand.ID, isGrouped)
             End If
             If e.PropertyName = "FwdLimitSwitch" Then
-                MotorServices.FwdLimitTriggered(faults.FwdLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), faults.Stagehand.ID, isGrouped)
+                MotorServices.FwdLimitTriggered(faults.FwdLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), faults.Stagehand.ID, isGrouped)
             End If
             If e.PropertyName = "RevLimitSwitch" Then
-                MotorServices.RevLimitTriggered(faults.RevLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered), faults.Stagehand.ID, isGrouped)
+                MotorServices.RevLimitTriggered(faults.RevLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), faults.Stagehand.ID, isGrouped)
             End If
         End If
     End Sub
@@ -646,7 +646,7 @@ Public Class WebServer
                 If position.PassedSoftFwd Then
                     MotorServices.MotorPastSoftFwdLimit(position.Stagehand.ID, isGrouped)
                 Else
-                    MotorServices.FwdLimitTriggered(CType(position.Stagehand, Zenletix.SpikemarkCore.Motor).Faults.FwdLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered, position.Stagehand.ID, isGrouped)
+                    MotorServices.FwdLimitTriggered(CType(position.Stagehand, Zenletix.SpikemarkCore.Motor).Faults.FwdLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated, position.Stagehand.ID, isGrouped)
                 End If
             End If
             If e.PropertyName = "PassedSoftRev" Then
@@ -655,7 +655,7 @@ Public Class WebServer
                 If position.PassedSoftRev Then
                     MotorServices.MotorPastSoftRevLimit(position.Stagehand.ID, isGrouped)
                 Else
-                    MotorServices.RevLimitTriggered(CType(position.Stagehand, Zenletix.SpikemarkCore.Motor).Faults.RevLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered, position.Stagehand.ID, isGrouped)
+                    MotorServices.RevLimitTriggered(CType(position.Stagehand, Zenletix.SpikemarkCore.Motor).Faults.RevLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated, position.Stagehand.ID, isGrouped)
                 End If
             End If
         End If
@@ -699,20 +699,20 @@ Public Class WebServer
         Dim faults As Zenletix.SpikemarkCore.GroupFaults = TryCast(sender, Zenletix.SpikemarkCore.GroupFaults)
         If faults IsNot Nothing Then
             If e.PropertyName = "DriveFault" Then
-                MotorGroupServices.DriveFaultTripped(faults.DriveFault = Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered, faults.Stagehand.ID)
+                MotorGroupServices.DriveFaultTripped(faults.DriveFault = Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated, faults.Stagehand.ID)
             End If
             If e.PropertyName = "BrakeFault" Then
                 ' Brake faults share the drive-fault indicator on the client.
-                MotorGroupServices.DriveFaultTripped(faults.BrakeFault = Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered, faults.Stagehand.ID)
+                MotorGroupServices.DriveFaultTripped(faults.BrakeFault = Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated, faults.Stagehand.ID)
             End If
             If e.PropertyName = "UltimateLimitSwitch" Then
-                MotorGroupServices.UltLimitTriggered(faults.UltimateLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered, faults.Stagehand.ID)
+                MotorGroupServices.UltLimitTriggered(faults.UltimateLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated, faults.Stagehand.ID)
             End If
             If e.PropertyName = "FwdLimitSwitch" Then
-                MotorGroupServices.FwdLimitTriggered(faults.FwdLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered, faults.Stagehand.ID)
+                MotorGroupServices.FwdLimitTriggered(faults.FwdLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated, faults.Stagehand.ID)
             End If
             If e.PropertyName = "RevLimitSwitch" Then
-                MotorGroupServices.RevLimitTriggered(faults.RevLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Triggered, faults.Stagehand.ID)
+                MotorGroupServices.RevLimitTriggered(faults.RevLimitSwitch = Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated, faults.Stagehand.ID)
             End If
             If e.PropertyName = "EStop" Then
                 MotorGroupServices.EStopTripped(faults.EStop, faults.Stagehand.ID)

@@ -62,7 +62,7 @@ Partial Public Class ControlDevices
 			If WebServer.Instance.ServerStatus = WebServer.ServerStates.Starting Then
 				Return "Connecting"
 			End If
-			If WebServer.Instance.ServerStatus = WebServer.ServerStates.Started Then
+			If WebServer.Instance.ServerStatus = WebServer.ServerStates.Enabled Then
 				Return "Connected"
 			End If
 			Return "Disconnected"

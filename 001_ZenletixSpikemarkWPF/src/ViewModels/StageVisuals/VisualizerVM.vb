@@ -11,7 +11,6 @@ Imports System.Windows.Media.Animation
 Imports Ab3d.PowerToys.Extras
 Imports System.Windows.Media.Media3D
 Imports Zenletix.SpikemarkCore
-Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkWPF.ViewModels.Stagehands
 
 Namespace ViewModels.StageVisuals

@@ -1,0 +1,11 @@
+' Plain stand-in for the Ab3d.PowerToys 3D library (not available here): just enough for the WPF
+' part to compile; it renders nothing.
+Namespace Ab3d.Visuals
+    ''' <summary>
+    ''' A flat circle.
+    ''' </summary>
+    Public Class CircleVisual3D
+        Inherits BaseModelVisual3D
+
+    End Class
+End Namespace
