@@ -9,11 +9,11 @@ Public Class CommandsHelpWindow
         ' The properties below are plain getters that raise no change notification. The lists are
         ' filled once here and never replaced, so a list swapped or changed later would not appear
         ' on screen.
-        DataContext = Me
         _workspaceCommandsList = GetWorkspaceCommandsList()
         _stagehandCommandsList = GetStagehandCommandsList()
         _fileCommandsList = GetFileCommandsList()
         _cueCommandsList = GetCueCommandsList()
+        DataContext = Me
         ' PreviewKeyDown tunnels from the window down, so Escape reaches this handler before any
         ' focused child can handle it, whichever control has focus.
         AddHandler Me.PreviewKeyDown, AddressOf HandlePreviewKeyDown

@@ -5,9 +5,9 @@ Imports ZENLETIX.Logging
 #Region "Commands"
 
 ''' <summary>
-''' Empty class that adds no members or behaviour of its own.
+''' Pop-out window of the control devices panel; ControlDevicesPopOut.xaml holds the panel.
 ''' </summary>
-Public Class ControlDevicecsPopOut
+Partial Public Class ControlDevicesPopOut
 
 End Class
 

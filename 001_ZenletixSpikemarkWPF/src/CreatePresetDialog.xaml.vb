@@ -51,7 +51,7 @@ Public Class CreatePresetDialog
             ActivityLog.LogInfo("Create Preset Dialog", "Create preset executed.")
             ' The preset is added to the show first, then its name and description are set from
             ' the text boxes.
-            Dim preset As OldPreset = Show.Instance.OldPresets.Add(_oldCue)
+            Dim preset As OldPreset = SpikemarkCore.Show.Instance.OldPresets.Add(_oldCue)
             preset.Name = txtBxName.Text
             preset.Description = txtBxDescription.Text
             Me.Close()

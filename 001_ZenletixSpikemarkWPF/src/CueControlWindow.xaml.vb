@@ -18,7 +18,7 @@ Partial Public Class CueControlWindow
         ' Add any initialization after the InitializeComponent() call.
         CueController.Content = New Controls.CueControllerControl(cueCommands)
         ' The controller binds to the show singleton, not to the commands it was given.
-        CueController.DataContext = Show.Instance
+        CueController.DataContext = SpikemarkCore.Show.Instance
 
     End Sub
 

@@ -290,8 +290,8 @@ Public Class WindowLayoutManager
         For Each windowKey In doc.Descendants(XName.Get("showstopperStatus"))
 
             Dim mainWnd = CType(My.Application.MainWindow, MainWindow)
-            Dim showstopperWindow As h
-            showstopperWindow = New h
+            Dim showstopperWindow As AddressableEStopPopOut
+            showstopperWindow = New AddressableEStopPopOut
             XMLHelper.ParseDouble(showstopperWindow.Left, windowKey.Elements(XName.Get("left")).Value)
             XMLHelper.ParseDouble(showstopperWindow.Top, windowKey.Elements(XName.Get("top")).Value)
             XMLHelper.ParseDouble(showstopperWindow.Width, windowKey.Elements(XName.Get("width")).Value)
@@ -571,7 +571,7 @@ Public Class WindowLayoutManager
                 writer.WriteEndElement()
             End If
 
-            If TypeOf w Is h Then
+            If TypeOf w Is AddressableEStopPopOut Then
 
                 writer.WriteStartElement("showstopperStatus")
                 writer.WriteStartElement("left")

@@ -44,7 +44,7 @@ Partial Public MustInherit Class BaseGoable
 
 #Region "Generic properties: some of these need overrides"
     Protected _paragraphDescription As String = ""
-    Public Overridable Property ParagraphDescription As String
+    Public Overridable Property ParagraphDescription As String Implements IGoable.ParagraphDescription
         Get
             Return _paragraphDescription
         End Get
@@ -59,6 +59,18 @@ Partial Public MustInherit Class BaseGoable
     End Property
 
     Public MustOverride ReadOnly Property GroupingOrder As GoableGroupingOrder Implements IGoable.GroupingOrder
+    Public MustOverride ReadOnly Property Name As String Implements IGoable.Name
+    Public MustOverride Property TotalTime As Double Implements IGoable.TotalTime
+
+    ''' <summary>
+    ''' Goables without a countdown of their own have nothing left to run.
+    ''' </summary>
+    Public Overridable ReadOnly Property TimeRemaining As Double Implements IGoable.TimeRemaining
+        Get
+            Return 0
+        End Get
+    End Property
+
     Public Overridable ReadOnly Property StartTime As Double Implements IGoable.StartTime
         Get
             ' An item with no executor starts at 0. Otherwise it starts when its executor

@@ -1,3 +1,5 @@
+Imports Zenletix.SpikemarkCore.ShowControlOutput
+
 Public MustInherit Class BaseStagehandWatchoutOutput
     Inherits BaseStagehandCommunicationOutput
 

@@ -159,7 +159,7 @@ Public Class Connection
     ''' Gets the status.
     ''' </summary>
     ''' <value>The status.</value>
-    Public Property Status As ConnectionState
+    Public Property Status As ConnectionState Implements IConnection.Status
         Get
             Return _state
         End Get

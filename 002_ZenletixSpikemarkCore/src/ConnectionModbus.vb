@@ -80,7 +80,7 @@ Public Class ConnectionModbus
         End If
     End Sub
 
-    Public Overridable Property Status As ConnectionState
+    Public Overridable Property Status As ConnectionState Implements IConnection.Status
         Get
             Return _state
         End Get

@@ -82,7 +82,7 @@ Public Class ConnectionSerial : Inherits PersistableComponent : Implements IConn
         Me.Address = ip
     End Sub
 
-    Public Property Status As ConnectionState
+    Public Property Status As ConnectionState Implements IConnection.Status
         Get
             Return Me._state
         End Get
@@ -258,6 +258,31 @@ Public Class ConnectionSerial : Inherits PersistableComponent : Implements IConn
     Public Function IsBusy() As Boolean Implements IConnection.IsBusy
         Return Me._isBusy
     End Function
+
+    Public Sub IssueBytesRequest(request() As Byte) Implements IConnection.IssueBytesRequest
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>
+    ''' Copies the port name and the auto reconnect setting.
+    ''' </summary>
+    Public Sub CopyFrom(connection As IConnection) Implements IConnection.CopyFrom
+        Me.Address = connection.Address
+        Me.IsAutoReconnect = connection.IsAutoReconnect
+    End Sub
+
+    ''' <summary>
+    ''' Messages go out in queue order; this connection never raises ConnectionSynchronized, and
+    ''' the sync members below do nothing.
+    ''' </summary>
+    Public Sub InitiateMultiConnectionSync() Implements IConnection.InitiateMultiConnectionSync
+    End Sub
+
+    Public Sub EndMultiConnectionSync() Implements IConnection.EndMultiConnectionSync
+    End Sub
+
+    Public Sub SetSyncDelegate(getMsg As ConnectionSynchronizedMessageGetter) Implements IConnection.SetSyncDelegate
+    End Sub
 
     Public Function IsSendActive() As Boolean
         Return Me._sendMsgThread IsNot Nothing _

@@ -23,7 +23,7 @@ Public Class ConnectionUDP : Inherits PersistableComponent : Implements IConnect
         Me.Address = ip
     End Sub
 
-    Public Property Status As ConnectionState
+    Public Property Status As ConnectionState Implements IConnection.Status
 
     Public Property IsAutoReconnect As Boolean Implements IConnection.IsAutoReconnect
         Get
@@ -52,7 +52,7 @@ Public Class ConnectionUDP : Inherits PersistableComponent : Implements IConnect
         Get
             Return _port
         End Get
-        <Auth.Aspects.AuthorizationAspectAttribute(PermissionName:="Port Number")>
+        <Auth.Aspects.AuthorizationAspect(PermissionName:="Port Number")>
         Set(value As Object)
             Call SetPort(CType(value, UShort))
         End Set
@@ -77,7 +77,7 @@ Public Class ConnectionUDP : Inherits PersistableComponent : Implements IConnect
         Get
             Return _address
         End Get
-        <Auth.Aspects.AuthorizationAspectAttribute(PermissionName:="IP Address")>
+        <Auth.Aspects.AuthorizationAspect(PermissionName:="IP Address")>
         Set(ByVal value As String)
             Call SetIP(value)
         End Set

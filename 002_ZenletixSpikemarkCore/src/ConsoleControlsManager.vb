@@ -19,18 +19,18 @@ Public Class ConsoleControlsManager
     Private _connectionProvider As ConnectionProviderBase
     Private _IsHardwareConnected As Object
     Private _IsJogBtnDown As Boolean
-    Private _poller As Spikemark.EntityModel.ConnectionPoller
+    Private _poller As ConnectionPoller
     ''' <summary>
     ''' With the defaults, about ten heartbeat polls fit in one watchdog period (3000 / 300).
     ''' </summary>
     Private _watchdogTimeout As Integer = 3000
-    Private _connectionWatchdog As Spikemark.EntityModel.ConnectionWatchdog
+    Private _connectionWatchdog As ConnectionWatchdog
 
     Private Const DEFAULT_ESTOP_ID As Integer = 0
     Private Const REGISTRY_ESTOP_ID_KEY As String = "NodeId"
     Private _nodeId As Integer
-    Private _estopStatus As Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus =
-            Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus.Unknown
+    Private _estopStatus As ShowstopperNode.ShowstopperNodeStatus =
+            ShowstopperNode.ShowstopperNodeStatus.Unknown
 
     Private _registryPersister As IRegistryPersister = Nothing
 
@@ -228,22 +228,22 @@ Public Class ConsoleControlsManager
         End Set
     End Property
 
-    Protected Property Poller As Spikemark.EntityModel.ConnectionPoller
+    Protected Property Poller As ConnectionPoller
         Get
             Return _poller
         End Get
-        Set(ByVal value As Spikemark.EntityModel.ConnectionPoller)
+        Set(ByVal value As ConnectionPoller)
             If value Is _poller Then Return
             _poller = value
             NotifyPropertyChanged("Poller")
         End Set
     End Property
 
-    Public Property ConnectionWatchdog As Spikemark.EntityModel.ConnectionWatchdog
+    Public Property ConnectionWatchdog As ConnectionWatchdog
         Get
             Return _connectionWatchdog
         End Get
-        Set(ByVal value As Spikemark.EntityModel.ConnectionWatchdog)
+        Set(ByVal value As ConnectionWatchdog)
             If value Is _connectionWatchdog Then Return
 
             If _connectionWatchdog IsNot Nothing Then
@@ -284,11 +284,11 @@ Public Class ConsoleControlsManager
         End Set
     End Property
 
-    Public Property EStopStatus As Zenletix.Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus Implements IShowstopperNodeStatusProvider.EStopStatus
+    Public Property EStopStatus As ShowstopperNode.ShowstopperNodeStatus Implements IShowstopperNodeStatusProvider.EStopStatus
           Get
             Return _estopStatus
         End Get
-        Set(ByVal value As Zenletix.Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus)
+        Set(ByVal value As ShowstopperNode.ShowstopperNodeStatus)
         ' Only real changes are logged and notified, so repeated ESTOP_DOWN messages log once.
         If value = _estopStatus Then Return
         _estopStatus = value
@@ -355,7 +355,7 @@ Public Class ConsoleControlsManager
         If _poller IsNot Nothing Then
             Me.Poller.Connection = connection
         Else
-            Me.Poller = New Spikemark.EntityModel.ConnectionPoller(_connection, AddressOf GetPollingRequests)
+            Me.Poller = New ConnectionPoller(_connection, AddressOf GetPollingRequests)
             Me.Poller.PollingInterval = _heartbeatInterval
         End If
 
@@ -365,7 +365,7 @@ Public Class ConsoleControlsManager
         Else
             ' Assigned through the property so that WatchdogTimeout is hooked to
             ' HandleConnectionTimeout.
-            Me.ConnectionWatchdog = New Spikemark.EntityModel.ConnectionWatchdog(connection, _watchdogTimeout, _watchdogTimeout)
+            Me.ConnectionWatchdog = New ConnectionWatchdog(connection, _watchdogTimeout, _watchdogTimeout)
         End If
         ' Handlers are attached before Connect so that no early response or status change is
         ' missed.
@@ -537,11 +537,11 @@ Public Class ConsoleControlsManager
     End Sub
 
     Private Sub HandleEstopUp()
-        Me.EStopStatus = Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus.Clear
+        Me.EStopStatus = ShowstopperNode.ShowstopperNodeStatus.Clear
     End Sub
 
     Private Sub HandleEstopDown()
-        Me.EStopStatus = Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus.Engaged
+        Me.EStopStatus = ShowstopperNode.ShowstopperNodeStatus.Engaged
     End Sub
 
     Private Sub HandleConnectionChange(sender As Object, e As PropertyChangedEventArgs)
@@ -550,7 +550,7 @@ Public Class ConsoleControlsManager
         ' The stop is assumed Clear on every connect; it becomes Engaged only once ESTOP_DOWN
         ' arrives.
         If Me._connection.Status = ConnectionState.Connected Then
-            Me.EStopStatus = Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus.Clear
+            Me.EStopStatus = ShowstopperNode.ShowstopperNodeStatus.Clear
         End If
         NotifyPropertyChanged("ConnectionStatus")
     End Sub
@@ -570,17 +570,17 @@ Public Class ConsoleControlsManager
         _connection.Disconnect()
         ' With no console link the stop state cannot be known, so it becomes Unknown rather than
         ' staying Clear.
-        Me.EStopStatus = Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus.Unknown
+        Me.EStopStatus = ShowstopperNode.ShowstopperNodeStatus.Unknown
     End Sub
 
     Private Sub HandleConnectionTimeout(
-        sender As Spikemark.EntityModel.ConnectionWatchdog,
+        sender As ConnectionWatchdog,
         conn As IConnection
     ) Implements IConsoleControlsManager.HandleConnectionLost
         ActivityLog.LogWarn(Me, "Console Controls connection watchdog timed out")
         ' The connection itself is not closed here; only the stop state, jog and listeners are
         ' told.
-        Me.EStopStatus = Spikemark.EntityModel.ShowstopperNode.ShowstopperNodeStatus.Unknown
+        Me.EStopStatus = ShowstopperNode.ShowstopperNodeStatus.Unknown
         ' Releases jog on the module so that jogging does not continue without a console link.
         JogModule.JogButtonUp()
         RaiseEvent HardwareConnectionLost()

@@ -191,6 +191,60 @@ Public Class Cue
         End Get
     End Property
 
+    ''' <summary>
+    ''' Counts runs across all cues, so every run gets its own id.
+    ''' </summary>
+    Private Shared _runIdCounter As Integer = 0
+    Private _runId As Integer = 0
+
+    ''' <summary>
+    ''' The cue number under the name cue links and actions use.
+    ''' </summary>
+    Public Property ID As Double
+        Get
+            Return CueNumber
+        End Get
+        Set(value As Double)
+            CueNumber = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The cue's state in movement status terms; it changes with State.
+    ''' </summary>
+    Public ReadOnly Property Status As MovementStateEnum
+        Get
+            If State Is Nothing OrElse State.IsIdle Then Return MovementStateEnum.unloaded
+            If State.IsPartiallyLoaded Then Return MovementStateEnum.partiallyLoaded
+            If State.IsLoaded Then Return MovementStateEnum.loaded
+            If State.IsRunning Then Return MovementStateEnum.running
+            If State.IsComplete Then Return MovementStateEnum.complete
+            If State.IsFaulted Then Return MovementStateEnum.faulted
+            Return MovementStateEnum.inactive
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Identifies the latest run of this cue. Run gives it a new value.
+    ''' </summary>
+    Public ReadOnly Property RunId As Integer
+        Get
+            Return _runId
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Runs the loaded cue: each playback on which one of this cue's go triggers is armed gets
+    ''' its go.
+    ''' </summary>
+    Public Sub Run()
+        _runId = Threading.Interlocked.Increment(_runIdCounter)
+        NotifyPropertyChanged(NameOf(RunId))
+        For Each pbGoTrigger In Children.OfType(Of PlaybackGoTrigger)().ToList()
+            If pbGoTrigger.Playback.ArmedPlaybackGoTrigger Is pbGoTrigger Then pbGoTrigger.Playback.Go()
+        Next
+    End Sub
+
     Public Function AddNewPlaybackGoTrigger(playback As Playback) As PlaybackGoTrigger
         Dim triggeredSequence As New Sequence
         ' The sequence gets its number before the trigger wraps it, so the trigger never sees an
@@ -439,6 +493,13 @@ Public Class Cue
 
     Protected Overrides Sub ChildIsDirtyChanged(sender As IPersistable)
         MyBase.ChildIsDirtyChanged(sender)
+    End Sub
+
+    Protected Overrides Sub NotifyPropertyChanged(<System.Runtime.CompilerServices.CallerMemberName> Optional propertyName As String = "")
+        MyBase.NotifyPropertyChanged(propertyName)
+        ' Status and ID are read from State and CueNumber, so they change with them.
+        If propertyName = NameOf(State) Then MyBase.NotifyPropertyChanged(NameOf(Status))
+        If propertyName = NameOf(CueNumber) Then MyBase.NotifyPropertyChanged(NameOf(ID))
     End Sub
 
     Protected Overrides Function RecursivePreviousNodeSearchCriteriaMatch(other As BaseGoable) As Boolean

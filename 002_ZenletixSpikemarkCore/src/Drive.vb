@@ -428,6 +428,13 @@ Public Class Drive
 		A700
 		D700
 		E800
+		' Families the views and motor states compare against. Detection never sets them; it
+		' reports Sensing, Undetectable or one of the Mitsubishi families above.
+		Unknown
+		PowerFlex753
+		PowerFlex755
+		CPM
+		Apprentice
 	End Enum
 
 	Public Property DriveFamily() As DriveFamilyEnum

@@ -16,6 +16,7 @@ Public Interface IConnection
 
     Property Address As String
     Property IsAutoReconnect As Boolean
+    ReadOnly Property Status As ConnectionState
 
     ''' <summary>
     ''' For connections that must be synchronous, we use InitiateMultiConnectionSync()/EndMultiConnectionSync() and this delegate.

@@ -11,6 +11,10 @@ Public Interface IGoable
     Inherits ComponentModel.INotifyPropertyChanged
 
     ReadOnly Property Guid As Guid
+    ReadOnly Property Name As String
+    Property TotalTime As Double
+    ReadOnly Property TimeRemaining As Double
+    ReadOnly Property ParagraphDescription As String
 
 
     ''' <summary>

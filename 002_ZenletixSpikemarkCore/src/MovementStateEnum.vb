@@ -9,4 +9,5 @@ Public Enum MovementStateEnum
     complete
     faulted
     inactive
+    Waiting
 End Enum

@@ -45,7 +45,10 @@ Partial Public Class Preset
     ''' Duration follows the sequence, whose TotalTime changes are forwarded below, so assigned
     ''' values are dropped.
     ''' </summary>
-    Public WriteOnly Overrides Property TotalTime As Double
+    Public Overrides Property TotalTime As Double
+        Get
+            Return _presetSequence.TotalTime
+        End Get
         Set
             'ignored
         End Set

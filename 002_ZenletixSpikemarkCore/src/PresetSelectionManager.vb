@@ -71,7 +71,7 @@ Public Class PresetSelectionManager
     ''' Selects the next cue in sequence and assigns its beginning spike positions to the GO button.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub LoadNextForGoButton()
+    Public Sub LoadNextForGoButton() Implements ISelectionManager.LoadNextForGoButton
 
         If AllowedToChangePreset() Then
 
@@ -95,7 +95,7 @@ Public Class PresetSelectionManager
     ''' Selects the previous cue in sequence and assigns its beginning spike positions to the GO button.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub LoadPreviousForGoButton()
+    Public Sub LoadPreviousForGoButton() Implements ISelectionManager.LoadPreviousForGoButton
 
         If AllowedToChangePreset() Then
 
@@ -115,7 +115,7 @@ Public Class PresetSelectionManager
     ''' <summary>
     ''' Loads the current preset and assigns its end spike positions to the go button.
     ''' </summary>
-    Public Sub LoadCurrentForGoButton()
+    Public Sub LoadCurrentForGoButton() Implements ISelectionManager.LoadCurrentForGoButton
 
         If AllowedToChangePreset() Then
 
@@ -146,7 +146,7 @@ Public Class PresetSelectionManager
             _show.CueSelectionManager.CurrentCue.UnLoad()
         End If
 
-        _show.CueSelectionManager.LoadCueForGoButton(preset.Sequence.BaseCue)
+        _show.CueSelectionManager.LoadCueForGoButtons(preset)
 
         NotifyPropertyChanged("SelectedString")
 

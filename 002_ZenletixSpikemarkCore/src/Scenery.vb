@@ -346,7 +346,7 @@ Public Class PresetSequence
 
     Private _baseOldCue As OldCue                               ' The baseOldCue OldCue 
     Private _cues As ObjectModel.ObservableCollection(Of OldCue)                           ' All the OldCues in this sequence
-    Private _links As ObjectModel.ObservableCollection(Of CueLinks.BaseCueLink)             ' All the Links in this sequence
+    Private _links As ObjectModel.ObservableCollection(Of Models.CueLinks.BaseCueLink)             ' All the Links in this sequence
     Private _status As MovementStateEnum                            ' Status of the sequence derived from that of the children
     Private _lastCue As OldMovement
     Private _isCircular As Boolean = False
@@ -358,7 +358,7 @@ Public Class PresetSequence
     Public Sub New(ByVal c As OldCue)                            ' Create a new empty sequence with given OldCue as the first - not yet added to the main sequence list
         _baseOldCue = c
         _cues = New ObjectModel.ObservableCollection(Of OldCue)
-        _links = New ObjectModel.ObservableCollection(Of CueLinks.BaseCueLink)
+        _links = New ObjectModel.ObservableCollection(Of Models.CueLinks.BaseCueLink)
         ' The handler is attached before the base cue is added, so the base cue also gets the
         ' status and stagehand handlers.
         AddHandler _cues.CollectionChanged, AddressOf HandleCuesCollectionChanged
@@ -380,7 +380,7 @@ Public Class PresetSequence
         End Get
     End Property
 
-    Public ReadOnly Property Links As ObjectModel.ObservableCollection(Of CueLinks.BaseCueLink)             ' A List of all the Links in this sequence
+    Public ReadOnly Property Links As ObjectModel.ObservableCollection(Of Models.CueLinks.BaseCueLink)             ' A List of all the Links in this sequence
         Get
             Return _links
         End Get
@@ -432,7 +432,7 @@ Public Class PresetSequence
     ''' the chain. The base cue never leaves Cues; a link back to it only clears
     ''' CircularSequence.
     ''' </summary>
-    Public Sub RemoveCues(ByVal l As CueLinks.BaseCueLink)
+    Public Sub RemoveCues(ByVal l As Models.CueLinks.BaseCueLink)
         IsDirty = True
 
         ' remove the given link from the list
@@ -567,8 +567,8 @@ Public Class PresetSequence
     ''' <summary>
     ''' Returns links whose parent is the given cue, meaning the links leaving it.
     ''' </summary>
-    Private Function GetCueParentLinks(ByVal parent As OldCue) As List(Of CueLinks.BaseCueLink)
-        Dim ls As New List(Of CueLinks.BaseCueLink)
+    Private Function GetCueParentLinks(ByVal parent As OldCue) As List(Of Models.CueLinks.BaseCueLink)
+        Dim ls As New List(Of Models.CueLinks.BaseCueLink)
         For Each l In Links
             If l.ParentOldCue Is parent Then ls.Add(l)
         Next
@@ -579,7 +579,7 @@ Public Class PresetSequence
     ''' Every link whose child has the same ID is removed, not only the given instance. ToList
     ''' copies the list first, so removing items does not break the loop.
     ''' </summary>
-    Private Sub RemoveLinkByChild(ByVal l As CueLinks.BaseCueLink)
+    Private Sub RemoveLinkByChild(ByVal l As Models.CueLinks.BaseCueLink)
         For Each link In Links.ToList
             If l.ChildOldCue.ID.Equals(link.ChildOldCue.ID) Then
                 Links.Remove(link)
@@ -587,12 +587,12 @@ Public Class PresetSequence
         Next
     End Sub
 
-    Private Sub AddLinks(ByVal newLinks As List(Of CueLinks.BaseCueLink))
+    Private Sub AddLinks(ByVal newLinks As List(Of Models.CueLinks.BaseCueLink))
         ' link adding is done from the user, no need to test for group or single movements
         For Each nl In newLinks
             ' The type must match exactly, so only links of type InputCueLink itself are kept
             ' out; duplicates are skipped by Contains.
-            If nl.GetType IsNot GetType(CueLinks.InputCueLink) Then
+            If nl.GetType IsNot GetType(Models.CueLinks.InputCueLink) Then
                 If Not Links.Contains(nl) Then Links.Add(nl)
             End If
         Next
@@ -611,13 +611,13 @@ Public Class PresetSequence
         End If
     End Sub
 
-    Private Sub HandleAddingLink(ByVal link As CueLinks.BaseCueLink)
+    Private Sub HandleAddingLink(ByVal link As Models.CueLinks.BaseCueLink)
         If Cues.Contains(link.ParentOldCue) Then
             AddCues(link.ParentOldCue)
         End If
     End Sub
 
-    Private Sub HandleRemovingLink(ByVal link As CueLinks.BaseCueLink)
+    Private Sub HandleRemovingLink(ByVal link As Models.CueLinks.BaseCueLink)
         ' Remove the OldCue from the sequence if it is removed from the links
         If Links.Contains(link) Then RemoveCues(link)
     End Sub

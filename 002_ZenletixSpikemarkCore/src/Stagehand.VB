@@ -212,6 +212,12 @@ Public MustInherit Class Stagehand
         End Get
     End Property
 
+    Public ReadOnly Property Movements() As MovementCollection
+        Get
+            Return _movements
+        End Get
+    End Property
+
     Protected _currentMovement As Movements.Movement
     Public Overridable Property CurrentMovement As Movements.Movement
         Get

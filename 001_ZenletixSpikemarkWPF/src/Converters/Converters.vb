@@ -98,12 +98,12 @@ Namespace Converters
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
             Dim units = CType(value, PositionUnits)
             Select Case units
-                Case PositionUnits.CentiMetre : Return "cts"
-                Case PositionUnits.Degree : Return Chr(176)
-                Case PositionUnits.Foot : Return "'"c
-                Case PositionUnits.Inch : Return """"c
-                Case PositionUnits.MilliMetre : Return "mm"
-                Case PositionUnits.Metre : Return "m"
+                Case PositionUnits.counts : Return "cts"
+                Case PositionUnits.degrees : Return Chr(176)
+                Case PositionUnits.feet : Return "'"c
+                Case PositionUnits.inches : Return """"c
+                Case PositionUnits.millimeters : Return "mm"
+                Case PositionUnits.meters : Return "m"
                 ' Unlisted units give an empty string, so the label disappears instead of failing.
                 Case Else : Return ""
             End Select
@@ -306,15 +306,15 @@ Namespace Converters
 
             ' The offset is subtracted in motor units before converting. For example, position 30
             ' in with offset 6 gives 24 in, which the Inch case divides by 12 to give 2 ft.
-            ' Centimetre, Degree and Foot pass through unchanged.
+            ' Counts, Degree and Foot pass through unchanged.
             Dim off As Double = position - motorOffset
 
             Select Case units
-                Case PositionUnits.Inch
+                Case PositionUnits.inches
                     off = off / 12
-                Case PositionUnits.MilliMetre
+                Case PositionUnits.millimeters
                     off = MeasurementConverter.ConvertMillimetersToFeet(off)
-                Case PositionUnits.Metre
+                Case PositionUnits.meters
                     off = MeasurementConverter.ConvertMetersToFeet(off)
             End Select
 
@@ -343,11 +343,11 @@ Namespace Converters
             Dim off As Double = forward - motorOffset
 
             Select Case units
-                Case Zenletix.SpikemarkCore.PositionUnits.Inch
+                Case Zenletix.SpikemarkCore.PositionUnits.inches
                     off = MeasurementConverter.ConvertInchesToFeet(off)
-                Case Zenletix.SpikemarkCore.PositionUnits.MilliMetre
+                Case Zenletix.SpikemarkCore.PositionUnits.millimeters
                     off = MeasurementConverter.ConvertMillimetersToFeet(off)
-                Case Zenletix.SpikemarkCore.PositionUnits.Metre
+                Case Zenletix.SpikemarkCore.PositionUnits.meters
                     off = MeasurementConverter.ConvertMetersToFeet(off)
             End Select
 
@@ -386,11 +386,11 @@ Namespace Converters
             Dim off As Double = position - motorOffset
 
             Select Case units
-                Case PositionUnits.Inch
+                Case PositionUnits.inches
                     off = MeasurementConverter.ConvertInchesToFeet(off)
-                Case PositionUnits.MilliMetre 'GUI mm
+                Case PositionUnits.millimeters 'GUI mm
                     off = MeasurementConverter.ConvertMillimetersToFeet(off)
-                Case PositionUnits.Metre 'GUI m
+                Case PositionUnits.meters 'GUI m
                     off = MeasurementConverter.ConvertMetersToFeet(off)
             End Select
 
@@ -468,7 +468,7 @@ Namespace Converters
     End Class
 
     ''' <summary>
-    ''' Inch divides by 12, so 18 in becomes 1.5. Centimetre, Degree, Foot and unlisted units pass
+    ''' Inch divides by 12, so 18 in becomes 1.5. Counts, Degree, Foot and unlisted units pass
     ''' through unchanged. A missing units value or a non-Double distance gives 0.0.
     ''' </summary>
     Public Class MotorUnitsToPixelsConverter
@@ -487,17 +487,17 @@ Namespace Converters
             Dim distance As Double = CType(values.Item(1), Double)
 
             Select Case units
-                Case PositionUnits.CentiMetre
+                Case PositionUnits.counts
                     Return distance
-                Case PositionUnits.Degree
+                Case PositionUnits.degrees
                     Return distance
-                Case PositionUnits.Foot
+                Case PositionUnits.feet
                     Return distance
-                Case PositionUnits.Inch
+                Case PositionUnits.inches
                     Return distance / 12
-                Case PositionUnits.MilliMetre
+                Case PositionUnits.millimeters
                     Return MeasurementConverter.ConvertMillimetersToFeet(distance)
-                Case PositionUnits.Metre
+                Case PositionUnits.meters
                     Return MeasurementConverter.ConvertMetersToFeet(distance)
                 Case Else
                     Return distance
@@ -569,9 +569,9 @@ Namespace Converters
             Dim state As Stagehand.SwitchState = CType(value, Stagehand.SwitchState)
 
             Select Case state
-                Case Stagehand.SwitchState.Off
+                Case Stagehand.SwitchState.Clear
                     Return New Media.SolidColorBrush(Media.Colors.Crimson)
-                Case Stagehand.SwitchState.On
+                Case Stagehand.SwitchState.Activated
                     Return New Media.SolidColorBrush(Media.Colors.ForestGreen)
                 Case Else
                     Return New Media.SolidColorBrush(Media.Colors.DarkGray)
@@ -589,7 +589,7 @@ Namespace Converters
         Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
             Dim v As Integer = CType(value, Integer)
             ' Any state other than NoChange counts as part of the movement, Off included.
-            If v = Stagehand.SwitchState.NoChange Then
+            If v = Stagehand.SwitchState.Unknown Then
                 Return False
             End If
 
@@ -600,10 +600,10 @@ Namespace Converters
             Dim v As Boolean = CType(value, Boolean)
             ' Checking sets On and unchecking sets NoChange, so this converter never produces Off.
             If v Then
-                Return Stagehand.SwitchState.On
+                Return Stagehand.SwitchState.Activated
             End If
 
-            Return Stagehand.SwitchState.NoChange
+            Return Stagehand.SwitchState.Unknown
         End Function
     End Class
 
@@ -612,7 +612,7 @@ Namespace Converters
 
         Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
             Dim v As Integer = CType(value, Integer)
-            If v = Stagehand.SwitchState.On Then
+            If v = Stagehand.SwitchState.Activated Then
                 Return True
             End If
 
@@ -624,10 +624,10 @@ Namespace Converters
             ' Unchecking sets Off rather than NoChange, so this pair of converters never produces
             ' NoChange.
             If v Then
-                Return Stagehand.SwitchState.On
+                Return Stagehand.SwitchState.Activated
             End If
 
-            Return Stagehand.SwitchState.Off
+            Return Stagehand.SwitchState.Clear
         End Function
     End Class
 
@@ -636,7 +636,7 @@ Namespace Converters
 
         Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
             Dim v As Integer = CType(value, Integer)
-            If v = Stagehand.SwitchState.Off Then
+            If v = Stagehand.SwitchState.Clear Then
                 Return True
             End If
 
@@ -647,10 +647,10 @@ Namespace Converters
             Dim v As Boolean = CType(value, Boolean)
             ' Unchecking sets On, which mirrors FxOutputOnConverter.
             If v Then
-                Return Stagehand.SwitchState.Off
+                Return Stagehand.SwitchState.Clear
             End If
 
-            Return Stagehand.SwitchState.On
+            Return Stagehand.SwitchState.Activated
         End Function
     End Class
 

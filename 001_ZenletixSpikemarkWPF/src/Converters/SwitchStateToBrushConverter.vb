@@ -13,10 +13,10 @@ Namespace Converters
 
         Public Function Convert(ByVal value As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
             Select Case CType(value, SpikemarkCore.Stagehand.SwitchState)
-                Case Stagehand.SwitchState.Off
+                Case Stagehand.SwitchState.Clear
                     ' A new brush is built on every call, so no two targets share one instance.
                     Return New SolidColorBrush(Colors.ForestGreen)
-                Case Stagehand.SwitchState.On
+                Case Stagehand.SwitchState.Activated
                     Return New SolidColorBrush(Colors.Crimson)
                 Case Else
                     Return New SolidColorBrush(Colors.DarkGray)

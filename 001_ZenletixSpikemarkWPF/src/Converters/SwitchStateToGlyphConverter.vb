@@ -24,10 +24,10 @@ Namespace Converters
             ' Colors match SwitchStateToBrushConverter: green for Off, crimson for On, dark gray
             ' otherwise.
             Select Case CType(value, SpikemarkCore.Stagehand.SwitchState)
-                Case Stagehand.SwitchState.Off
+                Case Stagehand.SwitchState.Clear
                     r.Fill = New SolidColorBrush(Colors.ForestGreen)
                     Return r
-                Case Stagehand.SwitchState.On
+                Case Stagehand.SwitchState.Activated
                     r.Fill = New SolidColorBrush(Colors.Crimson)
                     Return r
                 Case Else

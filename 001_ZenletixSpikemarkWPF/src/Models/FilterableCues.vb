@@ -54,6 +54,17 @@ Partial Public Class FilterableCues
         End Set
     End Property
 
+    ''' <summary>
+    ''' The builder is set before the cues, because RawUnfilteredCues builds a view model for each
+    ''' cue through it.
+    ''' </summary>
+    Public Sub New(cues As CueCollection, viewModelBuilder As IViewModelFactory(Of Cue, CueVM))
+        MyBase.New(False)
+        CueViewModelBuilder = viewModelBuilder
+        RawUnfilteredCues = cues
+        FilterBy(_activeTags, _activeFilters, _activeSearchText)
+    End Sub
+
     Public ReadOnly Property Filtered As UniqueObservableList(Of CueVM)
         Get
             Return _filteredCues
@@ -91,6 +102,15 @@ Partial Public Class FilterableCues
             Next
             _filteredCues.Clear()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Builds the cue's view model, which finds other cues' view models through CueVmSource.
+    ''' </summary>
+    Private Sub AddRawCueVM(rawCue As Cue)
+        Dim vm = CueViewModelBuilder.Build(rawCue)
+        vm.CueVmSource = Me
+        _unfilteredCues.Add(vm)
     End Sub
 
     ' Remove the rawCue and rawVM from the unfiltered collection and the filtered list (as necessary)

@@ -24,7 +24,7 @@ Namespace ViewModels
         Public ReadOnly Property FwdLimitOverriden As Visibility
             Get
                 ' Only Closed shows the warning; every other SwitchState collapses it.
-                If _backingFaults.FwdLimOverriden = Stagehand.SwitchState.Closed Then
+                If _backingFaults.FwdLimOverriden = Stagehand.SwitchState.Activated Then
                     Return Visibility.Visible
                 Else
                     Return Visibility.Collapsed
@@ -34,7 +34,7 @@ Namespace ViewModels
 
         Public ReadOnly Property RevLimitOverriden As Visibility
             Get
-                If _backingFaults.RevLimOverriden = Stagehand.SwitchState.Closed Then
+                If _backingFaults.RevLimOverriden = Stagehand.SwitchState.Activated Then
                     Return Visibility.Visible
                 Else
                     Return Visibility.Collapsed
@@ -44,7 +44,7 @@ Namespace ViewModels
 
         Public ReadOnly Property UltLimitOverriden As Visibility
             Get
-                If _backingFaults.UltLimOverriden = Stagehand.SwitchState.Closed Then
+                If _backingFaults.UltLimOverriden = Stagehand.SwitchState.Activated Then
                     Return Visibility.Visible
                 Else
                     Return Visibility.Collapsed
@@ -54,7 +54,7 @@ Namespace ViewModels
 
         Public ReadOnly Property SensorLimitOverriden As Visibility
             Get
-                If _backingFaults.SensorLimOverriden = Stagehand.SwitchState.Closed Then
+                If _backingFaults.SensorLimOverriden = Stagehand.SwitchState.Activated Then
                     Return Visibility.Visible
                 Else
                     Return Visibility.Collapsed

@@ -44,7 +44,7 @@ Namespace Auth
             MaxPositionError,
             PositionLagTime,
             AbortOnPositionError,
-            PositionUnits,
+            SpikemarkPermissions.PositionUnits,
             MotorMaxSpeed,
             DefaultSpeed,
             DefaultAccel,

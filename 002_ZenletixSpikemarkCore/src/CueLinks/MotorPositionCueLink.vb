@@ -102,7 +102,7 @@ Namespace CueLinks
         Private Sub MotorPropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
             ' Only motion that belongs to the parent cue counts, and only once per parent run;
             ' Execute records the run id.
-            If _motor.CurrentMovement IsNot Nothing AndAlso _motor.CurrentMovement.Parent Is _parentCue AndAlso _parentCueRunId <> _parentCue.RunId Then
+            If _motor.CurrentMovement IsNot Nothing AndAlso _motor.CurrentMovement.GetExecutorOfType(Of Cue)(_motor.CurrentMovement) Is _parentCue AndAlso _parentCueRunId <> _parentCue.RunId Then
                 If Not AllLinksEnabled Then
                     ActivityLog.Instance.AddLogItem(New LogItem(Me, "Position link did not load child cue, because all links are disabled.", TraceEventType.Information))
                 ElseIf ChildCue.Status = Nothing Then

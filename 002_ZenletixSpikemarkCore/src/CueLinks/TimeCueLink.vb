@@ -90,7 +90,7 @@ Namespace CueLinks
             If Not _parentCueRunId = _parentCue.RunId Then
                 ' Add a handler for each stagehand property so we can terminate the timer
                 ' any time there is an e-stop condition.
-                For Each _movement In ChildCue.Children
+                For Each _movement In ChildCue.GetChildrenOfType(Of Movements.Movement)()
                     ' Watching each child movement's stagehand lets an e-stop cancel the pending
                     ' load.
                     AddHandler _movement.Stagehand.PropertyChanged, AddressOf ChildStagehandPropertyChanged
@@ -110,7 +110,7 @@ Namespace CueLinks
         Private Sub StopTimer()
             ' Removing a handler that was never added has no effect, so this is safe before any
             ' start.
-            For Each _movement In ChildCue.Children
+            For Each _movement In ChildCue.GetChildrenOfType(Of Movements.Movement)()
                 RemoveHandler _movement.Stagehand.PropertyChanged, AddressOf ChildStagehandPropertyChanged
             Next
             ' Change throws ObjectDisposedException once the timers are disposed; the catch lets a

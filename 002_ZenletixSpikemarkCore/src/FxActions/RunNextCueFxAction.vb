@@ -27,16 +27,16 @@ Public Class RunNextCueFxAction
         End If
 
 
-        _nextCue = CType(Show.Instance.CueSelectionManager.CurrentCue.Next_, Cue)
+        _nextCue = CType(Show.Instance.CueSelectionManager.CurrentCue.NextCue, Cue)
         If _nextCue Is Nothing Then
             ActivityLog.Instance.AddLogItem(New LogItem(Me, "Didn't run the next cue because there isn't a next cue.", TraceEventType.Information))
             Return
         End If
         ' The handler is attached before loading so a Status change raised during
-        ' LoadCueForGoButton is still seen.
+        ' LoadCueForGoButtons is still seen.
         AddHandler _nextCue.PropertyChanged, AddressOf NextCueChangedState
 
-        Show.Instance.CueSelectionManager.LoadCueForGoButton(_nextCue)
+        Show.Instance.CueSelectionManager.LoadCueForGoButtons(_nextCue)
 
     End Sub
 

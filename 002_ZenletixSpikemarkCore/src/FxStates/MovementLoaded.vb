@@ -75,11 +75,11 @@ Namespace FxStates
             End If
 
 
-            ' Only Activated or Deactivated send a request, and outputs are sent in order 1 to 4.
+            ' Only Activated or Clear send a request, and outputs are sent in order 1 to 4.
             If NewSpikeSwitchState.Output1 <> Stagehand.SwitchState.Unknown Then
                 If NewSpikeSwitchState.Output1 = Stagehand.SwitchState.Activated Then
                     _fx.Connection.IssueRequestNow(FxOpcodes.ENABLE_OUTPUT & ",1")
-                ElseIf NewSpikeSwitchState.Output1 = Stagehand.SwitchState.Deactivated Then
+                ElseIf NewSpikeSwitchState.Output1 = Stagehand.SwitchState.Clear Then
                     _fx.Connection.IssueRequestNow(FxOpcodes.DISABLE_OUTPUT & ",1")
                 End If
             End If
@@ -87,7 +87,7 @@ Namespace FxStates
             If NewSpikeSwitchState.Output2 <> Stagehand.SwitchState.Unknown Then
                 If NewSpikeSwitchState.Output2 = Stagehand.SwitchState.Activated Then
                     _fx.Connection.IssueRequestNow(FxOpcodes.ENABLE_OUTPUT & ",2")
-                ElseIf NewSpikeSwitchState.Output2 = Stagehand.SwitchState.Deactivated Then
+                ElseIf NewSpikeSwitchState.Output2 = Stagehand.SwitchState.Clear Then
                     _fx.Connection.IssueRequestNow(FxOpcodes.DISABLE_OUTPUT & ",2")
                 End If
             End If
@@ -95,7 +95,7 @@ Namespace FxStates
             If NewSpikeSwitchState.Output3 <> Stagehand.SwitchState.Unknown Then
                 If NewSpikeSwitchState.Output3 = Stagehand.SwitchState.Activated Then
                     _fx.Connection.IssueRequestNow(FxOpcodes.ENABLE_OUTPUT & ",3")
-                ElseIf NewSpikeSwitchState.Output3 = Stagehand.SwitchState.Deactivated Then
+                ElseIf NewSpikeSwitchState.Output3 = Stagehand.SwitchState.Clear Then
                     _fx.Connection.IssueRequestNow(FxOpcodes.DISABLE_OUTPUT & ",3")
                 End If
             End If
@@ -103,7 +103,7 @@ Namespace FxStates
             If NewSpikeSwitchState.Output4 <> Stagehand.SwitchState.Unknown Then
                 If NewSpikeSwitchState.Output4 = Stagehand.SwitchState.Activated Then
                     _fx.Connection.IssueRequestNow(FxOpcodes.ENABLE_OUTPUT & ",4")
-                ElseIf NewSpikeSwitchState.Output4 = Stagehand.SwitchState.Deactivated Then
+                ElseIf NewSpikeSwitchState.Output4 = Stagehand.SwitchState.Clear Then
                     _fx.Connection.IssueRequestNow(FxOpcodes.DISABLE_OUTPUT & ",4")
                 End If
             End If

@@ -1,6 +1,6 @@
 Namespace ModbusEffectStates
 ''' <summary>
-''' Only network loss, a Modbus error or SetInactive moves out of this state.
+''' Network loss, a Modbus error or SetActive moves out of this state.
 ''' </summary>
 Public Class Inactive
     Inherits ModbusEffectState
@@ -8,13 +8,24 @@ Public Class Inactive
         MyBase.New(mfx)
     End Sub
 
+    ''' <summary>
+    ''' Returns to Idle if the connection is up, and to Disconnected otherwise.
+    ''' </summary>
+    Public Overrides Sub SetActive()
+        If CType(_modbusEffect.Connection, ConnectionModbus).Status = ConnectionState.Connected Then
+            SetEffectState(StateEnum.Idle)
+        Else
+            SetEffectState(StateEnum.Disconnected)
+        End If
+    End Sub
+
     Public Overrides ReadOnly Property StateName As String
         Get
-            Return "Idle"
+            Return "Inactive"
         End Get
     End Property
     Public Overrides Function ToString() As String
-        Return "Idle"
+        Return "Inactive"
     End Function
 End Class
 End Namespace

@@ -24,5 +24,10 @@ Namespace MotorStates
         Sub EStopChanged()
         Sub SlzAbortChanged()
 
+        ''' <summary>
+        ''' The stagehand the state belongs to.
+        ''' </summary>
+        ReadOnly Property Stagehand As Stagehand
+
     End Interface
 End Namespace

@@ -10,5 +10,10 @@ Namespace MotorStates
         Sub EncoderError()
         Sub PositionScaleChanged()
 
+        ''' <summary>
+        ''' The stagehand the state belongs to.
+        ''' </summary>
+        ReadOnly Property Stagehand As Stagehand
+
     End Interface
 End Namespace

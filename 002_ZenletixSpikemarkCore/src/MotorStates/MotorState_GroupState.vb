@@ -16,7 +16,7 @@ Partial Public MustInherit Class MotorState
         End Get
     End Property
 
-    Public ReadOnly Property Stagehand As Stagehand
+    Public ReadOnly Property Stagehand As Stagehand Implements IStatePosition.Stagehand, IStateFaults.Stagehand
         Get
             Return _motor
         End Get

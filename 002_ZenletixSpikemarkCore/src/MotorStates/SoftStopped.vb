@@ -11,21 +11,27 @@ Public Class SoftStopped
 #End Region
 
 #Region ""
-    Public Overrides Sub BeginLoadMovement(movement As Movement)
+    Public Overrides Sub BeginLoadMovement(movement As Movements.Movement)
         ' Idle is set first so the Idle state handles the forwarded request.
-        SetMotorState(Motor.MotorStateEnum.Idle)
-        _motor.MotorState.BeginLoadMovement(movement)
+        SetMotorState(MotorStateEnum.Idle)
+        _motor.State.BeginLoadMovement(movement)
     End Sub
 
     Public Overrides Sub BeginManualMode()
-        SetMotorState(Motor.MotorStateEnum.Idle)
-        _motor.MotorState.BeginManualMode()
+        SetMotorState(MotorStateEnum.Idle)
+        _motor.State.BeginManualMode()
     End Sub
 
     Public Overrides Function ToString() As String
-        ' CurrentMovement must not be Nothing here, because its ID is read directly.
-        Return "Stopped cue : " + _motor.CurrentMovement.ID.ToString()
+        ' CurrentMovement must not be Nothing here, because its Guid is read directly.
+        Return "Stopped cue : " + _motor.CurrentMovement.Guid.ToString()
     End Function
+
+    Public Overrides ReadOnly Property StateName As String
+        Get
+            Return NameOf(SoftStopped)
+        End Get
+    End Property
 #End Region
 
 End Class

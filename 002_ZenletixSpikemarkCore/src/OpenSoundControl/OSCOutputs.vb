@@ -155,6 +155,10 @@ Namespace ShowControlOutput
                     .SetAccel(DirectCast(_motor.CurrentMovement, Movements.MotorMovement).Acceleration) _
                     .SetDecel(DirectCast(_motor.CurrentMovement, Movements.MotorMovement).Deceleration) _
                     .Build()
+            Else
+                ' A move outside any movement (e.g. MoveToPosition) has no trajectory to estimate
+                ' from, so the reported values are used until the next movement is cached.
+                Simulator = Nothing
             End If
         End Sub
 #End Region

@@ -147,7 +147,7 @@ Public Class SceneryDataConversionMapper
         s.WagonOrientationZ = 0
 
         'If Scenery is of type Cart, 
-        If s.WagonStyle = WagonType.Cart Then
+        If s.WagonStyle = WagonType.winch Then
             ' The branch relies on WagonStyle being parsed first and on the sizes already being
             ' positive. Example: size X 8 gives an offset of 4.
             Dim wagonOriginX As Double = s.WagonSizeX / 2  'This has been set to half the length of the scenery (2.0.80)

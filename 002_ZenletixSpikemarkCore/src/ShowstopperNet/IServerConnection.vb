@@ -7,6 +7,7 @@ Namespace ShowstopperNet
         ''' Read-only, while Address is settable.
         ''' </summary>
         ReadOnly Property Port As Integer
+        ReadOnly Property Status As ConnectionState
 
         ''' <summary>
         ''' The handler receives each request string and returns the reply string.

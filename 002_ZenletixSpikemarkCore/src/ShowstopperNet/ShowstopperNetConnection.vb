@@ -40,7 +40,7 @@ Public Class ShowstopperNetConnection
         End Set
     End Property
 
-    Public Property Status As ConnectionState
+    Public Property Status As ConnectionState Implements IServerConnection.Status
         Get
             Return _status
         End Get

@@ -33,7 +33,7 @@ Public Class SoftStopTrajectorySimulation
 	''' <summary>
 	''' Accel and Decel both read the ramp's Accel; assigned values are ignored.
 	''' </summary>
-	Public Property Accel As Double
+	Public Property Accel As Double Implements ITrajectorySimulation.Accel
 		Get
 			Return _ramp.Accel
 		End Get

@@ -106,7 +106,7 @@ Public Class PlaybackUpdateAction
         If Me.TargetPlayback Is Nothing Then
             Return False
         End If
-        ExecuteUpdate(TargetPlayback)
+        ExecuteUpdate.Invoke(TargetPlayback)
         Return True
     End Function
 
@@ -197,7 +197,7 @@ Public Class MotorUpdateAction
         If Me.ExecuteUpdate Is Nothing Then Return False
         If Me.TargetMotor Is Nothing Then Return False
 
-        ExecuteUpdate(TargetMotor)
+        ExecuteUpdate.Invoke(TargetMotor)
         Return True
     End Function
 
@@ -238,7 +238,7 @@ Public Class ActionablePropertiesList(Of T)
     End Sub
 #End Region
 #Region "Properties & Fields"
-    Public ReadOnly Property ActionableNames As List(Of String)
+    Public ReadOnly Property ActionableNames As List(Of String) Implements IActionableList(Of T).ActionableNames
         Get
             ' Returns a new list on each call, so changing it does not change the map.
             Return ActionableProperties.Keys.ToList()

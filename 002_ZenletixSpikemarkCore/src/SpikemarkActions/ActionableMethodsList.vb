@@ -40,7 +40,7 @@ Public Class ActionableMethodsList(Of T)
 
     Private Property ActionableMethods As Dictionary(Of String, ActionableMethod)
 
-    Public ReadOnly Property ActionableNames As List(Of String)
+    Public ReadOnly Property ActionableNames As List(Of String) Implements IActionableList(Of T).ActionableNames
         Get
             Return ActionableMethods.Keys.ToList()
         End Get

@@ -7,6 +7,11 @@ Namespace SpikemarkActions
     Public Interface IActionableList(Of T)
 
         ''' <summary>
+        ''' The names of all actions in the list.
+        ''' </summary>
+        ReadOnly Property ActionableNames As List(Of String)
+
+        ''' <summary>
         ''' Gets the method to execute with the given value.
         ''' </summary>
         ''' <param name="propertyName">Name of the property to find execution action for.</param>

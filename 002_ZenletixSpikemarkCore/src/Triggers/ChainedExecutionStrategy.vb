@@ -12,7 +12,7 @@ Public Class ChainedExecutionStrategy : Inherits BaseTriggerExecutionStrategy
         End Get
     End Property
 
-    Public Sub New(fireTrigger As FireTriggerCriteriaMetEvent)
+    Public Sub New(Optional fireTrigger As FireTriggerCriteriaMetEvent = Nothing)
         _fireTriggerCriteriaMetEvent = fireTrigger
     End Sub
 

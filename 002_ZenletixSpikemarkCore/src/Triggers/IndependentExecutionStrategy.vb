@@ -12,7 +12,7 @@ Public Class IndependentExecutionStrategy
 #End Region
 
 #Region "Constructors"
-    Public Sub New(sequenceStep As IGoable)
+    Public Sub New(Optional sequenceStep As IGoable = Nothing)
         _sequenceStep = sequenceStep
     End Sub
 #End Region

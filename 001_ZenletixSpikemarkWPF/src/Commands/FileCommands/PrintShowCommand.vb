@@ -232,9 +232,9 @@ Namespace Commands.FileCommands
                     ' Every SwitchState an FxSpike can hold must have an entry here, or the lookup
                     ' throws.
                     Dim sd As New Dictionary(Of Stagehand.SwitchState, String)
-                    sd(Stagehand.SwitchState.On) = "On"
-                    sd(Stagehand.SwitchState.Off) = "Off"
-                    sd(Stagehand.SwitchState.Unchanged) = "Unchanged"
+                    sd(Stagehand.SwitchState.Activated) = "On"
+                    sd(Stagehand.SwitchState.Clear) = "Off"
+                    sd(Stagehand.SwitchState.Unknown) = "Unchanged"
                     ' The position of an Fx movement must be an FxSpike or the cast throws.
                     Dim fxPos As FxSpike = CType(fxmt.Position, FxSpike)
                     Dim msg = String.Format("{0} sets {1} to {2} {3} to {4} {5} to {6} {7} to {8}", fxmt.Stagehand.Name, fxmt.Fx.Output1Name, sd(fxPos.Output1), fxmt.Fx.Output2Name, sd(fxPos.Output2), fxmt.Fx.Output3Name, sd(fxPos.Output3), fxmt.Fx.Output4Name, sd(fxPos.Output4))

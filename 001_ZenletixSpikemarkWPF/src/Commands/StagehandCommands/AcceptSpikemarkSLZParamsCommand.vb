@@ -16,8 +16,8 @@ Namespace Commands.StagehandCommands
 
         Protected Overrides Function SecureCanExecute(ByVal parameter As Object) As Boolean
             ' Reference comparison against the state object in States; enabled only in the
-            ' AcceptSpikemarkSLZParams state.
-            Return _mtr.State Is _mtr.States(MotorStates.MotorState.MotorStateEnum.AcceptSpikemarkSLZParams)
+            ' SpeedLimitedZoneMismatch state.
+            Return _mtr.State Is _mtr.States(MotorStates.MotorState.MotorStateEnum.SpeedLimitedZoneMismatch)
         End Function
 
         Private _Name As String = "Accept Spikemark SLZ Params"

@@ -30,9 +30,9 @@ Public Class AcceptStagehandSLZParamsCommand
     End Property
 
     Protected Overrides Function SecureCanExecute(parameter As Object) As Boolean
-        ' Enabled only while the motor is at position, so zone settings are never copied during a
-        ' move.
-        Return _mtr.State Is _mtr.States(MotorStates.MotorState.MotorStateEnum.AT_POSITION)
+        ' Enabled only while the motor is held in the speed limited zone mismatch state, so zone
+        ' settings are never copied during a move.
+        Return _mtr.State Is _mtr.States(MotorStates.MotorState.MotorStateEnum.SpeedLimitedZoneMismatch)
     End Function
 
     <AuthorizationAspect(PermissionName:="Configure SLZ Params")>

@@ -88,7 +88,7 @@ Partial Public Class CueControl
     End Sub
 
     Private Sub btnLoad_Click(sender As Object, e As RoutedEventArgs)
-        ActivityLog.Instance.AddLogItem(New LogItem(Me, "Load button.", Diagnostics.TraceEventType.Information))
+        ActivityLog.Instance.AddLogItem(New LogItem(Me, "Load button.", TraceEventType.Information))
         ' Loads this cue for the Go button; it does not run the cue.
         Show.Instance.CueSelectionManager.LoadCueForGoButton(_cue)
     End Sub

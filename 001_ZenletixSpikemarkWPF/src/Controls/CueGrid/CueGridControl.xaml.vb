@@ -30,6 +30,15 @@ Public Class CueGridControl
 
 #End Region
 
+    ''' <summary>
+    ''' The grid's logic, whose column order the stagehand display order editor changes.
+    ''' </summary>
+    Public ReadOnly Property LogicController As CueGridLogic
+        Get
+            Return _cueGridLogic
+        End Get
+    End Property
+
     Private Sub CueCellsScroller_ScrollChanged(sender As Object, e As ScrollChangedEventArgs)
 
     End Sub

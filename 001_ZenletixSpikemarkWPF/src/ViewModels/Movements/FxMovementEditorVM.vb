@@ -155,13 +155,13 @@ Namespace ViewModels.Movements
 
         Public Property Output1InMove() As Boolean
             Get
-                Return If(Me.Output1 = SwitchState.Moving, False, True)
+                Return If(Me.Output1 = SwitchState.Unknown, False, True)
             End Get
             Set(value As Boolean)
                 If value Then
                     Me.Output1 = SwitchState.Activated
                 Else
-                    Me.Output1 = SwitchState.Moving
+                    Me.Output1 = SwitchState.Unknown
                 End If
             End Set
         End Property
@@ -211,13 +211,13 @@ Namespace ViewModels.Movements
 
         Public Property Output2InMove() As Boolean
             Get
-                Return If(Me.Output2 = SwitchState.Moving, False, True)
+                Return If(Me.Output2 = SwitchState.Unknown, False, True)
             End Get
             Set(value As Boolean)
                 If value Then
                     Me.Output2 = SwitchState.Activated
                 Else
-                    Me.Output2 = SwitchState.Moving
+                    Me.Output2 = SwitchState.Unknown
                 End If
             End Set
         End Property
@@ -263,13 +263,13 @@ Namespace ViewModels.Movements
 
         Public Property Output3InMove() As Boolean
             Get
-                Return If(Me.Output3 = SwitchState.Moving, False, True)
+                Return If(Me.Output3 = SwitchState.Unknown, False, True)
             End Get
             Set(value As Boolean)
                 If value Then
                     Me.Output3 = SwitchState.Activated
                 Else
-                    Me.Output3 = SwitchState.Moving
+                    Me.Output3 = SwitchState.Unknown
                 End If
             End Set
         End Property
@@ -315,13 +315,13 @@ Namespace ViewModels.Movements
 
         Public Property Output4InMove() As Boolean
             Get
-                Return If(Me.Output4 = SwitchState.Moving, False, True)
+                Return If(Me.Output4 = SwitchState.Unknown, False, True)
             End Get
             Set(value As Boolean)
                 If value Then
                     Me.Output4 = SwitchState.Activated
                 Else
-                    Me.Output4 = SwitchState.Moving
+                    Me.Output4 = SwitchState.Unknown
                 End If
             End Set
         End Property

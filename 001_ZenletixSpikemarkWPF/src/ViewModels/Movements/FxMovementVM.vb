@@ -92,7 +92,7 @@ Public Class FxMovementVM
         Get
             If Position.Output1 = SwitchState.[On] Then
                 Return Visibility.Visible
-            ElseIf Position.Output1 = SwitchState.Off Then
+            ElseIf Position.Output1 = SwitchState.Clear Then
                 Return Visibility.Visible
             Else
                 Return Visibility.Hidden
@@ -137,7 +137,7 @@ Public Class FxMovementVM
         Get
             If Position.Output2 = SwitchState.[On] Then
                 Return Visibility.Visible
-            ElseIf Position.Output2 = SwitchState.Off Then
+            ElseIf Position.Output2 = SwitchState.Clear Then
                 Return Visibility.Visible
             Else
                 Return Visibility.Hidden
@@ -175,7 +175,7 @@ Public Class FxMovementVM
         Get
             If Position.Output3 = SwitchState.[On] Then
                 Return Visibility.Visible
-            ElseIf Position.Output3 = SwitchState.Off Then
+            ElseIf Position.Output3 = SwitchState.Clear Then
                 Return Visibility.Visible
             Else
                 Return Visibility.Hidden
@@ -213,7 +213,7 @@ Public Class FxMovementVM
         Get
             If Position.Output4 = SwitchState.[On] Then
                 Return Visibility.Visible
-            ElseIf Position.Output4 = SwitchState.Off Then
+            ElseIf Position.Output4 = SwitchState.Clear Then
                 Return Visibility.Visible
             Else
                 Return Visibility.Hidden

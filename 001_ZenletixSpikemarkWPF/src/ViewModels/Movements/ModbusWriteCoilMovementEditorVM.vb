@@ -47,25 +47,25 @@ Public Class ModbusWriteCoilMovementEditorVM : Inherits MovementEditorVM
    ''' </summary>
    Public Property CoilActivated As Boolean
       Get
-         Return Output = Stagehand.SwitchState.On
+         Return Output = Stagehand.SwitchState.Activated
       End Get
       Set(value As Boolean)
          If value Then
-            Output = Stagehand.SwitchState.On
+            Output = Stagehand.SwitchState.Activated
          Else
-            Output = Stagehand.SwitchState.Off
+            Output = Stagehand.SwitchState.Clear
          End If
       End Set
    End Property
    Public Property CoilClear As Boolean
       Get
-         Return Output = Stagehand.SwitchState.Off
+         Return Output = Stagehand.SwitchState.Clear
       End Get
       Set(value As Boolean)
          If value Then
-            Output = Stagehand.SwitchState.Off
+            Output = Stagehand.SwitchState.Clear
          Else
-            Output = Stagehand.SwitchState.On
+            Output = Stagehand.SwitchState.Activated
          End If
       End Set
    End Property

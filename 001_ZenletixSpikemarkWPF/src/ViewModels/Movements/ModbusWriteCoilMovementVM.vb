@@ -62,11 +62,11 @@ Public Class ModbusWriteCoilMovementVM
 
 #Region "Display Properties"
     ''' <summary>
-    ''' Only SwitchState.On reads "ACTIVATES". Every other state reads "CLEARS".
+    ''' Only SwitchState.Activated reads "ACTIVATES". Every other state reads "CLEARS".
     ''' </summary>
     Public ReadOnly Property DirectionLabel As String
         Get
-            If Position.Output = SwitchState.On Then
+            If Position.Output = SwitchState.Activated Then
                 Return MODBUS_ON_WORD
             Else
                 Return MODBUS_OFF_WORD
@@ -76,7 +76,7 @@ Public Class ModbusWriteCoilMovementVM
 
     Public ReadOnly Property DirectionColor As String
         Get
-            If Position.Output = SwitchState.On Then
+            If Position.Output = SwitchState.Activated Then
                 Return MODBUS_ON_COLOR
             Else
                 Return MODBUS_OFF_COLOR

@@ -77,13 +77,13 @@ Public Class MotorMovementTextVM
    Private ReadOnly Property ForwardPreposition As String
       Get
          Select Case AxisType
-            Case AxisTypes.Horizontal
+            Case AxisTypes.DeckWinch
                Return "ONSTAGE"
-            Case AxisTypes.FlybarUpDown
+            Case AxisTypes.Hoist
                Return "OUT"
             Case AxisTypes.Lift
                Return "UP"
-            Case AxisTypes.StageRotate
+            Case AxisTypes.Rotator
                Return "CW"
             ' Any other axis type falls back to generic FWD/REV wording.
             Case Else
@@ -94,13 +94,13 @@ Public Class MotorMovementTextVM
    Private ReadOnly Property ReversePreposition As String
       Get
          Select Case AxisType
-            Case AxisTypes.Horizontal
+            Case AxisTypes.DeckWinch
                Return "OFFSTAGE"
-            Case AxisTypes.FlybarUpDown
+            Case AxisTypes.Hoist
                Return "IN"
             Case AxisTypes.Lift
                Return "DOWN"
-            Case AxisTypes.StageRotate
+            Case AxisTypes.Rotator
                Return "CCW"
             Case Else
                Return "REV"
@@ -111,13 +111,13 @@ Public Class MotorMovementTextVM
    Private ReadOnly Property ForwardBrush As SolidColorBrush
       Get
          Select Case AxisType
-            Case AxisTypes.Horizontal
+            Case AxisTypes.DeckWinch
                Return TrackingFwdColor
-            Case AxisTypes.FlybarUpDown
+            Case AxisTypes.Hoist
                Return FlyingFwdColor
             Case AxisTypes.Lift
                Return LiftingFwdColor
-            Case AxisTypes.StageRotate
+            Case AxisTypes.Rotator
                Return RotatingFwdColor
             Case Else
                ' Unlisted axis types get the grey default brush in both directions.
@@ -129,13 +129,13 @@ Public Class MotorMovementTextVM
    Private ReadOnly Property ReverseBrush As SolidColorBrush
       Get
          Select Case AxisType
-            Case AxisTypes.Horizontal
+            Case AxisTypes.DeckWinch
                Return TrackingRevColor
-            Case AxisTypes.FlybarUpDown
+            Case AxisTypes.Hoist
                Return FlyingRevColor
             Case AxisTypes.Lift
                Return LiftingRevColor
-            Case AxisTypes.StageRotate
+            Case AxisTypes.Rotator
                Return RotatingRevColor
             Case Else
                Return DefaultDirectionColor
@@ -150,13 +150,13 @@ Public Class MotorMovementTextVM
    Private ReadOnly Property ForwardVerb As String
       Get
          Select Case AxisType
-            Case AxisTypes.Horizontal
+            Case AxisTypes.DeckWinch
                Return "tracks"
-            Case AxisTypes.FlybarUpDown
+            Case AxisTypes.Hoist
                Return "flies"
             Case AxisTypes.Lift
                Return "lifts"
-            Case AxisTypes.StageRotate
+            Case AxisTypes.Rotator
                Return "rotates"
             Case Else
                Return "moves"
@@ -167,13 +167,13 @@ Public Class MotorMovementTextVM
    Private ReadOnly Property ReverseVerb As String
       Get
          Select Case AxisType
-            Case AxisTypes.Horizontal
+            Case AxisTypes.DeckWinch
                Return "tracks"
-            Case AxisTypes.FlybarUpDown
+            Case AxisTypes.Hoist
                Return "flies"
             Case AxisTypes.Lift
                Return "lowers"
-            Case AxisTypes.StageRotate
+            Case AxisTypes.Rotator
                Return "rotates"
             Case Else
                Return "moves"

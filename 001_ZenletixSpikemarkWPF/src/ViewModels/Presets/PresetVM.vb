@@ -259,16 +259,16 @@ Public Class PresetVM
         builder.Append($"{vbTab}")
         builder.Append($"{move.Fx.Name} sets ")
         ' Ignored outputs are left out. If all four are ignored, the line ends after "sets".
-        If position.Output1 <> Stagehand.SwitchState.ignored Then
+        If position.Output1 <> Stagehand.SwitchState.Unknown Then
             builder.Append($"output 1 {position.Output1} ")
         End If
-        If position.Output2 <> Stagehand.SwitchState.ignored Then
+        If position.Output2 <> Stagehand.SwitchState.Unknown Then
             builder.Append($"output 2 {position.Output2} ")
         End If
-        If position.Output3 <> Stagehand.SwitchState.ignored Then
+        If position.Output3 <> Stagehand.SwitchState.Unknown Then
             builder.Append($"output 3 {position.Output3} ")
         End If
-        If position.Output4 <> Stagehand.SwitchState.ignored Then
+        If position.Output4 <> Stagehand.SwitchState.Unknown Then
             builder.Append($"output 4 {position.Output4} ")
         End If
         builder.Append($"{vbNewLine}")

@@ -349,7 +349,7 @@ Public Class MotorVM
     Private Function SwitchStateToText(ByVal state As Stagehand.SwitchState) As String
         If state = Stagehand.SwitchState.Clear Then
             Return "Clear"
-        ElseIf state = Stagehand.SwitchState.Active Then
+        ElseIf state = Stagehand.SwitchState.Activated Then
             Return "Activated"
         End If
         ' Any switch state other than Clear or Active reads as "Unknown".

@@ -560,9 +560,9 @@ Namespace ViewModels.Stagehands
         ''' <remarks></remarks>
         Protected Overridable Function SwitchStateToColor(switchState As Stagehand.SwitchState) As String
             ' Any switch state other than On or Off maps to the unknown colour.
-            If switchState = Stagehand.SwitchState.On Then
+            If switchState = Stagehand.SwitchState.Activated Then
                 Return SWITCH_ACTIVATED_COLOR
-            ElseIf switchState = Stagehand.SwitchState.Off Then
+            ElseIf switchState = Stagehand.SwitchState.Clear Then
                 Return SWITCH_CLEAR_COLOR
             End If
 
@@ -577,9 +577,9 @@ Namespace ViewModels.Stagehands
         ''' <remarks></remarks>
         Protected Overridable Function SwitchStateToBrushName(switchState As Stagehand.SwitchState) As String
             ' Any switch state other than On or Off maps to the unknown brush name.
-            If switchState = Stagehand.SwitchState.On Then
+            If switchState = Stagehand.SwitchState.Activated Then
                 Return SWITCH_ACTIVATED_BRUSHNAME
-            ElseIf switchState = Stagehand.SwitchState.Off Then
+            ElseIf switchState = Stagehand.SwitchState.Clear Then
                 Return SWITCH_CLEAR_BRUSHNAME
             End If
 

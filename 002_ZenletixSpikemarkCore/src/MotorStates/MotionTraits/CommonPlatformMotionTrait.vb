@@ -63,7 +63,7 @@ Public MustInherit Class CommonPlatformMotionTrait
         Dim message As String = MotorOpcodes.LOAD_TRAJECTORY & ",1," _
             & _motor.Speed.ConvertAccelToMotorUnits(accel) & "," _
             & _motor.Speed.ConvertSpeedToMotorUnits(speed) & "," _
-            & _motor.Position.ConvertPositionToMotorUnits(move.Position) & "," _
+            & _motor.Position.ConvertPositionToMotorUnits(move.Position.Value) & "," _
             & _motor.Speed.ConvertAccelToMotorUnits(decel) & ",0"
         _motor.Connection.IssueRequestNow(message)
         ' The log shows the unscaled, unclamped move values in user units, not what was sent.

@@ -10,9 +10,11 @@ Public Interface IManualMotionTrait
     Inherits IMotionTrait
 
     ''' <summary>
+    ''' Each trait reports which MotorStateEnum value means forward, reverse or stopped for it.
     ''' StoppedState is used for zero speed or direction -1. ReverseState is used for direction 0
     ''' with a positive speed.
     ''' </summary>
+    ReadOnly Property ForwardState() As MotorState.MotorStateEnum
     ReadOnly Property StoppedState() As MotorState.MotorStateEnum
     ReadOnly Property ReverseState() As MotorState.MotorStateEnum
 
@@ -21,6 +23,9 @@ Public Interface IManualMotionTrait
     Sub EndChangeSpeed()
     Sub AbortMotion()
 
+    ''' <summary>
+    ''' Takes the same arguments as BeginChangeSpeed but returns a String.
+    ''' </summary>
     Function GetChangeSpeedMessage(direction As Integer, newSpeed As Double) As String
 
 End Interface

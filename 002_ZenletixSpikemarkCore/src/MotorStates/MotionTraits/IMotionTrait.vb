@@ -8,7 +8,7 @@ Namespace MotorStates.MotionTraits
 Public Interface IMotionTrait
 
     ''' <summary>
-    ''' In ManualMotionTraitBase the stopping position reads and writes the motor's MaxReverse
+    ''' In ManualMotionTraitBase the stopping position reads and writes the motor's MinReverse
     ''' position.
     ''' </summary>
     Property AccelStoppingPosition() As Double

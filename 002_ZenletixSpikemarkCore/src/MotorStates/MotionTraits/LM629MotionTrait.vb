@@ -36,7 +36,7 @@ Public Class LM629MotionTrait
         ' deceleration. Unlike the base LoadTrajectory, the speed is neither scaled nor clamped.
         Dim message As String = MotorOpcodes.LOAD_TRAJECTORY_WITHOUT_ACCEL & ",1," _
             & _motor.Speed.ConvertSpeedToMotorUnits(move.Speed) & "," _
-            & _motor.Position.ConvertPositionToMotorUnits(move.Position)
+            & _motor.Position.ConvertPositionToMotorUnits(move.Position.Value)
         _motor.Connection.IssueRequestNow(message)
         ZENLETIX.Logging.ActivityLog.LogInfo( _
             _motor, _

@@ -31,6 +31,12 @@ Public Class ManualGroupJogTrait
         End Get
     End Property
 
+    ''' <summary>
+    ''' The jog traits keep no acceleration stopping point of their own; these only hold what is set.
+    ''' </summary>
+    Public Property AccelStoppingPosition() As Double Implements IMotionTrait.AccelStoppingPosition
+    Public Property AccelType() As Boolean = True Implements IMotionTrait.AccelType
+
     Public Sub New(motor As Motor)
         Me._motor = motor
         _ForwardState = MotorState.MotorStateEnum.GroupJogForward

@@ -28,6 +28,11 @@ Public MustInherit Class ManualMotionTraitBase
     ''' <remarks></remarks>
     Public MustOverride ReadOnly Property ReverseState() As MotorState.MotorStateEnum Implements IManualMotionTrait.ReverseState
 
+    ''' <summary>
+    ''' The state passed in when the axis is moving forward
+    ''' </summary>
+    Public MustOverride ReadOnly Property ForwardState() As MotorState.MotorStateEnum Implements IManualMotionTrait.ForwardState
+
 
     ''' <summary>
     ''' Constructor
@@ -46,7 +51,7 @@ Public MustInherit Class ManualMotionTraitBase
     Public Overridable Sub EndChangeSpeed() Implements IManualMotionTrait.EndChangeSpeed
         ' The base version only logs. AbortMotion calls it, so for a trait that does not override
         ' this method, an abort only writes this log entry.
-        ActivityLog.LogError(Me, "Motor " & _motor.Id & " received unexptected command to EndChangeSpeed while state was " & _motor.State.ToString)
+        ActivityLog.LogError(Me, "Motor " & _motor.Id.ToString() & " received unexptected command to EndChangeSpeed while state was " & _motor.State.ToString)
     End Sub
 
     Public MustOverride Sub BeginChangeSpeed(direction As Integer, newSpeed As Double) Implements IManualMotionTrait.BeginChangeSpeed
@@ -59,12 +64,12 @@ Public MustInherit Class ManualMotionTraitBase
 
     Public Overridable Property AccelStoppingPosition() As Double Implements IMotionTrait.AccelStoppingPosition
         Get
-            ' The stopping position is stored as the motor's maximum reverse position, so setting
-            ' it changes MaxReverse as read back here.
-            Return _motor.Position.MaxReverse
+            ' The stopping position is stored as the motor's reverse soft limit, so setting it
+            ' changes MinReverse as read back here.
+            Return _motor.Position.MinReverse
         End Get
         Set(value As Double)
-            _motor.Position.SetMaxReversePosition(value)
+            _motor.Position.MinReverse = value
         End Set
     End Property
 

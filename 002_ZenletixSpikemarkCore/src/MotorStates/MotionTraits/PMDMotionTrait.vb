@@ -45,7 +45,7 @@ Public Class PMDMotionTrait
         Dim message As String = MotorOpcodes.LOAD_TRAJECTORY_WITH_ANOTHER_RUNNING & ",1," _
             & _motor.Speed.ConvertAccelToMotorUnits(move.Acceleration) & "," _
             & _motor.Speed.ConvertSpeedToMotorUnits(speed) & "," _
-            & _motor.Position.ConvertPositionToMotorUnits(move.Position) & "," _
+            & _motor.Position.ConvertPositionToMotorUnits(move.Position.Value) & "," _
             & _motor.Speed.ConvertAccelToMotorUnits(move.Deceleration) & ",0"
         _motor.Connection.IssueRequestNow(message)
         ActivityLog.LogInfo(_motor.ToString(), String.Format("Move {0} loaded {1} {2}/s for speed {3} {4}/s^2 for acel and {5} {6}/s^2 for decl", New Object() {move.Name, move.Speed, _motor.Position.Units, move.Acceleration, _motor.Position.Units, move.Deceleration, _motor.Position.Units}))

@@ -540,13 +540,13 @@ Public Class MotorDataMapper
             XMLHelper.ParseDouble(.LoadCell.AuxWeightThreshold, e.Elements("ldAuxWeight").Value)
             Dim m_units = .LoadCell.Units
             XMLHelper.ParseEnum(m_units, e.Elements("ldUnits").Value)
-            .LoadCell.Units = CType(m_units, DriveCards.LoadCellUnits)
+            .LoadCell.Units = CType(m_units, LoadCellUnits)
 
             ' The axis type is boxed as Object for ParseEnum and cast back to AxisTypes
             ' afterwards.
             Dim m_axisTyp As Object = .AxisType
             XMLHelper.ParseEnum(m_axisTyp, e.Elements("axisTyp").Value)
-            .AxisType = CType(m_axisTyp, Motors.AxisTypes)
+            .AxisType = CType(m_axisTyp, AxisTypes)
 
             ' Files without clockwiseRotation take the direction from wagonRotationClockwise. When
             ' a scenery mapper is in use, that element has to come from the mapper's own output at

@@ -180,8 +180,8 @@ Namespace Persistence.Common
             group.IsDirty = False
         End Sub
 
-        Shadows Function Load(ByVal e As System.Xml.Linq.XElement) As Motors.MotorGroup Implements IMotorGroupDataMapper.Load
-            Return CType(Create(e), Motors.MotorGroup)
+        Shadows Function Load(ByVal e As System.Xml.Linq.XElement) As MotorGroup Implements IMotorGroupDataMapper.Load
+            Return CType(Create(e), MotorGroup)
         End Function
 
         Private Function Create(ByVal e As System.Xml.Linq.XElement, Optional owner As Object = Nothing) As Object Implements IDataMapper.Create

@@ -137,7 +137,7 @@ Namespace Persistence.Common
                 XMLHelper.ParseString(oscName, node.Elements("name").Value)
 
 
-                Dim st As Stagehands.Stagehand = Show.Stagehands.GetById(oscId)
+                Dim st As Stagehand = Show.Stagehands.GetById(oscId)
 
                 'skip the rest of this node if no stagehand is found because
                 'that control is not available yet.

@@ -20,8 +20,7 @@ Namespace Persistence.V2
             MotorMapper = New Common.MotorDataMapper
             MotorMapper.SpikeMapper = New Common.SpikeDataMapper
             MotorMapper.DriveMapper = New Common.DriveDataMapper
-            ' Scenery is written with SceneryDataMapper3, but the import side reads it with
-            ' SceneryDataConversionMapper, so the two mappers have to agree on the scenery format.
+            ' Scenery is written with SceneryDataMapper3, the mapper the import side reads it with.
             MotorMapper.SceneryMapper = New SceneryDataMapper3
         End Sub
 

@@ -14,9 +14,9 @@ Namespace Persistence.V2
             MotorMapper = New Common.MotorDataMapper
             MotorMapper.SpikeMapper = New Common.SpikeDataMapper
             MotorMapper.DriveMapper = New Common.DriveDataMapper
-            ' Scenery is read through SceneryDataConversionMapper rather than the
-            ' SceneryDataMapper3 used on export.
-            MotorMapper.SceneryMapper = New SceneryDataConversionMapper
+            ' Scenery is read through SceneryDataMapper3, the mapper used on export; it hands a
+            ' file without a scenery version to SceneryDataConversionMapper.
+            MotorMapper.SceneryMapper = New SceneryDataMapper3
         End Sub
 
 

@@ -9,24 +9,24 @@ Namespace Persistence.V2
 Public Class Version2NewFromShow
     Implements ILoader
 
-    Public Property MotorMapper As Persistence.Common.IMotorDataMapper Implements IPersistentObjects.MotorMapper
-    Public Property FxMapper As Persistence.Common.IFxDataMapper Implements IPersistentObjects.FxMapper
-    Public Property MsgMapper As Persistence.Common.IMessengerDataMapper Implements IPersistentObjects.MsgMapper
-    Public Property OSCStagehandMapper As Persistence.Common.IOSCStagehandDataMapper Implements IPersistentObjects.OSCStagehandMapper
-    Public Property ModbusMapper As Persistence.Common.IModbusDataMapper Implements IPersistentObjects.ModbusMapper
+    Public Property MotorMapper As Persistence.IMotorDataMapper Implements IPersistentObjects.MotorMapper
+    Public Property FxMapper As Persistence.IFxDataMapper Implements IPersistentObjects.FxMapper
+    Public Property MsgMapper As Persistence.IMessengerDataMapper Implements IPersistentObjects.MsgMapper
+    Public Property OSCStagehandMapper As Persistence.IOSCStagehandDataMapper Implements IPersistentObjects.OSCStagehandMapper
+    Public Property ModbusMapper As Persistence.IModbusDataMapper Implements IPersistentObjects.ModbusMapper
     Public Property IsSimulating As Boolean Implements ILoader.IsSimulating
-    Public Property MotorGroupMapper As Persistence.Common.IMotorGroupDataMapper Implements IPersistentObjects.MotorGroupMapper
+    Public Property MotorGroupMapper As Persistence.IMotorGroupDataMapper Implements IPersistentObjects.MotorGroupMapper
     Public Property OldCueMapper As Persistence.IOldCueDataMapper Implements IPersistentObjects.OldCueMapper
     Public Property LinkMapper As Persistence.IBaseCueLinkDataMapper Implements IPersistentObjects.LinkMapper
     Public Property FxActionMapper As Persistence.IFxBaseActionDataMapper Implements IPersistentObjects.FxActionMapper
     Public Property PresetMapper As Persistence.IPresetDataMapper Implements IPersistentObjects.PresetMapper
-    Public Property WatchoutMapper As Persistence.Common.IWatchoutDataMapper Implements IPersistentObjects.WatchoutMapper
-    Public Property UDPShowControlMapper As Persistence.Common.IUDPShowControlDataMapper Implements IPersistentObjects.UDPShowControlMapper
-    Public Property PSNMapper As Persistence.Common.IPSNDataMapper Implements IPersistentObjects.PSNMapper
-    Public Property OSCMapper As Persistence.Common.IOSCDataMapper Implements IPersistentObjects.OSCMapper
-    Public Property ShowstopperMapper As Persistence.Common.IDataMapper Implements IPersistentObjects.ShowstopperMapper
-    Public Property AddressableEStopMapper As Persistence.Common.IShowstopperDataMapper Implements IPersistentObjects.AddressableEStopMapper
-    Public Property OSCInputTrigger As Persistence.Common.IOSCInputDataMapper Implements IPersistentObjects.OSCInputTrigger
+    Public Property WatchoutMapper As Persistence.IWatchoutDataMapper Implements IPersistentObjects.WatchoutMapper
+    Public Property UDPShowControlMapper As Persistence.IUDPShowControlDataMapper Implements IPersistentObjects.UDPShowControlMapper
+    Public Property PSNMapper As Persistence.IPSNDataMapper Implements IPersistentObjects.PSNMapper
+    Public Property OSCMapper As Persistence.IOSCDataMapper Implements IPersistentObjects.OSCMapper
+    Public Property ShowstopperMapper As Persistence.IDataMapper Implements IPersistentObjects.ShowstopperMapper
+    Public Property AddressableEStopMapper As Persistence.IShowstopperDataMapper Implements IPersistentObjects.AddressableEStopMapper
+    Public Property OSCInputTrigger As Persistence.IOSCInputDataMapper Implements IPersistentObjects.OSCInputTrigger
 
     ''' <summary>
     ''' Each mapper chain is built here, so Load only has to give the show-aware mappers their Show

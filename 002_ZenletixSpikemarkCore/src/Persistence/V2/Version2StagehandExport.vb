@@ -33,24 +33,24 @@ Public Class Version2StagehandExport
         MotorGroupMapper.MotorMapper.SceneryMapper = New SceneryDataMapper3()
     End Sub
 
-    Public Property MotorMapper As Persistence.Common.IMotorDataMapper Implements IPersistentObjects.MotorMapper
-    Public Property FxMapper As Persistence.Common.IFxDataMapper Implements IPersistentObjects.FxMapper
-    Public Property MsgMapper As Persistence.Common.IMessengerDataMapper Implements IPersistentObjects.MsgMapper
-    Public Property OSCStagehandMapper As Persistence.Common.IOSCStagehandDataMapper Implements IPersistentObjects.OSCStagehandMapper
-    Public Property ModbusMapper As Persistence.Common.IModbusDataMapper Implements IPersistentObjects.ModbusMapper
-    Public Property MotorGroupMapper As Persistence.Common.IMotorGroupDataMapper Implements IPersistentObjects.MotorGroupMapper
+    Public Property MotorMapper As Persistence.IMotorDataMapper Implements IPersistentObjects.MotorMapper
+    Public Property FxMapper As Persistence.IFxDataMapper Implements IPersistentObjects.FxMapper
+    Public Property MsgMapper As Persistence.IMessengerDataMapper Implements IPersistentObjects.MsgMapper
+    Public Property OSCStagehandMapper As Persistence.IOSCStagehandDataMapper Implements IPersistentObjects.OSCStagehandMapper
+    Public Property ModbusMapper As Persistence.IModbusDataMapper Implements IPersistentObjects.ModbusMapper
+    Public Property MotorGroupMapper As Persistence.IMotorGroupDataMapper Implements IPersistentObjects.MotorGroupMapper
     Public Property OldCueMapper As Persistence.IOldCueDataMapper Implements IPersistentObjects.OldCueMapper
     Public Property LinkMapper As Persistence.IBaseCueLinkDataMapper Implements IPersistentObjects.LinkMapper
     Public Property FxActionMapper As Persistence.IFxBaseActionDataMapper Implements IPersistentObjects.FxActionMapper
     Public Property PresetMapper As Persistence.IPresetDataMapper Implements IPersistentObjects.PresetMapper
-    Public Property WatchoutMapper As Persistence.Common.IWatchoutDataMapper Implements IPersistentObjects.WatchoutMapper
-    Public Property UDPShowControlMapper As Persistence.Common.IUDPShowControlDataMapper Implements IPersistentObjects.UDPShowControlMapper
-    Public Property PSNMapper As Persistence.Common.IPSNDataMapper Implements IPersistentObjects.PSNMapper
-    Public Property OSCMapper As Persistence.Common.IOSCDataMapper Implements IPersistentObjects.OSCMapper
-    Public Property ShowstopperMapper As Persistence.Common.IDataMapper Implements IPersistentObjects.ShowstopperMapper
-    Public Property AddressableEStopMapper As Persistence.Common.IShowstopperDataMapper Implements IPersistentObjects.AddressableEStopMapper
+    Public Property WatchoutMapper As Persistence.IWatchoutDataMapper Implements IPersistentObjects.WatchoutMapper
+    Public Property UDPShowControlMapper As Persistence.IUDPShowControlDataMapper Implements IPersistentObjects.UDPShowControlMapper
+    Public Property PSNMapper As Persistence.IPSNDataMapper Implements IPersistentObjects.PSNMapper
+    Public Property OSCMapper As Persistence.IOSCDataMapper Implements IPersistentObjects.OSCMapper
+    Public Property ShowstopperMapper As Persistence.IDataMapper Implements IPersistentObjects.ShowstopperMapper
+    Public Property AddressableEStopMapper As Persistence.IShowstopperDataMapper Implements IPersistentObjects.AddressableEStopMapper
     Public Property Show As Show Implements ISaver.Show
-    Public Property OSCInputTrigger As Persistence.Common.IOSCInputDataMapper Implements IPersistentObjects.OSCInputTrigger
+    Public Property OSCInputTrigger As Persistence.IOSCInputDataMapper Implements IPersistentObjects.OSCInputTrigger
     Private _stagehand As Stagehand
     Public Sub Save(writer As Xml.XmlWriter, settings As System.Collections.Generic.List(Of ISettings)) Implements ISaver.Save
         ' This branch returns; the later branches fall through to the next type test, so order

@@ -182,12 +182,12 @@ Public Class Version2StagehandImport : Implements ILoader
         End Set
     End Property
 
-    Private _OSCInputTrigger As V5.IOSCInputDataMapper
-    Public Property OSCInputTrigger As V5.IOSCInputDataMapper Implements IPersistentObjects.OSCInputTrigger
+    Private _OSCInputTrigger As IOSCInputDataMapper
+    Public Property OSCInputTrigger As IOSCInputDataMapper Implements IPersistentObjects.OSCInputTrigger
         Get
             Return Me._OSCInputTrigger
         End Get
-        Set(value As V5.IOSCInputDataMapper)
+        Set(value As IOSCInputDataMapper)
             Me._OSCInputTrigger = value
         End Set
     End Property
@@ -202,7 +202,7 @@ Public Class Version2StagehandImport : Implements ILoader
         MotorMapper = New Common.MotorDataMapper
         MotorMapper.SpikeMapper = New Common.SpikeDataMapper
         MotorMapper.DriveMapper = New Common.DriveDataMapper
-        MotorMapper.SceneryMapper = New V4.SceneryDataMapper3
+        MotorMapper.SceneryMapper = New SceneryDataMapper3
         FxMapper = New Common.FxDataMapper
         MsgMapper = New Common.MessengerDataMapper
         OSCStagehandMapper = New Common.OSCStagehandDataMapper
@@ -211,7 +211,7 @@ Public Class Version2StagehandImport : Implements ILoader
         MotorGroupMapper.MotorMapper = New Common.MotorDataMapper
         MotorGroupMapper.MotorMapper.SpikeMapper = New Common.SpikeDataMapper
         MotorGroupMapper.MotorMapper.DriveMapper = New Common.DriveDataMapper
-        MotorGroupMapper.MotorMapper.SceneryMapper = New V4.SceneryDataMapper3
+        MotorGroupMapper.MotorMapper.SceneryMapper = New SceneryDataMapper3
 
     End Sub
 

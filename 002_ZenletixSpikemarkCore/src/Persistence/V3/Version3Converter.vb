@@ -84,6 +84,16 @@ Public Class Version3Converter
 
     Public Property IsSimulating As Boolean Implements ILoader.IsSimulating
 
+    ''' <summary>
+    ''' The links between the old cues being converted, which the show keeps apart from its own
+    ''' cue links.
+    ''' </summary>
+    Private ReadOnly Property OldLinks As OldModels.CueLinks.CueLinkCollection
+        Get
+            Return DirectCast(Show.Instance, OldModels.CueLinks.ICueLinkProvider).Links
+        End Get
+    End Property
+
     Public Property MotorGroupMapper As IMotorGroupDataMapper Implements ILoader.MotorGroupMapper
 
     Public Property OldCueMapper As IOldCueDataMapper Implements ILoader.OldCueMapper
@@ -224,11 +234,11 @@ Public Class Version3Converter
             ' Loading then carries on with the next link.
             Dim link As OldModels.CueLinks.BaseCueLink = LinkMapper.Load(linkElement)
             Try
-                Show.Instance.Links.Add(link)
+                OldLinks.Add(link)
             Catch ex As Exception
                 Global.ZENLETIX.Logging.ActivityLog.LogError(Me, "Error loading links from show file:")
                 Global.ZENLETIX.Logging.ActivityLog.LogException(ex)
-                Show.Instance.Links.Remove(link)
+                OldLinks.Remove(link)
             End Try
         Next
 
@@ -236,7 +246,7 @@ Public Class Version3Converter
 
         'Check for circular references - if links contains a child cue that also is links parent cue, this is not allowed!
         For Each checkedCue As OldCue In Show.Instance.OldCues
-            Dim links As List(Of OldModels.CueLinks.BaseCueLink) = Show.Instance.Links.GetLinksForParentCue(checkedCue)
+            Dim links As List(Of OldModels.CueLinks.BaseCueLink) = OldLinks.GetLinksForParentCue(checkedCue)
             If links.Count < 1 Then
                 Continue For
             End If
@@ -248,7 +258,7 @@ Public Class Version3Converter
                     Continue For
                 End If
 
-                For Each linkOut In Show.Instance.Links.GetLinksForParentCue(link.ChildOldCue)
+                For Each linkOut In OldLinks.GetLinksForParentCue(link.ChildOldCue)
 
                     If linkOut.ChildOldCue.ID.Equals(checkedCue.ID) Then
                         linksToRemove.Add(link)
@@ -261,7 +271,7 @@ Public Class Version3Converter
         ' repeatedly.
         For Each removeLink In linksToRemove.ToList()
             Global.ZENLETIX.Logging.ActivityLog.LogError(Me, String.Format("Circular reference detected in show file. Removing {0}", removeLink))
-            Show.Instance.Links.Remove(removeLink)
+            OldLinks.Remove(removeLink)
         Next
 
 
@@ -294,14 +304,14 @@ Public Class Version3Converter
             Global.ZENLETIX.Logging.ActivityLog.LogError(Me, "Error building the cue list and sequence step trees")
             Global.ZENLETIX.Logging.ActivityLog.LogException(ex)
             Show.Instance.OldCues.Clear()
-            Show.Instance.Links.Clear()
+            OldLinks.Clear()
             Throw ex
         End Try
 
         ' The old cues and links exist only to feed the conversion, and nothing after this point
         ' reads them.
         Show.Instance.OldCues.Clear()
-        Show.Instance.Links.Clear()
+        OldLinks.Clear()
 
         Dim fxActionElementList = xDoc...<fxaction>
         For Each fxActionElement In fxActionElementList
@@ -445,7 +455,7 @@ Public Class Version3Converter
     ''' to 5, the head of 5 is 3. Only the single parent returned for each cue is followed.
     ''' </summary>
     Private Function GetHeadCue(ByVal sourceCue As OldCue) As OldCue
-        Dim parent As OldCue = Show.Instance.Links.GetParentCueForChildCue(sourceCue)
+        Dim parent As OldCue = OldLinks.GetParentCueForChildCue(sourceCue)
 
         If parent Is Nothing Then
             Return sourceCue
@@ -469,7 +479,7 @@ Public Class Version3Converter
 
         BuildStepFromOldCue(currentStep, cueToAdd)
 
-        Dim links As List(Of OldModels.CueLinks.BaseCueLink) = Show.Instance.Links.GetLinksForParentCue(cueToAdd)
+        Dim links As List(Of OldModels.CueLinks.BaseCueLink) = OldLinks.GetLinksForParentCue(cueToAdd)
 
         For Each link In links
             Dim child As OldCue = link.ChildOldCue
@@ -505,7 +515,7 @@ Public Class Version3Converter
 
         BuildStepFromOldCue(firstStep, cueToAdd)
 
-        For Each link In Show.Instance.Links.GetLinksForParentCue(cueToAdd)
+        For Each link In OldLinks.GetLinksForParentCue(cueToAdd)
             linksToProcess.Enqueue(link)
             linksToSteps.Add(link, firstStep)
         Next
@@ -535,7 +545,7 @@ Public Class Version3Converter
 
             BuildStepFromOldCue(stp, child)
 
-            For Each link In Show.Instance.Links.GetLinksForParentCue(child)
+            For Each link In OldLinks.GetLinksForParentCue(child)
                 linksToProcess.Enqueue(link)
                 linksToSteps.Add(link, stp)
             Next

@@ -14,7 +14,7 @@ Namespace Persistence.V3
             MotorMapper = New MotorDataMapper
             MotorMapper.SpikeMapper = New SpikeDataMapper
             MotorMapper.DriveMapper = New DriveDataMapper
-            MotorMapper.SceneryMapper = New Persistence.V3.SceneryDataConversionMapper()
+            MotorMapper.SceneryMapper = New Persistence.SceneryDataConversionMapper()
             FxMapper = New FxDataMapper
             MsgMapper = New MessengerDataMapper
             OSCStagehandMapper = New OSCStagehandDataMapper
@@ -25,7 +25,7 @@ Namespace Persistence.V3
             MotorGroupMapper.MotorMapper = New MotorDataMapper
             MotorGroupMapper.MotorMapper.SpikeMapper = New SpikeDataMapper
             MotorGroupMapper.MotorMapper.DriveMapper = New DriveDataMapper
-            MotorGroupMapper.MotorMapper.SceneryMapper = New Persistence.V3.SceneryDataConversionMapper()
+            MotorGroupMapper.MotorMapper.SceneryMapper = New Persistence.SceneryDataConversionMapper()
             OldCueMapper = New OldCueDataMapper
             OldCueMapper.MotorMoveMapper = New MotorMoveDataMapper
             OldCueMapper.MotorMoveMapper.AmpMapper = New AmpsDataMapper
@@ -70,14 +70,14 @@ Namespace Persistence.V3
         Public Property MotorGroupMapper As IMotorGroupDataMapper Implements IPersistentObjects.MotorGroupMapper
         Public Property PlaybackDataMapper As IPlaybackDataMapper
         Public Property OldCueMapper As IOldCueDataMapper Implements IPersistentObjects.OldCueMapper
-        Public Property LinkMapper As Persistence.V2.IBaseCueLinkDataMapper Implements IPersistentObjects.LinkMapper
-        Public Property FxActionMapper As Persistence.V2.IFxBaseActionDataMapper Implements IPersistentObjects.FxActionMapper
+        Public Property LinkMapper As Persistence.IBaseCueLinkDataMapper Implements IPersistentObjects.LinkMapper
+        Public Property FxActionMapper As Persistence.IFxBaseActionDataMapper Implements IPersistentObjects.FxActionMapper
         Public Property PresetMapper As IPresetDataMapper Implements IPersistentObjects.PresetMapper
         Public Property WatchoutMapper As IWatchoutDataMapper Implements IPersistentObjects.WatchoutMapper
         Public Property UDPShowControlMapper As IUDPShowControlDataMapper Implements IPersistentObjects.UDPShowControlMapper
         Public Property PSNMapper As IPSNDataMapper Implements IPersistentObjects.PSNMapper
         Public Property OSCMapper As IOSCDataMapper Implements IPersistentObjects.OSCMapper
-        Public Property ShowstopperMapper As Persistence.Common.IDataMapper Implements IPersistentObjects.ShowstopperMapper
+        Public Property ShowstopperMapper As Persistence.IDataMapper Implements IPersistentObjects.ShowstopperMapper
         Public Property AddressableEStopMapper As IShowstopperDataMapper Implements IPersistentObjects.AddressableEStopMapper
         Public Property OSCInputTrigger As IOSCInputDataMapper Implements IPersistentObjects.OSCInputTrigger
         ''' <summary>
@@ -156,7 +156,7 @@ Namespace Persistence.V3
                 End If
             Next
             For Each cueXML In xDoc...<fxaction>
-                Dim Fxaction = FxActionMapper.Load(cueXML)
+                FxActionMapper.Load(cueXML)
             Next
             ' Only the first showstopperNet element is used; any further ones are ignored.
             Dim stoppers = xDoc...<showstopperNet>

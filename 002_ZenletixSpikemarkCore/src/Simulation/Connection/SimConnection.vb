@@ -45,7 +45,7 @@ Namespace Simulation.Connection
 
         'Derived status (connected, disconnected) of connection
         Private _status As ConnectionState = ConnectionState.Disconnected
-        Public Property Status As ConnectionState
+        Public Property Status As ConnectionState Implements IConnection.Status
             Get
                 Return _status
             End Get

@@ -1,4 +1,4 @@
-Imports Zenletix.SpikemarkCore.Simulation.Stagehand.FxOpcodes
+Imports Zenletix.SpikemarkCore.FxOpcodes
 
 Namespace Simulation.Stagehand.FX
 Public Class FxSim

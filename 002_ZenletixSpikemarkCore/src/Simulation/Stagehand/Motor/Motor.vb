@@ -5,8 +5,8 @@ Namespace Simulation.Stagehand.Motor
 ''' Simulated axis that hands every request and each Update step to the current State object, so the
 ''' response and the motion depend on that state.
 ''' </summary>
-Public Class Motor
-    Inherits Stagehand
+Partial Public Class MotorSim
+    Inherits StagehandSim
 
     ''' <summary>
     ''' Manual speed is a byte scale with 128 as stop; lower values run reverse and higher values
@@ -31,9 +31,11 @@ Public Class Motor
 
     Public Sub New()
         InitProcessors()
+        InitSimulation()
     End Sub
 
-    Public Sub Update(ByVal newTick As Integer)
+    Public Overrides Sub Update(ByVal newTick As Integer)
+        SyncLock _simulationLock
         ' Delta is measured from the last tick given; on the first call that tick is 0, so the
         ' whole newTick counts as elapsed.
         _deltaMillisecondsTime = newTick - CurrentMilliseondsTime
@@ -42,7 +44,10 @@ Public Class Motor
         ' previous Update, and only afterwards is speed refreshed.
         Acceleration = State.GetAcceleration()
         CalculatePosition()
+        ' A state that follows a trajectory sets the position from it here.
+        State.Update(newTick)
         Speed = State.GetSpeed() 'which can be signed, after accel(which can be signed)
+        End SyncLock
     End Sub
 
 #Region "update vars: speed, accel, position"
@@ -66,9 +71,12 @@ Public Class Motor
 
     Public Overrides Sub ProcessRequest(ByVal request As String)
         Dim args As String() = request.Split({","c})
-        ' args(0) selects the handler; an opcode not registered in InitProcessors throws
+        ' args(0) selects the handler; an opcode with no registered processor throws
         ' KeyNotFoundException rather than producing a response.
-        Dim response As String = _processors(args(0)).Invoke(args)
+        Dim response As String
+        SyncLock _simulationLock
+            response = _processors(args(0)).Invoke(args)
+        End SyncLock
         NotifyRequestProcessed(response)
     End Sub
 

@@ -17,6 +17,10 @@ Namespace Global.Zenletix.SpikemarkCore.Simulation
         Function GetConstantSpeedTravelDistance() As Double
         Function GetConstantSpeedStartTimeMS() As Integer
         Function GetConstantSpeedStartPosition() As Double
+        ''' <summary>
+        ''' The acceleration a soft stop from this trajectory slows down with.
+        ''' </summary>
+        ReadOnly Property Accel As Double
 
     End Interface
 End Namespace

@@ -87,6 +87,13 @@ Public Class MovementRunningWithAnotherMovementLoaded
         Return MotorOpcodes.LOAD_TRAJECTORY_WITH_ANOTHER_RUNNING & ",0"
     End Function
 
+    ''' <summary>
+    ''' When the running trajectory ends first, the loaded one waits for START_MOTION.
+    ''' </summary>
+    Protected Overrides Function FinishedState() As StateBase
+        Return New MovementLoaded(_motorSim, _loadedTrajectorySimBuilder)
+    End Function
+
     Public Overrides Sub ActivateFwdLimit()
     End Sub
 
