@@ -2,6 +2,7 @@ Option Infer On
 
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.Jogging
+Imports Zenletix.SpikemarkCore.Movements
 Imports Newtonsoft.Json
 Imports WebSocketSharp
 Imports WebSocketSharp.Server

@@ -4,6 +4,7 @@ Imports Zenletix.SpikemarkCore
 Imports WebSocketSharp
 Imports WebSocketSharp.Server
 Imports Zenletix.SpikemarkCore.Spikes
+Imports Zenletix.SpikemarkCore.Movements
 Imports Newtonsoft.Json
 
 Public Class SpikeService
@@ -30,7 +31,6 @@ Public Class SpikeService
     End Class
     Public Shared ReadOnly Property Path As String = "/Spike"
     Private Shared Property SocketServer As WebSocketServer
-    Private _cueList As New MovementCollection()
 
     Protected Overrides Sub OnMessage(e As MessageEventArgs)
         Dim message As SpikeSocketMessage = JsonConvert.DeserializeObject(Of SpikeSocketMessage)(e.Data)
@@ -143,15 +143,14 @@ Public Class SpikeService
                 If System.Windows.Application.Current Is Nothing Then m.RemoveTheMTSMove() Else System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, New Action(Sub() m.RemoveTheMTSMove()))
             End Try
         End If
-        Dim c As New Cue(_cueList, Double.MinValue)
         Dim movement As MotorMovement = Nothing
 
         Try
-            movement = New MotorMovement(m, c, False)
+            movement = New MotorMovement(m)
         Catch ex As Exception
             Dim retry As New Action(Sub()
                                         m.RemoveTheMTSMove()
-                                        movement = New MotorMovement(m, c, False)
+                                        movement = New MotorMovement(m)
                                     End Sub)
             If System.Windows.Application.Current Is Nothing Then retry() Else System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, retry)
         End Try
