@@ -10,7 +10,7 @@ Public Class MotorGroupServices
 
 #Region "Properties & Constructors"
     Public Shared ReadOnly Property Path As String = "/MotorGroup"
-    Private Shared WithEvents SocketServer As WebSocketServer
+    Friend Shared WithEvents SocketServer As WebSocketServer
 
 
     Public Sub New(ByVal sock As WebSocketSharp.Server.WebSocketServer)

@@ -14,7 +14,7 @@ Public Class MotorMotionServices
 
 #Region "Properties and Constructor"
     Public Shared ReadOnly Property Path As String = "/Motor/Motion"
-    Private Shared WithEvents SocketServer As WebSocketServer
+    Friend Shared WithEvents SocketServer As WebSocketServer
 
     Public Sub New(ByVal sock As WebSocketSharp.Server.WebSocketServer)
         SocketServer = sock
@@ -306,21 +306,21 @@ Public Class MotorMotionServices
 
         If tm Is Nothing Then Exit Sub
 
-        For Each mt As MotorMovement In tm.Movements
-            If mt.ID.Equals(Double.MinValue) Then
-                If mt.Status <> MovementStateEnum.Waiting Then
-                    UpdateSpikeStatus("stopped")
-                    Return
-                End If
-                _mtsMotor = tm
-                AddHandler _mtsMotor.PropertyChanged, AddressOf HandleMotorProperty
-
-                tm.RunMovement(mt)
-                UpdateSpikeStatus("running")
+        ' The pendant's move is the one LoadSpike loaded: a movement of no cue.
+        Dim mt As MotorMovement = TryCast(tm.LoadedMovement, MotorMovement)
+        If mt IsNot Nothing AndAlso mt.Executor Is Nothing Then
+            If Not mt.State.IsLoaded Then
+                UpdateSpikeStatus("stopped")
+                Return
             End If
+            _mtsMotor = tm
+            AddHandler _mtsMotor.PropertyChanged, AddressOf HandleMotorProperty
+
+            tm.RunMovement(mt)
+            UpdateSpikeStatus("running")
+        End If
 
 
-        Next
     End Sub
     Private Sub HandleMotorProperty(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
         If e.PropertyName = "State" Then

@@ -12,7 +12,7 @@ Public Class MotorServices
             Return _Path
         End Get
     End Property
-    Private Shared Property SocketServer As WebSocketServer
+    Friend Shared Property SocketServer As WebSocketServer
 
     Public Sub New(sock As WebSocketServer)
         SocketServer = sock

@@ -30,7 +30,7 @@ Public Class SpikeService
         End Sub
     End Class
     Public Shared ReadOnly Property Path As String = "/Spike"
-    Private Shared Property SocketServer As WebSocketServer
+    Friend Shared Property SocketServer As WebSocketServer
 
     Protected Overrides Sub OnMessage(e As MessageEventArgs)
         Dim message As SpikeSocketMessage = JsonConvert.DeserializeObject(Of SpikeSocketMessage)(e.Data)

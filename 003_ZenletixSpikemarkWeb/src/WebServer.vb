@@ -215,16 +215,24 @@ Public Class WebServer
     End Sub
 
     ''' <summary>
-    ''' Expects WebThreadFunction to have created the three servers first. The handlers are removed
-    ''' before the servers stop, so no show event is pushed into a stopping socket server.
+    ''' Expects WebThreadFunction to have created the three servers first. The handlers, the show's
+    ''' and every stagehand's, are removed before the servers stop, so no show event is pushed into
+    ''' a stopped socket server.
     ''' </summary>
     Public Sub StopServer()
 
         ActivityLog.Instance.AddLogItem(New LogItem(Me, "Stopping Webserver", TraceEventType.Information))
         RemoveShowHandlers()
+        UnregisterExistingStagehands()
         Pendant.Enabled = False
         _httpServer.Stop()
         _socketServer.Stop()
+        ' A stopped server takes no broadcasts: the services hold none until the pendant connects
+        ' to the next one.
+        SpikeService.SocketServer = Nothing
+        MotorServices.SocketServer = Nothing
+        MotorMotionServices.SocketServer = Nothing
+        MotorGroupServices.SocketServer = Nothing
         ' The proxy is disposed rather than stopped, so StartServer builds a new one next time.
         _proxyServer.Dispose()
         IsStarting = False
@@ -249,6 +257,28 @@ Public Class WebServer
             Dim fx As Zenletix.SpikemarkCore.Fx = TryCast(sh, Zenletix.SpikemarkCore.Fx)
             If fx IsNot Nothing Then
                 RegisterFx(fx)
+            End If
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' The counterpart of RegisterExistingStagehands: a stopped server hears no more from the
+    ''' show's motors, groups, Fx units and spikes, and a new start registers them only once.
+    ''' </summary>
+    Private Sub UnregisterExistingStagehands()
+        For Each sh As Zenletix.SpikemarkCore.Stagehand In _show.Stagehands.ToList
+            Dim g As Zenletix.SpikemarkCore.MotorGroup = TryCast(sh, Zenletix.SpikemarkCore.MotorGroup)
+            If g IsNot Nothing Then
+                UnregisterMotorGroup(g, True)
+            End If
+            Dim m As Zenletix.SpikemarkCore.Motor = TryCast(sh, Zenletix.SpikemarkCore.Motor)
+            If m IsNot Nothing AndAlso g Is Nothing Then
+                UnregisterMotor(m, True)
+            End If
+            Dim fx As Zenletix.SpikemarkCore.Fx = TryCast(sh, Zenletix.SpikemarkCore.Fx)
+            If fx IsNot Nothing Then
+                UnregisterFx(fx)
             End If
         Next
 
