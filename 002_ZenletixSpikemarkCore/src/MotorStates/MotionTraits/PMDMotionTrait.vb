@@ -108,11 +108,12 @@ Public Class PMDMotionTrait
     End Function
 
     Public Overrides Function GenerateSoftStopMessage() As String
-        ' The soft-stop time is sent positive unless the current move has less than SoftStopTime +
+        ' The soft-stop time is sent positive unless the running move has less than SoftStopTime +
         ' 0.8 remaining, in which case it is negated. For example, SoftStopTime 2 with 2.5 left
-        ' sends -2. With no current move it stays positive.
+        ' sends -2. With no running move it stays positive.
         Dim soft As Double = _motor.SoftStopTime
-        If (_motor.CurrentMovement IsNot Nothing) _
+        _motor.CurrentMovement?.UpdateTimeRemaining()
+        If (_motor.CurrentMovement IsNot Nothing) AndAlso _motor.CurrentMovement.State.IsRunning _
             AndAlso (_motor.CurrentMovement.TimeRemaining < (_motor.SoftStopTime + 0.8)) _
         Then
             soft = _motor.SoftStopTime * (-1)
