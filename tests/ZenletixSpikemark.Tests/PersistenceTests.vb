@@ -1,0 +1,284 @@
+Imports System.IO
+Imports System.Net
+Imports Xunit
+Imports Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkCore.Movements
+Imports Zenletix.SpikemarkCore.Persistence
+
+<Collection("Show")>
+Public Class PersistenceTests
+    Implements IDisposable
+
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "spikemark-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        Show.Instance.ClearShow()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Show.Instance.ClearShow()
+        Directory.Delete(_dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub SavedShowOpensIntoAnEmptyShowWithTheSameContent()
+        Dim s = Show.Instance
+        Dim m1 = s.Stagehands.AddNewMotor()
+        m1.Name = "Wagon"
+        m1.Position.MaxForward = 120
+        m1.Position.MinReverse = -5
+        Dim m2 = s.Stagehands.AddNewMotor()
+        m2.Name = "Lift"
+        Dim group = s.Stagehands.AddNewMotorGroup(False)
+        group.Name = "Pair"
+        group.AddMotorFromShowToGroup(m1)
+        group.AddMotorFromShowToGroup(m2)
+        Dim fx = s.Stagehands.AddNewFx()
+        fx.Name = "Fog"
+        fx.Output1Name = "Pump"
+        Dim playback = s.PlaybackManager.AddPlayback()
+        Dim cue As New Cue(s.Cues.GetNextNewValidID())
+        cue.Description = "Opening"
+        s.Cues.InsertOrdered(cue)
+        Dim sequence = DirectCast(cue.AddNewPlaybackGoTrigger(playback).Executee, Sequence)
+        Dim move = sequence.AddNewSequenceStep().AddNewMotorMovement(m1)
+        move.Position = New Spikes.Spike(42)
+        sequence.AddNewSequenceStep().AddNewFxMovement(fx)
+        Dim trigger = sequence.AddNewPositionTrigger(m2)
+        trigger.WatchPosition = 7.5
+        Dim preset As New Preset(sequence)
+        preset.Description = "Reset"
+        s.Presets.Add(preset)
+        s.UDPController.Connection.RemoteAddress = IPAddress.Loopback
+        s.UDPController.Connection.Port = 9123
+        s.UDPController.InsertOrRenameOutput(m1, "wagon-out")
+        s.OSCController.Connection.RemoteAddress = IPAddress.Loopback
+        s.OSCController.Connection.Port = 9124
+
+        Dim file = Path.Combine(_dir, "Show.avs")
+        Call New Disk(file, s).Save()
+        s.ClearShow()
+        Assert.Empty(s.Stagehands)
+        Dim opened = New Disk(file, s).Load()
+
+        Dim g = opened.Stagehands.OfType(Of MotorGroup).Single()
+        Assert.Equal("Pair", g.Name)
+        Assert.Equal({"Wagon", "Lift"}, g.Motors.Select(Function(m) m.Name))
+        Dim w = g.Motors(0)
+        Assert.Equal(120.0, w.Position.MaxForward)
+        Assert.Equal(-5.0, w.Position.MinReverse)
+        Assert.Equal("Pump", opened.Stagehands.OfType(Of Fx).Single().Output1Name)
+        Dim c = opened.Cues.Single()
+        Assert.Equal("Opening", c.Description)
+        Dim mm = c.GetChildrenOfType(Of MotorMovement)().Single(Function(x) Not TypeOf x Is GroupMovement)
+        Assert.Same(w, mm.Motor)
+        Assert.Equal(42.0, mm.Position.Value)
+        Assert.Single(c.GetChildrenOfType(Of FxMovement)())
+        Dim t = c.GetChildrenOfType(Of Triggers.PositionTrigger)().Single()
+        Assert.Equal(7.5, t.WatchPosition)
+        Assert.Same(g.Motors(1), t.Motor)
+        Dim p = opened.Presets.Single()
+        Assert.Equal("Reset", p.Description)
+        Assert.Same(c.GetChildrenOfType(Of Sequence)().Single(), p.PresetSequence)
+        Assert.Equal(9123, opened.UDPController.Connection.Port)
+        Assert.Equal("wagon-out", opened.UDPController.Outputs.OfType(Of ShowControlOutput.BaseStagehandCommunicationOutput).Single(Function(o) o.Stagehand Is w).OutputName)
+        Assert.Equal(9124, opened.OSCController.Connection.Port)
+    End Sub
+
+    <Fact>
+    Public Sub VersionTwoFileIsConvertedIntoCuesWithSequences()
+        Dim motorId = Guid.NewGuid()
+        Dim move = Function(pos As Integer) <motorMovement><motorID><%= motorId %></motorID><speed>3</speed><accel>2</accel>
+                                                <spike><id><%= Guid.NewGuid() %></id><value><%= pos %></value></spike></motorMovement>
+        Dim file = Path.Combine(_dir, "Old.avs")
+        Call <show><version>2</version>
+                 <motor><name>Wagon</name><id><%= motorId %></id><maxFwdPosition>50</maxFwdPosition></motor>
+                 <cue><id>1</id><description>Fly &amp; track</description><%= move(10) %></cue>
+                 <cue><id>2</id><description>Second</description><%= move(20) %></cue>
+                 <link><linkType>timeCueLink</linkType><parentCue>1</parentCue><childCue>2</childCue><delaySeconds>2.5</delaySeconds></link>
+                 <preset><baseCue>1</baseCue><name>Top</name></preset>
+             </show>.Save(file)
+
+        Dim disk As New Disk(file, Show.Instance)
+        Dim opened = disk.Load()
+
+        Assert.Equal(Disk.SaveVersion.V2, disk.Version)
+        Assert.Equal(file & ".converted.avs", opened.FileName)
+        Dim wagon = opened.Stagehands.OfType(Of Motor).Single()
+        Assert.Equal(50.0, wagon.Position.MaxForward)
+        Dim cue = opened.Cues.Single()
+        Assert.Equal("Fly  track", cue.Notes)
+        Dim trigger = cue.GetChildrenOfType(Of Triggers.DelayTrigger)().Single()
+        Assert.Equal(2500.0, trigger.DelayMs)
+        Dim moves = cue.GetChildrenOfType(Of MotorMovement)()
+        Assert.Equal({10.0, 20.0}, moves.Select(Function(m) m.Position.Value).OrderBy(Function(v) v))
+        Assert.All(moves, Sub(m) Assert.Same(wagon, m.Motor))
+        Assert.Equal(3.0, moves(0).Speed)
+        Assert.Equal("Top", opened.Presets.Single().Description)
+    End Sub
+
+    <Fact>
+    Public Sub ExportedMotorImportsWithTheSameSettings()
+        Dim motor = Show.Instance.Stagehands.AddNewMotor()
+        motor.Name = "Lift"
+        motor.Position.MaxForward = 80
+        motor.Position.Tolerance = 0.5
+        motor.Speed.Max = 30
+        motor.Connection.Address = "127.0.0.1"
+        Dim file = Path.Combine(_dir, "Lift.mtr")
+        Call New Disk(file) With {.Saver = New V2.Version2MotorExport(motor)}.Save()
+        Show.Instance.ClearShow()
+
+        Call New Disk(file) With {.Loader = New V2.Version2MotorImport(Show.Instance)}.Load()
+
+        Dim back = Show.Instance.Stagehands.OfType(Of Motor).Single()
+        Assert.Equal("Lift", back.Name)
+        Assert.Equal(80.0, back.Position.MaxForward)
+        Assert.Equal(0.5, back.Position.Tolerance)
+        Assert.Equal(30.0, back.Speed.Max)
+        Assert.Equal("127.0.0.1", back.Connection.Address)
+    End Sub
+
+    <Fact>
+    Public Sub EachKindOfStagehandExportsAndImports()
+        Dim hands = Show.Instance.Stagehands
+        Dim fx = hands.AddNewFx()
+        fx.Input2Name = "Door"
+        Dim messenger = hands.AddNewMessenger()
+        CType(messenger.Connection, ConnectionUDP).Port = 7001
+        Dim osc = hands.AddNewOSCStagehand()
+        CType(osc.Connection, OSCStagehandConnection).Port = 7002
+        Dim modbus = hands.AddNewModbusEffect()
+        modbus.UnitId = 9
+        Dim group = hands.AddNewMotorGroup(True)
+        group.AddMotorFromShowToGroup(hands.AddNewMotor())
+        Dim all As Stagehand() = {fx, messenger, osc, modbus, group}
+        For i = 0 To all.Length - 1
+            all(i).Name = "Hand" & i
+            Call New Disk(Path.Combine(_dir, i & ".stgh")) With {.Saver = New V2.Version2StagehandExport(all(i))}.Save()
+        Next
+        Show.Instance.ClearShow()
+
+        For i = 0 To all.Length - 1
+            Call New Disk(Path.Combine(_dir, i & ".stgh")) With {.Loader = New V2.Version2StagehandImport(Show.Instance)}.Load()
+        Next
+
+        Assert.Equal(all.Select(Function(h) h.Name), hands.Cast(Of Stagehand).Select(Function(h) h.Name))
+        Assert.Equal(all.Select(Function(h) h.GetType()), hands.Cast(Of Stagehand).Select(Function(h) h.GetType()))
+        Assert.Equal("Door", hands.OfType(Of Fx).Single().Input2Name)
+        Assert.Equal(7001, CInt(CType(hands.OfType(Of Messenger).Single().Connection, ConnectionUDP).Port))
+        Assert.Equal(7002, CType(hands.OfType(Of OSCStagehand).Single().Connection, OSCStagehandConnection).Port)
+        Assert.Equal(9, hands.OfType(Of ModbusEffect).Single().UnitId)
+        Dim g = hands.OfType(Of MotorGroup).Single()
+        Assert.True(g.IsLocked)
+        Assert.Single(g.Motors)
+    End Sub
+
+    <Fact>
+    Public Sub MachineLibraryLoadsItsDefaultItems()
+        MachineLibrary.MachineLibrary.Instance.LoadDefaultLibrary()
+
+        Dim items = MachineLibrary.MachineLibrary.Instance.Items
+        Dim push = items.Single(Function(i) i.Name = "Pushstick V2")
+        Assert.Equal(120.0, push.Motor.Position.MaxForward)
+        Assert.Equal(24.0, push.Motor.Speed.Max)
+        Assert.Contains(items, Function(i) i.Name = "Turntable")
+        Assert.NotEmpty(push.Thumbnail)
+
+        Dim lift = Show.Instance.Stagehands.AddNewMotor()
+        lift.Position.MaxForward = 33
+        Dim added As New MachineLibrary.MachineLibraryItem(lift) With {.Name = "Lift", .Thumbnail = {1, 2, 3}}
+        Dim count = items.Count
+        MachineLibrary.MachineLibrary.Instance.Add(added)
+        Dim file = Path.Combine(_dir, "Library.xml")
+        Using writer = Xml.XmlWriter.Create(file)
+            MachineLibrary.MachineLibrary.Instance.Save(writer)
+        End Using
+        MachineLibrary.MachineLibrary.Instance.Load(XDocument.Load(file))
+
+        Dim back = MachineLibrary.MachineLibrary.Instance.Items.Last()
+        Assert.Equal(count + 1, MachineLibrary.MachineLibrary.Instance.Items.Count)
+        Assert.Equal("Lift", back.Name)
+        Assert.Equal(33.0, back.Motor.Position.MaxForward)
+        Assert.Equal(New Byte() {1, 2, 3}, back.Thumbnail)
+    End Sub
+
+    <Fact>
+    Public Sub FileThatIsNotAShowIsRefused()
+        Dim file = Path.Combine(_dir, "notes.avs")
+        IO.File.WriteAllText(file, "cue 1: go")
+        Dim disk As New Disk(file, Show.Instance)
+        Dim failed As String = Nothing
+        AddHandler disk.FileFailedToOpen, Sub(sender, name) failed = name
+
+        Assert.Throws(Of Exceptions.FileFormatException)(Function() disk.Load())
+        Assert.Equal(file, failed)
+        Dim missing = Assert.Throws(Of Exception)(Function() New Disk(Path.Combine(_dir, "gone.avs")).Load())
+        Assert.Equal("File not found.", missing.Message)
+    End Sub
+
+    <Fact>
+    Public Sub SavingOverAShowKeepsTheBackupTheRegistryAsksFor()
+        Dim before = Disk.LoadShouldSaveFromRegistry()
+        Dim file = Path.Combine(_dir, "Show.avs")
+        Try
+            Disk.UpdateShouldSaveRegistry(False)
+            Call New Disk(file, Show.Instance).Save()
+            Dim first = IO.File.ReadAllText(file)
+            Show.Instance.Stagehands.AddNewMotor()
+            Call New Disk(file, Show.Instance).Save()
+            Assert.Equal(first, IO.File.ReadAllText(Path.Combine(_dir, "Show_backup.avs")))
+
+            Disk.UpdateShouldSaveRegistry(True)
+            Assert.True(New Disk(file).ShouldSaveMultipleBackups)
+            Call New Disk(file, Show.Instance).Save()
+            Assert.Single(Directory.GetFiles(Path.Combine(_dir, "Show_backups"), "Show_backup_*.avs"))
+        Finally
+            Disk.UpdateShouldSaveRegistry(before)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub XmlHelperReadsWhatXmlWriterWritesAndOtherwiseKeepsTheDefault()
+        Dim d As Double = 7, b As Boolean = True, i As Integer = 4, g As Guid = Guid.NewGuid(), text As String = "keep"
+        Dim units As PositionUnits = PositionUnits.feet, bytes As Byte() = {9}
+        Dim id = g
+        ParseDouble(d, Nothing)
+        ParseDouble(d, "abc")
+        ParseBoolean(b, "")
+        ParseInteger(i, "1.5")
+        ParseGUID(g, "not a guid")
+        ParseString(text, Nothing)
+        ParseEnum(units, "yards")
+        ParseByteArray(bytes, "%%")
+        Assert.Equal({7.0, 4.0}, {d, CDbl(i)})
+        Assert.True(b)
+        Assert.Equal(id, g)
+        Assert.Equal("keep", text)
+        Assert.Equal(PositionUnits.feet, units)
+        Assert.Equal(New Byte() {9}, bytes)
+
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            ParseDouble(d, " 2.5 ")
+            Assert.Equal(2.5, d)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        ParseDouble(d, Xml.XmlConvert.ToString(Double.NegativeInfinity))
+        Assert.Equal(Double.NegativeInfinity, d)
+        ParseBoolean(b, "0")
+        Assert.False(b)
+        ParseEnum(units, "4")
+        Assert.Equal(PositionUnits.degrees, units)
+        ParseEnum(units, "Meters")
+        Assert.Equal(PositionUnits.meters, units)
+        ParseString(text, "")
+        Assert.Equal("", text)
+        ParseByteArray(bytes, Convert.ToBase64String({1, 2}))
+        Assert.Equal(New Byte() {1, 2}, bytes)
+    End Sub
+
+End Class
