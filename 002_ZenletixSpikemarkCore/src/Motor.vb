@@ -16,6 +16,7 @@ Imports Zenletix.SpikemarkCore.StagehandHardware
 Public Class Motor
 
     Inherits Stagehand
+    Implements IMotionParameterProvider
 
     ''' <summary>
     ''' A way of resetting the drive behind a motor; DriveResetMethods holds one per method.
@@ -172,6 +173,28 @@ Public Class Motor
         Get
             Return _speed
         End Get
+    End Property
+
+    ''' <summary>
+    ''' The speed, acceleration and deceleration of the movement the motor runs now; calculated
+    ''' spikes use them to leave room to stop.
+    ''' </summary>
+    Public Property MotionParameters As IMotionParameters Implements IMotionParameterProvider.MotionParameters
+        Get
+            Return CurrentMovement
+        End Get
+        Set(ByVal value As IMotionParameters)
+            CurrentMovement = TryCast(value, Movements.Movement)
+        End Set
+    End Property
+
+    Public Property CurrentSpeed As Double Implements IMotionParameterProvider.CurrentSpeed
+        Get
+            Return Speed.Value
+        End Get
+        Set(ByVal value As Double)
+            Speed.Value = value
+        End Set
     End Property
 
     Public Overridable ReadOnly Property LoadCell As LoadCell
@@ -802,6 +825,32 @@ Public Class Motor
         LoadCell.Units = m.LoadCell.Units
 
         Scenery.WagonStyle = m.Scenery.WagonStyle
+        Scenery.WagonSizeX = m.Scenery.WagonSizeX
+        Scenery.WagonSizeY = m.Scenery.WagonSizeY
+        Scenery.WagonSizeZ = m.Scenery.WagonSizeZ
+        Scenery.PeriaktosSides = m.Scenery.PeriaktosSides
+        Scenery.WagonOriginX = m.Scenery.WagonOriginX
+        Scenery.WagonOriginY = m.Scenery.WagonOriginY
+        Scenery.WagonOriginZ = m.Scenery.WagonOriginZ
+        Scenery.WagonOrientationX = m.Scenery.WagonOrientationX
+        Scenery.WagonOrientationY = m.Scenery.WagonOrientationY
+        Scenery.WagonOrientationZ = m.Scenery.WagonOrientationZ
+        Scenery.TrackOrientationX = m.Scenery.TrackOrientationX
+        Scenery.TrackOrientationY = m.Scenery.TrackOrientationY
+        Scenery.TrackOrientationZ = m.Scenery.TrackOrientationZ
+        Scenery.WagonRotationClockwise = m.Scenery.WagonRotationClockwise
+
+        ' Each spike is copied as a new one; a calculated spike keeps its kind and counts from
+        ' this motor's position.
+        For Each spk As Spikes.Spike In m.Spikes
+            Dim copy As New Spikes.Spike(spk.Name, spk.Value)
+            If TypeOf spk.ValueStrategy Is Spikes.CalculatedValueStrategy Then
+                copy.ValueStrategy = CType(Activator.CreateInstance(spk.ValueStrategy.GetType(), Position, Me), Spikes.SpikeValueStrategy)
+                copy.ValueStrategy.Factor = spk.ValueStrategy.Factor
+                copy.ValueStrategy.Offset = spk.ValueStrategy.Offset
+            End If
+            Spikes.Add(copy)
+        Next
     End Sub
 
     Public Overrides Function ToString() As String

@@ -28,6 +28,10 @@ Public Class PersistenceTests
         m1.Name = "Wagon"
         m1.Position.MaxForward = 120
         m1.Position.MinReverse = -5
+        m1.Scenery.WagonStyle = WagonType.turntable
+        m1.Scenery.WagonSizeX = 3.5
+        Dim top As New Spikes.Spike("Top", 42)
+        m1.Spikes.Add(top)
         Dim m2 = s.Stagehands.AddNewMotor()
         m2.Name = "Lift"
         Dim group = s.Stagehands.AddNewMotorGroup(False)
@@ -43,7 +47,7 @@ Public Class PersistenceTests
         s.Cues.InsertOrdered(cue)
         Dim sequence = DirectCast(cue.AddNewPlaybackGoTrigger(playback).Executee, Sequence)
         Dim move = sequence.AddNewSequenceStep().AddNewMotorMovement(m1)
-        move.Position = New Spikes.Spike(42)
+        move.Position = top
         sequence.AddNewSequenceStep().AddNewFxMovement(fx)
         Dim trigger = sequence.AddNewPositionTrigger(m2)
         trigger.WatchPosition = 7.5
@@ -68,11 +72,14 @@ Public Class PersistenceTests
         Dim w = g.Motors(0)
         Assert.Equal(120.0, w.Position.MaxForward)
         Assert.Equal(-5.0, w.Position.MinReverse)
+        Assert.Equal(WagonType.turntable, w.Scenery.WagonStyle)
+        Assert.Equal(3.5, w.Scenery.WagonSizeX)
         Assert.Equal("Pump", opened.Stagehands.OfType(Of Fx).Single().Output1Name)
         Dim c = opened.Cues.Single()
         Assert.Equal("Opening", c.Description)
         Dim mm = c.GetChildrenOfType(Of MotorMovement)().Single(Function(x) Not TypeOf x Is GroupMovement)
         Assert.Same(w, mm.Motor)
+        Assert.Same(w.Spikes.Single(Function(x) x.Name = "Top"), mm.Position)
         Assert.Equal(42.0, mm.Position.Value)
         Assert.Single(c.GetChildrenOfType(Of FxMovement)())
         Dim t = c.GetChildrenOfType(Of Triggers.PositionTrigger)().Single()
@@ -126,6 +133,10 @@ Public Class PersistenceTests
         motor.Position.Tolerance = 0.5
         motor.Speed.Max = 30
         motor.Connection.Address = "127.0.0.1"
+        motor.Scenery.WagonSizeZ = 6
+        Dim stepSpike As New Spikes.Spike("Step", 0)
+        stepSpike.ValueStrategy = New Spikes.IncrementValueStrategy(motor.Position, motor) With {.Offset = 5}
+        motor.Spikes.Add(stepSpike)
         Dim file = Path.Combine(_dir, "Lift.mtr")
         Call New Disk(file) With {.Saver = New V2.Version2MotorExport(motor)}.Save()
         Show.Instance.ClearShow()
@@ -138,6 +149,11 @@ Public Class PersistenceTests
         Assert.Equal(0.5, back.Position.Tolerance)
         Assert.Equal(30.0, back.Speed.Max)
         Assert.Equal("127.0.0.1", back.Connection.Address)
+        Assert.Equal(6.0, back.Scenery.WagonSizeZ)
+        Dim strategy = back.Spikes.Single().ValueStrategy
+        Assert.IsType(Of Spikes.IncrementValueStrategy)(strategy)
+        Assert.Equal(5.0, strategy.Offset)
+        Assert.Same(back.Position, strategy.StartingValueProvider)
     End Sub
 
     <Fact>
