@@ -839,9 +839,14 @@ Public Class Motor
         Scenery.TrackOrientationY = m.Scenery.TrackOrientationY
         Scenery.TrackOrientationZ = m.Scenery.TrackOrientationZ
         Scenery.WagonRotationClockwise = m.Scenery.WagonRotationClockwise
+        CopySpikesFrom(m)
+    End Sub
 
-        ' Each spike is copied as a new one; a calculated spike keeps its kind and counts from
-        ' this motor's position.
+    ''' <summary>
+    ''' Each spike is copied as a new one; a calculated spike keeps its kind and counts from this
+    ''' motor's position.
+    ''' </summary>
+    Protected Sub CopySpikesFrom(ByVal m As Motor)
         For Each spk As Spikes.Spike In m.Spikes
             Dim copy As New Spikes.Spike(spk.Name, spk.Value)
             If TypeOf spk.ValueStrategy Is Spikes.CalculatedValueStrategy Then

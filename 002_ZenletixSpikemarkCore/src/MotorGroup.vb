@@ -571,12 +571,27 @@ Public Class MotorGroup
             SlowWatchDogTimeout = groupToCopy.SlowWatchDogTimeout
             SwitchboardKillTime = groupToCopy.SwitchboardKillTime
             AllowIndependantGroupChildMotion = groupToCopy.AllowIndependantGroupChildMotion
+            Connection.IsAutoReconnect = groupToCopy.Connection.IsAutoReconnect
+            If copyIpAddress Then
+                Connection.Address = groupToCopy.Connection.Address
+            End If
+            Speed.Max = groupToCopy.Speed.Max
+            Speed.DefaultValue = groupToCopy.Speed.DefaultValue
+            Speed.DefaultAccel = groupToCopy.Speed.DefaultAccel
+            Speed.DefaultDecel = groupToCopy.Speed.DefaultDecel
+            Speed.MaxJoggingPercentage = groupToCopy.Speed.MaxJoggingPercentage
+            Speed.MinJoggingPercentage = groupToCopy.Speed.MinJoggingPercentage
+            Position.MaxForward = groupToCopy.Position.MaxForward
+            Position.MinReverse = groupToCopy.Position.MinReverse
+            Position.Tolerance = groupToCopy.Position.Tolerance
+            AxisType = groupToCopy.AxisType
             For Each mtr As Motor In groupToCopy.Motors
                 Dim newMotor As New Motor()
                 newMotor.CopyFrom(mtr, copyIpAddress)
                 newMotor.AllowedToJog = AllowIndependantGroupChildMotion
                 Motors.Add(newMotor)
             Next
+            CopySpikesFrom(groupToCopy)
         End If
     End Sub
 

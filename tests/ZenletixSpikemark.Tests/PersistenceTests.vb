@@ -169,6 +169,9 @@ Public Class PersistenceTests
         modbus.UnitId = 9
         Dim group = hands.AddNewMotorGroup(True)
         group.AddMotorFromShowToGroup(hands.AddNewMotor())
+        group.Position.MaxForward = 40
+        group.Speed.DefaultValue = 12
+        group.Spikes.Add(New Spikes.Spike("Mark", 20))
         Dim all As Stagehand() = {fx, messenger, osc, modbus, group}
         For i = 0 To all.Length - 1
             all(i).Name = "Hand" & i
@@ -188,7 +191,8 @@ Public Class PersistenceTests
         Assert.Equal(9, hands.OfType(Of ModbusEffect).Single().UnitId)
         Dim g = hands.OfType(Of MotorGroup).Single()
         Assert.True(g.IsLocked)
-        Assert.Single(g.Motors)
+        Assert.Equal(40.0, g.Motors.Single().Position.MaxForward)
+        Assert.Equal({40.0, 12.0, 20.0}, {g.Position.MaxForward, g.Speed.DefaultValue, g.Spikes.Single().Value})
     End Sub
 
     <Fact>
