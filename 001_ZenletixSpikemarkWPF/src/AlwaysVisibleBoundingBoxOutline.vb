@@ -92,7 +92,7 @@ Public Class AlwaysVisibleBoundingBoxOutline
     ''' <summary>
     ''' Parent of both wire boxes, so this is the visual to add to the scene.
     ''' </summary>
-    Public ReadOnly Property Visual As ModelVisual3D
+    Public ReadOnly Property Visual As ModelVisual3D Implements IOutline.Visual
         Get
             Return _outlines
         End Get

@@ -26,7 +26,7 @@ Partial Public Class Application
 
     Public Sub StuffShow(openCmd As Commands.FileCommands.OpenCommand)
         ' The key is opened read-only. If it is missing, the default show is loaded.
-        Dim regKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, False)
+        Dim regKey As RegistryKey = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, False)
 
         If regKey Is Nothing Then 'Not registered, no problem, we'll see how the demo does
             LoadZENLETIXDefaultShow()
@@ -34,7 +34,7 @@ Partial Public Class Application
         End If
 
         ' A missing value returns Nothing, which the IsNullOrEmpty check below also catches.
-        Dim showPath As String = CStr(regKey.GetValue(Authorization.DEFAULT_SHOW_REGISTER_NAME, Nothing))
+        Dim showPath As String = CStr(regKey.GetValue(SpikemarkCore.Authorization.DEFAULT_SHOW_REGISTER_NAME, Nothing))
 
         If String.IsNullOrEmpty(showPath) Then
             'Registered but there isn't a default show set. Load the default one.
@@ -108,6 +108,10 @@ Partial Public Class Application
         NBug.Settings.ReleaseMode = True ' false= send reports if debugger is attached, true = do not send reports if debugger is attached
 
         ActivityLog.SetUp()
+
+        ' The library is loaded once here, before the main window builds the starter show from
+        ' it (StuffShow looks up "Pushstick V2").
+        MachineLibrary.Instance.LoadDefaultLibrary()
 
         Dim tm As New ThemeManager
         tm.LoadDefaults()

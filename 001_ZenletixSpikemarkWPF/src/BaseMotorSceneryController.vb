@@ -449,8 +449,13 @@ Public MustInherit Class BaseMotorSceneryController
         _motorPositionProvider = GetPositionProvider()
 
         _revolutionTransformModifier = New RotateTransformModifier(_trackAxesRotation.Quaternion)
-        ' Until SwitchWagonType runs, the motor position always drives X translation.
-        _translationXAxisProvider = _motorPositionProvider
+        ' As in SwitchWagonType, the motion type set by UpdateMotionType picks what the motor
+        ' position drives: the Y rotation of turntables and periaktoi, or the X translation of winches.
+        If _currentMotionType = MotionType.Rotational Then
+            _rotationYAxisProvider = _motorPositionProvider
+        Else
+            _translationXAxisProvider = _motorPositionProvider
+        End If
 
     End Sub
 
@@ -591,17 +596,17 @@ Public MustInherit Class BaseMotorSceneryController
         Select Case type
 
             Case WagonType.Turntable
-                ' Turntable and Flatcar both turn the scenery about Y from the motor position, and
-                ' translation is switched off. Wagon does the reverse, moving along X with no
+                ' Turntable and periaktos both turn the scenery about Y from the motor position, and
+                ' translation is switched off. Winch does the reverse, moving along X with no
                 ' rotation.
                 _translationXAxisProvider = Nothing
                 _rotationYAxisProvider = _motorPositionProvider
 
-            Case WagonType.Flatcar
+            Case WagonType.periaktos
                 _translationXAxisProvider = Nothing
                 _rotationYAxisProvider = _motorPositionProvider
 
-            Case WagonType.Wagon
+            Case WagonType.winch
                 _translationXAxisProvider = _motorPositionProvider
                 _rotationYAxisProvider = Nothing
 
@@ -623,11 +628,11 @@ Public MustInherit Class BaseMotorSceneryController
                 _currentMotionType = MotionType.Rotational
                 _currentAxis = Axis.Y
 
-            Case WagonType.Flatcar
+            Case WagonType.periaktos
                 _currentMotionType = MotionType.Rotational
                 _currentAxis = Axis.Y
 
-            Case WagonType.Wagon
+            Case WagonType.winch
                 _currentMotionType = MotionType.Linear
                 _currentAxis = Axis.X
 

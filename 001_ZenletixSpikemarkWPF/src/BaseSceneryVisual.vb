@@ -17,7 +17,7 @@ Public MustInherit Class BaseSceneryVisual
 
     Public MustOverride ReadOnly Property Scenery As System.Windows.Media.Media3D.ModelVisual3D Implements ISceneryVisual.Scenery
 
-    Public ReadOnly Property Visual As New ModelVisual3D
+    Public ReadOnly Property Visual As New ModelVisual3D Implements ISceneryVisual.Visual
 
     ''' <summary>
     ''' Optional marker on the front of the model.

@@ -64,18 +64,18 @@ Public Class BoundTrackAxisController
   End Sub
 
   ''' <summary>
-  ''' Both round-table styles rotate about Y. Linear distance moves along X. Any other value leaves
+  ''' Turntables and periaktoi rotate about Y. Winches move along X. Any other value leaves
   ''' the previous type and axis in place.
   ''' </summary>
   Private Sub UpdateMotionType(wagonType As WagonType)
     Select Case wagonType
-      Case WagonType.RoundTableDegrees
+      Case WagonType.turntable
         _currentMotionType = MotionType.Rotational
         _currentAxis = Axis.Y
-      Case WagonType.RoundTableRevolutions
+      Case WagonType.periaktos
         _currentMotionType = MotionType.Rotational
         _currentAxis = Axis.Y
-      Case WagonType.LinearDistance
+      Case WagonType.winch
         _currentMotionType = MotionType.Linear
         _currentAxis = Axis.X
     End Select

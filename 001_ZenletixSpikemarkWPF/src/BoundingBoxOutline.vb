@@ -14,7 +14,7 @@ Public Class BoundingBoxOutline
     Dim _size As Size3D
     Dim _isFrozen As Boolean
     Dim _outline As WireBoxVisual3D
-    Public ReadOnly Property Visual As ModelVisual3D
+    Public ReadOnly Property Visual As ModelVisual3D Implements IOutline.Visual
         Get
             Return _outline
         End Get

@@ -70,7 +70,7 @@ Partial Public Class DriveLoadParamSet : Inherits Window
         End Try
     End Sub
 
-    Private Sub ParamSetSelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
+    Private Sub ParamSetSelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         Try
             Dim _comboBox As ComboBox = TryCast(sender, ComboBox)
             If _comboBox Is Nothing Then

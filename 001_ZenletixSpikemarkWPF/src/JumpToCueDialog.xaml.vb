@@ -42,7 +42,7 @@ Public Class JumpToCueDialog
 
     Private Sub JumpToCueDialog_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         IsOpen = True
-        lstCues.ItemsSource = Show.Instance.Cues
+        lstCues.ItemsSource = SpikemarkCore.Show.Instance.Cues
         ' Preselects the first cue, so pressing Enter straight away jumps to it.
         lstCues.SelectedIndex = 0
         lstCues.Focus()
@@ -54,7 +54,7 @@ Public Class JumpToCueDialog
     End Sub
 
     Private Sub txtSearch_TextChanged(sender As Object, e As TextChangedEventArgs)
-        Dim cueList = Show.Instance.Cues
+        Dim cueList = SpikemarkCore.Show.Instance.Cues
         If String.IsNullOrEmpty(txtSearch.Text) Then
             'Clear it out
             lstCues.ItemsSource = cueList

@@ -5,20 +5,20 @@ Imports Zenletix.SpikemarkCore
 ''' Interaction logic for LogIn.xaml
 ''' </summary>
 Public Class LogIn
-    Private _authorization As Authorization
+    Private _authorization As SpikemarkCore.Authorization
     Private _disableAuth As Boolean
     Private _wasConnected As Boolean = False
 
     Public Sub New(disableAuth As Boolean)
         InitializeComponent()
 
-        DataContext = Authorization.Instance
+        DataContext = SpikemarkCore.Authorization.Instance
         ' Motion is stopped and the network disconnected as soon as the form is created, before
         ' any credentials are entered.
         DisableMotion()
         _disableAuth = disableAuth
 
-        _authorization = New Authorization()
+        _authorization = New SpikemarkCore.Authorization()
 
         UserNameTxtBx.Focus()
     End Sub
@@ -50,19 +50,19 @@ Public Class LogIn
     End Sub
     Private Sub Cancel_Click(sender As Object, e As RoutedEventArgs)
         'reset Show Instance RunOnlyMode to false
-        Show.Instance.RunOnlyMode = False
+        SpikemarkCore.Show.Instance.RunOnlyMode = False
 
         Me.Close()
     End Sub
 
     Private Sub DisableMotion()
-        If Show.Instance.ShowstopperNet.KeepConnected Then
+        If SpikemarkCore.Show.Instance.ShowstopperNet.KeepConnected Then
             ' Remembered so that closing reconnects only if the connection was being kept.
             _wasConnected = True
         End If
-        Show.Instance.ShowstopperNet.Disconnect()
+        SpikemarkCore.Show.Instance.ShowstopperNet.Disconnect()
 
-        Dim structCommand As New Commands.CueCommands.SoftStopCommand(Show.Instance.Stagehands, Show.Instance.PlaybackManager)
+        Dim structCommand As New Commands.CueCommands.SoftStopCommand(SpikemarkCore.Show.Instance.Stagehands, SpikemarkCore.Show.Instance.PlaybackManager)
         If structCommand.CanExecute(Nothing) Then
             structCommand.Execute(Nothing)
         End If
@@ -78,7 +78,7 @@ Public Class LogIn
     ''' </summary>
     Private Sub LogIn_OnClosing(sender As Object, e As System.ComponentModel.CancelEventArgs)
         If _wasConnected Then
-            Show.Instance.ShowstopperNet.Connect()
+            SpikemarkCore.Show.Instance.ShowstopperNet.Connect()
         End If
     End Sub
 End Class

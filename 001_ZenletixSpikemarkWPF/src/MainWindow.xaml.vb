@@ -48,6 +48,11 @@ Partial Public Class MainWindow
         GroupChildrenCommands = New Commands.GroupChildrenCommands.GroupChildrenCommands(MyShow.Stagehands, authProvider)
         SelectFilteredStagehandsCmd = New Commands.SelectFilteredStagehandsCommand(StagehandSelectionManager, FilterableStagehands.Filtered)
         SelectStagehandsInCueCmd = New Commands.StagehandCommands.SelectStagehandsInCueCommand(StagehandSelectionManager)
+        Commands.BrararenCommands.Instance = New Commands.BrararenCommands(MyShow, _allStagehands, StagehandSelectionManager)
+        ConnectAllCmd = Commands.BrararenCommands.Instance.ConnectAllCmd
+        DisconnectAllCmd = Commands.BrararenCommands.Instance.DisconnectAllCmd
+        ImportMotorCmd = Commands.BrararenCommands.Instance.ImportMotorCmd
+        ExportMotorCmd = Commands.BrararenCommands.Instance.ExportMotorCmd
 
         ' Workspace view models.
         JogVM = New ViewModels.JogControlViewModel(StagehandSelectionManager, FilterableStagehands, ModelManager.Instance.StagehandTagManager, MyShow.Stagehands,
@@ -149,9 +154,10 @@ Partial Public Class MainWindow
     Public ReadOnly Property EditShowStopperGroupNodesCmd As ICommand = New Commands.ShowstopperCommands.EditShowStopperGroupNodesCommand()
     Public ReadOnly Property LaunchStageEditorCmd As ICommand = New Commands.LaunchStageEditorCommand()
     Public ReadOnly Property TriggerToolboxCmd As ICommand = New Commands.TriggerToolboxCommand()
-    Public ReadOnly Property ConnectAllCmd As ICommand = Commands.BrararenCommands.Instance.ConnectAllCmd
-    Public ReadOnly Property DisconnectAllCmd As ICommand = Commands.BrararenCommands.Instance.DisconnectAllCmd
-    Public ReadOnly Property ResetPSNCmd As ICommand = Commands.BrararenCommands.Instance.ResetPSNCmd
+    Public ReadOnly Property ConnectAllCmd As ICommand
+    Public ReadOnly Property DisconnectAllCmd As ICommand
+    Public ReadOnly Property ImportMotorCmd As ICommand
+    Public ReadOnly Property ExportMotorCmd As ICommand
     Public ReadOnly Property OpenShortcutsHelpCmd As ICommand = New OpenShortcutsHelpWindowCommand()
 
 #End Region
@@ -205,22 +211,13 @@ Partial Public Class MainWindow
         If dlg.ShowDialog() = True Then motorsJog.SetLabels(dlg.ForwardLabel, dlg.ReverseLabel)
     End Sub
 
-    Private Sub OnDriveHistoryClick(sender As Object, e As RoutedEventArgs)
-        Dim motorMove = TryCast(SelectedMovement(), SpikemarkCore.Movements.MotorMovement)
-        If motorMove Is Nothing Then Return
-        ShowOwned(New DriveHisotryAnalyze(motorMove.DriveHistory))
-    End Sub
-
-    Private Sub OnAmpsHistoryClick(sender As Object, e As RoutedEventArgs)
-        Dim motorMove = TryCast(SelectedMovement(), SpikemarkCore.Movements.MotorMovement)
-        If motorMove Is Nothing Then Return
-        ShowOwned(New AmpsHistory(motorMove))
-    End Sub
-
-    Private Sub OnAnalyzeGroupMovementClick(sender As Object, e As RoutedEventArgs)
-        Dim groupMove = TryCast(SelectedMovement(), SpikemarkCore.Movements.GroupMovement)
-        If groupMove Is Nothing Then Return
-        ShowOwned(New AnalyzeGroupMovement(groupMove))
+    ''' <summary>
+    ''' Opens the drive statistics of the selected stagehand's movement in the selected cue.
+    ''' </summary>
+    Private Sub OnAnalyzeMovementClick(sender As Object, e As RoutedEventArgs)
+        Dim analyzeCmd As New Commands.CueCommands.AnalyzeMovementCommand(MyShow.PlaybackManager)
+        Dim move = SelectedMovement()
+        If analyzeCmd.CanExecute(move) Then analyzeCmd.Execute(move)
     End Sub
 
     Private Sub OnWatchoutClick(sender As Object, e As RoutedEventArgs)

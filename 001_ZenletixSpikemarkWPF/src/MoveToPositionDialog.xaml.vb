@@ -14,20 +14,17 @@ Partial Public Class MoveToPositionDialog
     Implements INotifyPropertyChanged
 
     Private _motor As Motor
-    Private _motorMove As MotorMovement
+    Private _motorMove As Movements.MotorMovement
 
     Private _motorGroup As MotorGroup
-    Private _groupMove As GroupMovement
-
-    Private _cueLst As MovementCollection
-    Private _cue As Cue
+    Private _groupMove As Movements.GroupMovement
 
     Private _name As String
-    Public Property MotorMove As MotorMovement
+    Public Property MotorMove As Movements.MotorMovement
         Get
             Return _motorMove
         End Get
-        Set(value As MotorMovement)
+        Set(value As Movements.MotorMovement)
             _motorMove = value
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(MotorMove)))
         End Set
@@ -50,17 +47,13 @@ Partial Public Class MoveToPositionDialog
         ' MotorMove.Position.Value resolve against these properties.
         Me.DataContext = Me
 
-        _cueLst = New MovementCollection()
-        ' This cue and its list exist only for this dialog and are emptied when it closes.
-        _cue = New Cue(_cueLst, Double.MinValue)
-
         Dim motor = TryCast(stagehand.BackingStagehand, Motor)
         If motor IsNot Nothing Then
             _motor = motor
             _motorGroup = Nothing
             _motor.RemoveTheMTSMove()
 
-            MotorMove = New MotorMovement(_motor, _cue, False)
+            MotorMove = New Movements.MotorMovement(_motor)
             StagehandName = _motor.Name
         End If
 
@@ -70,10 +63,10 @@ Partial Public Class MoveToPositionDialog
             _motorGroup = group
             _motorGroup.RemoveTheMTSMove()
 
-            _groupMove = New GroupMovement(_motorGroup, _cue, True)
+            _groupMove = New Movements.GroupMovement(_motorGroup, True)
             ' For a group, the position box edits only the first child's movement; Load copies it
             ' onto every child.
-            MotorMove = CType(_groupMove.Children(0), MotorMovement)
+            MotorMove = CType(_groupMove.Children(0), Movements.MotorMovement)
             StagehandName = _motorGroup.Name
         End If
 
@@ -88,7 +81,7 @@ Partial Public Class MoveToPositionDialog
             ' Without this copy, only the first child would carry the edited values when the group
             ' is loaded.
             For Each m In _groupMove.Children
-                CType(m, MotorMovement).CopyFrom(MotorMove)
+                CType(m, Movements.MotorMovement).CopyFrom(MotorMove)
             Next
 
             _motorGroup.LoadMovement(_groupMove)
@@ -107,19 +100,16 @@ Partial Public Class MoveToPositionDialog
 
     Private Sub MoveToPositionDialog_OnClosing(sender As Object, e As CancelEventArgs)
         If _motor IsNot Nothing Then
-            ' The dialog's movement is taken out of the stagehand's Movements before stopping, so
-            ' it does not stay there after closing.
-            DirectCast(_motor, Stagehand).Movements.Remove(_motorMove)
+            ' The dialog's movement is unloaded before stopping, so it does not stay loaded after
+            ' closing.
+            _motor.UnloadMovement(_motorMove)
             _motor.SoftStop()
         End If
 
         If _motorGroup IsNot Nothing Then
-            DirectCast(_motorGroup, Stagehand).Movements.Remove(_groupMove)
+            _motorGroup.UnloadMovement(_groupMove)
             _motorGroup.SoftStop()
         End If
-
-        _cueLst.Remove(_cue)
-        _cueLst.Clear()
     End Sub
 
     Private Sub IncrementalAdd_Click(sender As Object, e As RoutedEventArgs)

@@ -80,22 +80,22 @@ Public Class MovementEditorWindow
         ' store variables for later use
         Try
             ' Opened writable because values are set below.
-            Dim key As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+            Dim key As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
 
             ' create if non existent (this shouldn't happen)
             If key Is Nothing Then
-                Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
+                Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 ' Reopened after CreateSubKey so the write below goes through a writable key.
-                key = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+                key = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
             End If
 
             'save dialog position to the registry
-            key.SetValue(Authorization.MOVE_EDITOR_TOP, Top)
-            key.SetValue(Authorization.MOVE_EDITOR_LEFT, Left)
+            key.SetValue(SpikemarkCore.Authorization.MOVE_EDITOR_TOP, Top)
+            key.SetValue(SpikemarkCore.Authorization.MOVE_EDITOR_LEFT, Left)
 
             ' Width and Height are in device-independent units, as WPF reports them.
-            key.SetValue(Authorization.MOVE_EDITOR_WIDTH, Width)
-            key.SetValue(Authorization.MOVE_EDITOR_HEIGHT, Height)
+            key.SetValue(SpikemarkCore.Authorization.MOVE_EDITOR_WIDTH, Width)
+            key.SetValue(SpikemarkCore.Authorization.MOVE_EDITOR_HEIGHT, Height)
 
             ' close the key
             key.Close()

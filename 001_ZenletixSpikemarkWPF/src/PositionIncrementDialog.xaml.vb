@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.Windows
-Imports Zenletix.SpikemarkCore.Persistence.V2.Models
+Imports Zenletix.SpikemarkCore.Movements
 Imports System.Runtime.CompilerServices
 
 ''' <summary>
@@ -10,7 +10,7 @@ Imports System.Runtime.CompilerServices
 Public Class PositionIncrementDialog
   Implements INotifyPropertyChanged
 
-  Public Sub New(ByVal move As OldMotorMovement)
+  Public Sub New(ByVal move As MotorMovement)
 
     ' This call is required by the designer.
     InitializeComponent()
@@ -21,13 +21,13 @@ Public Class PositionIncrementDialog
     txtInc.Focus()
   End Sub
 
-  Private _movement As OldMotorMovement
+  Private _movement As MotorMovement
 
-  Public Property Movement() As OldMotorMovement
+  Public Property Movement() As MotorMovement
     Get
       Return _movement
     End Get
-    Set(ByVal Value As OldMotorMovement)
+    Set(ByVal Value As MotorMovement)
       _movement = Value
       NotifyPropertyChanged("Movement")
     End Set

@@ -101,9 +101,9 @@ Public Class SceneryVisualController
         End If
 
         Select Case _currentWagonType
-            Case WagonType.Rectangle
+            Case WagonType.winch
                 _sceneryVisual = New RectangleScenery(_size, _transformGroup, 1)
-            Case WagonType.Cylinder
+            Case WagonType.turntable
                 _sceneryVisual = New CylinderScenery(_size, _transformGroup, 1)
             Case WagonType.Periaktos
                 _sceneryVisual = New CylinderScenery(_size, _transformGroup, _backingScenery.PeriaktosSides, 1)
@@ -117,7 +117,7 @@ Public Class SceneryVisualController
         ' The wagon style fixes the single axis of motion. Cylinders and periaktoi turn about Y,
         ' and rectangular wagons slide along X.
         Select Case wagonType
-            Case WagonType.Cylinder
+            Case WagonType.turntable
                 _currentMotionType = MotionType.Rotational
                 _currentAxis = Axis.Y
 
@@ -125,7 +125,7 @@ Public Class SceneryVisualController
                 _currentMotionType = MotionType.Rotational
                 _currentAxis = Axis.Y
 
-            Case WagonType.Rectangle
+            Case WagonType.winch
                 _currentMotionType = MotionType.Linear
                 _currentAxis = Axis.X
         End Select

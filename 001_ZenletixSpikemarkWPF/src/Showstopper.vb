@@ -147,7 +147,7 @@ Public Class Showstopper
 		Catch ex As Exception
 			Instance.StopConnecting()
 			MessageBox.Show("There was an error loading the DLL for v1.x Showstoppers.  Older Showstoppers (pre-2008) will not work without this file.  The file name is PIEHID.DLL.  Please report this error with a copy of the log to support@vendor.example.", "Showstopper DLL", MessageBoxButton.OK, MessageBoxImage.Error)
-			ActivityLog.Instance.AddLogItem(New LogItem(Me, "Exception in Enumerate method: " & ex.ToString, Diagnostics.TraceEventType.Error))
+			ActivityLog.Instance.AddLogItem(New LogItem(Me, "Exception in Enumerate method: " & ex.ToString, TraceEventType.Error))
 		End Try
 
 	End Sub

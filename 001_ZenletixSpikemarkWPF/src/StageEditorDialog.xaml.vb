@@ -5,7 +5,7 @@ Imports System.Windows.Input
 Imports Zenletix.SpikemarkCore
 
 ''' <summary>
-''' Binds straight to the shared Show.Instance, so edits apply as they are typed; OK only sets
+''' Binds straight to the shared SpikemarkCore.Show.Instance, so edits apply as they are typed; OK only sets
 ''' DialogResult, which closes the dialog.
 ''' </summary>
 Public Class StageEditorDialog
@@ -14,7 +14,7 @@ Public Class StageEditorDialog
         ' This call is required by the designer.
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
-        DataContext = Show.Instance
+        DataContext = SpikemarkCore.Show.Instance
 
     End Sub
     Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click

@@ -1,5 +1,4 @@
 Imports System.Windows.Media
-Imports Zenletix.SpikemarkWPF.Visuals.Interfaces
 
 ''' <summary>
 ''' A fixed color source. All values are set once in the constructor, and this class never raises

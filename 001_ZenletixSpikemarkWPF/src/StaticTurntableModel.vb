@@ -23,7 +23,7 @@ Public Class StaticTurntableModel
         ' its brush from the target's Fill.
         _wagonTargetModel.Fill = Nothing
         _wagonModel.Fill = STATIC_BRUSH
-        _wagonTargetModel.ArrowFill = TARGET_INVISIBLE_BRUSH
+        DirectCast(_wagonTargetModel, CircularWagonModel).ArrowFill = TARGET_INVISIBLE_BRUSH
 
         ' These four parts are added both to _children and as visual children, in the same
         ' order. The target model is in neither list.

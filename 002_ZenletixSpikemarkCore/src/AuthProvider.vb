@@ -16,11 +16,6 @@ Public Class AuthProvider
         Basic
         Custom
         None
-        ''' <summary>
-        ''' The names the authentication settings use for Basic and None.
-        ''' </summary>
-        Full = Basic
-        NullStrategy = None
     End Enum
 
     Private Shared _instance As AuthProvider

@@ -16,6 +16,8 @@ Public Class Authorization
     Public Const COLOR_PREFIX As String = "CustomColor"
     Public Const DEFAULT_CUE_COLOR_REGISTER_NAME As String = "DefaultCueColor"
     Public Const DEFAULT_SHOW_REGISTER_NAME As String = "DefaultShow"
+    Public Const DEFAULT_THEME_REGISTER_NAME As String = "DefaultTheme"
+    Public Const DEFAULT_ACCESSIBILITY_THEME_REGISTER_NAME As String = "DefaultAccessibilityTheme"
     Public Const MOVE_EDITOR_TOP As String = "MoveEditorTop"
     Public Const MOVE_EDITOR_LEFT As String = "MoveEditorLeft"
     Public Const MOVE_EDITOR_WIDTH As String = "MoveEditorWidth"

@@ -11,7 +11,7 @@ Imports Zenletix.SpikemarkCore.Persistence.V2.Models
 Public Class Show
     Inherits BaseComponent
     Implements IStagehandManager, ICueManager, IStageProvider, IPlaybackProvider, IFxProvider, IPresetProvider,
-        IStagehandProvider, ICueLinkProvider, Persistence.V2.Models.CueLinks.ICueLinkProvider
+        IStagehandProvider, ICueLinkProvider, Persistence.V2.Models.CueLinks.ICueLinkProvider, IAuthorizationProvider
 
     Public Const DEFAULT_SPIKEMARK_IP_ADDRESS As String = "127.0.0.1"
 
@@ -297,7 +297,7 @@ Public Class Show
 #End Region
 
 #Region "Show state"
-    Public Property RunOnlyMode As Boolean
+    Public Property RunOnlyMode As Boolean Implements IAuthorizationProvider.RunOnlyMode
         Get
             Return _runOnlyMode
         End Get
@@ -305,8 +305,15 @@ Public Class Show
             If value <> _runOnlyMode Then
                 _runOnlyMode = value
                 NotifyPropertyChanged("RunOnlyMode")
+                NotifyPropertyChanged("IsNotRunOnlyMode")
             End If
         End Set
+    End Property
+
+    Public ReadOnly Property IsNotRunOnlyMode As Boolean Implements IAuthorizationProvider.IsNotRunOnlyMode
+        Get
+            Return Not _runOnlyMode
+        End Get
     End Property
 
     Public Property FileName As String

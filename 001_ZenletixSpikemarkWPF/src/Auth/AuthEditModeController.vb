@@ -37,9 +37,9 @@ Public Class AuthEditModeController
         Dim ObjEditMode = Attribute.GetCustomAttribute(BackingObject.GetType, GetType(AuthPermissionAttribute))
 
         ' Example: a property with no attribute, on a type marked with one, uses the type's
-        ' attribute; with neither, the result is NotSpecified.
+        ' attribute; with neither, nothing restricts the property and the result is ReadWrite.
         If permissionAttribute Is Nothing And ObjEditMode Is Nothing Then
-            Return AuthUtilities.EditModeType.NotSpecified
+            Return AuthUtilities.EditModeType.ReadWrite
         Else
             If permissionAttribute Is Nothing Then permissionAttribute = DirectCast(ObjEditMode, AuthPermissionAttribute)
             ' No principal means the non-authorized edit mode.

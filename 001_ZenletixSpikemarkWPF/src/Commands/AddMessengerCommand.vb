@@ -7,7 +7,7 @@ Namespace Commands
 
         Sub Execute(parameter As Object) Implements ICommand.Execute
             ' Logged before adding, so the entry is written even if the add fails.
-            SpikemarkCore.ActivityLog.Instance.AddLogItem(New SpikemarkCore.LogItem(Me, "Executed", TraceEventType.Information))
+            ActivityLog.Instance.AddLogItem(New LogItem(Me, "Executed", TraceEventType.Information))
             ' Selects the messenger that AddNewMessenger returns, so the new helper is selected as
             ' soon as it is added.
             SpikemarkCore.Show.Instance.SelectedStagehand = SpikemarkCore.Show.Instance.Stagehands.AddNewMessenger

@@ -82,9 +82,9 @@ Public Class ExitCommand
         ActivityLog.LogInfo(Me, "Exit 3")
         Dim saveDialog As New AreYouSureDialog()
         saveDialog.ShowDialog()
-        ' Only Save continues. Cancel or any other result leaves the application running.
+        ' Only Exit continues. Cancel or any other result leaves the application running.
         Select Case saveDialog.SaveResult
-            Case AreYouSureDialog.ExitChanges.Save
+            Case AreYouSureDialog.ExitChanges.Exitt
                 SaveShow()
                 GracefulShutdown()
             Case AreYouSureDialog.ExitChanges.Cancel
@@ -104,8 +104,8 @@ Public Class ExitCommand
         Dim saveDialog As New AreYouSureDialog()
         saveDialog.ShowDialog()
         Select Case saveDialog.SaveResult
-            Case AreYouSureDialog.ExitChanges.Save
-                ' Nothing is dirty, so Save here only confirms the exit. Nothing is written.
+            Case AreYouSureDialog.ExitChanges.Exitt
+                ' Nothing is dirty, so Exit here only confirms the exit. Nothing is written.
                 GracefulShutdown()
             Case AreYouSureDialog.ExitChanges.Cancel
                 Exit Select

@@ -23,7 +23,7 @@ Public Class MoveChildMotorToPositionCommand : Implements ICommand
         Dim svm As StagehandVM = CType(parameter.Item(0), StagehandVM)
 
         Dim mvDialog As New MoveToPositionDialog(svm)
-        mvDialog.Owner = Application.MainWindow
+        mvDialog.Owner = Application.Current.MainWindow
         mvDialog.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
         ' Non-modal: Execute returns at once and several dialogs can be open.
         mvDialog.Show()

@@ -257,12 +257,12 @@ Namespace Converters
         Implements IMultiValueConverter
 
         Public Function Convert(values As Object(), targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-            If Not TypeOf (values.Item(0)) Is Double Then
+            If Not TypeOf (values(0)) Is Double Then
                 Return 0.0
             End If
 
-            Dim position As Double = CType(values.Item(0), Double)
-            Dim invert As Boolean = CType(values.Item(1), Boolean)
+            Dim position As Double = CType(values(0), Double)
+            Dim invert As Boolean = CType(values(1), Boolean)
 
             If invert Then
                 position = -1 * position
@@ -286,15 +286,15 @@ Namespace Converters
         Implements IMultiValueConverter
 
         Public Function Convert(values() As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-            If Not TypeOf (values.Item(0)) Is Motor Then
+            If Not TypeOf (values(0)) Is Motor Then
                 Return 0.0
             End If
 
-            Dim m As Motor = CType(values.Item(0), Motor)
-            Dim motorOffset As Double = CType(values.Item(1), Double)
-            Dim units As PositionUnits = CType(values.Item(2), PositionUnits)
-            Dim previewing As Boolean = CType(values.Item(3), Boolean)
-            Dim eyePosition As OldCue = CType(values.Item(4), OldCue)
+            Dim m As Motor = CType(values(0), Motor)
+            Dim motorOffset As Double = CType(values(1), Double)
+            Dim units As PositionUnits = CType(values(2), PositionUnits)
+            Dim previewing As Boolean = CType(values(3), Boolean)
+            Dim eyePosition As OldCue = CType(values(4), OldCue)
 
             Dim position As Double
             If previewing Then
@@ -335,10 +335,10 @@ Namespace Converters
         Implements IMultiValueConverter
 
         Public Function Convert(values() As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-            Dim forward As Double = CType(values.Item(0), Double)
-            Dim motorOffset As Double = CType(values.Item(1), Double)
-            Dim units As PositionUnits = CType(values.Item(2), PositionUnits)
-            Dim motorCurrentOffset As Double = CType(values.Item(3), Double)
+            Dim forward As Double = CType(values(0), Double)
+            Dim motorOffset As Double = CType(values(1), Double)
+            Dim units As PositionUnits = CType(values(2), PositionUnits)
+            Dim motorCurrentOffset As Double = CType(values(3), Double)
 
             Dim off As Double = forward - motorOffset
 
@@ -374,13 +374,13 @@ Namespace Converters
         Implements IMultiValueConverter
 
         Public Function Convert(values() As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-            If Not TypeOf (values.Item(0)) Is Double Then
+            If Not TypeOf (values(0)) Is Double Then
                 Return 0.0
             End If
 
-            Dim position As Double = CType(values.Item(0), Double)
-            Dim motorOffset As Double = CType(values.Item(1), Double)
-            Dim units As PositionUnits = CType(values.Item(2), PositionUnits)
+            Dim position As Double = CType(values(0), Double)
+            Dim motorOffset As Double = CType(values(1), Double)
+            Dim units As PositionUnits = CType(values(2), PositionUnits)
 
             'now positions are calculated by x.Position - offset
             Dim off As Double = position - motorOffset
@@ -411,7 +411,7 @@ Namespace Converters
         Implements IMultiValueConverter
 
         Public Function Convert(values() As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-            Dim state As MotorStates.MotorState = CType(values.Item(0), MotorStates.MotorState)
+            Dim state As MotorStates.MotorState = CType(values(0), MotorStates.MotorState)
             Dim previewing As Object = values(1) 'this value is off when cue is activated on/past eyeposition, use previewing boolean flag..
             ' Only a real Boolean True counts here. A missing or non-Boolean value, such as an
             ' unset binding, is treated as not previewing.
@@ -438,7 +438,7 @@ Namespace Converters
                 TypeOf state Is MotorStates.DriveFault Or
                 TypeOf state Is MotorStates.Overweight Or
                 TypeOf state Is MotorStates.Underweight Or
-                TypeOf state Is MotorStates.LoadCellMismatch Or
+                TypeOf state Is MotorStates.LoadCellMismatchAbort Or
                 TypeOf state Is MotorStates.FwdInterlock Or
                 TypeOf state Is MotorStates.RevInterlock Or
                 TypeOf state Is MotorStates.AllStopInterlock Or
@@ -475,16 +475,16 @@ Namespace Converters
         Implements IMultiValueConverter
 
         Public Function Convert(values() As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-            If Not TypeOf (values.Item(0)) Is Zenletix.SpikemarkCore.PositionUnits Then
+            If Not TypeOf (values(0)) Is Zenletix.SpikemarkCore.PositionUnits Then
                 Return 0.0
             End If
 
-            If Not TypeOf (values.Item(1)) Is Double Then
+            If Not TypeOf (values(1)) Is Double Then
                 Return 0.0
             End If
 
-            Dim units As PositionUnits = CType(values.Item(0), PositionUnits)
-            Dim distance As Double = CType(values.Item(1), Double)
+            Dim units As PositionUnits = CType(values(0), PositionUnits)
+            Dim distance As Double = CType(values(1), Double)
 
             Select Case units
                 Case PositionUnits.counts
@@ -518,8 +518,8 @@ Namespace Converters
         Implements IMultiValueConverter
 
         Public Function Convert(values() As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-            Dim selectedStagehand As Stagehand = CType(values.Item(0), Stagehand)
-            Dim cue As OldCue = CType(values.Item(1), OldCue)
+            Dim selectedStagehand As Stagehand = CType(values(0), Stagehand)
+            Dim cue As OldCue = CType(values(1), OldCue)
 
             For Each m In cue.Children
                 If m.Stagehand Is selectedStagehand Then Return m
@@ -658,8 +658,8 @@ Namespace Converters
         Implements IValueConverter
 
         Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
-            ' Only OnDeck greys the row; every other movement state is white.
-            If value = Persistence.V2.Models.MovementStateEnum.OnDeck Then
+            ' Only a loaded (on-deck) movement greys the row; every other movement state is white.
+            If value = Persistence.V2.Models.MovementStateEnum.loaded Then
                 Return Media.Brushes.LightGray
             Else
                 Return Media.Brushes.White

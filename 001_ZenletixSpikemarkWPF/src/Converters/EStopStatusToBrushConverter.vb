@@ -10,13 +10,12 @@ Public Class EStopStatusToBrushConverter
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
         ' Nothing becomes the enum's zero value, and a value of another type throws.
         Select Case CType(value, ShowstopperNode.ShowstopperNodeStatus)
-            Case ShowstopperNode.ShowstopperNodeStatus.NotRepresented
+            Case ShowstopperNode.ShowstopperNodeStatus.Clear
                 Return Brushes.ForestGreen
-            ' Tripped uses the same grey as an unrecognised status, so grey alone does not mark a
-            ' trip.
-            Case ShowstopperNode.ShowstopperNodeStatus.Tripped
+            ' Unknown uses the same grey as an unrecognised status.
+            Case ShowstopperNode.ShowstopperNodeStatus.Unknown
                 Return Brushes.Gray
-            Case ShowstopperNode.ShowstopperNodeStatus.Enabled
+            Case ShowstopperNode.ShowstopperNodeStatus.Engaged
                 Return Brushes.Crimson
             Case Else
                 Return Brushes.Gray

@@ -15,9 +15,9 @@ Namespace Converters
             ' still resolving.
             If Not (TypeOf values(0) Is SpikemarkCore.Persistence.V2.Models.MovementStateEnum) Then Return False
             Dim s As SpikemarkCore.Persistence.V2.Models.MovementStateEnum = values(0)
-            ' True only when the flag in values(1) is false and the state is not Neutral.
+            ' True only when the flag in values(1) is false and the state is not unloaded.
             ' values(1) must convert with CBool, and Or evaluates both sides.
-            If CBool(values(1)) Or s = SpikemarkCore.Persistence.V2.Models.MovementStateEnum.Neutral Then Return False
+            If CBool(values(1)) Or s = SpikemarkCore.Persistence.V2.Models.MovementStateEnum.unloaded Then Return False
             Return True
         End Function
 

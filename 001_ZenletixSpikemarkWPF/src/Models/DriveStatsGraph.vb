@@ -72,19 +72,19 @@ Namespace Models
         Private _currentPointPath As Shapes.Path
         Private _voltagePointPath As Shapes.Path
         Private _legendPath As Shapes.Path
-        Private _positionLabel As Controls.Label
-        Private _frequencyLabel As Controls.Label
-        Private _currentLabel As Controls.Label
-        Private _voltageLabel As Controls.Label
-        Private _positionDataLabel As Controls.Label
-        Private _frequencyDataLabel As Controls.Label
-        Private _currentDataLabel As Controls.Label
-        Private _voltageDataLabel As Controls.Label
+        Private _positionLabel As System.Windows.Controls.Label
+        Private _frequencyLabel As System.Windows.Controls.Label
+        Private _currentLabel As System.Windows.Controls.Label
+        Private _voltageLabel As System.Windows.Controls.Label
+        Private _positionDataLabel As System.Windows.Controls.Label
+        Private _frequencyDataLabel As System.Windows.Controls.Label
+        Private _currentDataLabel As System.Windows.Controls.Label
+        Private _voltageDataLabel As System.Windows.Controls.Label
 
         'DrStat History
         Private _localHistory As List(Of ZENLETIX.SpikemarkCore.DriveStats)
 
-        Private _statsGraph As Controls.Canvas
+        Private _statsGraph As System.Windows.Controls.Canvas
         Private _pbManager As ZENLETIX.SpikemarkCore.PlaybackManager
         Private _localCue As ZENLETIX.SpikemarkCore.Cue
         Private _graphTitle As String
@@ -113,7 +113,7 @@ Namespace Models
             End Set
         End Property
 
-        Sub New(ByVal pbManager As ZENLETIX.SpikemarkCore.PlaybackManager, ByVal movement As ZENLETIX.SpikemarkCore.Movements.MotorMovement, ByVal graph As Controls.Canvas)
+        Sub New(ByVal pbManager As ZENLETIX.SpikemarkCore.PlaybackManager, ByVal movement As ZENLETIX.SpikemarkCore.Movements.MotorMovement, ByVal graph As System.Windows.Controls.Canvas)
             _pbManager = pbManager
             _statsGraph = graph
             ' A private cue with a single go trigger on the first playback holds a copy of the
@@ -346,10 +346,10 @@ Namespace Models
             Return _deviceToVoltageWorldMatrix.Transform(voltageDevicePoint)
         End Function
 
-        Private Function DrawText(ByVal can As Controls.Canvas, ByVal text As String, ByVal location As Point, ByVal font_size As Double, ByVal halign As HorizontalAlignment, ByVal valign As VerticalAlignment, ByVal txtColorBurhsString As String, Optional ByVal angle As Double = 0) As Controls.Label
+        Private Function DrawText(ByVal can As System.Windows.Controls.Canvas, ByVal text As String, ByVal location As Point, ByVal font_size As Double, ByVal halign As HorizontalAlignment, ByVal valign As VerticalAlignment, ByVal txtColorBurhsString As String, Optional ByVal angle As Double = 0) As System.Windows.Controls.Label
             'Create a Controls.Label.
-            Dim lblText As New Controls.Label
-            Dim tblText As New Controls.TextBlock
+            Dim lblText As New System.Windows.Controls.Label
+            Dim tblText As New System.Windows.Controls.TextBlock
 
             tblText.Text = text
             tblText.FontSize = font_size

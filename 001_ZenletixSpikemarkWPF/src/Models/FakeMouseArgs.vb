@@ -13,9 +13,9 @@ Public Class FakeMouseArgs
 
     ''' these members are not needed for all tests, but they are needed for some tests
 
-    Public Property LeftButton As MouseButtonState
+    Public Property LeftButton As MouseButtonState Implements ICCIMouseArgs.LeftButton
 
-    Public Property RightButton As MouseButtonState
+    Public Property RightButton As MouseButtonState Implements ICCIMouseArgs.RightButton
 
     Public Property RawMouseButtonEventArgs As MouseButtonEventArgs Implements ICCIMouseArgs.RawMouseButtonEventArgs
 

@@ -470,7 +470,7 @@ Namespace Models
                 'Okay well, let's sneak our or filters in here...
                 ' First let's just combine them...
                 Dim hs As New HashSet(Of StagehandVM)
-                For Each filter In filters
+                For Each filter As Filter(Of StagehandVM) In filters
                     hs.UnionWith(filter.Filter(filteredStagehands).ToList())
                 Next
 
@@ -490,7 +490,7 @@ Namespace Models
             ' Filters are applied in sequence, each to the previous result. For example, {1,2,3}
             ' through A gives {1,2}, then through B gives {2}. No filters returns the input
             ' unchanged.
-            For Each filter In filters
+            For Each filter As Filter(Of StagehandVM) In filters
                 filteredStagehands = filter.Filter(filteredStagehands).ToList()
             Next
 

@@ -9,6 +9,9 @@ Namespace Models
         Property RawMouseButtonEventArgs As MouseButtonEventArgs
         Property RawMouseEventArgs As MouseEventArgs
 
+        ReadOnly Property LeftButton As MouseButtonState
+        ReadOnly Property RightButton As MouseButtonState
+
         ''' <summary>
         ''' Takes the element to measure against, as MouseEventArgs.GetPosition does in WPF.
         ''' </summary>
@@ -20,6 +23,7 @@ Namespace Models
 	Public Interface ICCIDragArgs
 
         Property RawDragEventArgs As DragEventArgs
+        ReadOnly Property Data As IDataObject
         ''' <summary>
         ''' Effects is settable so a handler can report the drop effect back.
         ''' </summary>

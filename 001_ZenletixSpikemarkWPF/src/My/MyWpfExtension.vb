@@ -74,13 +74,11 @@ Namespace My
         End Property
 
         ''' <summary>
-        ''' MyGroupCollection ties this class to types deriving from System.Windows.Window. It names
-        ''' Create__Instance__ and Dispose__Instance__ by string as the create and dispose methods,
-        ''' so renaming either method without updating the attribute breaks that link.
-        ''' EditorBrowsable Never hides the class itself from completion lists.
+        ''' Holds one property per window, written out below, each going through
+        ''' Create__Instance__ and Dispose__Instance__. EditorBrowsable Never hides the class itself
+        ''' from completion lists.
         ''' </summary>
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         Friend NotInheritable Class MyWindows
             ''' <summary>
             ''' Creates a window only when the caller's field is Nothing. A non-Nothing instance is

@@ -54,7 +54,7 @@ Public Class StagehandBrushes
            {GetType(SpikemarkCore.MotorStates.XGroove), Application.Current.FindResource("XGroove")},
            {GetType(SpikemarkCore.MotorStates.Overweight), Application.Current.FindResource("Overweight")},
            {GetType(SpikemarkCore.MotorStates.Underweight), Application.Current.FindResource("Underweight")},
-           {GetType(SpikemarkCore.MotorStates.LoadCellMismatch), Application.Current.FindResource("LoadCellMismatch")},
+           {GetType(SpikemarkCore.MotorStates.LoadCellMismatchAbort), Application.Current.FindResource("LoadCellMismatch")},
            {GetType(SpikemarkCore.MotorStates.FwdInterlock), Application.Current.FindResource("ForwardInterlock")},
            {GetType(SpikemarkCore.MotorStates.RevInterlock), Application.Current.FindResource("ReverseInterlock")},
            {GetType(SpikemarkCore.MotorStates.AllStopInterlock), Application.Current.FindResource("AllStopInterlock")}

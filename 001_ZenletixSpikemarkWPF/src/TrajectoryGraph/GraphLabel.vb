@@ -120,43 +120,43 @@ Namespace TrajectoryGraph
 
         Private Sub Build()
 
-            Dim trajectoryLine As New Controls.StackPanel() With {
-                .Orientation = Controls.Orientation.Horizontal
+            Dim trajectoryLine As New System.Windows.Controls.StackPanel() With {
+                .Orientation = System.Windows.Controls.Orientation.Horizontal
             }
 
             Dim backBinding As New Binding("BackgroundColor") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(trajectoryLine, Controls.StackPanel.BackgroundProperty, backBinding)
+            BindingOperations.SetBinding(trajectoryLine, System.Windows.Controls.StackPanel.BackgroundProperty, backBinding)
 
             Dim marginBinding As New Binding("Margin") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(trajectoryLine, Controls.StackPanel.MarginProperty, marginBinding)
+            BindingOperations.SetBinding(trajectoryLine, System.Windows.Controls.StackPanel.MarginProperty, marginBinding)
 
             Dim visibilityBinding As New Binding("Visibility") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(trajectoryLine, Controls.StackPanel.VisibilityProperty, visibilityBinding)
+            BindingOperations.SetBinding(trajectoryLine, System.Windows.Controls.StackPanel.VisibilityProperty, visibilityBinding)
 
             ' The panel shows tb1 (Label), then tb3 (Units, 1 unit gap), then tb2 (suffix). For
             ' example, Label "12" and Units "mm" on a speed label read as "12 mm/s" with a narrow
             ' gap.
-            Dim tb1 As New Controls.TextBlock() With {
+            Dim tb1 As New System.Windows.Controls.TextBlock() With {
                 .FontSize = 10
             }
             Dim txtLabel As New Binding("Label") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(tb1, Controls.TextBlock.TextProperty, txtLabel)
+            BindingOperations.SetBinding(tb1, System.Windows.Controls.TextBlock.TextProperty, txtLabel)
             Dim txtColor As New Binding("Color") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(tb1, Controls.TextBlock.ForegroundProperty, txtColor)
+            BindingOperations.SetBinding(tb1, System.Windows.Controls.TextBlock.ForegroundProperty, txtColor)
 
             ' The units text shares Color with the value, so one Color change recolors the whole
             ' label.
-            Dim tb3 As New Controls.TextBlock() With {
+            Dim tb3 As New System.Windows.Controls.TextBlock() With {
             .FontSize = 10,
             .Margin = New Thickness(1, 0, 0, 0)
                 }
@@ -164,14 +164,14 @@ Namespace TrajectoryGraph
             Dim txtUnits As New Binding("Units") With {
             .Source = Me
                 }
-            BindingOperations.SetBinding(tb3, Controls.TextBlock.TextProperty, txtUnits)
+            BindingOperations.SetBinding(tb3, System.Windows.Controls.TextBlock.TextProperty, txtUnits)
 
             Dim txtColorU As New Binding("Color") With {
             .Source = Me
                 }
-            BindingOperations.SetBinding(tb3, Controls.TextBlock.ForegroundProperty, txtColorU)
+            BindingOperations.SetBinding(tb3, System.Windows.Controls.TextBlock.ForegroundProperty, txtColorU)
 
-            Dim tb2 As New Controls.TextBlock() With {
+            Dim tb2 As New System.Windows.Controls.TextBlock() With {
                 .FontSize = 10,
                 .Margin = New Thickness(0, 0, 0, 0)
             }
@@ -179,7 +179,7 @@ Namespace TrajectoryGraph
             Dim txtColor2 As New Binding("Color") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(tb2, Controls.TextBlock.ForegroundProperty, txtColor2)
+            BindingOperations.SetBinding(tb2, System.Windows.Controls.TextBlock.ForegroundProperty, txtColor2)
 
             ' The suffix is plain text, not bound, so it stays fixed after construction.
             If IsSpeed Then

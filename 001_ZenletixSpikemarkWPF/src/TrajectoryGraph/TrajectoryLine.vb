@@ -2,7 +2,6 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Media
 Imports Zenletix.SpikemarkWPF.TrajectoryGraph.GraphParts
-Imports SpikemarkCore.Model.SystemModel
 
 Namespace TrajectoryGraph
 ''' <summary>

@@ -54,7 +54,7 @@ Public MustInherit Class BaseGoableEditorVM
 		Get
 			' This returns Nothing when the goable has no PlaybackGoTrigger. A colour string
 			' BrushConverter cannot parse throws.
-			Dim pbTrig = _BackingGoableVM.BackingGoable.GetExecutorOfType(Of PlaybackGoTrigger)
+			Dim pbTrig = _BackingGoableVM.BackingGoable.GetExecutorOfType(Of PlaybackGoTrigger)(_BackingGoableVM.BackingGoable)
 			If pbTrig Is Nothing Then
 				Return Nothing
 			Else
@@ -65,7 +65,7 @@ Public MustInherit Class BaseGoableEditorVM
 
 	Public Overridable ReadOnly Property PlaybackLabel As String
 		Get
-			Dim pbTrig = _BackingGoableVM.BackingGoable.GetExecutorOfType(Of PlaybackGoTrigger)
+			Dim pbTrig = _BackingGoableVM.BackingGoable.GetExecutorOfType(Of PlaybackGoTrigger)(_BackingGoableVM.BackingGoable)
 			If pbTrig Is Nothing Then
 				Return Nothing
 			Else
@@ -75,7 +75,7 @@ Public MustInherit Class BaseGoableEditorVM
 		End Get
 	End Property
 
-	Public Overridable Function GetEditorControl() As Controls.ContentControl
+	Public Overridable Function GetEditorControl() As ContentControl
 		Return Nothing
 	End Function
 
@@ -125,12 +125,12 @@ Public MustInherit Class BaseGoableEditorVM
 		Try
 			' The key is opened for writing, and created and reopened if missing. Any registry
 			' error is swallowed, so the preference is simply not persisted.
-			Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+			Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
 			If (key Is Nothing) Then
-				Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
-				key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+				Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
+				key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
 			End If
-			key.SetValue(Authorization.SHOULD_DISPLAY_TIME_UNITS, DisplayTimeUnits)
+			key.SetValue(Zenletix.SpikemarkCore.Authorization.SHOULD_DISPLAY_TIME_UNITS, DisplayTimeUnits)
 			key.Close()
 		Catch ex As Exception
 

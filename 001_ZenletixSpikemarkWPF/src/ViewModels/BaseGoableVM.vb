@@ -4,18 +4,12 @@ Imports System.Windows.Input
 Imports System.Windows.Media
 Imports System.Windows.Media.Animation
 Imports Zenletix.SpikemarkCore
-Imports Zenletix.SpikemarkCore.Actions
 Imports Zenletix.SpikemarkCore.GoableStates
 Imports Zenletix.SpikemarkCore.Movements
-Imports Zenletix.SpikemarkCore.MovementStates
 Imports Zenletix.SpikemarkCore.Triggers
 Imports Zenletix.SpikemarkWPF.Commands.CueCommands
-Imports Zenletix.SpikemarkWPF.Commands.PhotoBinderCommands.SelectionCommands
-Imports Zenletix.SpikemarkWPF.Commands.StageCommands
 Imports Zenletix.SpikemarkWPF.ViewModels.Movements
 Imports Zenletix.SpikemarkWPF.ViewModels.Stagehands
-Imports Zenletix.SpikemarkWPF.Views.Cues
-Imports Zenletix.SpikemarkWPF.Views.DesktopStage
 Imports System.Windows
 
 Namespace ViewModels

@@ -357,14 +357,14 @@ Namespace ViewModels
         End Sub
 
         Private Sub GetCustomColors()
-            Dim res As RegistryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, False)
+            Dim res As RegistryKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, False)
             If res IsNot Nothing Then
                 Dim brushes As List(Of Brush) = New List(Of Brush)()
                 ' Sixteen values are read, but only brushes 0 to 13 are assigned.
                 ' _lastCustomColorIndex ends one past the highest non-white slot. Any index above
                 ' 13 wraps to 0 in SaveCustomColors.
                 For i As Integer = 0 To 15
-                    Dim value As String = CStr(res.GetValue(String.Format("{0}{1}", Authorization.COLOR_PREFIX, i), Nothing))
+                    Dim value As String = CStr(res.GetValue(String.Format("{0}{1}", Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX, i), Nothing))
                     If value Is Nothing Then
                         ' A missing value is treated as white, i.e. an unused slot.
                         value = CStr(WHITE_VALUE)
@@ -408,27 +408,27 @@ Namespace ViewModels
 
         Private Sub SetCustomColors()
             ' Opened writable. The key is created first when it doesn't exist yet.
-            Dim registryKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+            Dim registryKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
             If registryKey Is Nothing Then
-                Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH)
-                registryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+                Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH)
+                registryKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
             End If
             ' SetValue with an Integer stores a DWORD. GetCustomColors reads it back via CStr as a
             ' decimal string.
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}0", Me.ColorToInt(Me.CustomColor1.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}1", Me.ColorToInt(Me.CustomColor2.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}2", Me.ColorToInt(Me.CustomColor3.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}3", Me.ColorToInt(Me.CustomColor4.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}4", Me.ColorToInt(Me.CustomColor5.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}5", Me.ColorToInt(Me.CustomColor6.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}6", Me.ColorToInt(Me.CustomColor7.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}7", Me.ColorToInt(Me.CustomColor8.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}8", Me.ColorToInt(Me.CustomColor9.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}9", Me.ColorToInt(Me.CustomColor10.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}10", Me.ColorToInt(Me.CustomColor11.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}11", Me.ColorToInt(Me.CustomColor12.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}12", Me.ColorToInt(Me.CustomColor13.Color))
-            registryKey.SetValue($"{Authorization.COLOR_PREFIX}13", Me.ColorToInt(Me.CustomColor14.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}0", Me.ColorToInt(Me.CustomColor1.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}1", Me.ColorToInt(Me.CustomColor2.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}2", Me.ColorToInt(Me.CustomColor3.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}3", Me.ColorToInt(Me.CustomColor4.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}4", Me.ColorToInt(Me.CustomColor5.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}5", Me.ColorToInt(Me.CustomColor6.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}6", Me.ColorToInt(Me.CustomColor7.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}7", Me.ColorToInt(Me.CustomColor8.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}8", Me.ColorToInt(Me.CustomColor9.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}9", Me.ColorToInt(Me.CustomColor10.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}10", Me.ColorToInt(Me.CustomColor11.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}11", Me.ColorToInt(Me.CustomColor12.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}12", Me.ColorToInt(Me.CustomColor13.Color))
+            registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}13", Me.ColorToInt(Me.CustomColor14.Color))
         End Sub
 
         Private Function ColorToARGB(color As Color, Optional addHash As Boolean = True) As String

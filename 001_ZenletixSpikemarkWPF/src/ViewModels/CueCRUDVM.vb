@@ -1,7 +1,6 @@
 Imports System.Windows
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkWPF.Commands
-Imports Zenletix.SpikemarkWPF.Commands.RunnerCommands
 
 Namespace ViewModels
 
@@ -212,7 +211,7 @@ Namespace ViewModels
             Dim retVals As New Generic.List(Of Integer)
 
             For i As Integer = 0 To 15 Step 1    ' Max number of custom colors in the WindowsForms color picker is 16.
-                Dim thisColor As String = windowsKey.GetValue($"{Authorization.COLOR_PREFIX}{i}", Nothing)
+                Dim thisColor As String = windowsKey.GetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}{i}", Nothing)
                 If thisColor Is Nothing Then
                     ' Missing slots fall back to white, so the array length stays fixed at 16.
                     thisColor = WHITE_VALUE

@@ -2,8 +2,6 @@ Imports System.Windows
 Imports System.Windows.Input
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkWPF.Commands.CueCommands
-Imports Zenletix.SpikemarkWPF.ViewModels.OpenChannelControlViewModels
-Imports Zenletix.SpikemarkWPF.ViewModels.IntensityControlVMs
 Imports System.Windows.Controls
 Imports System.Windows.Media
 Imports System.Windows.Forms

@@ -95,11 +95,11 @@ Public Class CuesControlViewModel
     End Set
   End Property
 
-  Public Property StagehandCreationCommands As StagehandCreationCommands.StagehandCreationCommands
+  Public Property StagehandCreationCommands As StagehandCreationCommands
     Get
       Return _stagehandCreationCommands
     End Get
-    Set(value As StagehandCreationCommands.StagehandCreationCommands)
+    Set(value As StagehandCreationCommands)
       If value Is _stagehandCreationCommands Then
         Return
       End If
@@ -178,7 +178,7 @@ Public Class CuesControlViewModel
   Private _cuesSource As FilterableCues
   Private _stagehandSelectionManager As IStagehandSelectionManager
   Private _brararenCommands As BrararenCommands
-  Private _stagehandCreationCommands As StagehandCreationCommands.StagehandCreationCommands
+  Private _stagehandCreationCommands As StagehandCreationCommands
   Private _cueCommands As CueCommands
   Private _stagehandCommands As StagehandCommands
   Private _clearSelectedCmd As ClearStagehandSelectionCommand
@@ -191,11 +191,11 @@ Public Class CuesControlViewModel
                     cueSource As FilterableCues,
                     selectionManager As IStagehandSelectionManager,
                     cueCommands As CueCommands,
-                    stagehandCommands As StagehandCommands.StagehandCommands,
+                    stagehandCommands As StagehandCommands,
                     commands As BrararenCommands,
                     spikeCommands As SpikeCommands,
                     groupChildCommands As GroupChildrenCommands,
-                    stagehandCreationCommands As StagehandCreationCommands.StagehandCreationCommands,
+                    stagehandCreationCommands As StagehandCreationCommands,
                     authProvider As IAuthorizationProvider,
                     cueSelectionManager As CueSelectionManager,
                     pbManager As PlaybackManager

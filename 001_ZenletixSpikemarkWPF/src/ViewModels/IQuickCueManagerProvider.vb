@@ -1,11 +1,17 @@
+Imports Zenletix.SpikemarkCore
+
 Namespace ViewModels
 
 	Public Interface IQuickCueManagerProvider
 
 		''' <summary>
-		''' Declares only a parameterless delegate type; implementing the interface adds no members.
+		''' Raised when QuickCueManager is replaced.
 		''' </summary>
 		Delegate Sub QuickCueManagerChangedEventHandler()
+
+		Event QuickCueManagerChanged As QuickCueManagerChangedEventHandler
+
+		Property QuickCueManager As QuickCueManager
 
 	End Interface
 

@@ -32,7 +32,7 @@ Namespace ViewModels
 
             ' Must come before SelectionManager and TagManager are assigned. Both setters call
             ' TagCommands.UpdateCommands.
-            TagCommands = New TagCommands.TagCommands(Me, selectionManager)
+            TagCommands = New TagCommands(Me, selectionManager)
 
             Me.SelectionManager = selectionManager
             FilterableStagehandList = stagehandList
@@ -64,7 +64,7 @@ Namespace ViewModels
         Private _filterableStagehandList As FilterableStagehands
         Private _multiStagehandEditor As SelectedStagehandsViewModel
         Private _tagManager As StagehandTagManager
-        Private _commands As StagehandCommands.StagehandCommands
+        Private _commands As StagehandCommands
         Private _clearSelectedCmd As ClearStagehandSelectionCommand
         Private _selectedExistingTag As Tag(Of StagehandVM)
         Private _selectedCommonTag As Tag(Of StagehandVM)
@@ -109,12 +109,12 @@ Namespace ViewModels
                 NotifyPropertyChanged("AuthProvider")
             End Set
         End Property
-        Private _tagCommands As TagCommands.TagCommands
-        Public Property TagCommands As TagCommands.TagCommands
+        Private _tagCommands As TagCommands
+        Public Property TagCommands As TagCommands
             Get
                 Return _tagCommands
             End Get
-            Set(value As TagCommands.TagCommands)
+            Set(value As TagCommands)
                 If _tagCommands IsNot value Then
                     _tagCommands = value
                     NotifyPropertyChanged("TagCommands")
@@ -181,23 +181,23 @@ Namespace ViewModels
             End Set
         End Property
 
-        Public Property Commands As StagehandCommands.StagehandCommands
+        Public Property Commands As StagehandCommands
             Get
                 Return _commands
             End Get
-            Set(ByVal value As StagehandCommands.StagehandCommands)
+            Set(ByVal value As StagehandCommands)
                 If value IsNot _commands Then
                     _commands = value
                     NotifyPropertyChanged("Commands")
                 End If
             End Set
         End Property
-        Private _groupChildrenCommands As GroupChildrenCommands.GroupChildrenCommands
-        Public Property GroupChildrenCommands As GroupChildrenCommands.GroupChildrenCommands
+        Private _groupChildrenCommands As GroupChildrenCommands
+        Public Property GroupChildrenCommands As GroupChildrenCommands
             Get
                 Return _groupChildrenCommands
             End Get
-            Set(value As GroupChildrenCommands.GroupChildrenCommands)
+            Set(value As GroupChildrenCommands)
                 If value IsNot _groupChildrenCommands Then
                     _groupChildrenCommands = value
                     NotifyPropertyChanged("GroupChildrenCommands")
@@ -268,7 +268,7 @@ Namespace ViewModels
             End Set
         End Property
 
-        Public Property SelectedExistingTag As Tag(Of StagehandVM) Implements ISelectedTagProvider.SelectedTag
+        Public Property SelectedExistingTag As Tag(Of StagehandVM) Implements ISelectedTagProvider.SelectedExistingTag
             Get
                 Return _selectedExistingTag
             End Get
@@ -280,7 +280,7 @@ Namespace ViewModels
             End Set
         End Property
 
-        Public Property SelectedCommonTag As Tag(Of StagehandVM)
+        Public Property SelectedCommonTag As Tag(Of StagehandVM) Implements ISelectedTagProvider.SelectedCommonTag
             Get
                 Return _selectedCommonTag
             End Get

@@ -142,7 +142,7 @@ Public Class PositionViewModel
 
     Property TargetTolerance() As String
         Get
-            Return Format(_backingPosition.TargetTolerance, "#0.0####")
+            Return Format(_backingPosition.Tolerance, "#0.0####")
         End Get
         <AuthorizationAspect(PermissionName:="Target Tolerance")> Set(ByVal value As String)
             Dim toProcess As Double
@@ -154,7 +154,7 @@ Public Class PositionViewModel
                 If Double.IsNaN(toProcess) Then Return
             End If
 
-            _backingPosition.TargetTolerance = toProcess
+            _backingPosition.Tolerance = toProcess
         End Set
     End Property
 

@@ -493,14 +493,14 @@ Public Class SceneryViewModel
 
     Private Sub SetMaterialControl()
         Select Case WagonStyle
-            Case WagonType.Primitive
+            Case WagonType.winch
                 ' This cast throws InvalidCastException if MaterialVm has been set to an
                 ' IMaterialData that is not a WagonMaterialVM.
                 _sceneryMaterialControl = New WagonSceneryFaceControl(CType(MaterialVm, WagonMaterialVM))
                 Exit Select
             Case Else
-                ' Only the Primitive style gets a material editor. Every other style gets Nothing,
-                ' which also replaces the initial control set by the field initializer.
+                ' Only the winch (plain box) style gets a material editor. Every other style gets
+                ' Nothing, which also replaces the initial control set by the field initializer.
                 _sceneryMaterialControl = Nothing
                 Exit Select
         End Select

@@ -22,10 +22,10 @@ Namespace ViewModels
             Select Case Me.AuthController.GetEditModeForProperty(propName)
                 Case Zenletix.SpikemarkCore.Auth.AuthUtilities.EditModeType.ReadWrite
                     tmpReturnVal = Visibility.Visible
-                Case Zenletix.SpikemarkCore.Auth.AuthUtilities.EditModeType.ReadOnly
+                Case Zenletix.SpikemarkCore.Auth.AuthUtilities.EditModeType.Read
                     tmpReturnVal = Visibility.Visible
                 Case Zenletix.SpikemarkCore.Auth.AuthUtilities.EditModeType.Hidden
-                    ' Hidden keeps the element's layout space, unlike Collapsed, while ReadOnly
+                    ' Hidden keeps the element's layout space, unlike Collapsed, while Read
                     ' stays visible. Any other edit mode leaves the default, Visible.
                     tmpReturnVal = Visibility.Hidden
             End Select
@@ -37,9 +37,9 @@ Namespace ViewModels
             Dim tmpReturnVal As Boolean
             Select Case Me.AuthController.GetEditModeForProperty(propName)
                 Case Zenletix.SpikemarkCore.Auth.AuthUtilities.EditModeType.ReadWrite
-                    tmpReturnVal = False
-                Case Zenletix.SpikemarkCore.Auth.AuthUtilities.EditModeType.ReadOnly
                     tmpReturnVal = True
+                Case Zenletix.SpikemarkCore.Auth.AuthUtilities.EditModeType.Read
+                    tmpReturnVal = False
                 Case Zenletix.SpikemarkCore.Auth.AuthUtilities.EditModeType.Hidden
                     tmpReturnVal = False
             End Select

@@ -1,12 +1,6 @@
 Option Explicit On
 
 Imports Zenletix.SpikemarkCore
-Imports Zenletix.SpikemarkWPF.Messaging
-Imports Zenletix.SpikemarkWPF.Messaging.RequestMessages
-Imports Zenletix.SpikemarkWPF.Messaging.Senders
-Imports Zenletix.SpikemarkWPF.Messaging.Receivers
-Imports Zenletix.SpikemarkWPF.Messaging.ResponseMessages
-Imports Zenletix.SpikemarkWPF.Messaging.Listeners
 Imports Zenletix.SpikemarkCore.Triggers
 Imports Zenletix.SpikemarkCore.Movements
 Imports System.Collections.ObjectModel

@@ -32,10 +32,10 @@ Namespace ViewModels
                 If BackingSequence.LastRunExecutor IsNot Nothing Then
                     Dim seqTrigger = TryCast(BackingSequence.LastRunExecutor, PlaybackGoTrigger)
                     If seqTrigger IsNot Nothing Then
-                        Return seqTrigger.GetHead().Description
+                        Return DirectCast(seqTrigger.GetHead(), Cue).Description
                     End If
                 End If
-                Return BackingSequence.GetHead().Description
+                Return DirectCast(BackingSequence.GetHead(), Cue).Description
             End Get
         End Property
 
@@ -43,7 +43,7 @@ Namespace ViewModels
             Get
                 ' CueNumber is a Decimal, so Nothing here yields 0 and the label reads "Cue 0".
                 If BackingSequence Is Nothing Then Return Nothing
-                Return BackingSequence.GetHead().CueNumber
+                Return DirectCast(BackingSequence.GetHead(), Cue).CueNumber
             End Get
         End Property
         Public ReadOnly Property CueNumberLabel As String

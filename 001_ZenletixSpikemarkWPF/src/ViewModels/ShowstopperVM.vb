@@ -59,6 +59,8 @@ Namespace ViewModels
             Me.Tree = New TreeNode(Of IShowstopperNodeVM)(New GroupShowstopperNodeVM("Head"))
             Me.NodeGroups = New ObservableCollection(Of TreeNode(Of IShowstopperNodeVM))
             Me.AllNodes = New ObservableCollection(Of TreeNode(Of IShowstopperNodeVM))
+            ' Load places saved groups and positions onto the item nodes, so they exist from the start.
+            BuildATree()
         End Sub
 
         ''' <summary>
@@ -215,17 +217,17 @@ Namespace ViewModels
         End Sub
 
         ''' <summary>
-        ''' A No child makes the group No, and the loop stops at once. Otherwise any Unknown child
-        ''' makes it Unknown, and all Yes or no children gives Yes. For example, children Yes,
-        ''' Unknown, Yes give Unknown.
+        ''' An Engaged child makes the group Engaged, and the loop stops at once. Otherwise any Unknown
+        ''' child makes it Unknown, and all Clear or no children gives Clear. For example, children
+        ''' Clear, Unknown, Clear give Unknown.
         ''' </summary>
         Private Sub CalculateGroupNodeStatus(groupNode As TreeNode(Of IShowstopperNodeVM))
-            Dim status As ShowstopperNode.ShowstopperNodeStatus = ShowstopperNode.ShowstopperNodeStatus.Yes
+            Dim status As ShowstopperNode.ShowstopperNodeStatus = ShowstopperNode.ShowstopperNodeStatus.Clear
 
             For Each child In groupNode.Children
 
-                If child.Data.Status = ShowstopperNode.ShowstopperNodeStatus.No Then
-                    status = ShowstopperNode.ShowstopperNodeStatus.No
+                If child.Data.Status = ShowstopperNode.ShowstopperNodeStatus.Engaged Then
+                    status = ShowstopperNode.ShowstopperNodeStatus.Engaged
                     Exit For
                 ElseIf child.Data.Status = ShowstopperNode.ShowstopperNodeStatus.Unknown Then
                     status = ShowstopperNode.ShowstopperNodeStatus.Unknown
@@ -242,7 +244,7 @@ Namespace ViewModels
         ''' Writes one treeNode element per node with parentName, orderId, myId and myName. Load
         ''' reads exactly these four elements.
         ''' </summary>
-        Public Sub Save(writer As System.Xml.XmlWriter)
+        Public Sub Save(writer As System.Xml.XmlWriter) Implements ISettings.Save
             Dim nodes As List(Of TreeNode(Of IShowstopperNodeVM)) = Me.Tree.Flatten()
 
             For Each node In nodes
@@ -286,7 +288,7 @@ Namespace ViewModels
         ''' document order, so a group must appear before any record naming it as parent, or that
         ''' record is skipped.
         ''' </summary>
-        Public Sub Load(doc As System.Xml.Linq.XDocument)
+        Public Sub Load(doc As System.Xml.Linq.XDocument) Implements ISettings.Load
             Dim treeRootXmlNodes = doc.Descendants("showstopperTree")
             If treeRootXmlNodes.Any() Then
                 Dim treeRootXNode = treeRootXmlNodes.First()
@@ -299,12 +301,10 @@ Namespace ViewModels
                     ' A missing element leaves these defaults in place.
                     Dim orderId As Integer = -1 '-1 for unordered/new nodes
 
-                    With XMLHelper
-                        .ParseString(parentName, cp.Elements("parentName").Value)
-                        .ParseInteger(myId, cp.Elements("myId").Value)
-                        .ParseString(myName, cp.Elements("myName").Value)
-                        .ParseInteger(orderId, cp.Elements("orderId").Value)
-                    End With
+                    XMLHelper.ParseString(parentName, cp.Elements("parentName").Value)
+                    XMLHelper.ParseInteger(myId, cp.Elements("myId").Value)
+                    XMLHelper.ParseString(myName, cp.Elements("myName").Value)
+                    XMLHelper.ParseInteger(orderId, cp.Elements("orderId").Value)
 
                     ' A top-level item is matched by id. It is skipped if it is unknown or already
                     ' at its saved position.

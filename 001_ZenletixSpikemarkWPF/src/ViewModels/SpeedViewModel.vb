@@ -97,7 +97,7 @@ Namespace ViewModels
         ''' EquationSolver. Only a NaN result counts as failure, and any other result is stored. The
         ''' same pattern repeats in every editable property below.
         ''' </summary>
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Max Speed")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Max Speed")>
         Public Property Max As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.Max)
@@ -126,7 +126,7 @@ Namespace ViewModels
             End Get
         End Property
 
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Default Speed")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Default Speed")>
         Public Property DefaultSpeed As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.DefaultValue)
@@ -141,7 +141,7 @@ Namespace ViewModels
             End Set
         End Property
 
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Default Accel")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Default Accel")>
         Public Property DefaultAcceleration As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.DefaultAccel)
@@ -156,7 +156,7 @@ Namespace ViewModels
             End Set
         End Property
 
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Default Decel")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Default Decel")>
         Public Property DefaultDeceleration As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.DefaultDecel)
@@ -175,7 +175,7 @@ Namespace ViewModels
         ''' Jog percentages are shown as plain numbers with no scaling. MotorCommand, by contrast,
         ''' is formatted with a percent sign.
         ''' </summary>
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Max Jog Percent")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Max Jog Percent")>
         Public Property MaxJogPercent As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.MaxJoggingPercentage)
@@ -191,7 +191,7 @@ Namespace ViewModels
         End Property
 
 
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Min Jog Percent")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Min Jog Percent")>
         Public Property MinJogPercent As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.MinJoggingPercentage)
@@ -218,7 +218,7 @@ Namespace ViewModels
         ''' <summary>
         ''' All four desk-side slow-zone values share the single "Configure SLZ Params" permission.
         ''' </summary>
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Configure SLZ Params")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Configure SLZ Params")>
         Public Property ForwardSLZSpeed As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.ForwardSLZSpeed)
@@ -233,7 +233,7 @@ Namespace ViewModels
             End Set
         End Property
 
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Configure SLZ Params")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Configure SLZ Params")>
         Public Property ForwardSLZPosition As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.ForwardSLZPosition)
@@ -248,7 +248,7 @@ Namespace ViewModels
             End Set
         End Property
 
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Configure SLZ Params")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Configure SLZ Params")>
         Public Property ReverseSLZSpeed As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.ReverseSLZSpeed)
@@ -263,7 +263,7 @@ Namespace ViewModels
             End Set
         End Property
 
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Configure SLZ Params")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Configure SLZ Params")>
         Public Property ReverseSLZPosition As String
             Get
                 Return FormatSpeedAsString(_backingSpeed.ReverseSLZPosition)

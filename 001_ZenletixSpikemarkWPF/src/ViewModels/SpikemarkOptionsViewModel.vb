@@ -187,19 +187,19 @@ Namespace ViewModels
 
             ' OpenSubKey returns Nothing when the key does not exist. In that case the key is
             ' created and then reopened writable.
-            Dim pathKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+            Dim pathKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
 
             If pathKey Is Nothing Then
-                Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
-                pathKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+                Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
+                pathKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
             End If
-            pathKey.SetValue(Authorization.DEFAULT_SHOW_REGISTER_NAME, showPath)
-            pathKey.SetValue(Authorization.DEFAULT_CUE_COLOR_REGISTER_NAME, defaultCueColor)
+            pathKey.SetValue(Zenletix.SpikemarkCore.Authorization.DEFAULT_SHOW_REGISTER_NAME, showPath)
+            pathKey.SetValue(Zenletix.SpikemarkCore.Authorization.DEFAULT_CUE_COLOR_REGISTER_NAME, defaultCueColor)
 
             Try
                 ' RegistryKey.SetValue throws ArgumentNullException for a Nothing value. Catching
                 ' it leaves any previously stored address in place.
-                pathKey.SetValue(Authorization.SPIKEMAKR_IP, addr)
+                pathKey.SetValue(Zenletix.SpikemarkCore.Authorization.SPIKEMAKR_IP, addr)
             Catch ex As ArgumentNullException
 
             End Try
@@ -255,13 +255,13 @@ Namespace ViewModels
 
         Private Shared Function GetStoredPath() As Object
 
-            Dim pathKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, False)
+            Dim pathKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, False)
 
             If pathKey Is Nothing Then Return Nothing
 
             ' GetValue returns Nothing when the value is absent, so LoadPath keeps the empty
             ' default path.
-            Dim storedPath As String = pathKey.GetValue(Authorization.DEFAULT_SHOW_REGISTER_NAME)
+            Dim storedPath As String = pathKey.GetValue(Zenletix.SpikemarkCore.Authorization.DEFAULT_SHOW_REGISTER_NAME)
             pathKey.Close()
 
             Return storedPath
@@ -270,13 +270,13 @@ Namespace ViewModels
 
         Private Function GetStoredDefaultCueColor() As Object
 
-            Dim pathKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, False)
+            Dim pathKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, False)
 
             If pathKey Is Nothing Then Return Nothing
 
             ' A missing value falls back to DEFAULT_CUE_COLOR. Nothing is returned only when the
             ' key itself is absent.
-            Dim storedColor As String = pathKey.GetValue(Authorization.DEFAULT_CUE_COLOR_REGISTER_NAME,
+            Dim storedColor As String = pathKey.GetValue(Zenletix.SpikemarkCore.Authorization.DEFAULT_CUE_COLOR_REGISTER_NAME,
                                                          OldMovement.DEFAULT_CUE_COLOR)
             pathKey.Close()
 

@@ -12,6 +12,11 @@ Namespace Jogging
 
         ReadOnly Property IsAnythingSelected As Boolean
 
+        ''' <summary>
+        ''' The selection this manager jogs, sorted into groups and motors.
+        ''' </summary>
+        ReadOnly Property Stagehands As IdentityStagehandList
+
         ReadOnly Property JoggingName As String
 
         ReadOnly Property JoggingPosition As String

@@ -103,7 +103,7 @@ Namespace Jogging
             End Set
         End Property
 
-        Public ReadOnly Property Stagehands As IdentityStagehandList
+        Public ReadOnly Property Stagehands As IdentityStagehandList Implements IJogManager.Stagehands
             Get
                 Return _selectedStagehands
             End Get
@@ -232,7 +232,7 @@ Namespace Jogging
 
         Public Property SelectedStagehands As IList(Of Stagehand) Implements IJogManager.SelectedStagehands
 
-        Public ReadOnly Property Stagehands As IdentityStagehandList
+        Public ReadOnly Property Stagehands As IdentityStagehandList Implements IJogManager.Stagehands
 
         Public ReadOnly Property IsAnythingSelected As Boolean Implements IJogManager.IsAnythingSelected
 

@@ -22,7 +22,7 @@ Namespace Jogging
 
         Public Event PropertyChanged(sender As Object, e As PropertyChangedEventArgs) _
             Implements INotifyPropertyChanged.PropertyChanged
-        Public Property Stagehands As IdentityStagehandList
+        Public Property Stagehands As IdentityStagehandList Implements IJogManager.Stagehands
 
         Public ReadOnly Property IsAnythingSelected As Boolean Implements IJogManager.IsAnythingSelected
             Get

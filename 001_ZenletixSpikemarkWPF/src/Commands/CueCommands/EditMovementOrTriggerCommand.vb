@@ -55,12 +55,12 @@ Namespace Commands.CueCommands
             _editorWindow = New MovementEditorWindow
 
             Try
-                Dim rkStartup As RegistryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+                Dim rkStartup As RegistryKey = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 ' The key is created when missing, so the reads below return values or Nothing
                 ' instead of failing.
                 If rkStartup Is Nothing Then
-                    Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
-                    rkStartup = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+                    Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
+                    rkStartup = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 End If
                 Dim regValueTop As Object = rkStartup.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_TOP)
                 Dim regValueLeft As Object = rkStartup.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_LEFT)
@@ -97,7 +97,7 @@ Namespace Commands.CueCommands
 
         Private Function ShouldDisplayTimeUnits() As Boolean 'get from settings
             Try
-                Dim rkStartup As RegistryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+                Dim rkStartup As RegistryKey = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 If rkStartup Is Nothing Then
                     Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                     rkStartup = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)

@@ -19,7 +19,7 @@ Namespace Commands.CueCommands
             Return _playbackManager.CanLoadNextCue()
         End Function
 
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="RunCue")>
+        <SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="RunCue")>
         Protected Overrides Sub SecureExecute(ByVal parameter As Object)
             ' This is re-checked here so LoadNextCue is never called once the playback manager no
             ' longer allows it.

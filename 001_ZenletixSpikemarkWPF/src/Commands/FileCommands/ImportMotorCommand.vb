@@ -12,6 +12,8 @@ Public Class ImportMotorCommand : Inherits BaseFileCommand
         MyBase.New(show, stagehandSource)
     End Sub
 
+    Protected Overrides ReadOnly Property Name As String = "Import Motor"
+
 #Region "ICommand Implementation"
     Public Overrides Function CanExecute(ByVal parameter As Object) As Boolean
         If _show.RunOnlyMode Then Return False
@@ -19,7 +21,14 @@ Public Class ImportMotorCommand : Inherits BaseFileCommand
         Return MyBase.CanExecute(parameter)
     End Function
 
-    Public Overrides Sub Execute(ByVal parameter As Object)
+    ''' <summary>
+    ''' CanExecute above adds the run-only check to this.
+    ''' </summary>
+    Protected Overrides Function SecureCanExecute(ByVal parameter As Object) As Boolean
+        Return True
+    End Function
+
+    Protected Overrides Sub SecureExecute(ByVal parameter As Object)
         Dim opnFileDialog As New OpenFileDialog
         opnFileDialog.Filter = "Motor Files (*.mtr)|*.mtr"
         ' Several .mtr files can be chosen. Each is loaded in turn into the show through the

@@ -205,7 +205,7 @@ Namespace Commands.FileCommands
                     End If
 
                     'Add the time and acceleration
-                    para.Inlines.Add(New Run(String.Format("in {0}s at A: {1}{2}/s", mtmt.TotalTime.ToString("F2"), mtmt.Accel, symbol)))
+                    para.Inlines.Add(New Run(String.Format("in {0}s at A: {1}{2}/s", mtmt.TotalTime.ToString("F2"), mtmt.Acceleration, symbol)))
                     ' The superscript "2" after the "/s" makes the acceleration unit read per
                     ' second squared.
                     Dim supperScript = New Run("2")
@@ -213,7 +213,7 @@ Namespace Commands.FileCommands
                     para.Inlines.Add(supperScript)
                     ' Placeholder {4} is the accel ramp time, shown in brackets straight after the
                     ' acceleration. Speed and decel follow it.
-                    para.Inlines.Add(New Run(String.Format(" ({4}s) V: {0}{1}/s D: {2}{3}/s", mtmt.Speed, symbol, mtmt.Decel, symbol, mtmt.AccelRampTime.ToString("F2"))))
+                    para.Inlines.Add(New Run(String.Format(" ({4}s) V: {0}{1}/s D: {2}{3}/s", mtmt.Speed, symbol, mtmt.Deceleration, symbol, mtmt.AccelRampTime.ToString("F2"))))
                     ' A second superscript for the deceleration unit; each Run can only be added
                     ' once, so a new one is created.
                     supperScript = New Run("2")

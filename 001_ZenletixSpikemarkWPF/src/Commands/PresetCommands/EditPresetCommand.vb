@@ -53,16 +53,16 @@ Namespace Commands.PresetCommands
             ' and size.
             Try
                 ' Per-user key under HKCU, created on first use.
-                Dim mtrEdtr As RegistryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+                Dim mtrEdtr As RegistryKey = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 If mtrEdtr Is Nothing Then
-                    Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
-                    mtrEdtr = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+                    Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
+                    mtrEdtr = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 End If
 
-                Dim pwr2MoveEdtrTop = mtrEdtr.GetValue(Authorization.MOVE_EDITOR_TOP)
-                Dim pwr2MoveEdtrLeft = mtrEdtr.GetValue(Authorization.MOVE_EDITOR_LEFT)
-                Dim pwr2MoveEdtrWidth = mtrEdtr.GetValue(Authorization.MOVE_EDITOR_WIDTH)
-                Dim pwr2MoveEdtrHeight = mtrEdtr.GetValue(Authorization.MOVE_EDITOR_HEIGHT)
+                Dim pwr2MoveEdtrTop = mtrEdtr.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_TOP)
+                Dim pwr2MoveEdtrLeft = mtrEdtr.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_LEFT)
+                Dim pwr2MoveEdtrWidth = mtrEdtr.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_WIDTH)
+                Dim pwr2MoveEdtrHeight = mtrEdtr.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_HEIGHT)
                 mtrEdtr.Close()
 
                 ' Position is restored only when both values exist.

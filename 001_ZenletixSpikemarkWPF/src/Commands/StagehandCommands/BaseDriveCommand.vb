@@ -13,10 +13,10 @@ Public MustInherit Class BaseDriveCommand
         ' ObservedPropertyChanged.
         Me.PropertyChangesToObserve = New List(Of String)
 
-        Me.PropertyChangesToObserve.Add(NameOf(MotorVM.HardwareInfo))
-        Me.PropertyChangesToObserve.Add(NameOf(MotorVM.StagehandConnectionStateChanged))
-        Me.PropertyChangesToObserve.Add(NameOf(DriveVm.HardwareInfo))
-        Me.PropertyChangesToObserve.Add(NameOf(DriveVm.DriveDetected))
+        Me.PropertyChangesToObserve.Add("HardwareInfo")
+        Me.PropertyChangesToObserve.Add("StagehandConnectionStateChanged")
+        Me.PropertyChangesToObserve.Add("HardwareInfo")
+        Me.PropertyChangesToObserve.Add("DriveDetected")
     End Sub
 
     Public Overrides Function CanExecute(ByVal parameter As Object) As Boolean

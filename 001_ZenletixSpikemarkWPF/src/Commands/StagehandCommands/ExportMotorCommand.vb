@@ -18,6 +18,8 @@ Public Class ExportMotorCommand : Inherits BaseMotorCommand
         AddHandler CType(_authProvider, INotifyPropertyChanged).PropertyChanged, AddressOf HandleAuthPropertyChanged
     End Sub
 
+    Protected Overrides ReadOnly Property Name As String = "Export Motor"
+
 #Region "ICommand Implementation"
     Public Overrides Function CanExecute(ByVal parameter As Object) As Boolean
         Dim ret As Boolean
@@ -31,7 +33,14 @@ Public Class ExportMotorCommand : Inherits BaseMotorCommand
         Return ret
     End Function
 
-    Public Overrides Sub Execute(ByVal parameter As Object)
+    ''' <summary>
+    ''' CanExecute above adds the run-only check to this.
+    ''' </summary>
+    Protected Overrides Function SecureCanExecute(ByVal parameter As Object) As Boolean
+        Return True
+    End Function
+
+    Protected Overrides Sub SecureExecute(ByVal parameter As Object)
         Dim dialog As New FolderBrowserDialog()
         dialog.Description = "Select a folder to store the exported motor files. Any existing files with matching motor names will be overwritten."
         dialog.ShowNewFolderButton = True

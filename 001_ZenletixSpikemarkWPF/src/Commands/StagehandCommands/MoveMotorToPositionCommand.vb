@@ -27,7 +27,7 @@ Public Class MoveMotorToPositionCommand : Implements ICommand
 
     Public Sub Execute(ByVal parameter As Object) Implements ICommand.Execute
         Dim mvDialog As New MoveToPositionDialog(_selectionManager.SelectedStagehand)
-        mvDialog.Owner = Application.MainWindow
+        mvDialog.Owner = Application.Current.MainWindow
         mvDialog.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
         ' Non-modal, so Execute returns while the dialog stays open.
         mvDialog.Show()

@@ -21,14 +21,18 @@ Public Class SelectStagehandsInCueCommand : Implements ICommand
     Public Sub Execute(ByVal parameter As Object) Implements ICommand.Execute
         ' Replaces the whole selection with the cue's stagehands.
         _selectionManager.ClearSelection()
-        ' ToList copies the children first, so the loop works on a snapshot.
-        For Each mvm As Movements.MovementVM In CType(parameter, CueVM).Children.ToList()
+        ' ToList copies the cue's movements first, so the loop works on a snapshot. Each one's
+        ' stagehand view model comes from the cue view model's stagehand list.
+        Dim cueVm = CType(parameter, CueVM)
+        For Each move In cueVm.BackingCue.GetChildrenOfType(Of SpikemarkCore.Movements.Movement)().ToList()
+            Dim stagehandVm = cueVm.StagehandVMSource.FirstOrDefault(Function(s) s.BackingStagehand Is move.Stagehand)
+            If stagehandVm Is Nothing Then Continue For
             ' A child motor adds its parent once. For example, two children of one group add the
             ' group, then the second child itself.
-            If mvm.BackingStagehandVm.HasParent AndAlso Not _selectionManager.SelectedStagehands.Contains(mvm.BackingStagehandVm.ParentVm) Then
-                _selectionManager.AddToSelection(mvm.BackingStagehandVm.ParentVm)
+            If stagehandVm.HasParent AndAlso Not _selectionManager.SelectedStagehands.Contains(stagehandVm.ParentVm) Then
+                _selectionManager.AddToSelection(stagehandVm.ParentVm)
             Else
-                _selectionManager.AddToSelection(mvm.BackingStagehandVm)
+                _selectionManager.AddToSelection(stagehandVm)
             End If
         Next
     End Sub

@@ -90,7 +90,7 @@ Partial Public Class CueControl
     Private Sub btnLoad_Click(sender As Object, e As RoutedEventArgs)
         ActivityLog.Instance.AddLogItem(New LogItem(Me, "Load button.", TraceEventType.Information))
         ' Loads this cue for the Go button; it does not run the cue.
-        Show.Instance.CueSelectionManager.LoadCueForGoButton(_cue)
+        Show.Instance.CueSelectionManager.LoadCueForGoButtons(_cue)
     End Sub
 
     Private Sub cntCue_GotFocus(sender As Object, e As RoutedEventArgs)

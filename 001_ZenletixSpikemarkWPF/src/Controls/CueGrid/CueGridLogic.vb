@@ -1,5 +1,6 @@
 Imports System.Collections.Specialized
 Imports Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkCore.Movements
 
 Namespace Controls.CueGrid
 
@@ -293,12 +294,12 @@ Public Class CueGridLogic
         Dim cellFromMovement As Dictionary(Of Object, IGridCell) = colCells.ToDictionary(Function(ByVal c As IGridCell)
                                                                                              Return c.Data
                                                                                          End Function)
-        ' Every cue starts as a candidate for an empty cell. Each entry in stagehand.Movements
-        ' drops its Parent from the list.
-        Dim emptyRows As List(Of Movement) = _show.Cues.ToList
-        For Each cue As Object In stagehand.Movements
+        ' Every cue starts as a candidate for an empty cell. Each of the stagehand's movements
+        ' drops its cue from the list.
+        Dim emptyRows As List(Of Cue) = _show.Cues.ToList
+        For Each cue As Movement In GetStagehandMovements(stagehand)
             'do this cue? check if there's a stagehand for it
-            If emptyRows.Contains(cue.Parent) Then emptyRows.Remove(cue.Parent)
+            If emptyRows.Contains(GetMovementCue(cue)) Then emptyRows.Remove(GetMovementCue(cue))
 
             'make a cell if necessary
             If Not cellFromMovement.ContainsKey(cue) Then
@@ -317,12 +318,12 @@ Public Class CueGridLogic
         For Each cell As IGridCell In cellFromMovement.Values
             ' A cell whose movement left the stagehand is removed, and its cue is queued for an
             ' empty cell instead.
-            If Not stagehand.Movements.Contains(cell.Data) Then
+            If Not GetStagehandMovements(stagehand).Contains(cell.Data) Then
                 _cells.Remove(cell)
                 _colCells.Item(cell.ColumnHeaderObject).Remove(cell)
                 _rowCells.Item(cell.RowHeaderObject).Remove(cell)
                 'add a new blank cell
-                emptyRows.Add(DirectCast(cell.Data, Movement).Parent)
+                emptyRows.Add(GetMovementCue(cell.Data))
             End If
         Next
 
@@ -432,10 +433,10 @@ Public Class CueGridLogic
                                                                                              Return c.Data
                                                                                          End Function)
         ' Mirror of PopulateMovementCells. Every stagehand starts as a candidate for an empty
-        ' cell, and each movement in cue.Children drops its Stagehand.
+        ' cell, and each of the cue's movements drops its Stagehand.
         Dim emptyCols As List(Of Stagehand) = _show.Stagehands.ToList
 
-        For Each cueMovement As Movement In cue.Children
+        For Each cueMovement As Movement In GetCueMovements(cue)
             'only add the cell if there's no cell in the row for the movement,
             'remove the stagehand from the list if this movement is using it
 
@@ -455,7 +456,7 @@ Public Class CueGridLogic
 
         'delete removed movement cells
         For Each cell As IGridCell In cellFromMovement.Values
-            If Not cue.Children.Contains(cell.Data) Then
+            If Not GetCueMovements(cue).Contains(cell.Data) Then
                 _cells.Remove(cell)
                 _colCells.Item(cell.ColumnHeaderObject).Remove(cell)
                 _rowCells.Item(cell.RowHeaderObject).Remove(cell)
@@ -619,60 +620,48 @@ Public Class CueGridLogic
         End If
     End Sub
 
-    Private Sub CueMovementsChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs) 'fired when a movement is placed on stage again
-        If e.Action = NotifyCollectionChangedAction.Add Then
-            For Each item As Object In e.NewItems
-                'remove the empty cell here
-                Dim newObject As Movement = item
-
-                'remove the empty cell
-                For Each oldCell As IGridCell In _cells.Select(Of IGridCell)(Function(ByVal cc As IGridCell)
-                                                                                 Return cc
-                                                                             End Function).Where(Function(ByVal cc As IGridCell)
-                                                                                                     Return cc.RowHeaderObject Is newObject.Parent And _
-                                                                                                            cc.ColumnHeaderObject Is newObject.Stagehand
-                                                                                                 End Function).ToArray
-                    _cells.Remove(oldCell)
-                    'do not remove it from the collections in a moment, a movementcontrol is inserted in its place soon after this method is called
-                Next
-
-                'move this to the real cell
-                Dim cell As New MovementControl(newObject, Me)
-                ' The replacement cell is keyed by the movement's Stagehand and Parent cue, the
-                ' same keys the empty cell had.
-                _cells.Add(cell)
-                _colCells.Item(newObject.Stagehand).Add(cell)
-                _rowCells.Item(newObject.Parent).Add(cell)
-                ForceCellResize(cell)
-            Next
-        ElseIf e.Action = NotifyCollectionChangedAction.Remove Then
-            For Each item As Object In e.OldItems
-                'insert an empty cell if this movement was the last movement to this stagehand
-                Dim oldObject As Movement = item
-
-                ' ToList snapshots the matches because the loop body edits _cells.
-                For Each cell As IGridCell In _cells.Where(Function(ByVal cc As IGridCell)
-                                                               Return cc.Data Is oldObject
-                                                           End Function).Select(Of IGridCell)(Function(ByVal cc As IGridCell)
-                                                                                                  Return cc
-                                                                                              End Function).ToList
-                    _cells.Remove(cell)
-                    _colCells.Item(oldObject.Stagehand).Remove(cell)
-                    _rowCells.Item(oldObject.Parent).Remove(cell)
-
-                    ' The freed slot becomes an empty cell for the same stagehand and cue, so the
-                    ' row keeps a cell in that column.
-                    Dim newCell As New EmptyMovementControl(oldObject.Stagehand, oldObject.Parent, Me)
-                    _cells.Add(newCell)
-                    _colCells.Item(oldObject.Stagehand).Add(newCell)
-                    _rowCells.Item(oldObject.Parent).Add(newCell)
-                    ForceCellResize(newCell)
-                Next
-            Next
+    Private Sub CueMovementsChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs) 'fired when a playback trigger is added to or removed from a cue
+        ' A cue's children are its playback triggers, which hold its movements, so the row of the
+        ' cue whose children changed is rebuilt.
+        Dim changedCue As Cue = _show.Cues.FirstOrDefault(Function(c As Cue) c.Children Is sender)
+        If changedCue IsNot Nothing Then
+            RefreshCueRow(changedCue)
         End If
+    End Sub
 
+    ''' <summary>
+    ''' Rebuilds a cue's row from its movements after they changed.
+    ''' </summary>
+    Public Sub RefreshCueRow(ByVal cue As Cue)
+        RemoveCueRow(cue)
+        AddCueRow(cue)
+        PopulateCueMovementCells(cue)
+
+        NotifyPropertyChanged("Rows")
         NotifyPropertyChanged("Cells")
     End Sub
+
+    ''' <summary>
+    ''' The movements a cue row shows: each stagehand's final movement in the cue, found through the
+    ''' cue's playback triggers and sequence steps.
+    ''' </summary>
+    Public Shared Function GetCueMovements(ByVal cue As Cue) As ICollection(Of Movement)
+        Return cue.GetFinalMovements().Values
+    End Function
+
+    ''' <summary>
+    ''' The cue a movement belongs to, which is its row.
+    ''' </summary>
+    Public Shared Function GetMovementCue(ByVal movement As Movement) As Cue
+        Return movement.GetExecutorOfType(Of Cue)(movement)
+    End Function
+
+    ''' <summary>
+    ''' The movements a stagehand column shows: its movement in each cue that moves it.
+    ''' </summary>
+    Private Function GetStagehandMovements(ByVal stagehand As Stagehand) As List(Of Movement)
+        Return _show.Cues.SelectMany(Function(c As Cue) GetCueMovements(c)).Where(Function(m As Movement) m.Stagehand Is stagehand).ToList
+    End Function
 
 
     'show events
@@ -725,7 +714,7 @@ Public Class CueGridLogic
             ' Collapsing needs both the header, set directly, and the row's cells through
             ' CollapseRow.
             If Not isExpandedVar Then
-                Dim cue As Cue = Show.Instance.Cues.GetById(rowNumVar)
+                Dim cue As Cue = Show.Instance.Cues.FirstOrDefault(Function(c As Cue) c.ID = rowNumVar)
                 If cue IsNot Nothing Then
                     'use directly, because it's already expanded
                     GetRowBykey(cue).Header.IsExpanded = False

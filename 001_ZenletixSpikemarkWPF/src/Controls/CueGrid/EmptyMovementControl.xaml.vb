@@ -56,29 +56,26 @@ Namespace Controls.CueGrid
 
         Private Sub Button1_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles Button1.Click
 
-            ' Checks run in order and the first matching type wins. A stagehand of any other type
-            ' does nothing.
-            If TypeOf _stagehand Is Motor Then
-                Dim newMov As New MotorMovement(_stagehand, _cue, False)
-                ' newMov is not used afterwards. The cell is then resized through the logic so the
-                ' grid relayouts.
-                _logic.ForceCellResize(Me)
+            ' The new movement goes into the cue's first sequence step; a cue without one takes
+            ' none. Checks run in order and the first matching type wins (a motor group is also a
+            ' Motor, so plain motors exclude it). A stagehand of any other type does nothing.
+            Dim sequenceStep As SequenceStep = _cue.GetChildrenOfType(Of SequenceStep)().FirstOrDefault()
+            If sequenceStep Is Nothing Then Return
+            If TypeOf _stagehand Is Motor AndAlso Not TypeOf _stagehand Is MotorGroup Then
+                sequenceStep.Children.Add(New Movements.MotorMovement(_stagehand))
             ElseIf TypeOf _stagehand Is Fx Then
-                Dim newMov As New FxMovement(_stagehand, _cue)
-                _logic.ForceCellResize(Me)
+                sequenceStep.Children.Add(New Movements.FxMovement(_stagehand))
             ElseIf TypeOf _stagehand Is Messenger Then
-                Dim newMov As New MessengerMovement(_stagehand, _cue)
-                _logic.ForceCellResize(Me)
+                sequenceStep.Children.Add(New Movements.MessengerMovement(_stagehand))
             ElseIf TypeOf _stagehand Is OSCStagehand Then
-                Dim newMov As New OSCMessageMovement(_stagehand, _cue)
-                _logic.ForceCellResize(Me)
+                sequenceStep.Children.Add(New Movements.OSCMessengerMovement(_stagehand))
             ElseIf TypeOf _stagehand Is ModbusEffect Then
-                Dim newMov As New ModbusWriteCoilMovement(_stagehand, _cue)
-                _logic.ForceCellResize(Me)
+                sequenceStep.Children.Add(New Movements.ModbusWriteCoilMovement(_stagehand))
             ElseIf TypeOf _stagehand Is MotorGroup Then
-                Dim newMov As New GroupMovement(_stagehand, _cue, True)
-                _logic.ForceCellResize(Me)
+                sequenceStep.Children.Add(New Movements.GroupMovement(_stagehand, True))
             End If
+            ' The grid shows the new movement once the cue's row is rebuilt.
+            _logic.RefreshCueRow(_cue)
         End Sub
 
         Public Property IsExpanded As Boolean Implements IGridCell.IsExpanded

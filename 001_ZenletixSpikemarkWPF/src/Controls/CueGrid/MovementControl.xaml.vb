@@ -4,12 +4,12 @@ Namespace Controls.CueGrid
 Public Class MovementControl
     Inherits System.Windows.Controls.UserControl
     Implements Zenletix.SpikemarkWPF.Controls.CueGrid.IGridCell
-    Private _movement As Zenletix.SpikemarkCore.Movement
+    Private _movement As Zenletix.SpikemarkCore.Movements.Movement
     Private _logic As CueGridLogic
     Private _positionTextChanged As Boolean = False
     Public Shared IsCollapsedProperty As DependencyProperty = DependencyProperty.Register("IsExpanded", GetType(Boolean), GetType(MovementControl), New PropertyMetadata(True))
 
-    Public Sub New(movement As Zenletix.SpikemarkCore.Movement, logic As CueGridLogic)
+    Public Sub New(movement As Zenletix.SpikemarkCore.Movements.Movement, logic As CueGridLogic)
         Me.InitializeComponent()
         Me._movement = movement
         Me.cntMovement.Content = Me._movement
@@ -24,7 +24,7 @@ Public Class MovementControl
 
     Public ReadOnly Property RowHeaderObject As Object Implements IGridCell.RowHeaderObject
         Get
-            Return Me._movement.Parent
+            Return CueGridLogic.GetMovementCue(Me._movement)
         End Get
     End Property
 
@@ -35,7 +35,7 @@ Public Class MovementControl
         End Get
         Set(value As Object)
             If value IsNot Me._movement Then
-                Me._movement = DirectCast(value, Zenletix.SpikemarkCore.Movement)
+                Me._movement = DirectCast(value, Zenletix.SpikemarkCore.Movements.Movement)
                 Me.cntMovement.Content = Me._movement
             End If
         End Set
@@ -48,17 +48,17 @@ Public Class MovementControl
     End Property
 
     Private Sub btnSpikeSelection_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        Dim mv As Zenletix.SpikemarkCore.Movement
+        Dim mv As Zenletix.SpikemarkCore.Movements.Movement
         ' For a group movement this handler runs from a child's template, so the child
         ' MotorMovement comes from the late-bound sender.DataContext rather than from the group
         ' itself.
-        If TypeOf Me._movement Is Zenletix.SpikemarkCore.GroupMovement Then
-            mv = DirectCast(sender.DataContext, Zenletix.SpikemarkCore.MotorMovement)
+        If TypeOf Me._movement Is Zenletix.SpikemarkCore.Movements.GroupMovement Then
+            mv = DirectCast(sender.DataContext, Zenletix.SpikemarkCore.Movements.MotorMovement)
         Else
             mv = Me._movement
         End If
 
-        Dim ssDlg As New SpikeSelectionDialog(CType(CType(mv, Zenletix.SpikemarkCore.MotorMovement).Stagehand, Zenletix.SpikemarkCore.Motor))
+        Dim ssDlg As New SpikeSelectionDialog(CType(CType(mv, Zenletix.SpikemarkCore.Movements.MotorMovement).Stagehand, Zenletix.SpikemarkCore.Motor))
         ssDlg.ShowDialog()
 
         ' DialogResult is True only on confirm; cancel or close leaves Position unchanged.
@@ -72,9 +72,9 @@ Public Class MovementControl
     End Sub
 
     Private Sub ampsHistory_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        Dim mv As Zenletix.SpikemarkCore.Movement
-        If TypeOf Me._movement Is Zenletix.SpikemarkCore.GroupMovement Then
-            mv = DirectCast(sender.DataContext, Zenletix.SpikemarkCore.MotorMovement)
+        Dim mv As Zenletix.SpikemarkCore.Movements.Movement
+        If TypeOf Me._movement Is Zenletix.SpikemarkCore.Movements.GroupMovement Then
+            mv = DirectCast(sender.DataContext, Zenletix.SpikemarkCore.Movements.MotorMovement)
         Else
             mv = Me._movement
         End If
@@ -98,20 +98,22 @@ Public Class MovementControl
     End Sub
 
     Private Sub btnRemove_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        Dim confirmation As MessageBoxResult = MessageBox.Show("Do you want to remove " & Me._movement.Stagehand.Name & " from Cue #" & Me._movement.ID, "Remove Movement", MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.Yes)
+        Dim cue As Zenletix.SpikemarkCore.Cue = CueGridLogic.GetMovementCue(Me._movement)
+        Dim confirmation As MessageBoxResult = MessageBox.Show("Do you want to remove " & Me._movement.Stagehand.Name & " from Cue #" & cue.ID, "Remove Movement", MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.Yes)
         If confirmation = MessageBoxResult.Yes Then
-            ' The movement's ID is used to look up the owning cue, matching the cue number shown
-            ' in the prompt.
-            CType(Zenletix.SpikemarkCore.Show.Instance.Cues.GetById(Me._movement.ID), Zenletix.SpikemarkCore.Cue).Remove(Me._movement)
+            ' The movement is taken out of the sequence step that runs it, and the cue's row is
+            ' rebuilt.
+            CType(Me._movement.Executor, Zenletix.SpikemarkCore.SequenceStep).Children.Remove(Me._movement)
+            Me._logic.RefreshCueRow(cue)
         End If
     End Sub
     Private Sub txtCuePosition_PreviewLostKeyboardFocus(sender As System.Object, e As System.Windows.Input.KeyboardFocusChangedEventArgs)
         ' Only commits when a key was released since the last commit, so tabbing through the box
         ' without typing leaves Position untouched.
         If Me._positionTextChanged Then
-            Dim mv As Zenletix.SpikemarkCore.Movement
-            If TypeOf Me._movement Is Zenletix.SpikemarkCore.GroupMovement Then
-                mv = DirectCast(sender.DataContext, Zenletix.SpikemarkCore.MotorMovement)
+            Dim mv As Zenletix.SpikemarkCore.Movements.Movement
+            If TypeOf Me._movement Is Zenletix.SpikemarkCore.Movements.GroupMovement Then
+                mv = DirectCast(sender.DataContext, Zenletix.SpikemarkCore.Movements.MotorMovement)
             Else
                 mv = Me._movement
             End If
@@ -127,11 +129,11 @@ Public Class MovementControl
                 pos.Value = dbl
                 ' A typed number replaces the position with a new Spike carrying only that Value,
                 ' unlike the increment path which edits Value on the existing position.
-                DirectCast(mv, Zenletix.SpikemarkCore.MotorMovement).Position = pos
+                DirectCast(mv, Zenletix.SpikemarkCore.Movements.MotorMovement).Position = pos
 
                 txt.Select(txt.Text.Length, 0)
             Else
-                txt.Text = DirectCast(mv, Zenletix.SpikemarkCore.MotorMovement).Position.Value
+                txt.Text = DirectCast(mv, Zenletix.SpikemarkCore.Movements.MotorMovement).Position.Value
             End If
         End If
     End Sub
@@ -154,19 +156,19 @@ Public Class MovementControl
     End Sub
 
     Private Sub mnuLoad_Click(sender As Object, e As RoutedEventArgs)
-        Zenletix.SpikemarkCore.ActivityLog.Instance.AddLogItem(New Zenletix.SpikemarkCore.LogItem(Me, "Loading Movement #" & Me._movement.ID & " for " & Me._movement.Stagehand.Name, System.Diagnostics.TraceEventType.Information))
+        ActivityLog.Instance.AddLogItem(New LogItem(Me, "Loading Movement #" & CueGridLogic.GetMovementCue(Me._movement).ID & " for " & Me._movement.Stagehand.Name, System.Diagnostics.TraceEventType.Information))
         Me._movement.Load()
     End Sub
 
 
     Private Sub mnuRun_Click(sender As Object, e As RoutedEventArgs)
-        Me._movement.Run()
+        Me._movement.Go()
     End Sub
 
     Private Sub copyMeOver_Click(sender As Object, e As RoutedEventArgs)
         ' Requires this cell's Data to be a GroupMovement; the clicked child movement is the
         ' source copied to the children.
-        CType(Me.Data, Zenletix.SpikemarkCore.GroupMovement).SetChildrenMovements(DirectCast(sender.DataContext, Zenletix.SpikemarkCore.MotorMovement))
+        CType(Me.Data, Zenletix.SpikemarkCore.Movements.GroupMovement).SetChildrenMovements(DirectCast(sender.DataContext, Zenletix.SpikemarkCore.Movements.MotorMovement))
     End Sub
     Private Sub loadOSCLibrarayCommand_Clicked(sender As Object, e As RoutedEventArgs)
         Dim libraryDlg As New OSCCommandLibraryDialog(CType(Me._movement.Stagehand, Zenletix.SpikemarkCore.OSCStagehand))
@@ -182,8 +184,8 @@ Public Class MovementControl
 
 
     Private Sub IncrementalAdd_Click(sender As Object, e1 As RoutedEventArgs)
-        Dim actuatorMovement As Zenletix.SpikemarkCore.MotorMovement
-        actuatorMovement = TryCast(Me._movement, Zenletix.SpikemarkCore.MotorMovement)
+        Dim actuatorMovement As Zenletix.SpikemarkCore.Movements.MotorMovement
+        actuatorMovement = TryCast(Me._movement, Zenletix.SpikemarkCore.Movements.MotorMovement)
         If actuatorMovement IsNot Nothing Then
             Dim incrementDialog As New PositionIncrementDialog(actuatorMovement)
             ' Owned by the main window so it opens centred over it.
@@ -194,7 +196,7 @@ Public Class MovementControl
                 ' A failed parse leaves the increment at 0, so the position only moves if it
                 ' already lies outside the motor limits.
                 Double.TryParse(incrementDialog.txtInc.Text, increment)
-                Zenletix.SpikemarkCore.ActivityLog.Instance.AddLogItem(New Zenletix.SpikemarkCore.LogItem(Me, "Incrementing Move Position By: " & increment, System.Diagnostics.TraceEventType.Information))
+                ActivityLog.Instance.AddLogItem(New LogItem(Me, "Incrementing Move Position By: " & increment, System.Diagnostics.TraceEventType.Information))
                 Dim newPosition As Double
                 newPosition = actuatorMovement.Position.Value + increment
                 ' Clamps into the motor range, e.g. Value 95 plus 10 with MaxForward 100 gives

@@ -101,10 +101,10 @@ Public Class Row
     End Sub
 
     Public Function CompareTo(other As Row) As Integer Implements IComparable(Of Row).CompareTo
-        ' Every header's Data must be a Cue; order comes from Movement.CompareTo.
+        ' Every header's Data must be a Cue; rows are ordered by cue number (ID).
         Dim rowA As Zenletix.SpikemarkCore.Cue = DirectCast(Me.Header.Data, Zenletix.SpikemarkCore.Cue)
         Dim rowB As Zenletix.SpikemarkCore.Cue = DirectCast(other.Header.Data, Zenletix.SpikemarkCore.Cue)
-        Return CType(rowA, Zenletix.SpikemarkCore.Movement).CompareTo(CType(rowB, Zenletix.SpikemarkCore.Movement))
+        Return rowA.ID.CompareTo(rowB.ID)
     End Function
 
     Public Function GetCellByColumn(colData As Object) As IGridCell

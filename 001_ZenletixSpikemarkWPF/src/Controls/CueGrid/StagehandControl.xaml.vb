@@ -54,10 +54,10 @@ Namespace Controls.CueGrid
         ''' Every command reads its target from the shared selection manager, not from this control.
         ''' </summary>
         Private Sub BindContextMenuCommands()
-            _deleteCmd = New RemoveStagehandCommand(Show.Instance, _selectionManager)
-            _toggleActiveCmd = New ToggleActiveCommand(Show.Instance, _selectionManager)
+            _deleteCmd = New RemoveStagehandCommand(_selectionManager)
+            _toggleActiveCmd = New ToggleActiveCommand(_selectionManager)
             _addToLibraryCmd = New AddLibraryMachineCommand(_selectionManager)
-            _updateMotorFirmwareCmd = New UpdateMotorFirmwareCommand(Show.Instance, _selectionManager)
+            _updateMotorFirmwareCmd = New UpdateMotorFirmwareCommand(_selectionManager)
             _moveToPositionCmd = New MoveMotorToPositionCommand(_selectionManager)
             _addMotorToGroupCmd = New AddMotorToGroupCommand(_selectionManager)
 

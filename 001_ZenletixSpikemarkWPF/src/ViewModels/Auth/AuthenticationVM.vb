@@ -190,7 +190,7 @@ Public Class AuthenticationVM
                                     MessageBoxImage.Warning)
         If result = MessageBoxResult.Yes Then
             ActivityLog.LogInfo(Me, "Enabling authentication")
-            AuthProvider.SaveAuthStrategy(AuthProvider.AuthStrategyType.Full)
+            AuthProvider.SaveAuthStrategy(AuthProvider.AuthStrategyType.Basic)
             ' This is raised only after the user confirms. Answering No saves, logs and raises
             ' nothing.
             RaiseEvent AuthStrategyChanged(Me, EventArgs.Empty)
@@ -204,7 +204,7 @@ Public Class AuthenticationVM
                                     MessageBoxImage.Warning)
         If result = MessageBoxResult.Yes Then
             ActivityLog.LogInfo(Me, "Disabling authentication")
-            AuthProvider.SaveAuthStrategy(AuthProvider.AuthStrategyType.NullStrategy)
+            AuthProvider.SaveAuthStrategy(AuthProvider.AuthStrategyType.None)
             RaiseEvent AuthStrategyChanged(Me, EventArgs.Empty)
         End If
     End Sub

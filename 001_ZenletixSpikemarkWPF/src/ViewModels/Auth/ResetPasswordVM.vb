@@ -1,7 +1,6 @@
 Imports System.Windows.Input
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkWPF.Commands
-Imports Zenletix.SpikemarkCore.Utility.Utility
 
 Namespace ViewModels.Auth
 

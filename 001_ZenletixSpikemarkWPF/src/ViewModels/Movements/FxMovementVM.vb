@@ -85,12 +85,12 @@ Public Class FxMovementVM
     End Property
 
     ''' <summary>
-    ''' Visible for both On and Off. Any other SwitchState hides the output, so it reads as not part
-    ''' of this movement.
+    ''' Visible for both Activated and Clear. Any other SwitchState hides the output, so it reads as
+    ''' not part of this movement.
     ''' </summary>
     Public ReadOnly Property Output1InMovement As Visibility
         Get
-            If Position.Output1 = SwitchState.[On] Then
+            If Position.Output1 = SwitchState.Activated Then
                 Return Visibility.Visible
             ElseIf Position.Output1 = SwitchState.Clear Then
                 Return Visibility.Visible
@@ -101,11 +101,11 @@ Public Class FxMovementVM
     End Property
 
     ''' <summary>
-    ''' Only On gives "ON". Every other state reads "OFF", including states whose output is hidden.
+    ''' Only Activated gives "ON". Every other state reads "OFF", including states whose output is hidden.
     ''' </summary>
     Public ReadOnly Property Output1 As String
         Get
-            If Position.Output1 = SwitchState.[On] Then
+            If Position.Output1 = SwitchState.Activated Then
                 Return OUTPUT_ON_WORD
             Else
                 Return OUTPUT_OFF_WORD
@@ -135,7 +135,7 @@ Public Class FxMovementVM
 
     Public ReadOnly Property Output2InMovement As Visibility
         Get
-            If Position.Output2 = SwitchState.[On] Then
+            If Position.Output2 = SwitchState.Activated Then
                 Return Visibility.Visible
             ElseIf Position.Output2 = SwitchState.Clear Then
                 Return Visibility.Visible
@@ -147,7 +147,7 @@ Public Class FxMovementVM
 
     Public ReadOnly Property Output2 As String
         Get
-            If Position.Output2 = SwitchState.[On] Then
+            If Position.Output2 = SwitchState.Activated Then
                 Return OUTPUT_ON_WORD
             Else
                 Return OUTPUT_OFF_WORD
@@ -173,7 +173,7 @@ Public Class FxMovementVM
 
     Public ReadOnly Property Output3InMovement As Visibility
         Get
-            If Position.Output3 = SwitchState.[On] Then
+            If Position.Output3 = SwitchState.Activated Then
                 Return Visibility.Visible
             ElseIf Position.Output3 = SwitchState.Clear Then
                 Return Visibility.Visible
@@ -185,7 +185,7 @@ Public Class FxMovementVM
 
     Public ReadOnly Property Output3 As String
         Get
-            If Position.Output3 = SwitchState.[On] Then
+            If Position.Output3 = SwitchState.Activated Then
                 Return OUTPUT_ON_WORD
             Else
                 Return OUTPUT_OFF_WORD
@@ -211,7 +211,7 @@ Public Class FxMovementVM
 
     Public ReadOnly Property Output4InMovement As Visibility
         Get
-            If Position.Output4 = SwitchState.[On] Then
+            If Position.Output4 = SwitchState.Activated Then
                 Return Visibility.Visible
             ElseIf Position.Output4 = SwitchState.Clear Then
                 Return Visibility.Visible
@@ -223,7 +223,7 @@ Public Class FxMovementVM
 
     Public ReadOnly Property Output4 As String
         Get
-            If Position.Output4 = SwitchState.[On] Then
+            If Position.Output4 = SwitchState.Activated Then
                 Return OUTPUT_ON_WORD
             Else
                 Return OUTPUT_OFF_WORD

@@ -2,7 +2,6 @@ Imports System.ComponentModel
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Zenletix.SpikemarkCore
-Imports Zenletix.SpikemarkCore.Extensions
 Imports Zenletix.SpikemarkCore.Movements
 Imports Zenletix.SpikemarkCore.SpikemarkActions
 Imports Zenletix.SpikemarkWPF.Commands.CueCommands

@@ -54,9 +54,9 @@ Namespace ViewModels.Movements
             ' UpdateTimes and redraw the graph, and both need the position and graph model that
             ' are assigned below.
             _backingStagehandVm = New ViewModels.Stagehands.MotorVM(_backingMotorMovement.Motor)
-            _accel = _backingMotorMovement.Accel
+            _accel = _backingMotorMovement.Acceleration
             _speed = _backingMotorMovement.Speed
-            _decel = _backingMotorMovement.Decel
+            _decel = _backingMotorMovement.Deceleration
 
             Me._AnalyzeMovementCmd = New CueCommands.AnalyzeMovementCommand(pbManager)
             TrajectoryGraphControlVM = New TrajectoryGraph.TrajectoryGraphControlVM()
@@ -450,8 +450,8 @@ ExitSimply:
         Public Overrides Sub SaveChanges()
             Dim prevSpike As SpikemarkCore.Spikes.Spike = BackingMovement.Position
             Dim prevSpeed As Double = BackingMovement.Speed
-            Dim prevAccel As Double = BackingMovement.Accel
-            Dim prevDecel As Double = BackingMovement.Decel
+            Dim prevAccel As Double = BackingMovement.Acceleration
+            Dim prevDecel As Double = BackingMovement.Deceleration
 
             ' The same spike instance is shared with the backing movement, not a copy.
             BackingMovement.Position = Position
@@ -459,8 +459,8 @@ ExitSimply:
             BackingMovement.DecelRampTime = DecelRampTime
             BackingMovement.TotalTime = TotalTime
             BackingMovement.Speed = Speed
-            BackingMovement.Accel = Accel
-            BackingMovement.Decel = Decel
+            BackingMovement.Acceleration = Accel
+            BackingMovement.Deceleration = Decel
 
             '  Log changes
             If Doubles.AreNotEqual(prevSpike.Value, Position.Value, 0.001) Then
@@ -489,8 +489,8 @@ ExitSimply:
         Public Overrides Sub CancelChanges()
             Position = BackingMovement.Position
             Speed = BackingMovement.Speed
-            Accel = BackingMovement.Accel
-            Decel = BackingMovement.Decel
+            Accel = BackingMovement.Acceleration
+            Decel = BackingMovement.Deceleration
         End Sub
 
         Public Overrides Sub Delete()

@@ -1,8 +1,6 @@
 Imports Zenletix.SpikemarkCore
-Imports Zenletix.SpikemarkCore.Interfaces
 Imports Zenletix.SpikemarkCore.Movements
 Imports Zenletix.SpikemarkWPF.Commands.CueCommands
-Imports Zenletix.SpikemarkWPF.ViewModels.Spikes
 Imports Zenletix.SpikemarkWPF.ViewModels.Stagehands
 Imports System.ComponentModel
 Imports System.Windows.Input

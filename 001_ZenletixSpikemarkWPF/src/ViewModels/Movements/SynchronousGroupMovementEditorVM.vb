@@ -247,16 +247,16 @@ Public Class SynchronousGroupMovementEditorVM
                 Return $"{Me.Accel.ToString("F1")}"
             Else
                 Dim alltimes = (From move In Me.BackingGroupMovement.Children.OfType(Of SpikemarkCore.Movements.Movement)
-                                Select move.Accel).ToList
+                                Select move.Acceleration).ToList
                 If (alltimes.Count > 0) Then
                     Dim frstTime = alltimes(0)
                     If (alltimes.All(Function(t) Math.Abs(t - frstTime) < 0.01)) Then
                         Return $"{frstTime.ToString("F1")}"
                     Else
-                        Return $"varies (max {Me.BackingGroupMovement.Accel.ToString("F1")})"
+                        Return $"varies (max {Me.BackingGroupMovement.Acceleration.ToString("F1")})"
                     End If
                 Else
-                    Return $"varies (max {Me.BackingGroupMovement.Accel.ToString("F1")})"
+                    Return $"varies (max {Me.BackingGroupMovement.Acceleration.ToString("F1")})"
                 End If
             End If
         End Get
@@ -283,16 +283,16 @@ Public Class SynchronousGroupMovementEditorVM
                 Return $"{Me.Decel.ToString("F1")}"
             Else
                 Dim alltimes = (From move In Me.BackingGroupMovement.Children.OfType(Of SpikemarkCore.Movements.Movement)
-                                Select move.Decel).ToList
+                                Select move.Deceleration).ToList
                 If (alltimes.Count > 0) Then
                     Dim frstTime = alltimes(0)
                     If (alltimes.All(Function(t) Math.Abs(t - frstTime) < 0.01)) Then
                         Return $"{frstTime.ToString("F1")}"
                     Else
-                        Return $"varies (max {Me.BackingGroupMovement.Decel.ToString("F1")})"
+                        Return $"varies (max {Me.BackingGroupMovement.Deceleration.ToString("F1")})"
                     End If
                 Else
-                    Return $"varies (max {Me.BackingGroupMovement.Decel.ToString("F1")})"
+                    Return $"varies (max {Me.BackingGroupMovement.Deceleration.ToString("F1")})"
                 End If
             End If
         End Get
@@ -370,16 +370,16 @@ Public Class SynchronousGroupMovementEditorVM
         End If
 
         If Me._accelChanged Then
-            Dim ResetVal = Me.BackingGroupMovement.Accel
-            Me.BackingGroupMovement.Accel = Me.Accel
-            ZENLETIX.Logging.ActivityLog.LogTrace(Me.BackingGroupMovement.Name, $"Changing Accel from {ResetVal} to {Me.BackingGroupMovement.Accel}")
+            Dim ResetVal = Me.BackingGroupMovement.Acceleration
+            Me.BackingGroupMovement.Acceleration = Me.Accel
+            ZENLETIX.Logging.ActivityLog.LogTrace(Me.BackingGroupMovement.Name, $"Changing Accel from {ResetVal} to {Me.BackingGroupMovement.Acceleration}")
             Me._accelChanged = False
         End If
 
         If Me._decelChanged Then
-            Dim ResetVal = Me.BackingGroupMovement.Decel
-            Me.BackingGroupMovement.Decel = Me.Decel
-            ZENLETIX.Logging.ActivityLog.LogTrace(Me.BackingGroupMovement.Name, $"Changing Decel from {ResetVal} to {Me.BackingGroupMovement.Decel}")
+            Dim ResetVal = Me.BackingGroupMovement.Deceleration
+            Me.BackingGroupMovement.Deceleration = Me.Decel
+            ZENLETIX.Logging.ActivityLog.LogTrace(Me.BackingGroupMovement.Name, $"Changing Decel from {ResetVal} to {Me.BackingGroupMovement.Deceleration}")
             Me._decelChanged = False
         End If
 

@@ -1,6 +1,5 @@
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.SpikemarkActions
-Imports Zenletix.SpikemarkCore.Extensions
 Imports Zenletix.SpikemarkWPF.ViewModels.Stagehands
 Imports Zenletix.SpikemarkWPF.Commands.CueCommands
 Imports System.ComponentModel

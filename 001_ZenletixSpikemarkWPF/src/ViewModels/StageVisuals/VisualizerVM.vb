@@ -8,7 +8,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Media
 Imports System.Windows.Media.Animation
-Imports Ab3d.PowerToys.Extras
 Imports System.Windows.Media.Media3D
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkWPF.ViewModels.Stagehands

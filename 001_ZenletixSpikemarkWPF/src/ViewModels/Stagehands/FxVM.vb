@@ -83,11 +83,9 @@ Public Class FxVM
     ''' <remarks></remarks>
     Public Overrides ReadOnly Property StagehandStateBrush As System.Windows.Media.Brush
         Get
-            ' The state's runtime type selects a brush, which is then used as a resource key.
-            ' FindResource throws if no resource has that key, and CType throws if the resource is
-            ' not a Brush.
+            ' The state's runtime type selects the brush.
             Dim stateBrush As System.Windows.Media.Brush = Zenletix.SpikemarkWPF.Resources.StagehandBrushes.FxStateIcons(BackingFx.FxState.GetType())
-            Return CType(System.Windows.Application.Current.FindResource(stateBrush), System.Windows.Media.Brush)
+            Return stateBrush
         End Get
     End Property
 

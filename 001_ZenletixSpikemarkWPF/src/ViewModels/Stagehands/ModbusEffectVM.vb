@@ -45,12 +45,9 @@ Namespace ViewModels.Stagehands
         Public Overrides ReadOnly Property StagehandStateBrush As Brush
             Get
                 ' The state's runtime type is the lookup key, so each concrete state class needs
-                ' an entry in ModbusStateIcons. The entry is then used as a resource key, not
-                ' drawn directly.
+                ' an entry in ModbusStateIcons.
                 Dim stateBrush As Brush = Zenletix.SpikemarkWPF.Resources.StagehandBrushes.ModbusStateIcons(BackingModbusEffect.State.GetType())
-                ' WPF FindResource throws when the key is not found, rather than returning
-                ' Nothing.
-                Return CType(Application.Current.FindResource(stateBrush), Brush)
+                Return stateBrush
             End Get
         End Property
 

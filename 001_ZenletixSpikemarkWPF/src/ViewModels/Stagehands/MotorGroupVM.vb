@@ -10,7 +10,6 @@ Imports Zenletix.SpikemarkCore.Auth.Aspects
 Imports Zenletix.SpikemarkCore.EquationSolver
 Imports Zenletix.SpikemarkCore.Spikes
 Imports System.Collections.Specialized
-Imports Zenletix.SpikemarkWPF.Commands.SequenceStepCommands
 Imports Zenletix.SpikemarkWPF.Commands.StagehandCommands
 
 Namespace ViewModels.Stagehands
@@ -296,7 +295,7 @@ Namespace ViewModels.Stagehands
 
         Public Property TargetTolerance As String
             Get
-                Return Doubles.TwoDecimalDouble(BackingMotorGroup.Position.TargetTolerance)
+                Return Doubles.TwoDecimalDouble(BackingMotorGroup.Position.Tolerance)
             End Get
             <AuthorizationAspect(PermissionName:="Group Target Tolerance")>
             Set(value As String)
@@ -308,7 +307,7 @@ Namespace ViewModels.Stagehands
                         Exit Property
                     End If
                 End If
-                BackingMotorGroup.Position.TargetTolerance = targetTolerance_result
+                BackingMotorGroup.Position.Tolerance = targetTolerance_result
             End Set
         End Property
 

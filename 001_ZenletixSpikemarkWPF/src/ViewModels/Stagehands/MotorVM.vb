@@ -13,7 +13,6 @@ Imports System.Xml.Linq
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.MotorStates
 Imports Zenletix.SpikemarkCore.Auth.Aspects
-Imports Zenletix.SpikemarkCore.Diagnostics
 Imports Zenletix.SpikemarkCore.Spikes
 Imports Zenletix.SpikemarkCore.StagehandHardware
 Imports Zenletix.SpikemarkWPF.Commands.StagehandCommands
@@ -195,10 +194,9 @@ Public Class MotorVM
     ''' </summary>
     Public Overrides ReadOnly Property StagehandStateBrush() As Brush
         Get
-            ' FindResource throws when no resource has the key, so every motor state type needs an
-            ' entry that resolves to a Brush.
+            ' Every motor state type needs an entry in MotorStateIcons.
             Dim key = StagehandBrushes.MotorStateIcons.Item(BackingMotor.State.GetType())
-            Return CType(Application.Current.FindResource(key), Brush)
+            Return key
         End Get
     End Property
 
@@ -283,7 +281,7 @@ Public Class MotorVM
                 TypeOf (BackingMotor.State) Is DriveFault Or _
                 TypeOf (BackingMotor.State) Is Overweight Or _
                 TypeOf (BackingMotor.State) Is Underweight Or _
-                TypeOf (BackingMotor.State) Is LoadCellMismatch Or _
+                TypeOf (BackingMotor.State) Is LoadCellMismatchAbort Or _
                 TypeOf (BackingMotor.State) Is FwdInterlock Or _
                 TypeOf (BackingMotor.State) Is RevInterlock Or _
                 TypeOf (BackingMotor.State) Is AllStopInterlock Or _
@@ -435,8 +433,8 @@ Public Class MotorVM
             End If
 
             'If no drive is detected, this button has to be used to reset the motor,
-            'so enable the button only if motor is faulted AND the reset method is the reset button
-            If BackingMotor.ResetMethodEnum = DriveResetMethods.DriveResetMethodEnum.ResetButton AndAlso BackingMotor.IsFaulted Then
+            'so enable the button only if motor is faulted AND the reset method strobes the reset output
+            If BackingMotor.ResetMethodEnum = DriveResetMethods.DriveResetMethodEnum.StrobeAux2 AndAlso BackingMotor.IsFaulted Then
                 Return True
             End If
 
@@ -507,7 +505,7 @@ Public Class MotorVM
 
     Public ReadOnly Property IsLoadCellAttached() As Boolean
         Get
-            Return BackingMotor.LoadCell.State <> LoadCell.LoadCellState.LoadCellNotAttached
+            Return BackingMotor.LoadCell.IsConnected
         End Get
     End Property
 
@@ -722,7 +720,7 @@ Public Class MotorVM
 
     Private Sub PopulateSpikesFromBackingMotor()
         For Each motorSpike As Spike In BackingMotor.Spikes
-            Spikes.Add(New SpikeVM(motorSpike, BackingMotor.Position, BackingMotor))
+            Spikes.Add(New SpikeVM(motorSpike, BackingMotor.Position, CType(BackingMotor, IMotionParameterProvider)))
         Next
     End Sub
 
@@ -937,7 +935,7 @@ Public Class MotorVM
         If e.Action = NotifyCollectionChangedAction.Add Then
             ' NewItems can hold several items, and each one must be a Spike or the cast throws.
             For Each theObject In e.NewItems
-                Spikes.Add(New SpikeVM(CType(theObject, Spike), BackingMotor.Position, BackingMotor))
+                Spikes.Add(New SpikeVM(CType(theObject, Spike), BackingMotor.Position, CType(BackingMotor, IMotionParameterProvider)))
             Next
         End If
 

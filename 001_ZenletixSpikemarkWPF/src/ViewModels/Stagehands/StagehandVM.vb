@@ -6,6 +6,7 @@ Imports System.Windows.Media
 Imports Zenletix.SpikemarkWPF.ViewModels.Movements
 Imports Zenletix.SpikemarkWPF.Models
 Imports Zenletix.SpikemarkCore
+Imports ZENLETIX.DataStructures
 #End Region
 
 Namespace ViewModels.Stagehands
@@ -82,7 +83,7 @@ Namespace ViewModels.Stagehands
         ''' passthru property to backing stagehand
         ''' </summary>
         ''' <remarks></remarks>
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Stagehand Name")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Stagehand Name")>
         Public Property Name() As String
             Get
                 Return BackingStagehand.Name
@@ -144,7 +145,7 @@ Namespace ViewModels.Stagehands
         ''' The setter raises nothing itself. IsActive is raised when the backing stagehand reports
         ''' Active changing.
         ''' </summary>
-        <Auth.Aspects.AuthorizationAspect(PermissionName:="Stagehand Active")>
+        <Zenletix.SpikemarkCore.Auth.Aspects.AuthorizationAspect(PermissionName:="Stagehand Active")>
         Public Property IsActive() As Boolean
             Get
                 Return BackingStagehand.Active

@@ -2,10 +2,8 @@ Imports System.ComponentModel
 Imports System.Windows.Input
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.Triggers
-Imports Zenletix.SpikemarkWPF.Commands.AbstractCommands
 Imports Zenletix.SpikemarkWPF.Commands.CueCommands
 Imports Zenletix.SpikemarkWPF.ViewModels.Stagehands
-Imports Zenletix.SpikemarkWPF.Views.Triggers
 
 Namespace ViewModels.Triggers
 

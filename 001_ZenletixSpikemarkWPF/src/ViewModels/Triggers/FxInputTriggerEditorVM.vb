@@ -12,6 +12,18 @@ Namespace ViewModels.Triggers
 
         Public ReadOnly Property Fxs As ObservableCollection(Of FxVM)
 
+        ''' <summary>
+        ''' Fxs lists the effect devices of the trigger's stagehand list; the fields start from the
+        ''' trigger's values.
+        ''' </summary>
+        Public Sub New(ByVal triggerVM As FxInputTriggerVM)
+            MyBase.New(triggerVM)
+
+            _BackingFxInputTriggerVM = triggerVM
+            _Fxs = New ObservableCollection(Of FxVM)(If(triggerVM.StagehandVMSource, New List(Of StagehandVM)).OfType(Of FxVM))
+            CancelChanges()
+        End Sub
+
         Private _watchInput As Integer
         Public Property WatchInput As Integer
             Get

@@ -6,11 +6,8 @@ Imports System.Windows.Media
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.Triggers
 Imports Zenletix.SpikemarkWPF.Commands
-Imports Zenletix.SpikemarkWPF.Commands.AbstractCommands
 Imports Zenletix.SpikemarkWPF.Commands.CueCommands
 Imports Zenletix.SpikemarkWPF.ViewModels.Stagehands
-Imports Zenletix.SpikemarkWPF.Views.Cues
-Imports Zenletix.SpikemarkWPF.Views.Triggers
 
 Namespace ViewModels.Triggers
 

@@ -20,6 +20,18 @@ Namespace ViewModels.Triggers
 		End Property
 		Private _BackingPositionTriggerVM As PositionTriggerVM
 
+		''' <summary>
+		''' Motors lists the motors of the trigger's stagehand list; the fields start from the
+		''' trigger's values.
+		''' </summary>
+		Public Sub New(ByVal triggerVM As PositionTriggerVM)
+			MyBase.New(triggerVM)
+
+			_BackingPositionTriggerVM = triggerVM
+			_Motors = New ObservableCollection(Of MotorVM)(If(triggerVM.StagehandVMSource, New List(Of StagehandVM)).OfType(Of MotorVM))
+			CancelChanges()
+		End Sub
+
 		Public ReadOnly Property Motors As ObservableCollection(Of MotorVM)
 			Get
 				Return _Motors

@@ -49,13 +49,13 @@ Public Class StateTriggerVM
       ' This must stay in step with the StateTriggerStates enum. A new state falls into the
       ' generic wording until a case is added here and in TriggerTypeLabel.
       Select Case WatchState
-        Case StateTrigger.StateTriggerStates.Completion : Return "completes"
-        Case StateTrigger.StateTriggerStates.Fault : Return "faults"
+        Case StateTrigger.StateTriggerStates.Complete : Return "completes"
+        Case StateTrigger.StateTriggerStates.Faulted : Return "faults"
         Case StateTrigger.StateTriggerStates.Idle : Return "turns idle"
         Case StateTrigger.StateTriggerStates.Inactive : Return "turns inactive"
-        Case StateTrigger.StateTriggerStates.Load : Return "loads"
-        Case StateTrigger.StateTriggerStates.PartialLoad : Return "partially loads"
-        Case StateTrigger.StateTriggerStates.Run : Return "runs"
+        Case StateTrigger.StateTriggerStates.Loaded : Return "loads"
+        Case StateTrigger.StateTriggerStates.PartiallyLoaded : Return "partially loads"
+        Case StateTrigger.StateTriggerStates.Running : Return "runs"
         Case Else : Return "is in an unknown state"
       End Select
     End Get
@@ -132,13 +132,13 @@ Public Class StateTriggerEditorVM
   Public Overrides ReadOnly Property TriggerTypeLabel As String
     Get
       Select Case BackingStateTriggerVM.WatchState
-        Case StateTrigger.StateTriggerStates.Completion : Return "Completion Trigger"
-        Case StateTrigger.StateTriggerStates.Fault : Return "Fault Trigger"
+        Case StateTrigger.StateTriggerStates.Complete : Return "Completion Trigger"
+        Case StateTrigger.StateTriggerStates.Faulted : Return "Fault Trigger"
         Case StateTrigger.StateTriggerStates.Idle : Return "Idle Trigger"
         Case StateTrigger.StateTriggerStates.Inactive : Return "Inactive Trigger"
-        Case StateTrigger.StateTriggerStates.Load : Return "Load Trigger"
-        Case StateTrigger.StateTriggerStates.PartialLoad : Return "Partial Load Trigger"
-        Case StateTrigger.StateTriggerStates.Run : Return "Run Trigger"
+        Case StateTrigger.StateTriggerStates.Loaded : Return "Load Trigger"
+        Case StateTrigger.StateTriggerStates.PartiallyLoaded : Return "Partial Load Trigger"
+        Case StateTrigger.StateTriggerStates.Running : Return "Run Trigger"
         Case Else : Return "State Trigger"
       End Select
     End Get

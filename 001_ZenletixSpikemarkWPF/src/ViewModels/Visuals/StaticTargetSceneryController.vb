@@ -17,7 +17,7 @@ Public Class StaticTargetSceneryController
         End Get
     End Property
 
-    Public Sub New(movement As Movements.MotorMovement, motor As SpikemarkCore.Motor)
+    Public Sub New(movement As SpikemarkCore.Movements.MotorMovement, motor As SpikemarkCore.Motor)
         MyBase.New(motor.Scenery, 1.0)
 
         _movementPositionProvider = New TargetMoveToSingleAxisProviderAdapter(movement)

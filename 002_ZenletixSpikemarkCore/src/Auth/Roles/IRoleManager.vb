@@ -12,5 +12,10 @@ Namespace Auth.Roles
 
         Property [AdminRole] As SpikemarkRole
 
+        ''' <summary>
+        ''' The roles, keyed by their lower-case names.
+        ''' </summary>
+        Property Items As ZENLETIX.DataStructures.ObservableDictionary(Of String, SpikemarkRole)
+
     End Interface
 End Namespace

@@ -17,7 +17,7 @@ Public Class LocalRoleManager
     Protected Property ConfigFilePath As String
     Public Property DefaultRole As SpikemarkRole Implements IRoleManager.DefaultRole
     Public Property AdminRole As SpikemarkRole Implements IRoleManager.AdminRole
-    Public Property Items As ObservableDictionary(Of String, SpikemarkRole)
+    Public Property Items As ObservableDictionary(Of String, SpikemarkRole) Implements IRoleManager.Items
         Get
             Return BackingCrudManager.Items
         End Get
