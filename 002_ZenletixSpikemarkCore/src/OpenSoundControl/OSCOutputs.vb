@@ -122,9 +122,11 @@ Namespace ShowControlOutput
 #End Region
 
 #Region "Private Methods"
+        ''' <summary>
+        ''' Runs for inactive outputs too, so an output switched on during a move estimates from that
+        ''' move rather than from the empty starting simulation.
+        ''' </summary>
         Private Sub ProcessMotorStateChange()
-            If IsActive = False Then Exit Sub
-
             ' The cache step reads _isRunningComplexMotion from the previous state change, so it
             ' must run before the flag is updated below.
             If _motor.IsRunningWithoutAnotherMovementLoaded Then

@@ -1,0 +1,267 @@
+Imports System.Collections.Concurrent
+Imports System.Net
+Imports System.Net.Sockets
+Imports Xunit
+Imports Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkCore.Jogging
+
+<Collection("Show")>
+Public Class ShowControlTests
+    Implements IDisposable
+
+    Public Sub New()
+        Show.Instance.ClearShow()
+        Show.Instance.CueSelectionManager.IsSimulating = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Show.Instance.ClearShow()
+    End Sub
+
+    Private Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
+        Dim deadline = DateTime.Now.AddSeconds(seconds)
+        While DateTime.Now < deadline
+            If condition() Then Return True
+            Threading.Thread.Sleep(20)
+        End While
+        Return condition()
+    End Function
+
+#Region "Console on its serial port"
+    ''' <summary>
+    ''' The console at the far end of the serial cable: it reads what the program writes and writes
+    ''' its own messages back, answering each heartbeat while it is alive.
+    ''' </summary>
+    Private Class ConsoleOnSerialPort
+        Implements ISerialPort
+
+        Public ReadOnly Received As New ConcurrentQueue(Of String)
+        Private ReadOnly _toProgram As New BlockingCollection(Of String)
+        Public Property Alive As Boolean = True
+        Public Property HandshakeDone As Boolean
+
+        Public Event DataReceived() Implements ISerialPort.DataReceived
+        Public Property ReadTimeout As Integer Implements ISerialPort.ReadTimeout
+        Public Property WriteTimeout As Integer Implements ISerialPort.WriteTimeout
+        Public Property NewLine As String = ";" Implements ISerialPort.NewLine
+        Public Property DtrEnable As Boolean Implements ISerialPort.DtrEnable
+        Public ReadOnly Property IsOpen As Boolean Implements ISerialPort.IsOpen
+
+        Public Sub Send(message As String)
+            _toProgram.Add(message)
+            Task.Run(Sub() RaiseEvent DataReceived())
+        End Sub
+
+        Public Function GetPortNames() As List(Of String) Implements ISerialPort.GetPortNames
+            Return New List(Of String) From {"COM104"}
+        End Function
+
+        Public Sub Open(port As String, baudRate As Integer) Implements ISerialPort.Open
+            _IsOpen = True
+        End Sub
+
+        Public Sub Close() Implements ISerialPort.Close
+            _IsOpen = False
+        End Sub
+
+        Public Sub Clear() Implements ISerialPort.Clear
+        End Sub
+
+        Public Function BytesToRead() As Integer Implements ISerialPort.BytesToRead
+            Return _toProgram.Sum(Function(m) m.Length)
+        End Function
+
+        Public Function ReadLine() As String Implements ISerialPort.ReadLine
+            Dim message As String = Nothing
+            If Not _toProgram.TryTake(message, ReadTimeout) Then Throw New TimeoutException()
+            Return message.TrimEnd(";"c)
+        End Function
+
+        Public Sub WriteLine(data As String) Implements ISerialPort.WriteLine
+            Dim evt = ConsoleMessageConverter.ConvertMessageToEvent(data)
+            Received.Enqueue(data)
+            If evt.Opcode = ConsoleOpcodes.HANDSHAKE Then HandshakeDone = True
+            If evt.Opcode = ConsoleOpcodes.HEARTBEAT AndAlso Alive Then Send($"15,0,{If(HandshakeDone, 1, 0)};")
+        End Sub
+    End Class
+
+    Private Class ConsolePortProvider
+        Inherits ConnectionProviderBase
+
+        Private ReadOnly _port As ISerialPort
+
+        Public Sub New(port As ISerialPort)
+            _port = port
+        End Sub
+
+        Public Overrides Property IdToAddressMapping As New Dictionary(Of Integer, String) From {{0, "COM104"}}
+
+        Protected Overrides ReadOnly Property DefaultAddressMapping As Dictionary(Of Integer, String)
+            Get
+                Return IdToAddressMapping
+            End Get
+        End Property
+
+        Public Overrides Function CreateConnection(address As String) As IConnection
+            Return New ConnectionSerial(_port) With {.Address = address}
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Builds the console as the program wires it: its controls manager under a console manager over
+    ''' the show's playbacks, connected through the console's serial port. The console announces
+    ''' itself with a heartbeat and is handshaken.
+    ''' </summary>
+    Private Shared Function ConnectConsole(console As ConsoleOnSerialPort) As ConsoleControlsManager
+        Dim controls As New ConsoleControlsManager(New JogModule())
+        Dim manager As New ConsoleManager(Show.Instance.PlaybackManager, controls)
+        controls.ConnectionProvider = New ConsolePortProvider(console)
+        controls.ConnectToHardware()
+        Assert.True(WaitFor(Function() controls.ConnectionStatus = ConnectionState.Connected))
+        console.Send("15,0,0;")
+        Assert.True(WaitFor(Function() console.HandshakeDone AndAlso Equals(controls.IsHardwareConnected, True)), "no handshake")
+        Return controls
+    End Function
+
+    <Fact>
+    Public Sub ConsoleButtonsReachTheShowOverTheSerialLink()
+        Dim playbacks = Show.Instance.PlaybackManager
+        Dim pb = playbacks.AddPlayback()
+        Dim first As New Cue(1), second As New Cue(2)
+        Show.Instance.Cues.Add(first)
+        Show.Instance.Cues.Add(second)
+        first.AddNewPlaybackGoTrigger(pb)
+        second.AddNewPlaybackGoTrigger(pb)
+        playbacks.LoadCue(first)
+        Dim console As New ConsoleOnSerialPort()
+        Dim controls = ConnectConsole(console)
+        Try
+            ' Unreadable text and a deadman with an argument it does not take are dropped in turn.
+            console.Send("hello;")
+            console.Send("6,0,1;")
+            console.Send("16,0;")
+            Assert.True(WaitFor(Function() controls.EStopStatus = ShowstopperNode.ShowstopperNodeStatus.Engaged))
+            Assert.False(playbacks.IsHTR)
+            console.Send("17,0;")
+            Assert.True(WaitFor(Function() controls.EStopStatus = ShowstopperNode.ShowstopperNodeStatus.Clear))
+            console.Send("6,0;")
+            Assert.True(WaitFor(Function() playbacks.IsHTR))
+            console.Send("7,0;")
+            Assert.True(WaitFor(Function() Not playbacks.IsHTR))
+            console.Send("8,0;")
+            Assert.True(WaitFor(Function() playbacks.CurrentCue Is second AndAlso pb.LoadedCue Is second))
+        Finally
+            controls.DisconnectFromHardware()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ASilentConsoleTimesTheWatchdogOut()
+        Dim console As New ConsoleOnSerialPort()
+        Dim controls = ConnectConsole(console)
+        Dim lost As Boolean
+        AddHandler controls.HardwareConnectionLost, Sub() lost = True
+        Try
+            Threading.Thread.Sleep(3500)
+            Assert.False(lost, "timed out while the console answered")
+            console.Alive = False
+            Assert.True(WaitFor(Function() lost, 10), "no timeout")
+            Assert.Equal(ShowstopperNode.ShowstopperNodeStatus.Unknown, controls.EStopStatus)
+        Finally
+            controls.DisconnectFromHardware()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShowstopperDeadmanOverTcpAndItsWatchdog()
+        Dim net = Show.Instance.ShowstopperNet
+        Dim playbacks = Show.Instance.PlaybackManager
+        Dim server As New TcpListener(IPAddress.Loopback, net.Connection.Port)
+        server.Start()
+        Try
+            net.Connection.Address = "127.0.0.1"
+            net.Connect()
+            Using client = server.AcceptTcpClient()
+                Dim stream = client.GetStream()
+                stream.ReadTimeout = 3000
+                Dim ask = Function(request As String) As String
+                              Dim bytes = Text.Encoding.ASCII.GetBytes(request)
+                              stream.Write(bytes, 0, bytes.Length)
+                              Dim reply As New Text.StringBuilder
+                              Do
+                                  Dim b = stream.ReadByte()
+                                  If b < 0 OrElse b = AscW(";"c) Then Exit Do
+                                  reply.Append(ChrW(b))
+                              Loop
+                              Return reply.ToString()
+                          End Function
+                Assert.Equal("10", ask("10;"))
+                Assert.True(playbacks.IsHTR)
+                Assert.Equal("5,SIMULATOR, , ,", ask("5;"))
+                Assert.Equal("99,-1", ask("99;"))
+                Assert.True(WaitFor(Function() Not playbacks.IsHTR, 5), "no watchdog timeout")
+            End Using
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+#End Region
+
+#Region "Outputs to show-control receivers"
+    ''' <summary>
+    ''' A receiver on 127.0.0.1: the controller's connection is pointed at it and started, and the
+    ''' output for the motor is switched on. Returns the first datagram that passes the filter.
+    ''' </summary>
+    Private Shared Function ReceiveFromOutput(controller As UDPShowControl.UDPShowControlController, m As Motor, accept As Func(Of Byte(), Boolean)) As Byte()
+        Using receiver As New UdpClient()
+            receiver.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+            receiver.Client.Bind(New IPEndPoint(IPAddress.Loopback, 0))
+            receiver.Client.ReceiveTimeout = 5000
+            controller.Connection.RemoteAddress = IPAddress.Loopback
+            controller.Connection.Port = DirectCast(receiver.Client.LocalEndPoint, IPEndPoint).Port
+            controller.Outputs.OfType(Of ShowControlOutput.BaseStagehandCommunicationOutput)().Single(Function(o) o.Stagehand Is m).IsActive = True
+            controller.Connection.StartSendingMessages()
+            Try
+                Dim remote As New IPEndPoint(IPAddress.Any, 0)
+                Dim deadline = DateTime.Now.AddSeconds(10)
+                While DateTime.Now < deadline
+                    Dim packet = receiver.Receive(remote)
+                    If accept(packet) Then Return packet
+                End While
+                Return Nothing
+            Finally
+                controller.Connection.StopSendingMessages()
+            End Try
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub OscWatchoutAndPsnOutputsSendAMovingMotorToTheirReceivers()
+        Dim m = Show.Instance.Stagehands.AddNewMotor()
+        m.Position.MaxForward = 100000
+        Assert.True(WaitFor(Function() m.IsIdle))
+        m.MoveToPosition(50000)
+        Assert.True(WaitFor(Function() m.Position.Value > 100))
+
+        Dim osc = ReceiveFromOutput(Show.Instance.OSCController, m, Function(p) True)
+        Dim message As New OpenSoundControl.Message(osc, DateTime.Now)
+        Assert.Equal("/cue/2/translation/x/live", message.AddressString)
+        Assert.True(message.Arguments(0).Data > 100.0F, $"OSC position {message.Arguments(0).Data}")
+
+        Show.Instance.WatchoutController.IncludeTransitionRate = True
+        Dim watchout = Text.Encoding.ASCII.GetString(ReceiveFromOutput(Show.Instance.WatchoutController, m, Function(p) True))
+        Assert.Matches($"^setInput ""{m.Name}"" [0-9.]+ [0-9]+\r\n$", watchout)
+        Assert.True(Double.Parse(watchout.Split(" "c)(2)) > 100, watchout)
+
+        ' The data packet (id 0x6755): packet header, tracker list, tracker 0, its position vector.
+        Dim psn = ReceiveFromOutput(Show.Instance.PSNController, m, Function(p) BitConverter.ToUInt16(p, 0) = &H6755US)
+        Assert.Equal(&H8000 Or (psn.Length - 4), CInt(BitConverter.ToUInt16(psn, 2)))
+        Assert.Equal(12, BitConverter.ToUInt16(psn, 30))
+        Assert.Equal(0US, BitConverter.ToUInt16(psn, 24))
+        Assert.True(BitConverter.ToSingle(psn, 32) > 100.0F, $"PSN position {BitConverter.ToSingle(psn, 32)}")
+        Dim info = ReceiveFromOutput(Show.Instance.PSNController, m, Function(p) BitConverter.ToUInt16(p, 0) = &H6756US)
+        Assert.EndsWith(m.Name, Text.Encoding.ASCII.GetString(info))
+    End Sub
+#End Region
+
+End Class
