@@ -26,4 +26,13 @@ Public Enum ConsoleOpcodes
     HEARTBEAT = 15
     ESTOP_DOWN = 16
     ESTOP_UP = 17
+    ''' <summary>
+    ''' Sent to a playback's port: the loaded cue number (empty when none) and 1 when its cue holds
+    ''' faults, else 0.
+    ''' </summary>
+    CUE_STATUS = 18
+    ''' <summary>
+    ''' Sent to a playback's port: the playback's speed in percent.
+    ''' </summary>
+    SET_SPEED = 19
 End Enum

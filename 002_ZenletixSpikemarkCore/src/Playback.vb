@@ -251,10 +251,18 @@ Public Class Playback
 
 #Region "Hardware"
     Public Sub ConnectToHardware() Implements IPlayback.ConnectToHardware
-        If _connectionProvider Is Nothing Then Return
+        ' As for the console controls, a playback with no port mapped makes no connect attempt.
+        If _connectionProvider Is Nothing OrElse String.IsNullOrEmpty(_connectionProvider.GetAddressForComponent(Number)) Then Return
         If _connection Is Nothing Then
             Connection = _connectionProvider.GetNewConnection(Number)
-            If _connection IsNot Nothing Then AddHandler _connection.PropertyChanged, AddressOf HandleConnectionPropertyChanged
+            If _connection Is Nothing Then Return
+            AddHandler _connection.PropertyChanged, AddressOf HandleConnectionPropertyChanged
+            ' The console hardware reads the port's messages, writes to it and heartbeats it on every poll.
+            Dim hardware = If(TryCast(_playbackHardware, ConsolePlaybackEventHandler), New ConsolePlaybackEventHandler(Me))
+            hardware.SendMsg = AddressOf _connection.IssueRequest
+            AddHandler _connection.ResponseReceived, AddressOf hardware.HandleMessage
+            PlaybackHardware = hardware
+            Dim heartbeat As New ConnectionPoller(_connection, Function() hardware.GetHeartbeatMessages().ToArray())
         End If
         If _connection IsNot Nothing Then _connection.Connect()
     End Sub

@@ -38,6 +38,7 @@ Public Class ShowControlTests
         Public ReadOnly Received As New ConcurrentQueue(Of String)
         Private ReadOnly _toProgram As New BlockingCollection(Of String)
         Public Property Alive As Boolean = True
+        Public Property Name As String = "COM104"
         Public Property HandshakeDone As Boolean
 
         Public Event DataReceived() Implements ISerialPort.DataReceived
@@ -53,7 +54,7 @@ Public Class ShowControlTests
         End Sub
 
         Public Function GetPortNames() As List(Of String) Implements ISerialPort.GetPortNames
-            Return New List(Of String) From {"COM104"}
+            Return New List(Of String) From {Name}
         End Function
 
         Public Sub Open(port As String, baudRate As Integer) Implements ISerialPort.Open
@@ -88,13 +89,14 @@ Public Class ShowControlTests
     Private Class ConsolePortProvider
         Inherits ConnectionProviderBase
 
-        Private ReadOnly _port As ISerialPort
+        Private ReadOnly _ports As Dictionary(Of Integer, ConsoleOnSerialPort)
 
-        Public Sub New(port As ISerialPort)
-            _port = port
+        Public Sub New(ports As Dictionary(Of Integer, ConsoleOnSerialPort))
+            _ports = ports
+            IdToAddressMapping = ports.ToDictionary(Function(p) p.Key, Function(p) p.Value.Name)
         End Sub
 
-        Public Overrides Property IdToAddressMapping As New Dictionary(Of Integer, String) From {{0, "COM104"}}
+        Public Overrides Property IdToAddressMapping As Dictionary(Of Integer, String)
 
         Protected Overrides ReadOnly Property DefaultAddressMapping As Dictionary(Of Integer, String)
             Get
@@ -103,20 +105,23 @@ Public Class ShowControlTests
         End Property
 
         Public Overrides Function CreateConnection(address As String) As IConnection
-            Return New ConnectionSerial(_port) With {.Address = address}
+            Return New ConnectionSerial(_ports.Values.Single(Function(p) p.Name = address)) With {.Address = address}
         End Function
     End Class
 
     ''' <summary>
     ''' Builds the console as the program wires it: its controls manager under a console manager over
-    ''' the show's playbacks, connected through the console's serial port. The console announces
-    ''' itself with a heartbeat and is handshaken.
+    ''' the show's playbacks, connected through the console's serial ports as its Connect command
+    ''' does. The console announces itself with a heartbeat and is handshaken.
     ''' </summary>
-    Private Shared Function ConnectConsole(console As ConsoleOnSerialPort) As ConsoleControlsManager
+    Private Shared Function ConnectConsole(console As ConsoleOnSerialPort, ParamArray playbackPorts As ConsoleOnSerialPort()) As ConsoleControlsManager
         Dim controls As New ConsoleControlsManager(New JogModule())
         Dim manager As New ConsoleManager(Show.Instance.PlaybackManager, controls)
-        controls.ConnectionProvider = New ConsolePortProvider(console)
-        controls.ConnectToHardware()
+        Dim ports = playbackPorts.ToDictionary(Function(p) Array.IndexOf(playbackPorts, p) + 1)
+        ports.Add(controls.ComponentId, console)
+        controls.ConnectionProvider = New ConsolePortProvider(ports)
+        Show.Instance.PlaybackManager.ConnectionProvider = controls.ConnectionProvider
+        manager.ConnectConsole()
         Assert.True(WaitFor(Function() controls.ConnectionStatus = ConnectionState.Connected))
         console.Send("15,0,0;")
         Assert.True(WaitFor(Function() console.HandshakeDone AndAlso Equals(controls.IsHardwareConnected, True)), "no handshake")
@@ -152,6 +157,43 @@ Public Class ShowControlTests
             Assert.True(WaitFor(Function() playbacks.CurrentCue Is second AndAlso pb.LoadedCue Is second))
         Finally
             controls.DisconnectFromHardware()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' With hold-to-run enforced for playbacks, the go button on playback 1's port is refused until
+    ''' the deadman on that port is held; then it runs the playback's loaded cue and the motor moves.
+    ''' </summary>
+    <Fact>
+    Public Sub ConsoleGoButtonRunsThePlaybacksLoadedCue()
+        Dim playbacks = Show.Instance.PlaybackManager
+        Dim pb = playbacks.AddPlayback()
+        Dim m = Show.Instance.Stagehands.AddNewMotor()
+        m.Position.MaxForward = 100000
+        Dim cue As New Cue(1)
+        Show.Instance.Cues.Add(cue)
+        Dim seq = DirectCast(cue.AddNewPlaybackGoTrigger(pb).Executee, Sequence)
+        seq.AddNewSequenceStep().AddNewMotorMovement(m).Position = New Spikes.Spike(50000)
+        Assert.True(WaitFor(Function() m.IsIdle))
+        playbacks.LoadCue(cue)
+        playbacks.ShouldEnforcePlaybackHTR = True
+        Dim console As New ConsoleOnSerialPort(), goPort As New ConsoleOnSerialPort With {.Name = "COM100"}
+        Dim controls = ConnectConsole(console, goPort)
+        Try
+            Assert.True(WaitFor(Function() pb.ConnectionStatus = ConnectionState.Connected))
+            goPort.Send("15,1,0;")
+            Assert.True(WaitFor(Function() goPort.HandshakeDone AndAlso pb.PlaybackHardware.IsConnected), "no playback handshake")
+            goPort.Send("4,1;")
+            goPort.Send("6,1;")
+            Assert.True(WaitFor(Function() playbacks.IsHTR))
+            Assert.False(cue.State.IsRunning, "go ran without hold to run")
+            goPort.Send("4,1;")
+            Assert.True(WaitFor(Function() m.Position.Value > 100), $"cue {cue.Status}, motor {m.State} at {m.Position.Value}")
+        Finally
+            controls.DisconnectFromHardware()
+            playbacks.DisconnectPlaybacks()
+            playbacks.ShouldEnforcePlaybackHTR = False
+            playbacks.IsHTR = False
         End Try
     End Sub
 
