@@ -153,7 +153,6 @@ Public Class PlaybackManager
 #Region "Cue loading"
     Public Function CanLoadCue(cue As Cue) As Boolean Implements IPlaybackManager.CanLoadCue
         If cue Is Nothing Then Return False
-        If _cueSource IsNot Nothing AndAlso Not _cueSource.Contains(cue) Then Return False
         ' Without stacking a cue cannot be loaded while the current one runs.
         If Not _isPlaybackStackingAllowed AndAlso _currentCue IsNot Nothing AndAlso _currentCue IsNot cue AndAlso _currentCue.State.IsRunning Then Return False
         Return True

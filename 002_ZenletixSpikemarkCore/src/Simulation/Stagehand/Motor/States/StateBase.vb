@@ -292,6 +292,7 @@ Public MustInherit Class StateBase
         If Not TypeOf _motorSim.State Is Idle Then
             _motorSim.State = New Idle(_motorSim)
         End If
+        _motorSim.Speed = 0
     End Sub
 
     ''' <summary>

@@ -1,0 +1,150 @@
+Imports Xunit
+Imports Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkCore.Movements
+
+<Collection("Show")>
+Public Class CueTests
+    Implements IDisposable
+
+    Public Sub New()
+        Show.Instance.ClearShow()
+        Show.Instance.CueSelectionManager.IsSimulating = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Show.Instance.ClearShow()
+    End Sub
+
+    ''' <summary>
+    ''' A blank motor counts encoder counts from 0 to 1; it is set up as the motor settings would.
+    ''' </summary>
+    Friend Shared Function AddMotor() As Motor
+        Dim motor = Show.Instance.Stagehands.AddNewMotor()
+        motor.Position.Scale = 1000
+        motor.Position.MaxForward = 10
+        Return motor
+    End Function
+
+    ''' <summary>
+    ''' Adds a cue the way AddCueCommand does and, as the cue editor does, a playback go trigger
+    ''' whose sequence's first step moves the motor.
+    ''' </summary>
+    Friend Shared Function AddMoveCue(pb As Playback, motor As Motor, target As Double, Optional speed As Double = 0) As Cue
+        Dim cue As New Cue(Show.Instance.Cues.GetNextNewValidID)
+        Show.Instance.Cues.InsertOrdered(cue)
+        Dim seq = DirectCast(cue.AddNewPlaybackGoTrigger(pb).Executee, Sequence)
+        AddMove(seq.AddNewSequenceStep(), motor, target, speed)
+        Return cue
+    End Function
+
+    Friend Shared Function AddMove(stp As SequenceStep, motor As Motor, target As Double, Optional speed As Double = 0) As MotorMovement
+        Dim move = stp.AddNewMotorMovement(motor)
+        move.Position = New Spikes.Spike(target)
+        If speed > 0 Then
+            move.Speed = speed
+            move.Acceleration = speed * 2
+        End If
+        Return move
+    End Function
+
+    Friend Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
+        Dim sw = Stopwatch.StartNew()
+        Do Until condition()
+            If sw.Elapsed.TotalSeconds > seconds Then Return False
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' A move ends once the motor is inside its target window.
+    ''' </summary>
+    Friend Shared Function IsAt(motor As Motor, target As Double) As Boolean
+        Return Math.Abs(motor.Position.Value - target) <= motor.Position.Tolerance
+    End Function
+
+    <Fact>
+    Public Sub CueWithMotorMovementLoadsAndRunsToCompletion()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue = AddMoveCue(pb, motor, 2)
+
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        Assert.Equal(MovementStateEnum.loaded, cue.Status)
+        pb.Go()
+
+        Assert.True(WaitFor(Function() cue.Status = MovementStateEnum.complete), $"cue {cue.Status}, motor {motor.State} at {motor.Position.Value}")
+        Assert.True(IsAt(motor, 2), $"motor at {motor.Position.Value}")
+    End Sub
+
+    <Fact>
+    Public Sub SoftStopOfRunningCueStopsItsMotors()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue = AddMoveCue(pb, motor, 8, 2)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        Assert.True(WaitFor(Function() motor.Position.Value > 0.5))
+
+        pb.SoftStop()
+
+        Dim stoppedAt As Double = -1
+        Assert.True(WaitFor(Function()
+                                Dim before = motor.Position.Value
+                                Threading.Thread.Sleep(150)
+                                stoppedAt = motor.Position.Value
+                                Return before = stoppedAt
+                            End Function), "motor never stopped")
+        Assert.True(stoppedAt < 7, $"motor ran on to {stoppedAt}")
+        Assert.False(cue.State.IsRunning, $"cue {cue.Status}")
+    End Sub
+
+    <Fact>
+    Public Sub QuickCueMovesMotor()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim manager As New QuickCueManager(New IdentityStagehandList({motor}, Show.Instance.Stagehands))
+        manager.Position = 3
+
+        manager.LoadToPlayback(pb, Show.Instance.PlaybackManager)
+        pb.Go()
+
+        Assert.True(WaitFor(Function() IsAt(motor, 3)), $"motor {motor.State} at {motor.Position.Value}")
+        Assert.True(WaitFor(Function() manager.State.IsComplete), $"quick cue {manager.State}")
+    End Sub
+
+    ''' <summary>
+    ''' LoadZENLETIXDefaultShow in App.xaml.vb, call for call.
+    ''' </summary>
+    <Fact>
+    Public Sub DefaultShowCanBeBuilt()
+        Dim library = MachineLibrary.MachineLibrary.Instance
+        If library.Items.Count > 0 Then
+            Dim push As Motor = library.Items.Where(Function(item) item.Name.Equals("Pushstick V2", StringComparison.OrdinalIgnoreCase)).Select(Function(item) item.Motor).FirstOrDefault
+            If push Is Nothing Then
+                push = Show.Instance.Stagehands.AddNewMotor(library.Items.First.Motor, False)
+                push.Name = library.Items.First.Name
+            Else
+                push.Name = "Pushstick V2"
+                Show.Instance.Stagehands.Add(push)
+                push.IsSimulating = Show.Instance.CueSelectionManager.IsSimulating
+            End If
+        Else
+            Show.Instance.Stagehands.AddNewMotor()
+        End If
+        Dim cue As New Cue(1)
+        cue.Description = "First cue"
+        Show.Instance.Cues.InsertOrdered(cue)
+        For i = 1 To 4
+            Show.Instance.PlaybackManager.AddPlayback()
+        Next
+        Show.Instance.CueSelectionManager.SelectedCue = Show.Instance.Cues.First
+        Show.Instance.NewShowstopper()
+
+        Assert.Single(Show.Instance.Stagehands.OfType(Of Motor))
+        Assert.Same(cue, Show.Instance.CueSelectionManager.SelectedCue)
+        Assert.Equal({1, 2, 3, 4}, Show.Instance.Playbacks.Select(Function(pb) pb.Number))
+        Assert.NotNull(Show.Instance.Showstopper)
+    End Sub
+
+End Class

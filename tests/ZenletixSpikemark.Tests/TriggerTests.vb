@@ -1,0 +1,65 @@
+Imports Xunit
+Imports Zenletix.SpikemarkCore
+
+<Collection("Show")>
+Public Class TriggerTests
+    Implements IDisposable
+
+    Public Sub New()
+        Show.Instance.ClearShow()
+        Show.Instance.CueSelectionManager.IsSimulating = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Show.Instance.ClearShow()
+    End Sub
+
+    ''' <summary>
+    ''' A cue on playback 1 whose first step moves the lead motor; the trigger under that step holds
+    ''' a step that moves the follower.
+    ''' </summary>
+    Private Function FirstStep(lead As Motor, target As Double, speed As Double, ByRef pb As Playback, ByRef cue As Cue) As SequenceStep
+        pb = Show.Instance.PlaybackManager.AddPlayback()
+        cue = CueTests.AddMoveCue(pb, lead, target, speed)
+        Return cue.GetChildrenOfType(Of SequenceStep)().Single()
+    End Function
+
+    <Fact>
+    Public Sub PositionTriggerStartsItsStepWhenTheMotorPassesTheWatchPosition()
+        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        Dim trigger = FirstStep(lead, 4, 2, pb, cue).AddNewPositionTrigger(Nothing)
+        trigger.Motor = lead
+        trigger.WatchPosition = 2
+        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        Dim leadAtStart As Double = -1
+        AddHandler follower.PropertyChanged, Sub(s, e) If leadAtStart < 0 AndAlso follower.State.IsRunning Then leadAtStart = lead.Position.Value
+
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+
+        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value} lead at {lead.Position.Value} {follower.State} {lead.State}")
+        Assert.True(leadAtStart >= 2, $"follower started with the lead at {leadAtStart}")
+    End Sub
+
+    <Fact>
+    Public Sub DelayTriggerStartsItsStepAfterTheDelay()
+        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        Dim trigger = FirstStep(lead, 2, 0, pb, cue).AddNewDelayTrigger()
+        trigger.DelayMs = 400
+        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        Dim sw As New Stopwatch, startedAfter As Long = -1
+        AddHandler follower.PropertyChanged, Sub(s, e) If startedAfter < 0 AndAlso follower.State.IsRunning Then startedAfter = sw.ElapsedMilliseconds
+
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        sw.Start()
+        pb.Go()
+
+        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(startedAfter >= 400, $"follower started after {startedAfter} ms")
+    End Sub
+
+End Class
