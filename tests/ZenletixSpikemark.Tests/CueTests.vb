@@ -57,6 +57,15 @@ Public Class CueTests
     End Function
 
     ''' <summary>
+    ''' A soft stop only stops a move with more time left than the stop takes: the cue countdown
+    ''' (every 500 ms) must have timed the running move.
+    ''' </summary>
+    Friend Shared Sub WaitUntilUnderWay(cue As Cue, motor As Motor)
+        Dim move = cue.GetChildrenOfType(Of MotorMovement)().First()
+        Assert.True(WaitFor(Function() motor.Position.Value > 0.5 AndAlso move.TimeRemaining > 0))
+    End Sub
+
+    ''' <summary>
     ''' A move ends once the motor is inside its target window.
     ''' </summary>
     Friend Shared Function IsAt(motor As Motor, target As Double) As Boolean
@@ -84,7 +93,7 @@ Public Class CueTests
         Dim cue = AddMoveCue(pb, motor, 8, 2)
         Show.Instance.PlaybackManager.LoadCue(cue)
         pb.Go()
-        Assert.True(WaitFor(Function() motor.Position.Value > 0.5))
+        WaitUntilUnderWay(cue, motor)
 
         pb.SoftStop()
 
@@ -97,6 +106,26 @@ Public Class CueTests
                             End Function), "motor never stopped")
         Assert.True(stoppedAt < 7, $"motor ran on to {stoppedAt}")
         Assert.False(cue.State.IsRunning, $"cue {cue.Status}")
+    End Sub
+
+    <Fact>
+    Public Sub StoppedCueFaultsUntilItsMotorRestsThenRunsAgain()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue = AddMoveCue(pb, motor, 8, 2)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        WaitUntilUnderWay(cue, motor)
+        pb.SoftStop()
+
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        Assert.Equal(MovementStateEnum.faulted, cue.Status)
+        Assert.True(WaitFor(Function() Not motor.IsSoftStoppingState), $"motor {motor.State}")
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+
+        Assert.True(WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(IsAt(motor, 8), $"motor at {motor.Position.Value}")
     End Sub
 
     <Fact>
@@ -113,11 +142,57 @@ Public Class CueTests
         Assert.True(WaitFor(Function() manager.State.IsComplete), $"quick cue {manager.State}")
     End Sub
 
+    <Fact>
+    Public Sub CueNumbersKeepTheCuesOrderedAndLinked()
+        Dim cues = Show.Instance.Cues
+        Dim c3 As New Cue(3), c1 As New Cue(1), c2 As New Cue(2)
+        cues.InsertOrdered(c3)
+        cues.InsertOrdered(c1)
+        cues.InsertOrdered(c2)
+        Assert.Equal({c1, c2, c3}, cues.ToArray())
+        Assert.Same(c1, c1.PreviousCue)
+        Assert.Same(c2, c1.NextCue)
+        Assert.Same(c3, c3.NextCue)
+        Assert.Throws(Of InvalidOperationException)(Sub() cues.InsertOrdered(New Cue(2)))
+
+        c2.CueNumber = 3
+        Assert.Equal(2.0, c2.CueNumber)
+        c1.CueNumber = 5
+
+        Assert.Equal({c2, c3, c1}, cues.ToArray())
+        Assert.Same(c2, c2.PreviousCue)
+        Assert.Same(c1, c3.NextCue)
+        Assert.Same(c1, c1.NextCue)
+        Assert.Equal(6.0, cues.GetNextNewValidID)
+    End Sub
+
+    <Fact>
+    Public Sub UnloadedCueDisarmsItsPlaybackAndAnEmptyCueNeverLoads()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue = AddMoveCue(pb, motor, 2)
+        Dim empty As New Cue(Show.Instance.Cues.GetNextNewValidID)
+        Show.Instance.Cues.InsertOrdered(empty)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        Assert.Same(cue, pb.LoadedCue)
+
+        Show.Instance.PlaybackManager.UnloadCue()
+        Assert.Equal(MovementStateEnum.unloaded, cue.Status)
+        Assert.Null(pb.LoadedCue)
+        pb.Go()
+        Threading.Thread.Sleep(300)
+        Assert.Equal(0.0, motor.Position.Value)
+
+        Show.Instance.PlaybackManager.LoadCue(empty)
+        Assert.Equal(MovementStateEnum.unloaded, empty.Status)
+    End Sub
+
     ''' <summary>
-    ''' LoadZENLETIXDefaultShow in App.xaml.vb, call for call.
+    ''' LoadZENLETIXDefaultShow in App.xaml.vb, call for call; its showstopper listens on 127.0.0.1.
     ''' </summary>
     <Fact>
     Public Sub DefaultShowCanBeBuilt()
+        Show.Instance.SpikemarkIPAddr = "127.0.0.1"
         Dim library = MachineLibrary.MachineLibrary.Instance
         If library.Items.Count > 0 Then
             Dim push As Motor = library.Items.Where(Function(item) item.Name.Equals("Pushstick V2", StringComparison.OrdinalIgnoreCase)).Select(Function(item) item.Motor).FirstOrDefault

@@ -24,6 +24,15 @@ Public Class TriggerTests
         Return cue.GetChildrenOfType(Of SequenceStep)().Single()
     End Function
 
+    ''' <summary>
+    ''' Where the lead motor stands when the follower starts to run (NaN until then).
+    ''' </summary>
+    Private Function LeadWhenFollowerStarts(lead As Motor, follower As Motor) As Func(Of Double)
+        Dim leadAt As Double = Double.NaN
+        AddHandler follower.PropertyChanged, Sub(s, e) If Double.IsNaN(leadAt) AndAlso follower.State.IsRunning Then leadAt = lead.Position.Value
+        Return Function() leadAt
+    End Function
+
     <Fact>
     Public Sub PositionTriggerStartsItsStepWhenTheMotorPassesTheWatchPosition()
         Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
@@ -32,15 +41,14 @@ Public Class TriggerTests
         trigger.Motor = lead
         trigger.WatchPosition = 2
         CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
-        Dim leadAtStart As Double = -1
-        AddHandler follower.PropertyChanged, Sub(s, e) If leadAtStart < 0 AndAlso follower.State.IsRunning Then leadAtStart = lead.Position.Value
+        Dim leadAtStart = LeadWhenFollowerStarts(lead, follower)
 
         Show.Instance.PlaybackManager.LoadCue(cue)
         pb.Go()
 
         Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
-        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value} lead at {lead.Position.Value} {follower.State} {lead.State}")
-        Assert.True(leadAtStart >= 2, $"follower started with the lead at {leadAtStart}")
+        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(leadAtStart() >= 2, $"follower started with the lead at {leadAtStart()}")
     End Sub
 
     <Fact>
@@ -60,6 +68,45 @@ Public Class TriggerTests
         Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
         Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
         Assert.True(startedAfter >= 400, $"follower started after {startedAfter} ms")
+    End Sub
+
+    <Fact>
+    Public Sub PositionTriggerWatchesTheReverseDirectionToo()
+        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        FirstStep(lead, 4, 0, pb, cue)
+        Dim back = CueTests.AddMoveCue(pb, lead, 0, 2)
+        Dim trigger = back.GetChildrenOfType(Of SequenceStep)().Single().AddNewPositionTrigger(Nothing)
+        trigger.Motor = lead
+        trigger.WatchPosition = 2
+        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        Dim leadAtStart = LeadWhenFollowerStarts(lead, follower)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+
+        pb.Go()
+
+        Assert.True(CueTests.WaitFor(Function() back.State.IsComplete), $"back {back.Status}")
+        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(leadAtStart() <= 2, $"follower started with the lead at {leadAtStart()}")
+    End Sub
+
+    <Fact>
+    Public Sub SoftStopCancelsAPendingDelay()
+        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        Dim trigger = FirstStep(lead, 8, 2, pb, cue).AddNewDelayTrigger()
+        trigger.DelayMs = 600
+        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        Threading.Thread.Sleep(200)
+
+        pb.SoftStop()
+
+        Threading.Thread.Sleep(900)
+        Assert.Equal(0.0, follower.Position.Value)
     End Sub
 
 End Class
