@@ -1,0 +1,112 @@
+Imports Xunit
+Imports Zenletix.SpikemarkCore
+
+<Collection("Show")>
+Public Class TriggerTests
+    Implements IDisposable
+
+    Public Sub New()
+        Show.Instance.ClearShow()
+        Show.Instance.CueSelectionManager.IsSimulating = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Show.Instance.ClearShow()
+    End Sub
+
+    ''' <summary>
+    ''' A cue on playback 1 whose first step moves the lead motor; the trigger under that step holds
+    ''' a step that moves the follower.
+    ''' </summary>
+    Private Function FirstStep(lead As Motor, target As Double, speed As Double, ByRef pb As Playback, ByRef cue As Cue) As SequenceStep
+        pb = Show.Instance.PlaybackManager.AddPlayback()
+        cue = CueTests.AddMoveCue(pb, lead, target, speed)
+        Return cue.GetChildrenOfType(Of SequenceStep)().Single()
+    End Function
+
+    ''' <summary>
+    ''' Where the lead motor stands when the follower starts to run (NaN until then).
+    ''' </summary>
+    Private Function LeadWhenFollowerStarts(lead As Motor, follower As Motor) As Func(Of Double)
+        Dim leadAt As Double = Double.NaN
+        AddHandler follower.PropertyChanged, Sub(s, e) If Double.IsNaN(leadAt) AndAlso follower.State.IsRunning Then leadAt = lead.Position.Value
+        Return Function() leadAt
+    End Function
+
+    <Fact>
+    Public Sub PositionTriggerStartsItsStepWhenTheMotorPassesTheWatchPosition()
+        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        Dim trigger = FirstStep(lead, 4, 2, pb, cue).AddNewPositionTrigger(Nothing)
+        trigger.Motor = lead
+        trigger.WatchPosition = 2
+        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        Dim leadAtStart = LeadWhenFollowerStarts(lead, follower)
+
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+
+        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(leadAtStart() >= 2, $"follower started with the lead at {leadAtStart()}")
+    End Sub
+
+    <Fact>
+    Public Sub DelayTriggerStartsItsStepAfterTheDelay()
+        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        Dim trigger = FirstStep(lead, 2, 0, pb, cue).AddNewDelayTrigger()
+        trigger.DelayMs = 400
+        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        Dim sw As New Stopwatch, startedAfter As Long = -1
+        AddHandler follower.PropertyChanged, Sub(s, e) If startedAfter < 0 AndAlso follower.State.IsRunning Then startedAfter = sw.ElapsedMilliseconds
+
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        sw.Start()
+        pb.Go()
+
+        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(startedAfter >= 400, $"follower started after {startedAfter} ms")
+    End Sub
+
+    <Fact>
+    Public Sub PositionTriggerWatchesTheReverseDirectionToo()
+        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        FirstStep(lead, 4, 0, pb, cue)
+        Dim back = CueTests.AddMoveCue(pb, lead, 0, 2)
+        Dim trigger = back.GetChildrenOfType(Of SequenceStep)().Single().AddNewPositionTrigger(Nothing)
+        trigger.Motor = lead
+        trigger.WatchPosition = 2
+        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        Dim leadAtStart = LeadWhenFollowerStarts(lead, follower)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+
+        pb.Go()
+
+        Assert.True(CueTests.WaitFor(Function() back.State.IsComplete), $"back {back.Status}")
+        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(leadAtStart() <= 2, $"follower started with the lead at {leadAtStart()}")
+    End Sub
+
+    <Fact>
+    Public Sub SoftStopCancelsAPendingDelay()
+        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        Dim trigger = FirstStep(lead, 8, 2, pb, cue).AddNewDelayTrigger()
+        trigger.DelayMs = 600
+        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        Threading.Thread.Sleep(200)
+
+        pb.SoftStop()
+
+        Threading.Thread.Sleep(900)
+        Assert.Equal(0.0, follower.Position.Value)
+    End Sub
+
+End Class
