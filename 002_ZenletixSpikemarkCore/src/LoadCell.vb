@@ -170,6 +170,9 @@ Public Class LoadCell
     End Property
 
     Private _underweightThreshold As Double = 0
+    ''' <summary>
+    ''' Raised as "UnderWeightThreshold", the name the load cell view listens for.
+    ''' </summary>
     Property UnderweightThreshold As Double
         Get
             Return _underweightThreshold
@@ -177,7 +180,7 @@ Public Class LoadCell
         Set(value As Double)
             If Not Doubles.AreEqual(value, _underweightThreshold, 0.0001) Then
                 _underweightThreshold = value
-                NotifyPropertyChanged()
+                NotifyPropertyChanged("UnderWeightThreshold")
                 IsDirty = True
                 CheckMismatch()
             End If
@@ -185,6 +188,9 @@ Public Class LoadCell
     End Property
 
     Private _overweightThreshold As Double = 0
+    ''' <summary>
+    ''' Raised as "OverWeightThreshold", the name the load cell view listens for.
+    ''' </summary>
     Property OverweightThreshold As Double
         Get
             Return _overweightThreshold
@@ -192,7 +198,7 @@ Public Class LoadCell
         Set(value As Double)
             If Not Doubles.AreEqual(value, _overweightThreshold, 0.0001) Then
                 _overweightThreshold = value
-                NotifyPropertyChanged()
+                NotifyPropertyChanged("OverWeightThreshold")
                 IsDirty = True
                 CheckMismatch()
             End If

@@ -15,11 +15,7 @@ Public Class Messenger
     End Sub
 
     Public Sub New()
-        Me.New("UDP Message")
-    End Sub
-
-    Public Sub New(ByVal name As String)
-        MyBase.New(name, New ConnectionUDP())
+        MyBase.New("UDP Message", New ConnectionUDP())
 
         ' Must run before the first state assignment, which looks up States.
         InitStates()

@@ -27,20 +27,12 @@ Public Class ModbusEffect
         _guid = id
     End Sub
 
-    Public Sub New()
-        Me.New("Modbus Effect")
-    End Sub
-
-    Public Sub New(ByVal name As String)
-        Me.New(name, New ConnectionModbus)
-    End Sub
-
     ''' <summary>
     ''' InitStates has to run before the first state is looked up. The effect starts
     ''' Disconnected and follows the connection's Status from then on.
     ''' </summary>
-    Public Sub New(ByVal name As String, ByVal newConnection As IConnection)
-        MyBase.New(name, newConnection)
+    Public Sub New()
+        MyBase.New("Modbus Effect", New ConnectionModbus)
         InitStates()
         _state = States(ModbusEffectState.StateEnum.Disconnected)
     End Sub

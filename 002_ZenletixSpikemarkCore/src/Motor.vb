@@ -63,22 +63,14 @@ Public Class Motor
         _guid = id
     End Sub
 
-    Public Sub New()
-        Me.New("Motor")
-    End Sub
-
-    Public Sub New(ByVal motorName As String)
-        Me.New(motorName, New Connection)
-    End Sub
-
     ''' <summary>
     ''' The states exist before the parts are built, since every part reads the current state
-    ''' through its delegate. The poller starts on the connection passed in here; IsSimulating
+    ''' through its delegate. The poller starts on the motor's first connection; IsSimulating
     ''' later points it at the current Connection.
     ''' </summary>
-    Public Sub New(ByVal motorName As String, ByVal newConnection As IConnection)
+    Public Sub New()
 
-        MyBase.New(motorName, newConnection)
+        MyBase.New("Motor", New Connection)
 
         InitMotorStates()
         _state = _states(MotorState.MotorStateEnum.Disconnected)
@@ -94,7 +86,7 @@ Public Class Motor
         InitResponseHandlers()
         pk = New MotorHardwareVersionUnknownInfo(Me)
 
-        ConnectionPoller = New ConnectionPoller(newConnection, AddressOf GetPollingRequests)
+        ConnectionPoller = New ConnectionPoller(Connection, AddressOf GetPollingRequests)
         AddHandler ConnectionPoller.PropertyChanged, AddressOf HandleConnectionPollerPropertyChanged
 
         AddHandler _position.IsDirtyChanged, AddressOf PartIsDirtyChanged

@@ -43,9 +43,7 @@ Public Class MotorGroup
     Private _mySwitchboard As Switchboard
     Private _switchboardStopTimer As Threading.Timer
     Private ReadOnly _switchboardLock As New Object
-    Private _duplicatedMotor As Motor
     Private _incrementAmount As Double = 0.0
-    Private _lastJogSpeed As Integer = 128
 
     ''' <summary>
     ''' Set when a load, run or jog has been passed to the children and the group waits for all of
@@ -229,16 +227,6 @@ Public Class MotorGroup
     End Property
 
     Public Property DuplicatedMotor As Motor
-        Get
-            Return _duplicatedMotor
-        End Get
-        Set(ByVal value As Motor)
-            If value IsNot _duplicatedMotor Then
-                _duplicatedMotor = value
-                NotifyPropertyChanged("DuplicatedMotor")
-            End If
-        End Set
-    End Property
 
     ''' <summary>
     ''' The offset gathered by incremental moves that have not been sent yet.
@@ -258,14 +246,7 @@ Public Class MotorGroup
     ''' <summary>
     ''' The last paddle speed sent for a group jog (0 to 255, 128 is stopped).
     ''' </summary>
-    Public Property LastJogSpeed As Integer
-        Get
-            Return _lastJogSpeed
-        End Get
-        Set(ByVal value As Integer)
-            _lastJogSpeed = value
-        End Set
-    End Property
+    Public Property LastJogSpeed As Integer = 128
 
     ''' <summary>
     ''' Worked out from the state; the setter asks the state to switch. A group made active again
@@ -273,16 +254,11 @@ Public Class MotorGroup
     ''' </summary>
     Public Overrides Property Active As Boolean
         Get
-            Return Not State.IsInactive
+            Return MyBase.Active
         End Get
         Set(ByVal value As Boolean)
             If value <> Active Then
-                If value Then
-                    State.SetActive()
-                Else
-                    State.SetInactive()
-                End If
-                NotifyPropertyChanged("Active")
+                MyBase.Active = value
                 IsDirty = True
                 EvaluateChildStates()
             End If

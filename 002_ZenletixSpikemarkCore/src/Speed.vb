@@ -375,13 +375,10 @@ Public Class Speed
 #Region "Conversions"
 
     ''' <summary>
-    ''' Counts per user unit, taken from the motor's Position. A stagehand without one counts in
-    ''' encoder counts.
+    ''' Counts per user unit, taken from the motor's Position.
     ''' </summary>
-    Protected Overridable Function GetPositionScale() As Double
-        Dim m As Motor = TryCast(_stagehand, Motor)
-        If m Is Nothing OrElse m.Position Is Nothing Then Return 1
-        Return m.Position.Scale
+    Private Function GetPositionScale() As Double
+        Return DirectCast(_stagehand, Motor).Position.Scale
     End Function
 
     Private Function ConvertPositionToMotorUnits(position As Double) As Integer

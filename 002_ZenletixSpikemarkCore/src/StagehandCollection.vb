@@ -37,15 +37,6 @@ Public Class StagehandCollection
         RaiseEvent StagehandRemoved(item)
     End Sub
 
-    Protected Overrides Sub SetItem(ByVal index As Integer, ByVal item As Stagehand)
-        Dim oldItem As Stagehand = Me(index)
-        MyBase.SetItem(index, item)
-        DetachGroup(oldItem)
-        RaiseEvent StagehandRemoved(oldItem)
-        AttachGroup(item)
-        RaiseEvent StagehandAdded(item)
-    End Sub
-
     Protected Overrides Sub ClearItems()
         For Each item As Stagehand In Me
             DetachGroup(item)
@@ -150,18 +141,22 @@ Public Class StagehandCollection
         Return newStagehand
     End Function
 
+    ''' <summary>
+    ''' Adds a copy of the stagehand. Without copyIpAddress the copy is renamed and keeps its own
+    ''' address.
+    ''' </summary>
+    Private Function AddCopy(Of T As {Stagehand, New})(ByVal stagehandToCopy As T, ByVal copyIpAddress As Boolean) As T
+        Dim copy As New T()
+        copy.CopyFrom(stagehandToCopy, copyIpAddress)
+        Return AddNew(copy)
+    End Function
+
     Public Function AddNewMotor() As Motor
         Return AddNew(New Motor())
     End Function
 
-    ''' <summary>
-    ''' Adds a copy of the motor. Without copyIpAddress the copy is renamed and keeps its own
-    ''' address.
-    ''' </summary>
     Public Function AddNewMotor(ByVal motorToCopy As Motor, Optional ByVal copyIpAddress As Boolean = False) As Motor
-        Dim newMotor As New Motor()
-        newMotor.CopyFrom(motorToCopy, copyIpAddress)
-        Return AddNew(newMotor)
+        Return AddCopy(motorToCopy, copyIpAddress)
     End Function
 
     Public Function AddNewMotorGroup(ByVal isLocked As Boolean) As MotorGroup
@@ -182,9 +177,7 @@ Public Class StagehandCollection
     End Function
 
     Public Function AddNewFx(ByVal fxToCopy As Fx, Optional ByVal copyIpAddress As Boolean = False) As Fx
-        Dim newFx As New Fx()
-        newFx.CopyFrom(fxToCopy, copyIpAddress)
-        Return AddNew(newFx)
+        Return AddCopy(fxToCopy, copyIpAddress)
     End Function
 
     Public Function AddNewModbusEffect() As ModbusEffect
@@ -192,9 +185,7 @@ Public Class StagehandCollection
     End Function
 
     Public Function AddNewModbusEffect(ByVal effectToCopy As ModbusEffect, Optional ByVal copyIpAddress As Boolean = False) As ModbusEffect
-        Dim newEffect As New ModbusEffect()
-        newEffect.CopyFrom(effectToCopy, copyIpAddress)
-        Return AddNew(newEffect)
+        Return AddCopy(effectToCopy, copyIpAddress)
     End Function
 
     Public Function AddNewMessenger() As Messenger
@@ -202,9 +193,7 @@ Public Class StagehandCollection
     End Function
 
     Public Function AddNewMessenger(ByVal messengerToCopy As Messenger, Optional ByVal copyIpAddress As Boolean = False) As Messenger
-        Dim newMessenger As New Messenger()
-        newMessenger.CopyFrom(messengerToCopy, copyIpAddress)
-        Return AddNew(newMessenger)
+        Return AddCopy(messengerToCopy, copyIpAddress)
     End Function
 
     Public Function AddNewOSCStagehand() As OSCStagehand
@@ -212,9 +201,7 @@ Public Class StagehandCollection
     End Function
 
     Public Function AddNewOSCStagehand(ByVal oscToCopy As OSCStagehand, Optional ByVal copyIpAddress As Boolean = False) As OSCStagehand
-        Dim newOsc As New OSCStagehand()
-        newOsc.CopyFrom(oscToCopy, copyIpAddress)
-        Return AddNew(newOsc)
+        Return AddCopy(oscToCopy, copyIpAddress)
     End Function
 
 #End Region
