@@ -102,10 +102,6 @@ Public Class MotorGroup
         End Set
     End Property
 
-    Public Overrides Function HasMotors() As Boolean
-        Return True
-    End Function
-
     ''' <summary>
     ''' The motors that take part in the group's motion.
     ''' </summary>
