@@ -63,7 +63,7 @@ Public Class CueLinkDialog
         cboParentCue.SelectedItem = _childCue.PreviousCue
         ' For the first cue the default is the last cue in sorted order. The count check
         ' avoids calling Last on an empty list.
-        If _childCue.PreviousCue Is Nothing AndAlso cueList.Count > 0 Then
+        If _childCue.PreviousCue Is _childCue AndAlso cueList.Count > 0 Then
             cboParentCue.SelectedItem = cueList.Last
         End If
     End Sub

@@ -189,10 +189,6 @@ Partial Public Class MainWindow
         If dlg.ShowDialog() = True Then dlg.CueVM.UpdateCue()
     End Sub
 
-    Private Sub OnSequenceStepEditorClick(sender As Object, e As RoutedEventArgs)
-        ShowOwned(New Window With {.Title = "Sequence Step", .SizeToContent = SizeToContent.WidthAndHeight, .Content = New SequenceStepEditorControl()})
-    End Sub
-
     ''' <summary>
     ''' Reorders the stagehand columns of the cue grid.
     ''' </summary>

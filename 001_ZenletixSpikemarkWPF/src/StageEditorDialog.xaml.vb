@@ -5,7 +5,7 @@ Imports System.Windows.Input
 Imports Zenletix.SpikemarkCore
 
 ''' <summary>
-''' Binds straight to the shared SpikemarkCore.Show.Instance, so edits apply as they are typed; OK only sets
+''' Binds straight to the shared Show.Instance, so edits apply as they are typed; OK only sets
 ''' DialogResult, which closes the dialog.
 ''' </summary>
 Public Class StageEditorDialog

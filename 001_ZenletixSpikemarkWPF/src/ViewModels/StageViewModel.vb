@@ -7,10 +7,7 @@ Namespace ViewModels
     Public Class StageViewModel
         Inherits BaseViewModel
 
-        Private ReadOnly _stage As Stage
-
         Public Sub New(stage As Stage)
-            _stage = stage
         End Sub
     End Class
 End Namespace

@@ -436,7 +436,7 @@ Public Class CueGridLogic
         ' cell, and each of the cue's movements drops its Stagehand.
         Dim emptyCols As List(Of Stagehand) = _show.Stagehands.ToList
 
-        For Each cueMovement As Movement In GetCueMovements(cue)
+        For Each cueMovement As Movement In cue.GetFinalMovements().Values
             'only add the cell if there's no cell in the row for the movement,
             'remove the stagehand from the list if this movement is using it
 
@@ -456,7 +456,7 @@ Public Class CueGridLogic
 
         'delete removed movement cells
         For Each cell As IGridCell In cellFromMovement.Values
-            If Not GetCueMovements(cue).Contains(cell.Data) Then
+            If Not cue.GetFinalMovements().Values.Contains(cell.Data) Then
                 _cells.Remove(cell)
                 _colCells.Item(cell.ColumnHeaderObject).Remove(cell)
                 _rowCells.Item(cell.RowHeaderObject).Remove(cell)
@@ -642,14 +642,6 @@ Public Class CueGridLogic
     End Sub
 
     ''' <summary>
-    ''' The movements a cue row shows: each stagehand's final movement in the cue, found through the
-    ''' cue's playback triggers and sequence steps.
-    ''' </summary>
-    Public Shared Function GetCueMovements(ByVal cue As Cue) As ICollection(Of Movement)
-        Return cue.GetFinalMovements().Values
-    End Function
-
-    ''' <summary>
     ''' The cue a movement belongs to, which is its row.
     ''' </summary>
     Public Shared Function GetMovementCue(ByVal movement As Movement) As Cue
@@ -660,7 +652,7 @@ Public Class CueGridLogic
     ''' The movements a stagehand column shows: its movement in each cue that moves it.
     ''' </summary>
     Private Function GetStagehandMovements(ByVal stagehand As Stagehand) As List(Of Movement)
-        Return _show.Cues.SelectMany(Function(c As Cue) GetCueMovements(c)).Where(Function(m As Movement) m.Stagehand Is stagehand).ToList
+        Return _show.Cues.SelectMany(Function(c As Cue) c.GetFinalMovements().Values).Where(Function(m As Movement) m.Stagehand Is stagehand).ToList
     End Function
 
 

@@ -62,17 +62,17 @@ Namespace Controls.CueGrid
             Dim sequenceStep As SequenceStep = _cue.GetChildrenOfType(Of SequenceStep)().FirstOrDefault()
             If sequenceStep Is Nothing Then Return
             If TypeOf _stagehand Is Motor AndAlso Not TypeOf _stagehand Is MotorGroup Then
-                sequenceStep.Children.Add(New Movements.MotorMovement(_stagehand))
+                sequenceStep.AddNewMotorMovement(_stagehand)
             ElseIf TypeOf _stagehand Is Fx Then
-                sequenceStep.Children.Add(New Movements.FxMovement(_stagehand))
+                sequenceStep.AddNewFxMovement(_stagehand)
             ElseIf TypeOf _stagehand Is Messenger Then
-                sequenceStep.Children.Add(New Movements.MessengerMovement(_stagehand))
+                sequenceStep.AddNewMessengerMovement(_stagehand)
             ElseIf TypeOf _stagehand Is OSCStagehand Then
-                sequenceStep.Children.Add(New Movements.OSCMessengerMovement(_stagehand))
+                sequenceStep.AddNewOSCMovement(_stagehand)
             ElseIf TypeOf _stagehand Is ModbusEffect Then
-                sequenceStep.Children.Add(New Movements.ModbusWriteCoilMovement(_stagehand))
+                sequenceStep.AddNewModbusWriteCoilMovement(_stagehand)
             ElseIf TypeOf _stagehand Is MotorGroup Then
-                sequenceStep.Children.Add(New Movements.GroupMovement(_stagehand, True))
+                sequenceStep.AddNewGroupMovement(_stagehand)
             End If
             ' The grid shows the new movement once the cue's row is rebuilt.
             _logic.RefreshCueRow(_cue)

@@ -53,7 +53,7 @@ Namespace ViewModels.Movements
             Get
 
                 ' Any Output other than SwitchedOn is shown as off.
-                If Position.Output = SwitchState.Activated Then
+                If Position.Output = SwitchState.SwitchedOn Then
                     Return MODBUS_ON_WORD
                 Else
                     Return MODBUS_OFF_WORD
@@ -63,7 +63,7 @@ Namespace ViewModels.Movements
         Public Overrides ReadOnly Property DirectionColor As String
             Get
 
-                If Position.Output = SwitchState.Activated Then
+                If Position.Output = SwitchState.SwitchedOn Then
                     Return MODBUS_ON_COLOR
                 Else
                     Return MODBUS_OFF_COLOR

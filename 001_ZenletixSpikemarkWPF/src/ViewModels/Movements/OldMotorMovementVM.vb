@@ -85,7 +85,7 @@ Namespace ViewModels.Movements
 
         Public Overrides ReadOnly Property ActionLabel() As String
             Get
-                If _backingOldMotorMovement.Motor.AxisType = AxisTypes.DeckWinch Then Return DECK_WINCH_ACTION_LABEL
+                If _backingOldMotorMovement.Motor.AxisType = AxisTypes.DECK_WINCH Then Return DECK_WINCH_ACTION_LABEL
                 If _backingOldMotorMovement.Motor.AxisType = AxisTypes.HOIST Then Return HOIST_ACTION_LABEL
                 If _backingOldMotorMovement.Motor.AxisType = AxisTypes.LIFT Then Return LIFT_ACTION_LABEL
                 If _backingOldMotorMovement.Motor.AxisType = AxisTypes.ROTATOR Then Return ROTATOR_ACTION_LABEL
@@ -115,11 +115,11 @@ Namespace ViewModels.Movements
                 Dim axis As AxisTypes = _backingOldMotorMovement.Motor.AxisType
                 ' Hoist and lift share the same pair of colours. As in DirectionLabel, equal
                 ' positions take the forward colour.
-                If axis = AxisTypes.Other Then
+                If axis = AxisTypes.NONE Then
                     Return DEFAULT_DIRECTION_COLOR
-                ElseIf axis = AxisTypes.DeckWinch And fwdFlag Then
+                ElseIf axis = AxisTypes.DECK_WINCH And fwdFlag Then
                     Return TRACKING_FWD_COLOR
-                ElseIf axis = AxisTypes.DeckWinch And Not fwdFlag Then
+                ElseIf axis = AxisTypes.DECK_WINCH And Not fwdFlag Then
                     Return TRACKING_REV_COLOR
                 ElseIf axis = AxisTypes.HOIST And fwdFlag Then
                     Return "#FFADD5F7"

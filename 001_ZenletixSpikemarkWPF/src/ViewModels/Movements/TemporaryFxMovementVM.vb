@@ -170,7 +170,7 @@ Namespace ViewModels.Movements
         ''' </summary>
         Public Property Output1InMove() As Boolean
             Get
-                If Output1 = SwitchState.Unknown Then
+                If Output1 = SwitchState.InMove Then
                     Return False
                 Else
                     Return True
@@ -180,7 +180,7 @@ Namespace ViewModels.Movements
                 If value Then
                     Output1 = SwitchState.Activated
                 Else
-                    Output1 = SwitchState.Unknown
+                    Output1 = SwitchState.InMove
                 End If
             End Set
         End Property
@@ -236,7 +236,7 @@ Namespace ViewModels.Movements
         End Property
         Public Property Output2InMove() As Boolean
             Get
-                If Output2 = SwitchState.Unknown Then
+                If Output2 = SwitchState.InMove Then
                     Return False
                 Else
                     Return True
@@ -246,7 +246,7 @@ Namespace ViewModels.Movements
                 If value Then
                     Output2 = SwitchState.Activated
                 Else
-                    Output2 = SwitchState.Unknown
+                    Output2 = SwitchState.InMove
                 End If
             End Set
         End Property
@@ -298,7 +298,7 @@ Namespace ViewModels.Movements
         End Property
         Public Property Output3InMove() As Boolean
             Get
-                If Output3 = SwitchState.Unknown Then
+                If Output3 = SwitchState.InMove Then
                     Return False
                 Else
                     Return True
@@ -308,7 +308,7 @@ Namespace ViewModels.Movements
                 If value Then
                     Output3 = SwitchState.Activated
                 Else
-                    Output3 = SwitchState.Unknown
+                    Output3 = SwitchState.InMove
                 End If
             End Set
         End Property
@@ -360,7 +360,7 @@ Namespace ViewModels.Movements
         End Property
         Public Property Output4InMove() As Boolean
             Get
-                If Output4 = SwitchState.Unknown Then
+                If Output4 = SwitchState.InMove Then
                     Return False
                 Else
                     Return True
@@ -370,7 +370,7 @@ Namespace ViewModels.Movements
                 If value Then
                     Output4 = SwitchState.Activated
                 Else
-                    Output4 = SwitchState.Unknown
+                    Output4 = SwitchState.InMove
                 End If
             End Set
         End Property

@@ -1,5 +1,4 @@
 Imports System.Windows.Media
-Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.Persistence.V2.Models
 
 Namespace Controls.Model_Parts.Base_Classes
@@ -21,13 +20,6 @@ Namespace Controls.Model_Parts.Base_Classes
         Public Property FinalMove As OldMovement
 
         Protected MustOverride Sub RebindPreviewMove()
-
-        ''' <summary>
-        ''' A new sequence moves the wagon to that sequence's final position.
-        ''' </summary>
-        Protected Overrides Sub OnSequenceChanged(ByVal oldValue As PresetSequence, ByVal newValue As PresetSequence)
-            RebindPreviewMove()
-        End Sub
 
     End Class
 End Namespace
