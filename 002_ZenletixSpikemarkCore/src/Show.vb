@@ -17,10 +17,6 @@ Public Class Show
 
 #Region "Events"
     ''' <summary>
-    ''' Raised by OnShowLoad once a new or opened show is complete.
-    ''' </summary>
-    Public Event ShowLoaded(sender As Show)
-    ''' <summary>
     ''' Raised once a show file has been read, with the file's version.
     ''' </summary>
     Public Event ShowLoadedFromFile(sender As Show, version As Disk.SaveVersion)
@@ -159,25 +155,10 @@ Public Class Show
         End Get
     End Property
 
-    Public ReadOnly Property SelectionManager As ISelectionManager
-        Get
-            Return _cueSelectionManager
-        End Get
-    End Property
-
     Public ReadOnly Property CurrentCue As Cue
         Get
             Return _cueSelectionManager.CurrentCue
         End Get
-    End Property
-
-    Public Property SelectedCue As Cue
-        Get
-            Return _cueSelectionManager.SelectedCue
-        End Get
-        Set(value As Cue)
-            _cueSelectionManager.SelectedCue = value
-        End Set
     End Property
 
     Public Property SelectedStagehand As Stagehand
@@ -281,7 +262,7 @@ Public Class Show
     End Property
 
     ''' <summary>
-    ''' Cleared while connections are swapped, so a dropped connection is not reconnected.
+    ''' Cleared while the stagehands switch between simulated and live connections.
     ''' </summary>
     Public Property IsAutoReconnectEnabled As Boolean
         Get
@@ -415,8 +396,7 @@ Public Class Show
     End Sub
 
     ''' <summary>
-    ''' Finishes a new or opened show: state triggers find the goables they watch, and the show
-    ''' starts out saved.
+    ''' Finishes a new or opened show: state triggers find the goables they watch.
     ''' </summary>
     Public Sub OnShowLoad()
         For Each cue In _cues.ToList()
@@ -424,70 +404,10 @@ Public Class Show
                 trigger.RelinkWatchGoable()
             Next
         Next
-        RaiseEvent ShowLoaded(Me)
     End Sub
 
     Public Sub RaiseShowLoadedFromFileEvent(version As Disk.SaveVersion)
         RaiseEvent ShowLoadedFromFile(Me, version)
-    End Sub
-
-    Public Sub Save(settings As ISettings)
-        Dim disk As New Disk(FileName, Me)
-        disk.Save(New List(Of ISettings) From {settings})
-    End Sub
-
-    Public Sub SaveAs(newFileName As String, settings As ISettings)
-        FileName = newFileName
-        Save(settings)
-    End Sub
-
-    Public Sub Load(showFileName As String, settings As ISettings)
-        Dim disk As New Disk(showFileName, Me)
-        disk.Load(New List(Of ISettings) From {settings})
-    End Sub
-#End Region
-
-#Region "Safe edits"
-    ''' <summary>
-    ''' Loads the cue on the go buttons.
-    ''' </summary>
-    Public Sub LoadCueSafely(cue As Cue)
-        If cue Is Nothing Then Return
-        _cueSelectionManager.LoadCueForGoButtons(cue)
-    End Sub
-
-    ''' <summary>
-    ''' Removes a stagehand after taking its movements and triggers out of every cue.
-    ''' </summary>
-    Public Sub RemoveStagehandSafely(stagehand As Stagehand)
-        If stagehand Is Nothing Then Return
-        stagehand.SoftStop()
-        For Each cue In _cues.ToList()
-            cue.RemoveChildrenByStagehand(stagehand)
-        Next
-        If _selectedStagehand Is stagehand Then SelectedStagehand = Nothing
-        _stagehands.Remove(stagehand)
-    End Sub
-
-    Public Sub RemoveCueSafely(cue As Cue)
-        If cue Is Nothing Then Return
-        If cue.State.IsRunning Then cue.SoftStop()
-        For Each link In _links.Where(Function(l) l.ParentCue Is cue OrElse l.ChildCue Is cue).ToList()
-            _links.Remove(link)
-        Next
-        _cues.Remove(cue)
-    End Sub
-
-    Public Sub RemoveMovementSafely(movement As IGoable)
-        If movement Is Nothing OrElse movement.Executor Is Nothing Then Return
-        If movement.State.IsRunning Then movement.SoftStop()
-        movement.Executor.Executees.Remove(movement)
-    End Sub
-
-    Public Sub RemoveLinkSafely(link As CueLinks.BaseCueLink)
-        If link Is Nothing Then Return
-        link.Deactivate()
-        _links.Remove(link)
     End Sub
 #End Region
 
