@@ -14,5 +14,4 @@ Public Enum ConnectionState
     Errors
     Online
     Pinging
-    Simulated
 End Enum

@@ -46,7 +46,6 @@ Public Class ConsolePlaybackEventHandler
         Try
             HandleConsoleEvent(evt)
         Catch ex As UnauthorizedAccessException
-            ' Will already be logged
         End Try
     End Sub
 

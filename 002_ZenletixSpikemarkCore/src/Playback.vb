@@ -8,7 +8,7 @@ Imports Zenletix.SpikemarkCore.Triggers
 ''' </summary>
 Public Class Playback
     Inherits PersistableComponent
-    Implements IPlayback, IComparable(Of Playback), IComparable
+    Implements IPlayback, IComparable(Of Playback)
 
     Private Const DEFAULT_PLAYBACK_COLOR As String = "#4d4d4d"
     Private Const DEFAULT_SPEED As Integer = 100
@@ -176,7 +176,7 @@ Public Class Playback
     End Property
 
     ''' <summary>
-    ''' Whether the playback reconnects to its hardware on its own; the console manager sets it.
+    ''' The console manager's AutoConnect setting, which it passes on to each playback.
     ''' </summary>
     Public Property AutoConnect As Boolean
 
@@ -294,10 +294,6 @@ Public Class Playback
     Public Function CompareTo(other As Playback) As Integer Implements IPlayback.CompareTo, IComparable(Of Playback).CompareTo
         If other Is Nothing Then Return 1
         Return Number.CompareTo(other.Number)
-    End Function
-
-    Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
-        Return CompareTo(TryCast(obj, Playback))
     End Function
 
     Public Overrides Function ToString() As String Implements IPlayback.ToString

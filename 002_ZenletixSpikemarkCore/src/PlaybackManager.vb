@@ -9,7 +9,7 @@ Imports Zenletix.SpikemarkCore.Triggers
 ''' </summary>
 Public Class PlaybackManager
     Inherits BaseComponent
-    Implements IPlaybackManager, IPlaybackProvider
+    Implements IPlaybackManager
 
     Public Event PlaybackHardwareConnectionLost(sender As Playback) Implements IPlaybackManager.PlaybackHardwareConnectionLost
 
@@ -34,7 +34,7 @@ Public Class PlaybackManager
 #End Region
 
 #Region "Properties"
-    Public ReadOnly Property Playbacks As ObservableSet(Of Playback) Implements IPlaybackManager.Playbacks, IPlaybackProvider.Playbacks
+    Public ReadOnly Property Playbacks As ObservableSet(Of Playback) Implements IPlaybackManager.Playbacks
         Get
             Return _playbacks
         End Get

@@ -21,7 +21,6 @@ Public Module XMLHelper
         End If
     End Sub
 
-    <Extension()>
     Public Sub ParseSingle(ByRef target As Single, value As String)
         Dim result As Double
         If TryParseDouble(value, result) Then
@@ -29,7 +28,6 @@ Public Module XMLHelper
         End If
     End Sub
 
-    <Extension()>
     Public Sub ParseInteger(ByRef target As Integer, value As String)
         Dim result As Integer
         If value IsNot Nothing AndAlso Integer.TryParse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, result) Then
@@ -40,7 +38,6 @@ Public Module XMLHelper
     ''' <summary>
     ''' Takes the text as it is, an empty element giving an empty string.
     ''' </summary>
-    <Extension()>
     Public Sub ParseString(ByRef target As String, value As String)
         If value IsNot Nothing Then
             target = value
@@ -50,7 +47,6 @@ Public Module XMLHelper
     ''' <summary>
     ''' Reads "true"/"false" in any case, and the "1"/"0" that XML also allows.
     ''' </summary>
-    <Extension()>
     Public Sub ParseBoolean(ByRef target As Boolean, value As String)
         If value Is Nothing Then Return
         Dim result As Boolean
@@ -64,7 +60,6 @@ Public Module XMLHelper
         End If
     End Sub
 
-    <Extension()>
     Public Sub ParseGUID(ByRef target As Guid, value As String)
         Dim result As Guid
         If value IsNot Nothing AndAlso Guid.TryParse(value.Trim(), result) Then
