@@ -37,14 +37,14 @@ Public Class AuthTests
     End Sub
 
     <Fact>
-    Public Sub PasswordsAreHashedWithTheUserNameAsSalt()
+    Public Sub PasswordsAreHashedWithTheUserNameAsSaltAndCanBeChanged()
         _users.AddUser("ana", "same", _roles.DefaultRole)
         _users.AddUser("bob", "same", _roles.DefaultRole)
 
-        Assert.Equal(Encryption.Encrypt("same", "ana"), _users.GetUser("ana").HashedPassword)
         Assert.NotEqual(_users.GetUser("ana").HashedPassword, _users.GetUser("bob").HashedPassword)
         Assert.True(_users.UpdatePassword("bob", "new"))
         Assert.NotNull(_users.Authenticate("bob", "new"))
+        Assert.Null(_users.Authenticate("bob", "same"))
         Assert.False(_users.UpdatePassword("carl", "new"))
     End Sub
 

@@ -4,73 +4,7 @@ Imports Zenletix.SpikemarkCore.Movements
 
 <Collection("Show")>
 Public Class CueTests
-    Implements IDisposable
-
-    Public Sub New()
-        Show.Instance.ClearShow()
-        Show.Instance.CueSelectionManager.IsSimulating = True
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Show.Instance.ClearShow()
-    End Sub
-
-    ''' <summary>
-    ''' A blank motor counts encoder counts from 0 to 1; it is set up as the motor settings would.
-    ''' </summary>
-    Friend Shared Function AddMotor() As Motor
-        Dim motor = Show.Instance.Stagehands.AddNewMotor()
-        motor.Position.Scale = 1000
-        motor.Position.MaxForward = 10
-        Return motor
-    End Function
-
-    ''' <summary>
-    ''' Adds a cue the way AddCueCommand does and, as the cue editor does, a playback go trigger
-    ''' whose sequence's first step moves the motor.
-    ''' </summary>
-    Friend Shared Function AddMoveCue(pb As Playback, motor As Motor, target As Double, Optional speed As Double = 0) As Cue
-        Dim cue As New Cue(Show.Instance.Cues.GetNextNewValidID)
-        Show.Instance.Cues.InsertOrdered(cue)
-        Dim seq = DirectCast(cue.AddNewPlaybackGoTrigger(pb).Executee, Sequence)
-        AddMove(seq.AddNewSequenceStep(), motor, target, speed)
-        Return cue
-    End Function
-
-    Friend Shared Function AddMove(stp As SequenceStep, motor As Motor, target As Double, Optional speed As Double = 0) As MotorMovement
-        Dim move = stp.AddNewMotorMovement(motor)
-        move.Position = New Spikes.Spike(target)
-        If speed > 0 Then
-            move.Speed = speed
-            move.Acceleration = speed * 2
-        End If
-        Return move
-    End Function
-
-    Friend Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
-        Dim sw = Stopwatch.StartNew()
-        Do Until condition()
-            If sw.Elapsed.TotalSeconds > seconds Then Return False
-            Threading.Thread.Sleep(20)
-        Loop
-        Return True
-    End Function
-
-    ''' <summary>
-    ''' A soft stop only stops a move with more time left than the stop takes: the cue countdown
-    ''' (every 500 ms) must have timed the running move.
-    ''' </summary>
-    Friend Shared Sub WaitUntilUnderWay(cue As Cue, motor As Motor)
-        Dim move = cue.GetChildrenOfType(Of MotorMovement)().First()
-        Assert.True(WaitFor(Function() motor.Position.Value > 0.5 AndAlso move.TimeRemaining > 0))
-    End Sub
-
-    ''' <summary>
-    ''' A move ends once the motor is inside its target window.
-    ''' </summary>
-    Friend Shared Function IsAt(motor As Motor, target As Double) As Boolean
-        Return Math.Abs(motor.Position.Value - target) <= motor.Position.Tolerance
-    End Function
+    Inherits ShowTestBase
 
     <Fact>
     Public Sub CueWithMotorMovementLoadsAndRunsToCompletion()
@@ -128,6 +62,9 @@ Public Class CueTests
         Assert.True(IsAt(motor, 8), $"motor at {motor.Position.Value}")
     End Sub
 
+    ''' <summary>
+    ''' As the quick cue panel's load command does, for the selected motor.
+    ''' </summary>
     <Fact>
     Public Sub QuickCueMovesMotor()
         Dim motor = AddMotor()
@@ -188,25 +125,17 @@ Public Class CueTests
     End Sub
 
     ''' <summary>
-    ''' LoadZENLETIXDefaultShow in App.xaml.vb, call for call; its showstopper listens on 127.0.0.1.
+    ''' The start as the program makes it: Application_Startup loads the machine library, then
+    ''' LoadZENLETIXDefaultShow in App.xaml.vb builds the show, call for call, on the path the
+    ''' default library takes (it holds "Pushstick V2").
     ''' </summary>
     <Fact>
     Public Sub DefaultShowCanBeBuilt()
-        Show.Instance.SpikemarkIPAddr = "127.0.0.1"
-        Dim library = MachineLibrary.MachineLibrary.Instance
-        If library.Items.Count > 0 Then
-            Dim push As Motor = library.Items.Where(Function(item) item.Name.Equals("Pushstick V2", StringComparison.OrdinalIgnoreCase)).Select(Function(item) item.Motor).FirstOrDefault
-            If push Is Nothing Then
-                push = Show.Instance.Stagehands.AddNewMotor(library.Items.First.Motor, False)
-                push.Name = library.Items.First.Name
-            Else
-                push.Name = "Pushstick V2"
-                Show.Instance.Stagehands.Add(push)
-                push.IsSimulating = Show.Instance.CueSelectionManager.IsSimulating
-            End If
-        Else
-            Show.Instance.Stagehands.AddNewMotor()
-        End If
+        MachineLibrary.MachineLibrary.Instance.LoadDefaultLibrary()
+        Dim push As Motor = MachineLibrary.MachineLibrary.Instance.Items.Where(Function(item) item.Name.Equals("Pushstick V2", StringComparison.OrdinalIgnoreCase)).Select(Function(item) item.Motor).First
+        push.Name = "Pushstick V2"
+        Show.Instance.Stagehands.Add(push)
+        push.IsSimulating = Show.Instance.CueSelectionManager.IsSimulating
         Dim cue As New Cue(1)
         cue.Description = "First cue"
         Show.Instance.Cues.InsertOrdered(cue)
@@ -216,7 +145,7 @@ Public Class CueTests
         Show.Instance.CueSelectionManager.SelectedCue = Show.Instance.Cues.First
         Show.Instance.NewShowstopper()
 
-        Assert.Single(Show.Instance.Stagehands.OfType(Of Motor))
+        Assert.Same(push, Show.Instance.Stagehands.OfType(Of Motor).Single())
         Assert.Same(cue, Show.Instance.CueSelectionManager.SelectedCue)
         Assert.Equal({1, 2, 3, 4}, Show.Instance.Playbacks.Select(Function(pb) pb.Number))
         Assert.NotNull(Show.Instance.Showstopper)

@@ -4,61 +4,52 @@ Imports Zenletix.SpikemarkCore.Movements
 
 <Collection("Show")>
 Public Class GroupTests
-    Implements IDisposable
-
-    Public Sub New()
-        Show.Instance.ClearShow()
-        Show.Instance.CueSelectionManager.IsSimulating = True
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Show.Instance.ClearShow()
-    End Sub
+    Inherits ShowTestBase
 
     ''' <summary>
     ''' Two simulated motors put into a new group the way the group command does.
     ''' </summary>
     Private Shared Function NewGroupOfTwo() As MotorGroup
-        Dim a = MotorTests.NewIdleMotor()
-        Dim b = MotorTests.NewIdleMotor()
+        Dim a = NewIdleMotor()
+        Dim b = NewIdleMotor()
         Dim group = Show.Instance.Stagehands.AddNewMotorGroup(False)
         group.AddMotorFromShowToGroup(a)
         group.AddMotorFromShowToGroup(b)
-        Assert.True(MotorTests.WaitFor(Function() group.State.IsIdle), $"group {group.State.StateName}")
+        Assert.True(WaitFor(Function() group.State.IsIdle), $"group {group.State.StateName}")
         Return group
     End Function
 
     ''' <summary>
-    ''' Loads and runs a group movement to start + offset, as the move-to-position dialog does.
+    ''' Loads and runs a group movement to the target as the move-to-position dialog does: the
+    ''' first child's movement is edited and copied onto every child.
     ''' </summary>
-    Private Shared Sub RunGroupBy(group As MotorGroup, offset As Double)
+    Private Shared Sub RunGroupTo(group As MotorGroup, target As Double)
         Dim move As New GroupMovement(group, True)
+        Dim edited = CType(move.Children(0), MotorMovement)
+        edited.Position.Value = target
         For Each child As MotorMovement In move.Children
-            child.Position.Value = child.Motor.Position.Value + offset
+            child.CopyFrom(edited)
         Next
         group.LoadMovement(move)
-        Assert.True(MotorTests.WaitFor(Function() group.State.IsLoaded), $"group {group.State.StateName}")
+        Assert.True(WaitFor(Function() group.State.IsLoaded), $"group {group.State.StateName}")
         group.RunMovement(move)
     End Sub
 
     <Fact>
     Public Sub AGroupOfTwoSimulatedMotorsMovesBoth()
         Dim group = NewGroupOfTwo()
-        Dim starts = group.Motors.Select(Function(m) m.Position.Value).ToList()
-        RunGroupBy(group, 2000)
-        Assert.True(MotorTests.WaitFor(Function() group.State.IsComplete), $"group {group.State.StateName}")
-        For i = 0 To 1
-            Assert.Equal(starts(i) + 2000, group.Motors(i).Position.Value, 0)
-        Next
+        RunGroupTo(group, 2000)
+        Assert.True(WaitFor(Function() group.State.IsComplete), $"group {group.State.StateName}")
+        Assert.All(group.Motors, Sub(m) Assert.Equal(2000, m.Position.Value, 0))
     End Sub
 
     <Fact>
     Public Sub SoftStopOfAGroupEndsBothMotorsShortOfTheTarget()
         Dim group = NewGroupOfTwo()
-        RunGroupBy(group, 50000)
-        Assert.True(MotorTests.WaitFor(Function() group.Motors.All(Function(m) m.Speed.Value > 0)), $"group {group.State.StateName}")
+        RunGroupTo(group, 50000)
+        Assert.True(WaitFor(Function() group.Motors.All(Function(m) m.Speed.Value > 0)), $"group {group.State.StateName}")
         group.SoftStop()
-        Assert.True(MotorTests.WaitFor(Function() group.State.IsIdle AndAlso group.Motors.All(Function(m) m.IsIdle AndAlso m.Speed.Value = 0 AndAlso m.Position.Value < 40000)),
+        Assert.True(WaitFor(Function() group.State.IsIdle AndAlso group.Motors.All(Function(m) m.IsIdle AndAlso m.Speed.Value = 0 AndAlso m.Position.Value < 40000)),
                     $"group {group.State.StateName} at {String.Join(", ", group.Motors.Select(Function(m) m.Position.Value))}")
     End Sub
 
@@ -66,7 +57,7 @@ Public Class GroupTests
     Public Sub OnlyMotorsWithTheSameKindOfControllerJoinAGroup()
         Dim group = NewGroupOfTwo()
         Dim member = group.Motors(0)
-        Dim other = MotorTests.NewIdleMotor()
+        Dim other = NewIdleMotor()
         Dim added As New List(Of Motor)
         AddHandler Show.Instance.Stagehands.MotorAddedToGroup, Sub(m) added.Add(m)
         Assert.False(group.MotorCanBeAdded(member))
@@ -75,7 +66,7 @@ Public Class GroupTests
 
         other.Name = "Older"
         other.SimulatingHardwareVersion = "5"
-        Assert.True(MotorTests.WaitFor(Function() Not group.MotorCanBeAdded(other)))
+        Assert.True(WaitFor(Function() Not group.MotorCanBeAdded(other)))
         group.AddMotorFromShowToGroup(other)
         Assert.DoesNotContain(other, Show.Instance.Stagehands)
         Assert.Equal({other}, added)

@@ -1,5 +1,6 @@
 Imports Xunit
 Imports Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkCore.Jogging
 Imports Zenletix.SpikemarkCore.MotorStates
 Imports Zenletix.SpikemarkCore.Movements
 Imports Zenletix.SpikemarkCore.Simulation.Connection
@@ -7,57 +8,33 @@ Imports Zenletix.SpikemarkCore.Simulation.Stagehand.Motor
 
 <Collection("Show")>
 Public Class MotorTests
-    Implements IDisposable
-
-    Public Sub New()
-        Show.Instance.ClearShow()
-        Show.Instance.CueSelectionManager.IsSimulating = True
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Show.Instance.ClearShow()
-    End Sub
-
-    Friend Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
-        Dim deadline = DateTime.Now.AddSeconds(seconds)
-        While DateTime.Now < deadline
-            If condition() Then Return True
-            Threading.Thread.Sleep(20)
-        End While
-        Return condition()
-    End Function
-
-    ''' <summary>
-    ''' A motor added to the simulating show, connected and idle, with soft limits far apart.
-    ''' </summary>
-    Friend Shared Function NewIdleMotor() As Motor
-        Dim m = Show.Instance.Stagehands.AddNewMotor()
-        m.Position.MaxForward = 100000
-        m.Position.MinReverse = -100000
-        Assert.True(WaitFor(Function() m.IsIdle), $"state {m.State.StateName}")
-        Return m
-    End Function
+    Inherits ShowTestBase
 
     Private Shared Function IsShortOf(m As Motor, target As Double) As Boolean
         Return m.IsIdle AndAlso m.Speed.Value = 0 AndAlso m.Position.Value < target - 1000
     End Function
 
+    ''' <summary>
+    ''' As the pendant's step move does: the jog manager moves the motor to its start plus the
+    ''' step, and the polling reports the positions on the way.
+    ''' </summary>
     <Fact>
-    Public Sub MoveToPositionTakesASimulatedMotorToTheTarget()
+    Public Sub JogStepTakesASimulatedMotorToItsTargetReportingThePositionsOnTheWay()
         Dim m = NewIdleMotor()
-        m.Position.Scale = 100
-        m.Speed.DefaultValue = 10
-        m.Speed.DefaultAccel = 20
-        Dim start = m.Position.Value
-        Dim peak As Double = 0
-        m.MoveToPosition(start + 20)
+        Dim target = m.Position.Value + 3000
+        Dim jog As New MotorsJogManager(New IdentityStagehandList({m}, Show.Instance.Stagehands))
+        Dim seen As New List(Of Double) From {m.Position.Value}
+        jog.PrepJog()
+        jog.IncrementJogPosition(3000, 0)
+
         Assert.True(WaitFor(Function()
-                                peak = Math.Max(peak, m.Speed.Value)
-                                Return m.Position.Value = start + 20 AndAlso m.Speed.Value = 0
+                                If seen.Last() <> m.Position.Value Then seen.Add(m.Position.Value)
+                                Return Math.Abs(m.Position.Value - target) < 1 AndAlso m.Speed.Value = 0
                             End Function), $"at {m.Position.Value} in {m.State.StateName}")
-        Assert.InRange(peak, 9.5, 10.5)
-        ' The jog that moved it ends in auto mode, which leaves the motor idle.
-        m.SetAutoMode()
+        Dim between = seen.Where(Function(p) p > seen.First() AndAlso p < target).ToList()
+        Assert.True(between.Count >= 3, $"only {between.Count} positions reported on the way")
+        Assert.Equal(between.OrderBy(Function(p) p), between)
+        jog.EndJog()
         Assert.True(WaitFor(Function() m.IsIdle), m.State.StateName)
     End Sub
 

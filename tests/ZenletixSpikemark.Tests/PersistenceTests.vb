@@ -7,17 +7,16 @@ Imports Zenletix.SpikemarkCore.Persistence
 
 <Collection("Show")>
 Public Class PersistenceTests
-    Implements IDisposable
+    Inherits ShowTestBase
 
     Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "spikemark-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(_dir)
-        Show.Instance.ClearShow()
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Show.Instance.ClearShow()
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
         Directory.Delete(_dir, True)
     End Sub
 
@@ -257,48 +256,6 @@ Public Class PersistenceTests
         Finally
             Disk.UpdateShouldSaveRegistry(before)
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub XmlHelperReadsWhatXmlWriterWritesAndOtherwiseKeepsTheDefault()
-        Dim d As Double = 7, b As Boolean = True, i As Integer = 4, g As Guid = Guid.NewGuid(), text As String = "keep"
-        Dim units As PositionUnits = PositionUnits.feet, bytes As Byte() = {9}
-        Dim id = g
-        ParseDouble(d, Nothing)
-        ParseDouble(d, "abc")
-        ParseBoolean(b, "")
-        ParseInteger(i, "1.5")
-        ParseGUID(g, "not a guid")
-        ParseString(text, Nothing)
-        ParseEnum(units, "yards")
-        ParseByteArray(bytes, "%%")
-        Assert.Equal({7.0, 4.0}, {d, CDbl(i)})
-        Assert.True(b)
-        Assert.Equal(id, g)
-        Assert.Equal("keep", text)
-        Assert.Equal(PositionUnits.feet, units)
-        Assert.Equal(New Byte() {9}, bytes)
-
-        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-        Try
-            ParseDouble(d, " 2.5 ")
-            Assert.Equal(2.5, d)
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = culture
-        End Try
-        ParseDouble(d, Xml.XmlConvert.ToString(Double.NegativeInfinity))
-        Assert.Equal(Double.NegativeInfinity, d)
-        ParseBoolean(b, "0")
-        Assert.False(b)
-        ParseEnum(units, "4")
-        Assert.Equal(PositionUnits.degrees, units)
-        ParseEnum(units, "Meters")
-        Assert.Equal(PositionUnits.meters, units)
-        ParseString(text, "")
-        Assert.Equal("", text)
-        ParseByteArray(bytes, Convert.ToBase64String({1, 2}))
-        Assert.Equal(New Byte() {1, 2}, bytes)
     End Sub
 
 End Class

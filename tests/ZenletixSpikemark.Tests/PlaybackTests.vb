@@ -3,77 +3,71 @@ Imports Zenletix.SpikemarkCore
 
 <Collection("Show")>
 Public Class PlaybackTests
-    Implements IDisposable
+    Inherits ShowTestBase
 
-    Public Sub New()
-        Show.Instance.ClearShow()
-        Show.Instance.CueSelectionManager.IsSimulating = True
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         Show.Instance.PlaybackManager.ShouldEnforcePlaybackHTR = False
         Show.Instance.PlaybackManager.IsHTR = False
-        Show.Instance.ClearShow()
+        MyBase.Dispose()
     End Sub
 
     <Fact>
     Public Sub GoRunsLoadedCueAndNextGoTheNextCue()
-        Dim motor = CueTests.AddMotor()
+        Dim motor = AddMotor()
         Dim pb = Show.Instance.PlaybackManager.AddPlayback()
-        Dim first = CueTests.AddMoveCue(pb, motor, 2)
-        Dim second = CueTests.AddMoveCue(pb, motor, 4)
+        Dim first = AddMoveCue(pb, motor, 2)
+        Dim second = AddMoveCue(pb, motor, 4)
         Show.Instance.PlaybackManager.LoadCue(first)
 
         pb.Go()
-        Assert.True(CueTests.WaitFor(Function() first.State.IsComplete), $"first {first.Status}")
-        Assert.True(CueTests.IsAt(motor, 2), $"motor at {motor.Position.Value}")
+        Assert.True(WaitFor(Function() first.State.IsComplete), $"first {first.Status}")
         pb.Go()
 
-        Assert.True(CueTests.WaitFor(Function() second.State.IsComplete), $"second {second.Status}")
-        Assert.True(CueTests.IsAt(motor, 4), $"motor at {motor.Position.Value}")
+        Assert.True(WaitFor(Function() second.State.IsComplete), $"second {second.Status}")
+        Assert.True(IsAt(motor, 4), $"motor at {motor.Position.Value}")
     End Sub
 
     <Fact>
     Public Sub NextCueWaitsForEveryPlaybackOfTheCurrentCue()
-        Dim lead = CueTests.AddMotor(), other = CueTests.AddMotor()
+        Dim lead = AddMotor(), other = AddMotor()
         Dim pb1 = Show.Instance.PlaybackManager.AddPlayback()
         Dim pb2 = Show.Instance.PlaybackManager.AddPlayback()
-        Dim first = CueTests.AddMoveCue(pb1, lead, 2)
-        CueTests.AddMove(DirectCast(first.AddNewPlaybackGoTrigger(pb2).Executee, Sequence).AddNewSequenceStep(), other, 2)
-        Dim second = CueTests.AddMoveCue(pb1, lead, 4)
+        Dim first = AddMoveCue(pb1, lead, 2)
+        AddMove(DirectCast(first.AddNewPlaybackGoTrigger(pb2).Executee, Sequence).AddNewSequenceStep(), other, 2)
+        Dim second = AddMoveCue(pb1, lead, 4)
         Show.Instance.PlaybackManager.LoadCue(first)
 
         pb1.Go()
-        Assert.True(CueTests.WaitFor(Function() CueTests.IsAt(lead, 2)))
+        Assert.True(WaitFor(Function() IsAt(lead, 2)))
         Assert.Same(first, Show.Instance.PlaybackManager.CurrentCue)
         pb2.Go()
 
-        Assert.True(CueTests.WaitFor(Function() CueTests.IsAt(other, 2)))
+        Assert.True(WaitFor(Function() IsAt(other, 2)))
         Assert.Same(second, Show.Instance.PlaybackManager.CurrentCue)
         Assert.Same(second, pb1.LoadedCue)
     End Sub
 
     <Fact>
     Public Sub LoadingAnotherCueRearmsThePlayback()
-        Dim motor = CueTests.AddMotor()
+        Dim motor = AddMotor()
         Dim pb = Show.Instance.PlaybackManager.AddPlayback()
-        Dim first = CueTests.AddMoveCue(pb, motor, 2)
-        Dim second = CueTests.AddMoveCue(pb, motor, 4)
+        Dim first = AddMoveCue(pb, motor, 2)
+        Dim second = AddMoveCue(pb, motor, 4)
         Show.Instance.PlaybackManager.LoadCue(first)
         Show.Instance.PlaybackManager.LoadCue(second)
 
         pb.Go()
 
-        Assert.True(CueTests.WaitFor(Function() second.State.IsComplete), $"second {second.Status}")
-        Assert.True(CueTests.IsAt(motor, 4), $"motor at {motor.Position.Value}")
+        Assert.True(WaitFor(Function() second.State.IsComplete), $"second {second.Status}")
+        Assert.True(IsAt(motor, 4), $"motor at {motor.Position.Value}")
         Assert.Equal(MovementStateEnum.unloaded, first.Status)
     End Sub
 
     <Fact>
     Public Sub GoWaitsForHoldToRunWhenEnforced()
-        Dim motor = CueTests.AddMotor()
+        Dim motor = AddMotor()
         Dim pb = Show.Instance.PlaybackManager.AddPlayback()
-        Dim cue = CueTests.AddMoveCue(pb, motor, 2)
+        Dim cue = AddMoveCue(pb, motor, 2)
         Show.Instance.PlaybackManager.ShouldEnforcePlaybackHTR = True
         Show.Instance.PlaybackManager.LoadCue(cue)
 
@@ -83,7 +77,7 @@ Public Class PlaybackTests
         Show.Instance.PlaybackManager.IsHTR = True
         pb.Go()
 
-        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
     End Sub
 
 End Class

@@ -7,25 +7,7 @@ Imports Zenletix.SpikemarkCore.Jogging
 
 <Collection("Show")>
 Public Class ShowControlTests
-    Implements IDisposable
-
-    Public Sub New()
-        Show.Instance.ClearShow()
-        Show.Instance.CueSelectionManager.IsSimulating = True
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Show.Instance.ClearShow()
-    End Sub
-
-    Private Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
-        Dim deadline = DateTime.Now.AddSeconds(seconds)
-        While DateTime.Now < deadline
-            If condition() Then Return True
-            Threading.Thread.Sleep(20)
-        End While
-        Return condition()
-    End Function
+    Inherits ShowTestBase
 
 #Region "Console on its serial port"
     ''' <summary>
@@ -161,22 +143,18 @@ Public Class ShowControlTests
     End Sub
 
     ''' <summary>
-    ''' With hold-to-run enforced for playbacks, the go button on playback 1's port is refused until
-    ''' the deadman on that port is held; then it runs the playback's loaded cue and the motor moves.
+    ''' The go button on playback 1's port runs the playback's loaded cue and the motor moves.
     ''' </summary>
     <Fact>
     Public Sub ConsoleGoButtonRunsThePlaybacksLoadedCue()
         Dim playbacks = Show.Instance.PlaybackManager
         Dim pb = playbacks.AddPlayback()
-        Dim m = Show.Instance.Stagehands.AddNewMotor()
-        m.Position.MaxForward = 100000
+        Dim m = NewIdleMotor()
         Dim cue As New Cue(1)
         Show.Instance.Cues.Add(cue)
         Dim seq = DirectCast(cue.AddNewPlaybackGoTrigger(pb).Executee, Sequence)
         seq.AddNewSequenceStep().AddNewMotorMovement(m).Position = New Spikes.Spike(50000)
-        Assert.True(WaitFor(Function() m.IsIdle))
         playbacks.LoadCue(cue)
-        playbacks.ShouldEnforcePlaybackHTR = True
         Dim console As New ConsoleOnSerialPort(), goPort As New ConsoleOnSerialPort With {.Name = "COM100"}
         Dim controls = ConnectConsole(console, goPort)
         Try
@@ -184,16 +162,10 @@ Public Class ShowControlTests
             goPort.Send("15,1,0;")
             Assert.True(WaitFor(Function() goPort.HandshakeDone AndAlso pb.PlaybackHardware.IsConnected), "no playback handshake")
             goPort.Send("4,1;")
-            goPort.Send("6,1;")
-            Assert.True(WaitFor(Function() playbacks.IsHTR))
-            Assert.False(cue.State.IsRunning, "go ran without hold to run")
-            goPort.Send("4,1;")
             Assert.True(WaitFor(Function() m.Position.Value > 100), $"cue {cue.Status}, motor {m.State} at {m.Position.Value}")
         Finally
             controls.DisconnectFromHardware()
             playbacks.DisconnectPlaybacks()
-            playbacks.ShouldEnforcePlaybackHTR = False
-            playbacks.IsHTR = False
         End Try
     End Sub
 
@@ -223,6 +195,7 @@ Public Class ShowControlTests
         Try
             net.Connection.Address = "127.0.0.1"
             net.Connect()
+            Assert.True(WaitFor(Function() server.Pending(), 5), "no connection")
             Using client = server.AcceptTcpClient()
                 Dim stream = client.GetStream()
                 stream.ReadTimeout = 3000

@@ -3,16 +3,7 @@ Imports Zenletix.SpikemarkCore
 
 <Collection("Show")>
 Public Class TriggerTests
-    Implements IDisposable
-
-    Public Sub New()
-        Show.Instance.ClearShow()
-        Show.Instance.CueSelectionManager.IsSimulating = True
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Show.Instance.ClearShow()
-    End Sub
+    Inherits ShowTestBase
 
     ''' <summary>
     ''' A cue on playback 1 whose first step moves the lead motor; the trigger under that step holds
@@ -20,7 +11,7 @@ Public Class TriggerTests
     ''' </summary>
     Private Function FirstStep(lead As Motor, target As Double, speed As Double, ByRef pb As Playback, ByRef cue As Cue) As SequenceStep
         pb = Show.Instance.PlaybackManager.AddPlayback()
-        cue = CueTests.AddMoveCue(pb, lead, target, speed)
+        cue = AddMoveCue(pb, lead, target, speed)
         Return cue.GetChildrenOfType(Of SequenceStep)().Single()
     End Function
 
@@ -35,29 +26,29 @@ Public Class TriggerTests
 
     <Fact>
     Public Sub PositionTriggerStartsItsStepWhenTheMotorPassesTheWatchPosition()
-        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim lead = AddMotor(), follower = AddMotor()
         Dim pb As Playback = Nothing, cue As Cue = Nothing
         Dim trigger = FirstStep(lead, 4, 2, pb, cue).AddNewPositionTrigger(Nothing)
         trigger.Motor = lead
         trigger.WatchPosition = 2
-        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
         Dim leadAtStart = LeadWhenFollowerStarts(lead, follower)
 
         Show.Instance.PlaybackManager.LoadCue(cue)
         pb.Go()
 
-        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
-        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(IsAt(follower, 3), $"follower at {follower.Position.Value}")
         Assert.True(leadAtStart() >= 2, $"follower started with the lead at {leadAtStart()}")
     End Sub
 
     <Fact>
     Public Sub DelayTriggerStartsItsStepAfterTheDelay()
-        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim lead = AddMotor(), follower = AddMotor()
         Dim pb As Playback = Nothing, cue As Cue = Nothing
         Dim trigger = FirstStep(lead, 2, 0, pb, cue).AddNewDelayTrigger()
         trigger.DelayMs = 400
-        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
         Dim sw As New Stopwatch, startedAfter As Long = -1
         AddHandler follower.PropertyChanged, Sub(s, e) If startedAfter < 0 AndAlso follower.State.IsRunning Then startedAfter = sw.ElapsedMilliseconds
 
@@ -65,47 +56,47 @@ Public Class TriggerTests
         sw.Start()
         pb.Go()
 
-        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
-        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(IsAt(follower, 3), $"follower at {follower.Position.Value}")
         Assert.True(startedAfter >= 400, $"follower started after {startedAfter} ms")
     End Sub
 
     <Fact>
     Public Sub PositionTriggerWatchesTheReverseDirectionToo()
-        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim lead = AddMotor(), follower = AddMotor()
         Dim pb As Playback = Nothing, cue As Cue = Nothing
         FirstStep(lead, 4, 0, pb, cue)
-        Dim back = CueTests.AddMoveCue(pb, lead, 0, 2)
+        Dim back = AddMoveCue(pb, lead, 0, 2)
         Dim trigger = back.GetChildrenOfType(Of SequenceStep)().Single().AddNewPositionTrigger(Nothing)
         trigger.Motor = lead
         trigger.WatchPosition = 2
-        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
         Dim leadAtStart = LeadWhenFollowerStarts(lead, follower)
         Show.Instance.PlaybackManager.LoadCue(cue)
         pb.Go()
-        Assert.True(CueTests.WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
 
         pb.Go()
 
-        Assert.True(CueTests.WaitFor(Function() back.State.IsComplete), $"back {back.Status}")
-        Assert.True(CueTests.IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(WaitFor(Function() back.State.IsComplete), $"back {back.Status}")
+        Assert.True(IsAt(follower, 3), $"follower at {follower.Position.Value}")
         Assert.True(leadAtStart() <= 2, $"follower started with the lead at {leadAtStart()}")
     End Sub
 
     <Fact>
     Public Sub SoftStopCancelsAPendingDelay()
-        Dim lead = CueTests.AddMotor(), follower = CueTests.AddMotor()
+        Dim lead = AddMotor(), follower = AddMotor()
         Dim pb As Playback = Nothing, cue As Cue = Nothing
         Dim trigger = FirstStep(lead, 8, 2, pb, cue).AddNewDelayTrigger()
-        trigger.DelayMs = 600
-        CueTests.AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
+        trigger.DelayMs = 1000
+        AddMove(DirectCast(trigger.Executee, SequenceStep), follower, 3)
         Show.Instance.PlaybackManager.LoadCue(cue)
         pb.Go()
-        Threading.Thread.Sleep(200)
+        Assert.True(WaitFor(Function() lead.Position.Value > 0), $"lead {lead.State}")
 
         pb.SoftStop()
 
-        Threading.Thread.Sleep(900)
+        Threading.Thread.Sleep(1500)
         Assert.Equal(0.0, follower.Position.Value)
     End Sub
 

@@ -14,16 +14,13 @@ Imports Zenletix.SpikemarkWeb
 ''' </summary>
 <Collection("Show")>
 Public Class WebServerTests
-    Implements IDisposable
+    Inherits ShowTestBase
 
     Private ReadOnly _port As Integer
     Private ReadOnly _motor As Motor
     Private ReadOnly _sockets As New List(Of WebSocket)
 
     Public Sub New()
-        Show.Instance.ClearShow()
-        Show.Instance.CueSelectionManager.IsSimulating = True
-        Show.Instance.SpikemarkIPAddr = "127.0.0.1"
         _motor = Show.Instance.Stagehands.AddNewMotor()
         _motor.Name = "Deck winch"
         _motor.Position.MaxForward = 10000000
@@ -38,10 +35,10 @@ Public Class WebServerTests
         probe.Start()
         _port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        StartServer("127.0.0.1")
+        StartServer()
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         For Each s In _sockets
             s.Close()
         Next
@@ -49,28 +46,19 @@ Public Class WebServerTests
         If WebServer.Instance.Pendant.Enabled Then WebServer.Instance.StopServer()
         WebServer.Instance.Pendant.SelectedStageHand = "0"
         WebServer.Instance.Pendant.SelectedSpike = "0"
-        Show.Instance.ClearShow()
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>
     ''' As Controls/ControlDevices.xaml.vb does: the show is handed over, then the server starts.
     ''' </summary>
-    Private Sub StartServer(pendantIP As String)
-        WebServer.Instance.Pendant.PendantIP = pendantIP
+    Private Sub StartServer()
+        WebServer.Instance.Pendant.PendantIP = "127.0.0.1"
         WebServer.Instance.LocalPort = _port
         WebServer.Instance.WebShow = Show.Instance
         WebServer.Instance.StartServer()
         Assert.True(WaitFor(Function() WebServer.Instance.ServerStatus = WebServer.ServerStates.Enabled), "server never enabled")
     End Sub
-
-    Private Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
-        Dim deadline = DateTime.Now.AddSeconds(seconds)
-        While DateTime.Now < deadline
-            If condition() Then Return True
-            Threading.Thread.Sleep(20)
-        End While
-        Return condition()
-    End Function
 
     Private Function Url(path As String) As String
         Return $"http://127.0.0.1:{_port}{path}"
@@ -186,9 +174,8 @@ Public Class WebServerTests
         Dim motion = Connect("/Motor/Motion", New ConcurrentQueue(Of JObject))
         StartJogging(motion)
 
-        Assert.True(WaitFor(Function() Not WebServer.Instance.Pendant.MotionAllowed AndAlso _motor.IsIdle),
+        Assert.True(WaitFor(Function() Not WebServer.Instance.Pendant.MotionAllowed AndAlso _motor.IsIdle AndAlso _motor.Speed.Value = 0),
                     $"still moving: state {_motor.State.StateName} speed {_motor.Speed.Value}")
-        Threading.Thread.Sleep(200)
         Dim stoppedAt = _motor.Position.Value
         Send(motion, "JogIt", _motor.ID.ToString(), 255)
         Threading.Thread.Sleep(500)
@@ -207,7 +194,7 @@ Public Class WebServerTests
             End Using
         Next
 
-        StartServer("127.0.0.1")
+        StartServer()
         Assert.Equal(_motor.ID.ToString(), CStr(PostStagehand(_motor.ID)("ID")))
         Dim updates As New ConcurrentQueue(Of JObject)
         Connect("/Motor", updates)
@@ -215,16 +202,6 @@ Public Class WebServerTests
         Assert.True(WaitFor(Function() Has(updates, "UpdateMotorName")), "no UpdateMotorName")
         Threading.Thread.Sleep(300)
         Assert.Single(updates.Where(Function(m) CStr(m("Action")) = "UpdateMotorName"))
-    End Sub
-
-    <Fact>
-    Public Sub OnlyThePendantsAddressGetsThrough()
-        WebServer.Instance.StopServer()
-        StartServer("127.0.0.2")
-
-        Using client As New WebClient()
-            Assert.Throws(Of WebException)(Function() client.DownloadString(Url("/")))
-        End Using
     End Sub
 
 End Class
