@@ -4,22 +4,20 @@
 Imports System.Collections
 Imports System.Collections.Generic
 Imports System.Collections.Specialized
-Imports System.ComponentModel
 
 Namespace ZENLETIX.DataStructures
 
     ''' <summary>
     ''' A Dictionary that raises CollectionChanged the way its callers read it: Add and Remove carry
     ''' the KeyValuePair, setting the value of an existing key is a Replace that carries the new and
-    ''' old values, and Clear is a Reset. Count changes are raised through PropertyChanged.
+    ''' old values, and Clear is a Reset.
     ''' </summary>
     Public Class ObservableDictionary(Of TKey, TValue)
-        Implements IEnumerable(Of KeyValuePair(Of TKey, TValue)), INotifyCollectionChanged, INotifyPropertyChanged
+        Implements IEnumerable(Of KeyValuePair(Of TKey, TValue)), INotifyCollectionChanged
 
         Private ReadOnly _dictionary As New Dictionary(Of TKey, TValue)()
 
         Public Event CollectionChanged As NotifyCollectionChangedEventHandler Implements INotifyCollectionChanged.CollectionChanged
-        Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
         Public ReadOnly Property Count As Integer
             Get
@@ -57,7 +55,6 @@ Namespace ZENLETIX.DataStructures
         Public Sub Add(key As TKey, value As TValue)
             _dictionary.Add(key, value)
             RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, New KeyValuePair(Of TKey, TValue)(key, value)))
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Count"))
         End Sub
 
         Public Function Remove(key As TKey) As Boolean
@@ -65,14 +62,12 @@ Namespace ZENLETIX.DataStructures
             If Not _dictionary.TryGetValue(key, value) Then Return False
             _dictionary.Remove(key)
             RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, New KeyValuePair(Of TKey, TValue)(key, value)))
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Count"))
             Return True
         End Function
 
         Public Sub Clear()
             _dictionary.Clear()
             RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset))
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Count"))
         End Sub
 
         Public Function ContainsKey(key As TKey) As Boolean
