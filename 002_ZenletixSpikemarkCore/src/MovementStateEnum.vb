@@ -9,5 +9,4 @@ Public Enum MovementStateEnum
     complete
     faulted
     inactive
-    Waiting
 End Enum

@@ -10,22 +10,18 @@ Public Interface IManualMotionTrait
     Inherits IMotionTrait
 
     ''' <summary>
-    ''' Each trait reports which MotorStateEnum value means forward, reverse or stopped for it.
     ''' StoppedState is used for zero speed or direction -1. ReverseState is used for direction 0
     ''' with a positive speed.
     ''' </summary>
-    ReadOnly Property ForwardState() As MotorState.MotorStateEnum
     ReadOnly Property StoppedState() As MotorState.MotorStateEnum
     ReadOnly Property ReverseState() As MotorState.MotorStateEnum
+    ReadOnly Property ForwardState() As MotorState.MotorStateEnum
 
     'These commands can cause state transitions
     Sub BeginChangeSpeed(direction As Integer, newSpeed As Double)
     Sub EndChangeSpeed()
     Sub AbortMotion()
 
-    ''' <summary>
-    ''' Takes the same arguments as BeginChangeSpeed but returns a String.
-    ''' </summary>
     Function GetChangeSpeedMessage(direction As Integer, newSpeed As Double) As String
 
 End Interface

@@ -64,8 +64,8 @@ Public MustInherit Class ManualMotionTraitBase
 
     Public Overridable Property AccelStoppingPosition() As Double Implements IMotionTrait.AccelStoppingPosition
         Get
-            ' The stopping position is stored as the motor's reverse soft limit, so setting it
-            ' changes MinReverse as read back here.
+            ' The stopping position is stored as the motor's maximum reverse position, so setting
+            ' it changes MinReverse as read back here.
             Return _motor.Position.MinReverse
         End Get
         Set(value As Double)
