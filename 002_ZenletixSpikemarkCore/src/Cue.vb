@@ -200,13 +200,10 @@ Public Class Cue
     ''' <summary>
     ''' The cue number under the name cue links and actions use.
     ''' </summary>
-    Public Property ID As Double
+    Public ReadOnly Property ID As Double
         Get
             Return CueNumber
         End Get
-        Set(value As Double)
-            CueNumber = value
-        End Set
     End Property
 
     ''' <summary>
@@ -239,7 +236,6 @@ Public Class Cue
     ''' </summary>
     Public Sub Run()
         _runId = Threading.Interlocked.Increment(_runIdCounter)
-        NotifyPropertyChanged(NameOf(RunId))
         For Each pbGoTrigger In Children.OfType(Of PlaybackGoTrigger)().ToList()
             If pbGoTrigger.Playback.ArmedPlaybackGoTrigger Is pbGoTrigger Then pbGoTrigger.Playback.Go()
         Next
@@ -497,9 +493,8 @@ Public Class Cue
 
     Protected Overrides Sub NotifyPropertyChanged(<System.Runtime.CompilerServices.CallerMemberName> Optional propertyName As String = "")
         MyBase.NotifyPropertyChanged(propertyName)
-        ' Status and ID are read from State and CueNumber, so they change with them.
+        ' Status is read from State, so it changes with it.
         If propertyName = NameOf(State) Then MyBase.NotifyPropertyChanged(NameOf(Status))
-        If propertyName = NameOf(CueNumber) Then MyBase.NotifyPropertyChanged(NameOf(ID))
     End Sub
 
     Protected Overrides Function RecursivePreviousNodeSearchCriteriaMatch(other As BaseGoable) As Boolean
