@@ -12,7 +12,7 @@ Public Class Inactive
     ''' Returns to Idle if the connection is up, and to Disconnected otherwise.
     ''' </summary>
     Public Overrides Sub SetActive()
-        If CType(_modbusEffect.Connection, ConnectionModbus).Status = ConnectionState.Connected Then
+        If _modbusEffect.Connection.Status = ConnectionState.Connected Then
             SetEffectState(StateEnum.Idle)
         Else
             SetEffectState(StateEnum.Disconnected)
@@ -21,11 +21,11 @@ Public Class Inactive
 
     Public Overrides ReadOnly Property StateName As String
         Get
-            Return "Inactive"
+            Return "Idle"
         End Get
     End Property
     Public Overrides Function ToString() As String
-        Return "Inactive"
+        Return "Idle"
     End Function
 End Class
 End Namespace

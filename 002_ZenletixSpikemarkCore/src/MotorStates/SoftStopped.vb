@@ -29,7 +29,7 @@ Public Class SoftStopped
 
     Public Overrides ReadOnly Property StateName As String
         Get
-            Return NameOf(SoftStopped)
+            Return "SoftStopped"
         End Get
     End Property
 #End Region
