@@ -134,6 +134,7 @@ Public Class PersistenceTests
         motor.Speed.Max = 30
         motor.Connection.Address = "127.0.0.1"
         motor.Scenery.WagonSizeZ = 6
+        motor.Scenery.WagonOriginX = 2
         Dim stepSpike As New Spikes.Spike("Step", 0)
         stepSpike.ValueStrategy = New Spikes.IncrementValueStrategy(motor.Position, motor) With {.Offset = 5}
         motor.Spikes.Add(stepSpike)
@@ -150,6 +151,7 @@ Public Class PersistenceTests
         Assert.Equal(30.0, back.Speed.Max)
         Assert.Equal("127.0.0.1", back.Connection.Address)
         Assert.Equal(6.0, back.Scenery.WagonSizeZ)
+        Assert.Equal(2.0, back.Scenery.WagonOriginX)
         Dim strategy = back.Spikes.Single().ValueStrategy
         Assert.IsType(Of Spikes.IncrementValueStrategy)(strategy)
         Assert.Equal(5.0, strategy.Offset)
