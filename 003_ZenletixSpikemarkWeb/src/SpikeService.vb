@@ -139,8 +139,8 @@ Public Class SpikeService
             Try
                 m.RemoveTheMTSMove()
             Catch ex As Exception
-                ' Without a WPF application (as under Mono) there is no UI thread to move to, so the retry runs here.
-                If System.Windows.Application.Current Is Nothing Then m.RemoveTheMTSMove() Else System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, New Action(Sub() m.RemoveTheMTSMove()))
+                ' Invoke(priority, delegate): Mono's WindowsBase has no Invoke(Action).
+                System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, New Action(Sub() m.RemoveTheMTSMove()))
             End Try
         End If
         Dim movement As MotorMovement = Nothing
@@ -148,11 +148,10 @@ Public Class SpikeService
         Try
             movement = New MotorMovement(m)
         Catch ex As Exception
-            Dim retry As New Action(Sub()
-                                        m.RemoveTheMTSMove()
-                                        movement = New MotorMovement(m)
-                                    End Sub)
-            If System.Windows.Application.Current Is Nothing Then retry() Else System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, retry)
+            System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, New Action(Sub()
+                                                                     m.RemoveTheMTSMove()
+                                                                     movement = New MotorMovement(m)
+                                                                 End Sub))
         End Try
         Return movement
     End Function

@@ -215,9 +215,8 @@ Public Class WebServer
     End Sub
 
     ''' <summary>
-    ''' Expects WebThreadFunction to have created the three servers first. The handlers, the show's
-    ''' and every stagehand's, are removed before the servers stop, so no show event is pushed into
-    ''' a stopped socket server.
+    ''' Expects WebThreadFunction to have created the three servers first. The handlers are removed
+    ''' before the servers stop, so no show event is pushed into a stopping socket server.
     ''' </summary>
     Public Sub StopServer()
 
