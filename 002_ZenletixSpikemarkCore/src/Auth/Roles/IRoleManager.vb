@@ -15,7 +15,7 @@ Namespace Auth.Roles
         ''' <summary>
         ''' The roles, keyed by their lower-case names.
         ''' </summary>
-        Property Items As ZENLETIX.DataStructures.ObservableDictionary(Of String, SpikemarkRole)
+        ReadOnly Property Items As ZENLETIX.DataStructures.ObservableDictionary(Of String, SpikemarkRole)
 
     End Interface
 End Namespace
