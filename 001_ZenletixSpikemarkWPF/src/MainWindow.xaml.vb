@@ -83,6 +83,9 @@ Partial Public Class MainWindow
         CueJog.playbacksControl.CueCommands = CueCommands
         CueJog.modelControl.Content = StageVisualVM.MainStageControl
         CueJog.ControlDevicesPanel.MyShow = MyShow
+        ' The CDS console: its controls jog what the jog workspace selects, its ports run the playbacks.
+        CueJog.ControlDevicesPanel.ConsoleManagerVM = New ViewModels.ConsoleManagerVM(
+            New SpikemarkCore.ConsoleManager(MyShow.PlaybackManager, New SpikemarkCore.ConsoleControlsManager(New SpikemarkCore.Jogging.JogModule(JogVM))), CueCommands)
         CueJog.AddressableEStopPanel.DataContext = ModelManager.Instance
         CueJog.CuesContent.Content = New Controls.CuesControl(CuesVM)
         CueJog.LibraryContent.Content = New Controls.Library.MachineLibraryControl(StagehandCommands)
@@ -238,6 +241,10 @@ Partial Public Class MainWindow
 
     Private Sub OnOscResponseClick(sender As Object, e As RoutedEventArgs)
         ShowOwned(New OSCResponseDialog())
+    End Sub
+
+    Private Sub OnConsoleSettingsClick(sender As Object, e As RoutedEventArgs)
+        CueJog.ControlDevicesPanel.ConsoleManagerVM.OpenConsoleSettings()
     End Sub
 
     Private Sub OnGetPendantLogClick(sender As Object, e As RoutedEventArgs)

@@ -75,6 +75,7 @@ Public Class Show
         _oldPresets = New OldPresetCollection
         _playbackManager = New PlaybackManager(_cues, Nothing)
         _cueSelectionManager = New CueSelectionManager(_cues, _stagehands, Me, _playbackManager)
+        AddHandler _cueSelectionManager.PropertyChanged, Sub(sender, e) If e.PropertyName = "CurrentCue" Then NotifyPropertyChanged("CurrentCue")
         _showstopperNet = New ShowstopperNet.ShowstopperNet(_cueSelectionManager, _playbackManager)
         _oscTrigger = New InputTriggers.OSCInputTrigger(Me, Me, _playbackManager)
         _oscController = New OpenSoundControl.OSCController(_stagehands, New OpenSoundControl.OSCConnection())

@@ -588,7 +588,7 @@ Namespace Converters
 
         Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
             Dim v As Integer = CType(value, Integer)
-            ' Any state other than NoChange counts as part of the movement, Off included.
+            ' Any state other than Unknown counts as part of the movement, Clear included.
             If v = Stagehand.SwitchState.Unknown Then
                 Return False
             End If
@@ -598,7 +598,7 @@ Namespace Converters
 
         Public Function ConvertBack(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.ConvertBack
             Dim v As Boolean = CType(value, Boolean)
-            ' Checking sets On and unchecking sets NoChange, so this converter never produces Off.
+            ' Checking sets Activated and unchecking sets Unknown, so this converter never produces Clear.
             If v Then
                 Return Stagehand.SwitchState.Activated
             End If
@@ -621,8 +621,8 @@ Namespace Converters
 
         Public Function ConvertBack(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.ConvertBack
             Dim v As Boolean = CType(value, Boolean)
-            ' Unchecking sets Off rather than NoChange, so this pair of converters never produces
-            ' NoChange.
+            ' Unchecking sets Clear rather than Unknown, so this pair of converters never produces
+            ' Unknown.
             If v Then
                 Return Stagehand.SwitchState.Activated
             End If

@@ -6,7 +6,7 @@ Imports Zenletix.SpikemarkCore
 Namespace Converters
 
     ''' <summary>
-    ''' Off shows green and On shows crimson. Any other switch state falls back to dark gray.
+    ''' Clear shows green and Activated shows crimson. Any other switch state falls back to dark gray.
     ''' </summary>
     Public Class SwitchStateToBrushConverter
         Implements IValueConverter

@@ -21,7 +21,7 @@ Namespace Converters
             r.RadiusY = 3
             r.Stroke = Brushes.Gray
             r.StrokeThickness = 2
-            ' Colors match SwitchStateToBrushConverter: green for Off, crimson for On, dark gray
+            ' Colors match SwitchStateToBrushConverter: green for Clear, crimson for Activated, dark gray
             ' otherwise.
             Select Case CType(value, SpikemarkCore.Stagehand.SwitchState)
                 Case Stagehand.SwitchState.Clear

@@ -5,7 +5,7 @@ Imports System.ComponentModel
 Namespace ViewModels
     ''' <summary>
     ''' Exposes each limit-override state as a Visibility so the view can bind warnings directly. A
-    ''' warning shows only when the switch state is Closed; any other state hides it.
+    ''' warning shows only when the switch state is Activated; any other state hides it.
     ''' </summary>
     Public Class FaultsViewModel
         Inherits BaseViewModel
@@ -23,7 +23,7 @@ Namespace ViewModels
 
         Public ReadOnly Property FwdLimitOverriden As Visibility
             Get
-                ' Only Closed shows the warning; every other SwitchState collapses it.
+                ' Only Activated shows the warning; every other SwitchState collapses it.
                 If _backingFaults.FwdLimOverriden = Stagehand.SwitchState.Activated Then
                     Return Visibility.Visible
                 Else

@@ -560,7 +560,7 @@ Namespace ViewModels.Stagehands
         ''' <returns></returns>
         ''' <remarks></remarks>
         Protected Overridable Function SwitchStateToColor(switchState As Stagehand.SwitchState) As String
-            ' Any switch state other than On or Off maps to the unknown colour.
+            ' Any switch state other than Activated or Clear maps to the unknown colour.
             If switchState = Stagehand.SwitchState.Activated Then
                 Return SWITCH_ACTIVATED_COLOR
             ElseIf switchState = Stagehand.SwitchState.Clear Then
@@ -577,7 +577,7 @@ Namespace ViewModels.Stagehands
         ''' <returns></returns>
         ''' <remarks></remarks>
         Protected Overridable Function SwitchStateToBrushName(switchState As Stagehand.SwitchState) As String
-            ' Any switch state other than On or Off maps to the unknown brush name.
+            ' Any switch state other than Activated or Clear maps to the unknown brush name.
             If switchState = Stagehand.SwitchState.Activated Then
                 Return SWITCH_ACTIVATED_BRUSHNAME
             ElseIf switchState = Stagehand.SwitchState.Clear Then
