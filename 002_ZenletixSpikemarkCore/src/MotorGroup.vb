@@ -755,6 +755,7 @@ Public Class MotorGroup
     ''' The group's own connection carries nothing; the group follows its motors' connections.
     ''' </summary>
     Protected Overrides Sub OnNetworkStateChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
+        If e.PropertyName = "Status" Then NotifyPropertyChanged("MotorGroupConnectionStateChanged")
     End Sub
 
     Protected Overrides Sub ParseNetworkResponse(ByVal sourceConnection As IConnection, ByVal response As String)
