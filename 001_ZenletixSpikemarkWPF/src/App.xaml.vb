@@ -33,6 +33,10 @@ Partial Public Class Application
             Exit Sub
         End If
 
+        ' The address chosen in the options; the show keeps its own while none is stored.
+        Dim spikemarkIP As String = CStr(regKey.GetValue(SpikemarkCore.Authorization.SPIKEMAKR_IP, Nothing))
+        If Not String.IsNullOrEmpty(spikemarkIP) Then Show.Instance.SpikemarkIPAddr = spikemarkIP
+
         ' A missing value returns Nothing, which the IsNullOrEmpty check below also catches.
         Dim showPath As String = CStr(regKey.GetValue(SpikemarkCore.Authorization.DEFAULT_SHOW_REGISTER_NAME, Nothing))
 

@@ -64,8 +64,10 @@ Partial Public Class MainWindow
         PresetsVM = New ViewModels.Presets.PresetsControlVM(MyShow.Presets, StageVisualVM, MyShow.PlaybackManager, FilterableStagehands)
         PresetsVM.Control = New Controls.Presets.PresetsControl()
 
-        ' The Showstopper console's buttons run the cue commands.
+        ' The Showstopper console's buttons run the cue commands; its jog buttons jog what the jog
+        ' workspace selects.
         MyShow.ShowstopperNet.Listener = New ShowstopperNetListener(CueCommands)
+        MyShow.ShowstopperNet.JogManagerProvider = JogVM
 
         InitializeComponent()
 
@@ -86,6 +88,8 @@ Partial Public Class MainWindow
         ' The CDS console: its controls jog what the jog workspace selects, its ports run the playbacks.
         CueJog.ControlDevicesPanel.ConsoleManagerVM = New ViewModels.ConsoleManagerVM(
             New SpikemarkCore.ConsoleManager(MyShow.PlaybackManager, New SpikemarkCore.ConsoleControlsManager(New SpikemarkCore.Jogging.JogModule(JogVM))), CueCommands)
+        ' The console's E-stop is a node of each show's Showstopper.
+        AddHandler MyShow.PropertyChanged, Sub(sender, e) If e.PropertyName = "Showstopper" Then MyShow.Showstopper.AddNodeProvider(CueJog.ControlDevicesPanel.ConsoleManagerVM.ConsoleManager.ConsoleControlsManager)
         CueJog.AddressableEStopPanel.DataContext = ModelManager.Instance
         CueJog.CuesContent.Content = New Controls.CuesControl(CuesVM)
         CueJog.LibraryContent.Content = New Controls.Library.MachineLibraryControl(StagehandCommands)

@@ -279,4 +279,52 @@ Public Class ShowControlTests
     End Sub
 #End Region
 
+#Region "OSC input trigger"
+    ''' <summary>
+    ''' A sender on 127.0.0.1 sets the move of playback 2's first step (a cue with two playbacks
+    ''' numbers each playback's steps from 1) and then runs the cue on playback 1; each message is
+    ''' answered on the sender's address.
+    ''' </summary>
+    <Fact>
+    Public Sub OscInputTriggerSetsTheAddressedMoveAndRunsTheCue()
+        Dim playbacks = Show.Instance.PlaybackManager
+        Dim pb1 = playbacks.AddPlayback(), pb2 = playbacks.AddPlayback()
+        Dim m = NewIdleMotor()
+        m.Name = "Stage Left"
+        Dim cue = AddMoveCue(pb1, m, 2000)
+        Dim otherMove = AddMove(DirectCast(cue.AddNewPlaybackGoTrigger(pb2).Executee, Sequence).AddNewSequenceStep(), m, 5)
+        Dim trigger = Show.Instance.OSCTrigger
+        Using replies As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)), sender As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            replies.Client.ReceiveTimeout = 5000
+            DirectCast(trigger.ResponseConnection, OSCStagehandConnection).Port = DirectCast(replies.Client.LocalEndPoint, IPEndPoint).Port
+            Using free As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+                trigger.TriggerConnection.Port = DirectCast(free.Client.LocalEndPoint, IPEndPoint).Port
+            End Using
+            trigger.TriggerConnection.Connect()
+            Try
+                Dim ask = Function(message As OpenSoundControl.Message) As String
+                              Dim bytes = message.EncodeMessage()
+                              sender.Send(bytes, bytes.Length, "127.0.0.1", trigger.TriggerConnection.Port)
+                              Dim remote As New IPEndPoint(IPAddress.Any, 0)
+                              Dim reply As New OpenSoundControl.Message(replies.Receive(remote), DateTime.Now)
+                              Do While reply.AddressString <> "/spikemark/reply"
+                                  reply = New OpenSoundControl.Message(replies.Receive(remote), DateTime.Now)
+                              Loop
+                              Return reply.Arguments(0).Data.ToString()
+                          End Function
+                Dim setPosition As New OpenSoundControl.Message($"/cue/{cue.CueNumber}/playback/{pb2.Number}/step/1/motor/Stage_Left/position")
+                setPosition.AddFloatArgument(42.0F)
+                Assert.Contains("""Success"":true", ask(setPosition))
+                Assert.Equal(42.0, otherMove.Position.Value)
+                Assert.Equal(2000.0, cue.GetChildrenOfType(Of Movements.MotorMovement)().Single(Function(mv) mv IsNot otherMove).Position.Value)
+
+                Assert.Contains("""Success"":true", ask(New OpenSoundControl.Message($"/cue/{cue.CueNumber}/playback/{pb1.Number}/go")))
+                Assert.True(WaitFor(Function() m.Position.Value > 100), $"motor at {m.Position.Value}")
+            Finally
+                trigger.TriggerConnection.Disconnect()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class

@@ -5,8 +5,9 @@ Imports Zenletix.SpikemarkWPF.ViewModels
 Namespace Converters
 
     ''' <summary>
-    ''' Wraps a user name in the LoginVM.LoginInfo that CreateAccountVM.CreateAccountCommand takes as
-    ''' its parameter. The password stays out of it: the view model reads its own CurrentPassword.
+    ''' Wraps a user name in the LoginVM.LoginInfo that CreateAccountVM.CreateAccountCommand and
+    ''' LoginVM.AuthenticateUserCommand take as their parameter. The password stays out of it: the
+    ''' view models read their own.
     ''' </summary>
     Public Class UsernameToLoginInfoConverter
         Implements IValueConverter

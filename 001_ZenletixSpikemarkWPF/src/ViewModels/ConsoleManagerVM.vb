@@ -130,6 +130,7 @@ Public Class ConsoleManagerVM
             If value <> _backingConsole.AutoConnect Then
                 ActivityLog.LogInfo(Me, $"Console AutoConnect set to {value}.")
                 _backingConsole.AutoConnect = value
+                _backingConsole.SaveAutoConnectSettingToRegistry()
                 NotifyPropertyChanged("AutoConnect")
             End If
         End Set

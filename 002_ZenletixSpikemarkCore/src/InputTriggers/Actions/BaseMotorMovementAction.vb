@@ -27,7 +27,7 @@ Namespace InputTriggers.Actions
             If foundCue Is Nothing Then Return Nothing
             Dim pbTrigger = foundCue.GetChildrenOfType(Of PlaybackGoTrigger).FirstOrDefault(Function(p) p.Playback.Number = CInt(actionData.PlaybackNumber))
             If pbTrigger Is Nothing Then Return Nothing
-            Dim [step] = CType(pbTrigger.Executee, Sequence).GetOrderedListOfGoables(Of SequenceStep)(Nothing).FirstOrDefault(Function(s) s.StepNumber = CInt(actionData.StepNumber))
+            Dim [step] = CType(pbTrigger.Executee, Sequence).GetOrderedListOfGoables(Of SequenceStep)(pbTrigger.Executee).FirstOrDefault(Function(s) s.StepNumber = CInt(actionData.StepNumber))
             If [step] Is Nothing Then Return Nothing
             Return [step].GetChildrenOfType(Of MotorMovement).FirstOrDefault(Function(m) m.Motor Is foundMotor)
         End Function
