@@ -77,7 +77,6 @@ Partial Public Class MainWindow
             .StagehandProvider = MyShow,
             .CueProvider = MyShow,
             .StageProvider = MyShow}
-        ctlMotorEditor.cntStagehand.SetBinding(ContentControl.ContentProperty, "CurrentStagehandPropertyControl")
 
         CueJog.playbacksControl.PlaybackManager = MyShow.PlaybackManager
         CueJog.playbacksControl.CueCommands = CueCommands
@@ -104,7 +103,9 @@ Partial Public Class MainWindow
         DataContext = Me
 
         ' The program's start: with the window built, the default show from the registry, or the
-        ' starter show, is loaded once. Loading restores the layout into this window.
+        ' starter show, is loaded once, in the simulation mode saved at the last exit. Loading
+        ' restores the layout into this window.
+        MyShow.CueSelectionManager.IsSimulating = AppPreferences.Instance.GetIsSimulating()
         My.Application.StuffShow(CType(FileCommands.OpenFileCmd, Commands.FileCommands.OpenCommand))
     End Sub
 

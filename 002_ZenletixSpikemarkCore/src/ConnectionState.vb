@@ -12,6 +12,4 @@ Public Enum ConnectionState
     PartiallyConnected
     [Error]
     Errors
-    Online
-    Pinging
 End Enum

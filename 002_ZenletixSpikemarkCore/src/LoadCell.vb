@@ -253,9 +253,12 @@ Public Class LoadCell
         ChangeValues(_stagehandConfig(0), _stagehandConfig(1), _stagehandConfig(2), _stagehandConfig(3), _stagehandConfig(4))
     End Sub
 
-    Public Sub ToggleAlarms(disable As Boolean)
-        If disable <> _alarmsDisabled Then
-            _alarmsDisabled = disable
+    ''' <summary>
+    ''' True turns the alarms on (the Alarms On command), False turns them off.
+    ''' </summary>
+    Public Sub ToggleAlarms(alarmsOn As Boolean)
+        If alarmsOn = _alarmsDisabled Then
+            _alarmsDisabled = Not alarmsOn
             NotifyPropertyChanged(NameOf(AlarmsDisabled))
             NotifyPropertyChanged(NameOf(MotorIsOverweight))
             NotifyPropertyChanged(NameOf(MotorIsUnderweight))

@@ -95,4 +95,16 @@ Public Class MotorTests
         Assert.True(WaitFor(Function() m.Position.Value = stoppedAt - 200), $"at {m.Position.Value} in {m.State.StateName}")
     End Sub
 
+    ''' <summary>
+    ''' As the Load Cells menu's Alarms Off and Alarms On commands pass False and True.
+    ''' </summary>
+    <Fact>
+    Public Sub LoadCellAlarmsOffThenOn()
+        Dim m = AddMotor()
+        m.LoadCell.ToggleAlarms(False)
+        Assert.True(m.LoadCell.AlarmsDisabled)
+        m.LoadCell.ToggleAlarms(True)
+        Assert.False(m.LoadCell.AlarmsDisabled)
+    End Sub
+
 End Class

@@ -1,7 +1,7 @@
 Namespace Controls
 Partial Public Class MotorEditor
     ''' <summary>
-    ''' Shell only. cntStagehand stays empty unless something assigns its content.
+    ''' cntStagehand shows the property panel of the MotorEditorViewModel set as DataContext.
     ''' </summary>
     Public Sub New()
 

@@ -4,10 +4,10 @@ Imports Zenletix.SpikemarkWPF.ViewModels.Stagehands
 Namespace Controls
 Public Class StagehandFilters
     ''' <summary>
-    ''' Connected means Pinging only. A status that is neither Pinging nor Disconnected matches
-    ''' neither filter.
+    ''' A status that is neither Connected nor Disconnected, such as Connecting, matches neither
+    ''' filter.
     ''' </summary>
-    Public Shared ReadOnly ConnectedFilter As New Filter(Of StagehandVM)("Connected", Function(stagehands) stagehands.Where(Function(stagehand) stagehand.BackingStagehand.Connection.Status = ConnectionState.Pinging))
+    Public Shared ReadOnly ConnectedFilter As New Filter(Of StagehandVM)("Connected", Function(stagehands) stagehands.Where(Function(stagehand) stagehand.BackingStagehand.Connection.Status = ConnectionState.Connected))
     Public Shared ReadOnly DisconnectedFilter As New Filter(Of StagehandVM)("Disconnected", Function(stagehands) stagehands.Where(Function(stagehand) stagehand.BackingStagehand.Connection.Status = ConnectionState.Disconnected))
     ''' <summary>
     ''' Unlike the others, this one builds a list straight away when applied. The rest stay lazy and

@@ -41,7 +41,7 @@ Namespace Commands.SpikeCommands
             ' CanExecute is re-checked here so a direct call with any other parameter does
             ' nothing.
             If CanExecute(parameter) Then
-                DirectCast(parameter, MotorVM).AddNewSpike("New Spike", Double.NaN)
+                DirectCast(parameter, StagehandVM).AddNewSpike("New Spike", Double.NaN)
                 ActivityLog.LogInfo("Add Spike Command", "Executed")
             End If
         End Sub

@@ -66,6 +66,7 @@ Public MustInherit Class BaseDriveCommand
             ' so the old objects stop raising CanExecuteChanged.
             RemoveHandler Me.MotorObserved.PropertyChanged, AddressOf Me.ObservedPropertyChanged
             RemoveHandler Me.MotorObserved.Drive.PropertyChanged, AddressOf Me.ObservedPropertyChanged
+            Me.MotorObserved = Nothing
 
         End If
 

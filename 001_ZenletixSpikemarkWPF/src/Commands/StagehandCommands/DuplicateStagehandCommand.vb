@@ -46,11 +46,11 @@ Public Class DuplicateStagehandCommand
             toDuplicate = _selectionManager.SelectedStagehands.Select(Function(vm) vm.BackingStagehand).ToList()
         End If
 
-        ' The checks are separate Ifs, not ElseIf. An object matching several TypeOf tests is
-        ' added once per match, and one matching none is skipped without notice.
+        ' A group is also a Motor, so it is copied only as a group. A stagehand matching none of
+        ' the types is skipped without notice.
         For Each pos In toDuplicate
 
-            If TypeOf pos Is Motor Then
+            If TypeOf pos Is Motor AndAlso Not TypeOf pos Is MotorGroup Then
                 Show.Instance.Stagehands.AddNewMotor(CType(pos, Motor), False)
             End If
             If TypeOf pos Is MotorGroup Then

@@ -44,8 +44,8 @@ Public Class ResetPositionCommand
     End Property
 
     Protected Overrides Function SecureCanExecute(parameter As Object) As Boolean
-        ' Enabled only while the motor's connection is Online.
-        Return SelectedMotor.Connection.Status = ConnectionState.Online
+        ' Enabled only while the motor is connected.
+        Return SelectedMotor.Connection.Status = ConnectionState.Connected
     End Function
 
 
