@@ -273,9 +273,10 @@ Namespace Models
                 Next
             End If
 
-            ' A Reset carries no OldItems, so removal works from a snapshot of the filtered list.
+            ' A Reset carries no OldItems, so removal works from a snapshot of the unfiltered list,
+            ' which also holds the view models the filter hides.
             If e.Action = NotifyCollectionChangedAction.Reset Then
-                For Each item In _filteredStagehands.ToList()
+                For Each item In _unfilteredStagehands.ToList()
                     RemoveRawStagehand(item.BackingStagehand)
                 Next
                 _filteredStagehands.Clear()
