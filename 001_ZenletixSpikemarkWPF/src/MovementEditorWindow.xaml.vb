@@ -41,6 +41,7 @@ Public Class MovementEditorWindow
             End If
             _goableEditorVM = value
             movementEditor.Content = _goableEditorVM.GetEditorControl()
+            DataContext = _goableEditorVM
             Title = _goableEditorVM.WindowTitle
             If _goableEditorVM IsNot Nothing AndAlso _goableEditorVM.BackingGoableVM IsNot Nothing Then
                 _goableEditorVM.BackingGoableVM.IsEditing = True
@@ -58,9 +59,12 @@ Public Class MovementEditorWindow
     End Sub
 
     Private Sub HandlePreviewKeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles Me.PreviewKeyDown
+        ' ENTER in a text box saves the editor's changes.
+        If Content.SaveChangesOnReturnKeyPressCmd.CanExecute(e) Then Content.SaveChangesOnReturnKeyPressCmd.Execute(e)
         If e.Key <> System.Windows.Input.Key.Escape Then Return
 
-        ' close the editor on ESC
+        ' cancel the changes and close the editor on ESC
+        Content.CancelChangesCmd.Execute(Nothing)
         Close()
     End Sub
 

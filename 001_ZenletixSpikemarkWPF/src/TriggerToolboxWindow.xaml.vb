@@ -1,7 +1,7 @@
 Imports System.Windows
 
 ''' <summary>
-''' Plain window whose XAML is an empty grid.
+''' Holds the trigger toolbox, whose tools are dragged onto a cue's playback in the cue list.
 ''' </summary>
 Public Class TriggerToolboxWindow
 

@@ -26,7 +26,7 @@ Public MustInherit Class BaseGoableEditorVM
 	''' Do whatever is necessary for the editor to save its changes, and then close the editor.
 	''' </summary>
 	''' <remarks>
-	''' This is only called when user hits the ENTER key.
+	''' This is called when the user hits the ENTER key or the editor window's Save button.
 	''' </remarks>
 	Public MustOverride Sub SaveChanges()
 
@@ -34,7 +34,7 @@ Public MustInherit Class BaseGoableEditorVM
 	''' Do whatever is necessary for the editor to cancel its changes, and then close the editor.
 	''' </summary>
 	''' <remarks>
-	''' This is only called when user hits the ESC key.
+	''' This is called when the user hits the ESC key or the editor window's Cancel button.
 	''' </remarks>
 	Public MustOverride Sub CancelChanges()
 

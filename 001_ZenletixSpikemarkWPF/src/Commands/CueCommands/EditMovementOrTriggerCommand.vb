@@ -32,6 +32,8 @@ Namespace Commands.CueCommands
 
                 ' CanExecute guaranteed a BaseGoableVM here.
                 Dim vm As BaseGoableEditorVM = (DirectCast(parameter, BaseGoableVM)).GetEditorVM
+                ' A view model without an editor has said so and gives Nothing; no editor is shown.
+                If vm Is Nothing Then Return
                 _editorWindow.Content = vm
                 vm.DisplayTimeUnits = ShouldDisplayTimeUnits()
                 _editorWindow.Show()

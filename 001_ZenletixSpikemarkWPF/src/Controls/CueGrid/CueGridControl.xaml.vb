@@ -23,6 +23,17 @@ Public Class CueGridControl
 
         ' Add any initialization after the InitializeComponent() call.
         _cueGridLogic = New CueGridLogic(selectionManager)
+        ' The panels lay out what the logic builds: the stagehand headers above the cells, the
+        ' cue link connectors and cue headers to their left.
+        Dim panels As Panel() = {New CueGridColumnHeaders(selectionManager) With {.LogicController = _cueGridLogic},
+                                 New CueGridRowConnectors(selectionManager) With {.LogicController = _cueGridLogic},
+                                 New CueGridRowHeaders(selectionManager) With {.LogicController = _cueGridLogic},
+                                 New CueGridCells(selectionManager) With {.LogicController = _cueGridLogic}}
+        For i = 0 To panels.Length - 1
+            Grid.SetRow(panels(i), If(i = 0, 0, 1))
+            Grid.SetColumn(panels(i), If(i = 0, 2, i - 1))
+            CueGrid.Children.Add(panels(i))
+        Next
         ' The logic is bound to the shared Show instance when the control is built.
         _cueGridLogic.Show = Show.Instance
 

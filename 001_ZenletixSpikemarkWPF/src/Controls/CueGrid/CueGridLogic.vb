@@ -612,8 +612,8 @@ Public Class CueGridLogic
 
     'cues/cue movements/movements
     Private Sub CueChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
-        ' Only an ID change re-sorts the rows. Other property changes leave order alone.
-        If e.PropertyName.Equals("ID") Then
+        ' Only a cue number change re-sorts the rows. Other property changes leave order alone.
+        If e.PropertyName.Equals("CueNumber") Then
             _rows.Sort()
             NotifyPropertyChanged("Rows")
             NotifyPropertyChanged("Cells")

@@ -56,11 +56,12 @@ Namespace Controls.CueGrid
 
         Private Sub Button1_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles Button1.Click
 
-            ' The new movement goes into the cue's first sequence step; a cue without one takes
-            ' none. Checks run in order and the first matching type wins (a motor group is also a
-            ' Motor, so plain motors exclude it). A stagehand of any other type does nothing.
+            ' The new movement goes into the cue's first sequence step; a cue without one first
+            ' gets a step on playback 1. Checks run in order and the first matching type wins (a
+            ' motor group is also a Motor, so plain motors exclude it). A stagehand of any other
+            ' type does nothing.
             Dim sequenceStep As SequenceStep = _cue.GetChildrenOfType(Of SequenceStep)().FirstOrDefault()
-            If sequenceStep Is Nothing Then Return
+            If sequenceStep Is Nothing Then sequenceStep = DirectCast(_cue.AddNewPlaybackGoTrigger(Show.Instance.PlaybackManager.GetPlaybackByNumber(1)).Executee, Sequence).AddNewSequenceStep
             If TypeOf _stagehand Is Motor AndAlso Not TypeOf _stagehand Is MotorGroup Then
                 sequenceStep.AddNewMotorMovement(_stagehand)
             ElseIf TypeOf _stagehand Is Fx Then

@@ -74,7 +74,7 @@ Namespace Controls.CueGrid
             ' whenever Data changes.
             BindingOperations.ClearBinding(selectedBorder, Control.BorderBrushProperty)
 
-            Dim selectBinding As New Binding("SelectedStagehand")
+            Dim selectBinding As New Binding("SelectedStagehand.BackingStagehand")
             selectBinding.Source = _selectionManager
             Dim selectConverter As New SelectedToBrushConverter
             selectBinding.Converter = selectConverter
@@ -83,11 +83,11 @@ Namespace Controls.CueGrid
         End Sub
 
         Public Sub OnStagehandClick(sender As Object, args As RoutedEventArgs)
-            _selectionManager.SelectedStagehand = sender.Datacontext
+            _selectionManager.SelectedStagehand = GetStagehandVm(sender.DataContext)
         End Sub
 
         Private Sub Button_OnPreviewMouseRightButtonUp(sender As Object, e As MouseButtonEventArgs)
-            _selectionManager.SelectedStagehand = sender.Datacontext
+            _selectionManager.SelectedStagehand = GetStagehandVm(sender.DataContext)
             ' Left unhandled so the border's context menu still opens; selecting first makes the
             ' menu commands act on this machine.
             e.Handled = False
@@ -174,7 +174,7 @@ Namespace Controls.CueGrid
 
         Private Sub StagehandControlButton_PreviewMouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
             _isDragging = True
-            _selectionManager.SelectedStagehand = sender.Datacontext
+            _selectionManager.SelectedStagehand = GetStagehandVm(sender.DataContext)
             ' This control must be the header of a column in _logic.Columns, or _selectedColumn is
             ' Nothing and the next line throws.
             _selectedColumn = _logic.Columns.Find(Function(value As Column) value.Header.Equals(Me))
@@ -240,8 +240,15 @@ Namespace Controls.CueGrid
         End Sub
 
         Private Sub ChildStagehandClick(sender As Object, e As MouseButtonEventArgs)
-            _selectionManager.SelectedStagehand = sender.DataContext
+            _selectionManager.SelectedStagehand = GetStagehandVm(sender.DataContext)
         End Sub
+
+        ''' <summary>
+        ''' The selection holds stagehand view models, while the buttons here carry the stagehands.
+        ''' </summary>
+        Private Function GetStagehandVm(stagehand As Stagehand) As StagehandVM
+            Return CType(Application.Current.MainWindow, MainWindow).FilterableStagehands.GetStagehandVmFromStagehand(stagehand)
+        End Function
 
     End Class
 End Namespace

@@ -2,7 +2,8 @@ Imports Zenletix.SpikemarkWPF.ViewModels
 
 Namespace Controls.TriggerToolbox
 ''' <summary>
-''' This control holds only ToolIconRec. TriggerToolboxControl sets its DataContext and icon fill.
+''' This control holds ToolIconRec and the tool's name. TriggerToolboxControl sets its DataContext and
+''' icon fill.
 ''' </summary>
 Public Class TriggerToolControl
     Public Sub New()
@@ -12,6 +13,18 @@ Public Class TriggerToolControl
 
         ' Add any initialization after the InitializeComponent() call.
 
+    End Sub
+
+    ''' <summary>
+    ''' The tool's view model starts dragging its trigger once the pressed mouse has moved far
+    ''' enough; dropped on a cue's playback, the trigger is added to that playback's step.
+    ''' </summary>
+    Private Sub TriggerToolControl_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
+        CType(DataContext, BaseViewModel).MouseDownCmd.Execute(e)
+    End Sub
+
+    Private Sub TriggerToolControl_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
+        CType(DataContext, BaseViewModel).MouseMoveCmd.Execute(e)
     End Sub
 
 End Class
