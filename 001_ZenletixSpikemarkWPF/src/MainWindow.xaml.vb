@@ -102,9 +102,14 @@ Partial Public Class MainWindow
         AddHandler ModelManager.Instance.PropertyChanged, AddressOf OnModelManagerPropertyChanged
 
         DataContext = Me
+    End Sub
 
-        ' The program's start: with the window built, the default show from the registry, or the
-        ' starter show, is loaded once. Loading restores the layout into this window.
+    ''' <summary>
+    ''' The program's start: once the window is shown, the default show from the registry, or the
+    ''' starter show, is loaded once. Loading restores the layout into this window and reopens the
+    ''' pop-outs it owns, which needs the window shown.
+    ''' </summary>
+    Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         My.Application.StuffShow(CType(FileCommands.OpenFileCmd, Commands.FileCommands.OpenCommand))
     End Sub
 
