@@ -11,4 +11,18 @@ Public Class RestoreCueWindow
         ' Add any initialization after the InitializeComponent() call.
 
     End Sub
+
+    ''' <summary>
+    ''' The list's selection is handed on to the view model's selected moves, which the restore cue
+    ''' is built from.
+    ''' </summary>
+    Private Sub lstMovesToRestore_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
+        Dim vm As RestoreCueControlVM = CType(DataContext, RestoreCueControlVM)
+        For Each removed In e.RemovedItems
+            vm.SelectedMovesToRestoreVM.Remove(removed)
+        Next
+        For Each added In e.AddedItems
+            If Not vm.SelectedMovesToRestoreVM.Contains(added) Then vm.SelectedMovesToRestoreVM.Add(added)
+        Next
+    End Sub
 End Class
