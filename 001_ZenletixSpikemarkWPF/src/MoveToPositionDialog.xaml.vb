@@ -44,7 +44,8 @@ Partial Public Class MoveToPositionDialog
         InitializeComponent()
 
         ' The dialog is its own binding source, so the XAML bindings to StagehandName and
-        ' MotorMove.Position.Value resolve against these properties.
+        ' MotorMove's position, speed, acceleration, ramp and total time resolve against these
+        ' properties.
         Me.DataContext = Me
 
         Dim motor = TryCast(stagehand.BackingStagehand, Motor)

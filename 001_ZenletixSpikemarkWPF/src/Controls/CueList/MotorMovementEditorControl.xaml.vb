@@ -34,6 +34,14 @@ Partial Public Class MotorMovementEditorControl
 
     End Sub
 
+    ''' <summary>
+    ''' A spike picked in the list becomes the movement's target; the editor's command takes the
+    ''' event's arguments.
+    ''' </summary>
+    Private Sub HandleSpikeSelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs)
+        DirectCast(DataContext, ViewModels.Movements.MotorMovementEditorVM).SpikeSelectionChangedCmd.Execute(e)
+    End Sub
+
     Private Sub Window_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         motorMovePositionEditor.Focus()
     End Sub
