@@ -80,8 +80,9 @@ Partial Public Class MainWindow
             .CueProvider = MyShow,
             .StageProvider = MyShow}
 
-        CueJog.playbacksControl.PlaybackManager = MyShow.PlaybackManager
+        ' CueCommands first: setting PlaybackManager builds each playback's view model with them.
         CueJog.playbacksControl.CueCommands = CueCommands
+        CueJog.playbacksControl.PlaybackManager = MyShow.PlaybackManager
         CueJog.modelControl.Content = StageVisualVM.MainStageControl
         CueJog.ControlDevicesPanel.MyShow = MyShow
         ' The CDS console: its controls jog what the jog workspace selects, its ports run the playbacks.
@@ -356,6 +357,7 @@ Partial Public Class MainWindow
 
     Private Sub OnPlaybacksWindowClick(sender As Object, e As RoutedEventArgs)
         Dim playbackWindow As New PlaybacksWindow
+        playbackWindow.playbacksControl.CueCommands = CueCommands
         playbackWindow.playbacksControl.PlaybackManager = MyShow.PlaybackManager
         ShowOwned(playbackWindow)
     End Sub

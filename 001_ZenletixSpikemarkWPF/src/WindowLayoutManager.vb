@@ -346,6 +346,7 @@ Public Class WindowLayoutManager
 
             playbackWindow.Owner = My.Application.MainWindow
             ' The pop-out uses the PlaybackManager of the main window's show.
+            playbackWindow.playbacksControl.CueCommands = mainWnd.CueCommands
             playbackWindow.playbacksControl.PlaybackManager = mainWnd.MyShow.PlaybackManager
             playbackWindow.Show()
         Next
