@@ -323,10 +323,6 @@ Partial Public Class MainWindow
         ShowOwned(New RoleManagmentWindow())
     End Sub
 
-    Private Sub OnEditUserClick(sender As Object, e As RoutedEventArgs)
-        ShowOwned(New EditUserWindow())
-    End Sub
-
     Private Sub OnLogViewerClick(sender As Object, e As RoutedEventArgs)
         ShowOwned(New LogViewer())
     End Sub

@@ -32,6 +32,7 @@ Public Class RedetectDriveCommand
     <PermissionableMethodAspect(PermissionName:="Redetect Drive")>
     Protected Overrides Sub SecureExecute(parameter As Object)
         ActivityLog.LogInfo(Me, "Re-detecting Drive")
+        SelectedMotor.Drive.DetectDrive()
     End Sub
 
     Public Overrides Function ToString() As String
