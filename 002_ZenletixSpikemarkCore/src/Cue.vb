@@ -196,6 +196,11 @@ Public Class Cue
     ''' </summary>
     Private Shared _runIdCounter As Integer = 0
     Private _runId As Integer = 0
+    ''' <summary>
+    ''' Set while ResetState runs. A load starts with that reset, and the idle it passes through
+    ''' is no status of the cue, so Status is not raised for it.
+    ''' </summary>
+    Private _isResetting As Boolean = False
 
     ''' <summary>
     ''' The cue number under the name cue links and actions use.
@@ -494,7 +499,16 @@ Public Class Cue
     Protected Overrides Sub NotifyPropertyChanged(<System.Runtime.CompilerServices.CallerMemberName> Optional propertyName As String = "")
         MyBase.NotifyPropertyChanged(propertyName)
         ' Status is read from State, so it changes with it.
-        If propertyName = NameOf(State) Then MyBase.NotifyPropertyChanged(NameOf(Status))
+        If propertyName = NameOf(State) AndAlso Not _isResetting Then MyBase.NotifyPropertyChanged(NameOf(Status))
+    End Sub
+
+    Public Overrides Sub ResetState()
+        _isResetting = True
+        Try
+            MyBase.ResetState()
+        Finally
+            _isResetting = False
+        End Try
     End Sub
 
     Protected Overrides Function RecursivePreviousNodeSearchCriteriaMatch(other As BaseGoable) As Boolean

@@ -275,6 +275,8 @@ Public Class QuickCueManager
         End If
 
         playbackManager.LoadCue(_cue)
+        ' The playback's go loads the step again; loading it here offers the panel's Run and Unload.
+        Load()
     End Sub
 
     Public Sub LoadStepToPlayback(playback As Playback, playbackManager As IPlaybackManager, stp As SequenceStep)

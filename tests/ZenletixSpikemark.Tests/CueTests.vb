@@ -79,6 +79,61 @@ Public Class CueTests
         Assert.True(WaitFor(Function() manager.State.IsComplete), $"quick cue {manager.State}")
     End Sub
 
+    ''' <summary>
+    ''' As the quick cue panel does: Load on the chosen playback leaves the step loaded, so its
+    ''' Unload and Run commands are offered and act on it.
+    ''' </summary>
+    <Fact>
+    Public Sub QuickCuePanelUnloadsAndRunsWhatItLoaded()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim manager As New QuickCueManager(New IdentityStagehandList({motor}, Show.Instance.Stagehands))
+        manager.Position = 3
+
+        manager.LoadToPlayback(pb, Show.Instance.PlaybackManager)
+        Assert.True(manager.SequenceStep.State.IsLoaded, $"quick cue {manager.State}")
+        manager.Unload()
+        Assert.True(WaitFor(Function() manager.SequenceStep.State.IsIdle), $"quick cue {manager.State}")
+        manager.LoadToPlayback(pb, Show.Instance.PlaybackManager)
+        Assert.True(manager.SequenceStep.State.IsLoaded, $"quick cue {manager.State}")
+        manager.Go()
+
+        Assert.True(WaitFor(Function() IsAt(motor, 3)), $"motor {motor.State} at {motor.Position.Value}")
+    End Sub
+
+    ''' <summary>
+    ''' As the restore cue window does: the restore command's moves (the cue's final moves), copied
+    ''' by RestoreCueControlVM into one step of a new cue loaded on the chosen playback.
+    ''' </summary>
+    <Fact>
+    Public Sub RestoreCuePutsItsMotorsBackAndLeavesTheCueAsItWas()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim restored = AddMoveCue(pb, motor, 3)
+        Dim later = AddMoveCue(pb, motor, 7)
+        Show.Instance.PlaybackManager.LoadCue(restored)
+        pb.Go()
+        Assert.True(WaitFor(Function() restored.State.IsComplete), $"cue {restored.Status}")
+        pb.Go()
+        Assert.True(WaitFor(Function() later.State.IsComplete AndAlso IsAt(motor, 7)), $"motor at {motor.Position.Value}")
+        Dim source = restored.GetFinalMovements()(motor)
+
+        Dim copy As New MotorMovement(motor)
+        copy.CopyFrom(source)
+        Dim restoreCue As New Cue(0)
+        Dim stp = DirectCast(restoreCue.AddNewPlaybackGoTrigger(pb).Executee, Sequence).AddNewSequenceStep()
+        copy.Executor = Nothing
+        stp.Children.Add(copy)
+        copy.Executor = stp
+        Show.Instance.PlaybackManager.LoadCue(restoreCue)
+        pb.Go()
+
+        Assert.True(WaitFor(Function() restoreCue.State.IsComplete), $"restore cue {restoreCue.Status}")
+        Assert.True(IsAt(motor, 3), $"motor at {motor.Position.Value}")
+        Assert.Same(source, restored.GetFinalMovements()(motor))
+        Assert.Equal(3.0, source.Position.Value)
+    End Sub
+
     <Fact>
     Public Sub CueNumbersKeepTheCuesOrderedAndLinked()
         Dim cues = Show.Instance.Cues

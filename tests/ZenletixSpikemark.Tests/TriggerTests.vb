@@ -100,4 +100,26 @@ Public Class TriggerTests
         Assert.Equal(0.0, follower.Position.Value)
     End Sub
 
+    ''' <summary>
+    ''' As the link editor makes it: a time link to the cue that the parent's go loaded next runs
+    ''' that cue after the delay, with no second go.
+    ''' </summary>
+    <Fact>
+    Public Sub TimeLinkRunsTheCueLoadedNext()
+        Dim lead = AddMotor(), follower = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim parent = AddMoveCue(pb, lead, 2)
+        Dim child = AddMoveCue(pb, follower, 3)
+        Dim link As New CueLinks.TimeCueLink(parent, child)
+        Show.Instance.Links.Add(link)
+        link.DelaySeconds = 1
+        Show.Instance.PlaybackManager.LoadCue(parent)
+
+        pb.Go()
+        Assert.Same(child, pb.LoadedCue)
+
+        Assert.True(WaitFor(Function() child.State.IsComplete), $"child {child.Status}, link {link.LinkStatus}")
+        Assert.True(IsAt(follower, 3), $"follower at {follower.Position.Value}")
+    End Sub
+
 End Class
