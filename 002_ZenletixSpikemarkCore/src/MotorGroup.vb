@@ -399,6 +399,10 @@ Public Class MotorGroup
         For Each mtr As Motor In motors
             Dim message As String = CStr(CallByName(mtr.State, stateFunctionName, CallType.Method, args))
             If String.IsNullOrEmpty(message) Then
+                ' A stopped jog state only moves the motor on to its jog state, which gives the message.
+                message = CStr(CallByName(mtr.State, stateFunctionName, CallType.Method, args))
+            End If
+            If String.IsNullOrEmpty(message) Then
                 Return Nothing
             End If
             messages(mtr.Connection) = message

@@ -79,6 +79,24 @@ Public Class GroupTests
         Assert.Contains(other, Show.Instance.Stagehands)
     End Sub
 
+    ''' <summary>
+    ''' The jog panel jogs a group through GroupsJogManager: start at the stop value, then a slider speed.
+    ''' </summary>
+    <Fact>
+    Public Sub JoggingAGroupMovesBothMotorsAtTheSameSpeedAndStopsThem()
+        Dim group = NewGroupOfTwo()
+        Dim states = Function() $"group {group.State.StateName}: {String.Join(", ", group.Motors.Select(Function(m) $"{m.State.StateName} {m.Speed.Value}"))}"
+        Dim jog As New Jogging.GroupsJogManager(Selection(group))
+        jog.PrepJog()
+        jog.StartJog(128)
+        Assert.True(WaitFor(Function() group.State.StateName = "GroupGroupJoggingStopped"), $"group {group.State.StateName}")
+        ' A speed within the throttle period after the start is dropped, as the panel's would be.
+        Assert.True(WaitFor(Function() jog.ChangeJogSpeed(128 + 100) = 228))
+        Assert.True(WaitFor(Function() group.Motors.All(Function(m) m.Speed.Value > 0 AndAlso m.Speed.Value = group.Motors(0).Speed.Value)), states())
+        jog.EndJog()
+        Assert.True(WaitFor(Function() group.State.IsIdle AndAlso group.Motors.All(Function(m) m.IsIdle AndAlso m.Speed.Value = 0)), states())
+    End Sub
+
     Private Shared Function Selection(ParamArray hands As Stagehand()) As IdentityStagehandList
         Return New IdentityStagehandList(hands, Show.Instance.Stagehands)
     End Function

@@ -157,6 +157,32 @@ Public Class PersistenceTests
         Assert.Same(back.Position, strategy.StartingValueProvider)
     End Sub
 
+    ''' <summary>
+    ''' Duplicate Stagehand adds a copy of the selected motor through AddNewMotor without its address.
+    ''' </summary>
+    <Fact>
+    Public Sub DuplicatedMotorKeepsScaleLimitsAndSpikesUnderANewIdAndName()
+        Dim motor = AddMotor()
+        motor.Name = "Lift"
+        motor.Position.MinReverse = -2
+        Dim stepSpike As New Spikes.Spike("Step", 0)
+        stepSpike.ValueStrategy = New Spikes.IncrementValueStrategy(motor.Position, motor) With {.Offset = 5}
+        motor.Spikes.Add(New Spikes.Spike("Top", 8))
+        motor.Spikes.Add(stepSpike)
+
+        Dim copy = Show.Instance.Stagehands.AddNewMotor(motor, False)
+
+        Assert.Contains(copy, Show.Instance.Stagehands)
+        Assert.NotEqual(motor.ID, copy.ID)
+        Assert.Equal("Lift - Copy", copy.Name)
+        Assert.Equal({1000.0, 10.0, -2.0}, {copy.Position.Scale, copy.Position.MaxForward, copy.Position.MinReverse})
+        Assert.Equal({"Top", "Step"}, copy.Spikes.Select(Function(s) s.Name))
+        Assert.Equal(8.0, copy.Spikes(0).Value)
+        Assert.DoesNotContain(copy.Spikes, Function(s) motor.Spikes.Contains(s))
+        Assert.Equal(5.0, copy.Spikes(1).ValueStrategy.Offset)
+        Assert.Same(copy.Position, copy.Spikes(1).ValueStrategy.StartingValueProvider)
+    End Sub
+
     <Fact>
     Public Sub EachKindOfStagehandExportsAndImports()
         Dim hands = Show.Instance.Stagehands
