@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Xunit
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.Jogging
@@ -105,6 +106,73 @@ Public Class MotorTests
         Assert.True(m.LoadCell.AlarmsDisabled)
         m.LoadCell.ToggleAlarms(True)
         Assert.False(m.LoadCell.AlarmsDisabled)
+    End Sub
+
+    ''' <summary>
+    ''' As the zone window's fields and its Accept Spikemark Values button (UpdateSLZPramsCommand)
+    ''' do: a zone that differs from the stagehand's is a mismatch until it is sent.
+    ''' </summary>
+    <Fact>
+    Public Sub AcceptingSpikemarkZoneValuesSendsThemAndEndsTheMismatch()
+        Dim m = NewIdleMotor()
+        Dim mismatch = m.States(MotorState.MotorStateEnum.SpeedLimitedZoneMismatch)
+        m.Speed.ForwardSLZPosition = 50
+        m.Speed.ForwardSLZSpeed = 2
+        Assert.True(WaitFor(Function() m.State Is mismatch), m.State.StateName)
+        Assert.False(m.IsRunning)
+        m.Connection.IssueRequestNow(String.Format("{0},1,{1},{2},{3},{4}", MotorOpcodes.SET_SPEED_LIMITED_ZONE_PARAMS,
+            m.Position.ConvertPositionToMotorUnits(m.Speed.ForwardSLZPosition), m.Speed.ConvertSpeedToMotorUnits(m.Speed.ForwardSLZSpeed),
+            m.Position.ConvertPositionToMotorUnits(m.Speed.ReverseSLZPosition), m.Speed.ConvertSpeedToMotorUnits(m.Speed.RawReverseSLZSpeed)))
+        Assert.True(WaitFor(Function() m.IsIdle), m.State.StateName)
+        Assert.Equal(50.0, m.Speed.StagehandFwdSLZPosition)
+    End Sub
+
+    ''' <summary>
+    ''' The firmware notice and Update Motor Firmware read Outdated and CurrentFirmwarePath, from
+    ''' the files in the program's Firmware folder.
+    ''' </summary>
+    <Fact>
+    Public Sub OnlyANewerFirmwareFileMarksTheMotorOutdatedAndNamesThatFile()
+        Dim root = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Firmware")
+        Dim connected = Function()
+                            Dim m = NewIdleMotor()
+                            Assert.True(WaitFor(Function() m.HardwareInfo.FirmwareVersion <> -1))
+                            Return m
+                        End Function
+        Try
+            Dim withNone = connected()
+            Assert.False(withNone.HardwareInfo.Outdated)
+            Dim dir = withNone.HardwareInfo.FirmwareDirectory
+            Directory.CreateDirectory(dir)
+            File.WriteAllText(Path.Combine(dir, $"{MotorSim.SIMULATED_FIRMWARE_VERSION}.bin"), "")
+            Assert.False(connected().HardwareInfo.Outdated)
+            Dim newer = Path.Combine(dir, $"{MotorSim.SIMULATED_FIRMWARE_VERSION + 1}.bin")
+            File.WriteAllText(newer, "")
+            Dim outdated = connected()
+            Assert.True(outdated.HardwareInfo.Outdated)
+            Assert.Equal(newer, outdated.HardwareInfo.CurrentFirmwarePath)
+        Finally
+            If Directory.Exists(root) Then Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' As the scaling wizard records each raw reading with its known weight and the load cell
+    ''' window rounds and applies the result; the load cell then weighs the next reading with it.
+    ''' </summary>
+    <Fact>
+    Public Sub ScalingWizardPointsGiveTheScaleTheLoadCellWeighsWith()
+        Dim cell = New Motor().LoadCell
+        Dim points As New List(Of Tuple(Of Double, Double))
+        For Each p In {Tuple.Create(1000, 25.0), Tuple.Create(2000, 45.0), Tuple.Create(4000, 85.0)}
+            cell.UpdateStatus(p.Item1, 0, False)
+            points.Add(New Tuple(Of Double, Double)(cell.RawValue, p.Item2))
+        Next
+        Dim scale = LoadCell.CalculateScale(points)
+        cell.ChangeValues(Math.Round(scale.Item1, 12, MidpointRounding.AwayFromZero), Math.Round(scale.Item2, 4, MidpointRounding.AwayFromZero),
+                          cell.UnderweightThreshold, cell.OverweightThreshold, cell.AuxWeightThreshold)
+        cell.UpdateStatus(3000, 0, False)
+        Assert.Equal(65.0, cell.ScaledValue)
     End Sub
 
 End Class
