@@ -609,7 +609,7 @@ Public Class Motor
     ''' deflection is squared and then placed between the motor's minimum and maximum jogging
     ''' percentage. For example, with 0 and 100 percent, 255 stays 255 and 192 becomes 160.
     ''' </summary>
-    Public Function CalculateNonLinearSpeed(ByVal newSpeed As Integer) As Integer
+    Public Overridable Function CalculateNonLinearSpeed(ByVal newSpeed As Integer) As Integer
         Const ZERO_SPEED As Integer = 128
         Const FULL_DEFLECTION As Double = 127
         Dim deflection As Integer = newSpeed - ZERO_SPEED

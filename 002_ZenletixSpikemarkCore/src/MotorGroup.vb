@@ -355,6 +355,15 @@ Public Class MotorGroup
         State.BeginChangeJogSpeed(direction, speed)
     End Sub
 
+    ''' <summary>
+    ''' A group jogs on the paddle's distance from 128 (0 to 127), which its jog states place
+    ''' between the jogging percentages themselves: the distance is only squared here, so small
+    ''' deflections give fine control. For example, 127 stays 127 and 64 becomes 32.
+    ''' </summary>
+    Public Overrides Function CalculateNonLinearSpeed(ByVal newSpeed As Integer) As Integer
+        Return CInt(Math.Round(newSpeed * newSpeed / 127.0))
+    End Function
+
     Public Sub EndJog()
         _awaitingJogStart = False
         State.BeginEndJog()

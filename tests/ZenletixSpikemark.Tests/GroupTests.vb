@@ -92,7 +92,8 @@ Public Class GroupTests
         Assert.True(WaitFor(Function() group.State.StateName = "GroupGroupJoggingStopped"), $"group {group.State.StateName}")
         ' A speed within the throttle period after the start is dropped, as the panel's would be.
         Assert.True(WaitFor(Function() jog.ChangeJogSpeed(128 + 100) = 228))
-        Assert.True(WaitFor(Function() group.Motors.All(Function(m) m.Speed.Value > 0 AndAlso m.Speed.Value = group.Motors(0).Speed.Value)), states())
+        ' 100 from the stop value is squared to 79 of 127: both run at 79/127 of the group's 10000.
+        Assert.True(WaitFor(Function() group.Motors.All(Function(m) Math.Abs(m.Speed.Value - 6220) < 1 AndAlso m.Speed.Value = group.Motors(0).Speed.Value)), states())
         jog.EndJog()
         Assert.True(WaitFor(Function() group.State.IsIdle AndAlso group.Motors.All(Function(m) m.IsIdle AndAlso m.Speed.Value = 0)), states())
     End Sub
