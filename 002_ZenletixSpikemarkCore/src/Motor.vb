@@ -3,6 +3,7 @@
 Imports ZENLETIX.Logging
 Imports Zenletix.SpikemarkCore.MotorStates
 Imports Zenletix.SpikemarkCore.StagehandHardware
+Imports Zenletix.SpikemarkCore.SpikemarkActions
 
 #End Region
 
@@ -13,6 +14,7 @@ Imports Zenletix.SpikemarkCore.StagehandHardware
 ''' the response handler registered for it, which reports to the state (the End half of each
 ''' Begin/End pair) or updates position, speed, faults and load cell from the status.
 ''' </summary>
+<ExposeToAction()>
 Public Class Motor
 
     Inherits Stagehand
@@ -201,6 +203,7 @@ Public Class Motor
         End Get
     End Property
 
+    <ExposeToAction(ExposeMembersOnly:=True)>
     Public Property Scenery As Scenery
         Get
             Return _scenery

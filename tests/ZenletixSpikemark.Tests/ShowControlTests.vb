@@ -279,6 +279,40 @@ Public Class ShowControlTests
     End Sub
 #End Region
 
+#Region "Messengers"
+    ''' <summary>
+    ''' A cue's UDP and OSC messenger movements send the messages set in them to the messengers'
+    ''' receivers on 127.0.0.1.
+    ''' </summary>
+    <Fact>
+    Public Sub MessengerMovementsSendTheirMessagesToTheirReceivers()
+        Using udpReceiver As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)), oscReceiver As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            udpReceiver.Client.ReceiveTimeout = 5000
+            oscReceiver.Client.ReceiveTimeout = 5000
+            Dim udp = Show.Instance.Stagehands.AddNewMessenger()
+            udp.Connection.Address = "127.0.0.1"
+            DirectCast(udp.Connection, ConnectionUDP).Port = DirectCast(udpReceiver.Client.LocalEndPoint, IPEndPoint).Port
+            Dim osc = Show.Instance.Stagehands.AddNewOSCStagehand()
+            osc.Connection.Address = "127.0.0.1"
+            DirectCast(osc.Connection, OSCStagehandConnection).Port = DirectCast(oscReceiver.Client.LocalEndPoint, IPEndPoint).Port
+            Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+            Dim cue As New Cue(1)
+            Show.Instance.Cues.Add(cue)
+            Dim stp = DirectCast(cue.AddNewPlaybackGoTrigger(pb).Executee, Sequence).AddNewSequenceStep()
+            DirectCast(stp.AddNewMessengerMovement(udp).Position, MessengerSpike).Message = "GO 12"
+            DirectCast(stp.AddNewOSCMovement(osc).Position, OSCMessageSpike).MessageString = "/cue/12/go,1.5"
+            Show.Instance.PlaybackManager.LoadCue(cue)
+            pb.Go()
+
+            Dim remote As New IPEndPoint(IPAddress.Any, 0)
+            Assert.Equal("GO 12", Text.Encoding.ASCII.GetString(udpReceiver.Receive(remote)))
+            Dim message As New OpenSoundControl.Message(oscReceiver.Receive(remote), DateTime.Now)
+            Assert.Equal("/cue/12/go", message.AddressString)
+            Assert.Equal(1.5F, message.Arguments(0).Data)
+        End Using
+    End Sub
+#End Region
+
 #Region "OSC input trigger"
     ''' <summary>
     ''' A sender on 127.0.0.1 sets the move of playback 2's first step (a cue with two playbacks

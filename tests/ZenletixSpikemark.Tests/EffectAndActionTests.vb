@@ -1,0 +1,131 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports Xunit
+Imports Zenletix.SpikemarkCore
+Imports Zenletix.SpikemarkCore.FxActions
+
+<Collection("Show")>
+Public Class EffectAndActionTests
+    Inherits ShowTestBase
+
+    ''' <summary>
+    ''' A cue on the playback, as the cue editor adds one, and the first step of its go sequence.
+    ''' </summary>
+    Private Shared Function AddCueStep(pb As Playback, ByRef cue As Cue) As SequenceStep
+        cue = New Cue(Show.Instance.Cues.GetNextNewValidID)
+        Show.Instance.Cues.InsertOrdered(cue)
+        Return DirectCast(cue.AddNewPlaybackGoTrigger(pb).Executee, Sequence).AddNewSequenceStep()
+    End Function
+
+#Region "Modbus effect"
+    ''' <summary>
+    ''' Live (the Simulate menu off), the effect talks to the Modbus TCP device at its address: the
+    ''' cue's write-coil movement sends function 5 for the movement's coil and value, and the
+    ''' device's echo completes the cue.
+    ''' </summary>
+    <Fact>
+    Public Sub ModbusWriteCoilMovementReachesTheDevice()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim effect = Show.Instance.Stagehands.AddNewModbusEffect()
+        effect.UnitId = 3
+        Dim device As New TcpListener(IPAddress.Loopback, 0)
+        device.Start()
+        Try
+            Dim connection = DirectCast(effect.Connection, ConnectionModbus)
+            connection.Address = "127.0.0.1"
+            connection.Port = DirectCast(device.LocalEndpoint, IPEndPoint).Port
+            Show.Instance.CueSelectionManager.IsSimulating = False
+            effect.Connection.Connect()
+            Assert.True(WaitFor(Function() effect.State Is effect.States(ModbusEffectStates.ModbusEffectState.StateEnum.Idle)), $"effect {effect.State}")
+            Using client = device.AcceptTcpClient()
+                Dim cue As Cue = Nothing
+                AddCueStep(pb, cue).AddNewModbusWriteCoilMovement(effect).Position = New ModbusWriteCoilSpike(7, Stagehand.SwitchState.Activated)
+                Show.Instance.PlaybackManager.LoadCue(cue)
+                pb.Go()
+
+                ' MBAP header (transaction, protocol, length, unit) and the PDU: function, address, value.
+                Dim stream = client.GetStream()
+                stream.ReadTimeout = 5000
+                Dim frame(11) As Byte, read = 0
+                While read < frame.Length
+                    Dim n = stream.Read(frame, read, frame.Length - read)
+                    Assert.True(n > 0, "connection closed")
+                    read += n
+                End While
+                Assert.Equal(3, frame(6))
+                Assert.Equal(5, frame(7))
+                Assert.Equal(6, frame(8) * 256 + frame(9))
+                Assert.Equal(&HFF00, frame(10) * 256 + frame(11))
+                stream.Write(frame, 0, frame.Length)
+                Assert.True(WaitFor(Function() cue.Status = MovementStateEnum.complete), $"cue {cue.Status}, effect {effect.State}")
+            End Using
+        Finally
+            effect.Connection.Disconnect()
+            device.Stop()
+        End Try
+    End Sub
+#End Region
+
+#Region "Fx input actions"
+    ''' <summary>
+    ''' The Fx unit behind the effect's simulated connection: it reports the input bits the test
+    ''' sets and answers everything else as the simulated unit does.
+    ''' </summary>
+    Private Class FxUnit
+        Inherits Simulation.Stagehand.FX.FxSim
+
+        Public Property InputBits As Integer
+
+        Public Overrides Sub ProcessRequest(request As String)
+            If request.Split(","c)(0) = FxOpcodes.READ_ALL_INPUTS Then
+                NotifyRequestProcessed(GenerateResponse(FxOpcodes.READ_ALL_INPUTS, InputBits))
+            Else
+                MyBase.ProcessRequest(request)
+            End If
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' An output action on input 1, added as the Fx panel's command adds it: the unit's output 2
+    ''' follows the input.
+    ''' </summary>
+    <Fact>
+    Public Sub FxInputActionSwitchesAnOutputWithTheInput()
+        Dim fx = Show.Instance.Stagehands.AddNewFx()
+        Dim unit As New FxUnit()
+        DirectCast(fx.Connection, Simulation.Connection.SimConnection).Simulator = unit
+        Dim action As New ActivateOutputFxAction(fx)
+        fx.AddInputAction(1, action)
+        action.Output = 2
+        Assert.True(WaitFor(Function() fx.Input1State = Stagehand.SwitchState.Clear AndAlso fx.Output2State = Stagehand.SwitchState.Clear))
+
+        unit.InputBits = 1
+        Assert.True(WaitFor(Function() fx.Output2State = Stagehand.SwitchState.Activated), $"input {fx.Input1State}, output {fx.Output2State}")
+        unit.InputBits = 0
+        Assert.True(WaitFor(Function() fx.Output2State = Stagehand.SwitchState.Clear), $"input {fx.Input1State}, output {fx.Output2State}")
+    End Sub
+#End Region
+
+#Region "Motor actions"
+    ''' <summary>
+    ''' The motor action, added as the action toolbox adds it, offers the scenery sizes; one set as
+    ''' the action editor saves it reaches the motor's scenery when the cue runs.
+    ''' </summary>
+    <Fact>
+    Public Sub MotorActionSetsTheScenerySize()
+        Dim m = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue As Cue = Nothing
+        Dim action = AddCueStep(pb, cue).AddNewMotorAction()
+        Assert.Equal({"Scenery Length", "Scenery Height", "Scenery Width"}, action.ActionableList.ActionableNames)
+
+        action.TargetMotor = m
+        action.SetProperty("Scenery Length", 12.5)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        Assert.True(WaitFor(Function() cue.Status = MovementStateEnum.complete), $"cue {cue.Status}")
+        Assert.Equal(12.5, m.Scenery.WagonSizeX)
+    End Sub
+#End Region
+
+End Class
