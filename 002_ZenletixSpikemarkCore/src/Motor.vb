@@ -565,10 +565,12 @@ Public Class Motor
         State.BeginMoveToPosition(newPosition, True)
     End Sub
 
+    <ExposeToAction(DisplayName:="Soft Stop")>
     Public Overrides Sub SoftStop()
         State.BeginSoftStop()
     End Sub
 
+    <ExposeToAction(DisplayName:="CAT1 Stop")>
     Public Overrides Sub CAT1Stop()
         State.BeginCAT1Stop()
     End Sub
@@ -664,6 +666,7 @@ Public Class Motor
         GroupStatus = MotorEnums.GroupStatuses.GroupOk
     End Sub
 
+    <ExposeToAction(DisplayName:="Reset")>
     Public Overrides Sub Reset()
         State.BeginReset()
     End Sub

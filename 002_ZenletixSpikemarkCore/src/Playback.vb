@@ -1,11 +1,13 @@
 Imports ZENLETIX.DataStructures
 Imports ZENLETIX.Logging
 Imports Zenletix.SpikemarkCore.Triggers
+Imports Zenletix.SpikemarkCore.SpikemarkActions
 
 ''' <summary>
 ''' One go button. Loading a cue arms the cue's PlaybackGoTrigger for this playback; Go fires the
 ''' armed trigger, which then runs its sequence. Playbacks are ordered by Number.
 ''' </summary>
+<ExposeToAction()>
 Public Class Playback
     Inherits PersistableComponent
     Implements IPlayback, IComparable(Of Playback)
@@ -87,6 +89,7 @@ Public Class Playback
     ''' <summary>
     ''' Percentage of the programmed motor speeds, 100 by default.
     ''' </summary>
+    <ExposeToAction(DisplayName:="Speed", IsInt:=True, MinIntValue:=0, MaxIntValue:=100)>
     Public Property Speed As Integer Implements IPlayback.Speed
         Get
             Return _speed
