@@ -80,4 +80,33 @@ Public Class PlaybackTests
         Assert.True(WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
     End Sub
 
+    ''' <summary>
+    ''' A step's playback update action, set as its editor does (playback 2, Speed 40), outlasts a
+    ''' save and open of the show, and running the cue on playback 1 leaves playback 2 at speed 40.
+    ''' </summary>
+    <Fact>
+    Public Sub PlaybackUpdateActionSetsTheOtherPlaybacksSpeed()
+        Dim s = Show.Instance
+        Dim pb1 = s.PlaybackManager.AddPlayback()
+        Dim pb2 = s.PlaybackManager.AddPlayback()
+        Dim cue As New Cue(s.Cues.GetNextNewValidID)
+        s.Cues.InsertOrdered(cue)
+        Dim action = DirectCast(cue.AddNewPlaybackGoTrigger(pb1).Executee, Sequence).AddNewSequenceStep().AddNewPlaybackAction()
+        Assert.Contains("Speed", action.ActionableList.ActionableNames)
+        action.TargetPlayback = pb2
+        action.SetProperty("Speed", 40)
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), $"spikemark-{Guid.NewGuid():N}.avs")
+        Call New Persistence.Disk(file, s).Save()
+        s.ClearShow()
+        Dim opened = New Persistence.Disk(file, s).Load()
+        IO.File.Delete(file)
+
+        Dim c = opened.Cues.Single()
+        opened.PlaybackManager.LoadCue(c)
+        opened.PlaybackManager.GetPlaybackByNumber(1).Go()
+
+        Assert.True(WaitFor(Function() c.Status = MovementStateEnum.complete), $"cue {c.Status}")
+        Assert.Equal(40, opened.PlaybackManager.GetPlaybackByNumber(2).Speed)
+    End Sub
+
 End Class
