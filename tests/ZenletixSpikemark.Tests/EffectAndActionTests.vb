@@ -1,8 +1,11 @@
+Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports Xunit
 Imports Zenletix.SpikemarkCore
 Imports Zenletix.SpikemarkCore.FxActions
+Imports Zenletix.SpikemarkCore.Persistence
+Imports Zenletix.SpikemarkCore.SpikemarkActions
 
 <Collection("Show")>
 Public Class EffectAndActionTests
@@ -125,6 +128,43 @@ Public Class EffectAndActionTests
         pb.Go()
         Assert.True(WaitFor(Function() cue.Status = MovementStateEnum.complete), $"cue {cue.Status}")
         Assert.Equal(12.5, m.Scenery.WagonSizeX)
+    End Sub
+
+    ''' <summary>
+    ''' A motor method action "Soft Stop", on a step a delay trigger starts while the motor runs to
+    ''' 20, keeps its method through a save and open, and stops the motor well short of 20.
+    ''' </summary>
+    <Fact>
+    Public Sub MotorMethodActionSoftStopsTheMotor()
+        Dim m = AddMotor()
+        m.Position.MaxForward = 30
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue = AddMoveCue(pb, m, 20, 2)
+        Dim trigger = cue.GetChildrenOfType(Of SequenceStep)().Single().AddNewDelayTrigger()
+        trigger.DelayMs = 2000
+        Dim action = DirectCast(trigger.Executee, SequenceStep).AddNewMotorMethodAction()
+        Assert.Equal({"Soft Stop", "CAT1 Stop", "Reset"}, action.ActionableList.ActionableNames)
+        action.TargetMotor = m
+        action.SetProperty("Soft Stop", Nothing)
+
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".avs")
+        Try
+            Call New Disk(file, Show.Instance).Save()
+            Show.Instance.ClearShow()
+            Dim opened = New Disk(file, Show.Instance).Load()
+            Dim motor = opened.Stagehands.OfType(Of Motor)().Single()
+            Dim reopened = opened.Cues.Single()
+            Assert.Equal("Soft Stop", reopened.GetChildrenOfType(Of MotorMethodAction)().Single().SetActionableName)
+            Assert.True(WaitFor(Function() motor.IsIdle), $"motor {motor.State.StateName}")
+
+            opened.PlaybackManager.LoadCue(reopened)
+            opened.PlaybackManager.Playbacks.Single().Go()
+            Assert.True(WaitFor(Function() motor.Position.Value > 0.5), $"motor {motor.State.StateName}")
+            Assert.True(WaitFor(Function() motor.IsIdle AndAlso motor.Speed.Value = 0), $"motor {motor.State.StateName} at {motor.Position.Value}")
+            Assert.True(motor.Position.Value < 10, $"motor ran on to {motor.Position.Value}")
+        Finally
+            IO.File.Delete(file)
+        End Try
     End Sub
 #End Region
 
