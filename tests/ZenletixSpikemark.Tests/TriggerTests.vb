@@ -83,6 +83,28 @@ Public Class TriggerTests
         Assert.True(leadAtStart() <= 2, $"follower started with the lead at {leadAtStart()}")
     End Sub
 
+    ''' <summary>
+    ''' As the completion trigger tool builds it, the trigger on step 1 watches step 1: the step it
+    ''' holds moves the follower only once the lead has arrived.
+    ''' </summary>
+    <Fact>
+    Public Sub CompletionTriggerStartsItsStepWhenTheStepBeforeArrives()
+        Dim lead = AddMotor(), follower = AddMotor()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        Dim stepOne = FirstStep(lead, 4, 2, pb, cue)
+        AddMove(DirectCast(stepOne.AddNewStateTrigger(stepOne).Executee, SequenceStep), follower, 3)
+        Dim leadAtStart = LeadWhenFollowerStarts(lead, follower)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+
+        pb.Go()
+
+        Assert.True(WaitFor(Function() lead.Position.Value > 2), $"lead {lead.State}")
+        Assert.True(follower.Position.Value = 0 AndAlso Double.IsNaN(leadAtStart()), $"follower at {follower.Position.Value} with the lead at {lead.Position.Value}")
+        Assert.True(WaitFor(Function() cue.State.IsComplete), $"cue {cue.Status}")
+        Assert.True(IsAt(follower, 3), $"follower at {follower.Position.Value}")
+        Assert.True(leadAtStart() >= 4 - lead.Position.Tolerance, $"follower started with the lead at {leadAtStart()}")
+    End Sub
+
     <Fact>
     Public Sub SoftStopCancelsAPendingDelay()
         Dim lead = AddMotor(), follower = AddMotor()
