@@ -34,6 +34,7 @@ Public Class MotorGroup
     Private _motors As ObservableCollection(Of Motor)
     Private _groupHardwareInfo As GroupHardwareInfo
     Private _synchronizer As ConnectionSynchronizer
+    Private ReadOnly _groupConnection As GroupConnection
 
     Private ReadOnly _isLocked As Boolean
     Private _allowIndependantGroupChildMotion As Boolean = False
@@ -73,6 +74,8 @@ Public Class MotorGroup
         AddHandler _speed.IsDirtyChanged, AddressOf GroupPartIsDirtyChanged
 
         _synchronizer = New ConnectionSynchronizer(Me)
+        _groupConnection = New GroupConnection(Me)
+        Connection = _groupConnection
         AddHandler Motors.CollectionChanged, AddressOf HandleMotorsCollectionChanged
 
         State = New GroupDisconnected(Me)
@@ -671,6 +674,7 @@ Public Class MotorGroup
     ''' </summary>
     Private Sub EvaluateChildStates()
         SyncLock _childStateLock
+            _groupConnection.FollowMotors()
             Dim stepTaken As Boolean = True
             While stepTaken
                 stepTaken = TakeGroupStep()
@@ -765,7 +769,8 @@ Public Class MotorGroup
 #Region " Own connection "
 
     ''' <summary>
-    ''' The group's own connection carries nothing; the group follows its motors' connections.
+    ''' The group's connection stands for its motors' connections (GroupConnection); a change of
+    ''' its status is passed on as MotorGroupConnectionStateChanged.
     ''' </summary>
     Protected Overrides Sub OnNetworkStateChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
         If e.PropertyName = "Status" Then NotifyPropertyChanged("MotorGroupConnectionStateChanged")

@@ -106,7 +106,7 @@ Public Class PendantModule
                               stagehandID = New Guid(id)
                               Dim sh1 = spikemarkShow.Stagehands.GetById(stagehandID)
                               If sh1 IsNot Nothing Then
-                                  WebServer.Instance.Pendant.SelectedStageHand = sh1.ID.ToString
+                                  WebServer.Instance.Pendant.SelectedStageHand = sh1.ID.ToString & output
                               End If
 
                               Dim fx As Fx = TryCast(sh1, Fx)
