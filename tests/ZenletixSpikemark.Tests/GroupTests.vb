@@ -98,6 +98,32 @@ Public Class GroupTests
         Assert.True(WaitFor(Function() group.State.IsIdle AndAlso group.Motors.All(Function(m) m.IsIdle AndAlso m.Speed.Value = 0)), states())
     End Sub
 
+    ''' <summary>
+    ''' The group connect/disconnect commands go through the group's Connection to each motor; the
+    ''' group's connection status follows its motors and tells of each change.
+    ''' </summary>
+    <Fact>
+    Public Sub TheGroupsConnectionDisconnectsAndConnectsItsMotorsAndFollowsThem()
+        Dim group = NewGroupOfTwo()
+        Dim connection = CType(group, Stagehand).Connection
+        Dim statusTold As Integer
+        AddHandler connection.PropertyChanged, Sub(s, e) If e.PropertyName = "Status" Then Threading.Interlocked.Increment(statusTold)
+        Dim states = Function() $"group {group.State.StateName} {connection.Status}: {String.Join(", ", group.Motors.Select(Function(m) m.Connection.Status))}"
+
+        connection.Disconnect()
+        Assert.True(WaitFor(Function() group.Motors.All(Function(m) m.Connection.Status <> ConnectionState.Connected) AndAlso
+                                TypeOf group.State Is MotorStates.GroupStates.GroupDisconnected AndAlso connection.Status = ConnectionState.Disconnected), states())
+        connection.Connect()
+        Assert.True(WaitFor(Function() group.Motors.All(Function(m) m.Connection.Status = ConnectionState.Connected) AndAlso
+                                group.State.IsIdle AndAlso connection.Status = ConnectionState.Connected), states())
+
+        Dim told = statusTold
+        group.Motors(0).Connection.Disconnect()
+        Assert.True(WaitFor(Function() connection.Status = ConnectionState.Disconnected AndAlso statusTold > told), states())
+        group.Motors(0).Connection.Connect()
+        Assert.True(WaitFor(Function() connection.Status = ConnectionState.Connected AndAlso group.State.IsIdle), states())
+    End Sub
+
     Private Shared Function Selection(ParamArray hands As Stagehand()) As IdentityStagehandList
         Return New IdentityStagehandList(hands, Show.Instance.Stagehands)
     End Function
