@@ -204,4 +204,22 @@ Public Class WebServerTests
         Assert.Single(updates.Where(Function(m) CStr(m("Action")) = "UpdateMotorName"))
     End Sub
 
+    ''' <summary>
+    ''' An Fx output picked through the index page's Fx form (its id followed by the output number)
+    ''' stays the pendant's selection, so the pendant's disconnect on /Motor disconnects that Fx.
+    ''' </summary>
+    <Fact>
+    Public Sub DisconnectOnThePendantDisconnectsTheSelectedFx()
+        Dim fx = Show.Instance.Stagehands.OfType(Of Fx)().Single()
+        Assert.True(WaitFor(Function() fx.Connection.Status = ConnectionState.Connected), $"fx {fx.Connection.Status}")
+        Using client As New WebClient()
+            client.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+            Dim selected = JObject.Parse(client.UploadString(Url("/fx"), "stagehandID=" & fx.ID.ToString() & "1"))
+            Assert.Equal("Haze", CStr(selected("OutputName")))
+        End Using
+
+        Send(Connect("/Motor", New ConcurrentQueue(Of JObject)), "DisconnectFromMotor", fx.ID.ToString() & "1")
+        Assert.True(WaitFor(Function() fx.Connection.Status = ConnectionState.Disconnected), $"fx {fx.Connection.Status}")
+    End Sub
+
 End Class
