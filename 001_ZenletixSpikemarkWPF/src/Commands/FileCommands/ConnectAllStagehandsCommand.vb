@@ -4,7 +4,7 @@ Imports ZENLETIX.Logging
 
 Namespace Commands.FileCommands
     ''' <summary>
-    ''' Connects every stagehand of the show and the motors of each group. While it
+    ''' Connects every stagehand of the show; a group's connection connects its motors. While it
     ''' runs, Stagehands.IsConnectingToAll is True, which holds off New, Open and New From Show.
     ''' </summary>
     Public Class ConnectAllStagehandsCommand : Implements ICommand
@@ -22,12 +22,6 @@ Namespace Commands.FileCommands
             Try
                 For Each stagehand In stagehands.ToList()
                     stagehand.Connection.Connect()
-                    Dim group = TryCast(stagehand, MotorGroup)
-                    If group IsNot Nothing Then
-                        For Each mtr In group.Motors.ToList()
-                            mtr.Connection.Connect()
-                        Next
-                    End If
                 Next
             Finally
                 stagehands.IsConnectingToAll = False
