@@ -44,8 +44,8 @@ Public Class ResetPositionCommand
     End Property
 
     Protected Overrides Function SecureCanExecute(parameter As Object) As Boolean
-        ' Enabled only while the motor is connected; a group has no position of its own to reset.
-        Return SelectedMotor.Connection.Status = ConnectionState.Connected AndAlso Not TypeOf SelectedMotor Is MotorGroup
+        ' Enabled only while the motor is connected.
+        Return SelectedMotor.Connection.Status = ConnectionState.Connected
     End Function
 
 
