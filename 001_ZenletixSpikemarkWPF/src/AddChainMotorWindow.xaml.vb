@@ -45,11 +45,13 @@ Partial Public Class AddChainMotorWindow
     End Sub
 
     Private Sub BtnOk_OnClick(sender As Object, e As RoutedEventArgs)
-        ' Double.Parse uses the current culture. The text box was filled by an implicit
+        ' Double.TryParse uses the current culture. The text box was filled by an implicit
         ' Double-to-String conversion in that same culture, so an unedited default parses back.
-        ' Empty or non-numeric text throws FormatException. The handler then stops before
+        ' Empty or non-numeric text fails to parse. The handler then returns before
         ' DialogResult is set, so the window stays open and Scale keeps its old value.
-        Me._mtr.Position.Scale = Double.Parse(PositionScaleTextBox.Text)
+        Dim scale As Double
+        If Not Double.TryParse(PositionScaleTextBox.Text, scale) Then Return
+        Me._mtr.Position.Scale = scale
         ' Setting DialogResult to True closes a window opened with ShowDialog, which then returns
         ' True. On a window opened with Show, this throws InvalidOperationException. Closing
         ' through the title bar never reaches this line, so ShowDialog returns False and the motor
