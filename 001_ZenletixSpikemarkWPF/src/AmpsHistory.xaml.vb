@@ -254,18 +254,16 @@ Public Class AmpsHistory
         End Set
     End Property
     ''' <summary>
-    ''' Starts from the movement's stored extremes and widens them across every run. It writes the
-    ''' result back to the movement only when at least one run exists.
+    ''' Recomputes the extremes from every run. It writes the result back to the movement only
+    ''' when at least one run exists.
     ''' </summary>
     Private Sub FindMaxAndMins()
 
-        MovementMaxAmps = LocalMovement.MaxAmps
-        MovementMinAmps = LocalMovement.MinAmps
-        MovementMaxHertz = LocalMovement.MaxHertz
-        MovementMinHertz = LocalMovement.MinHertz
-
-
         If (_localMovement.DriveHistory.Count > 0) Then
+            MovementMaxAmps = Amperage.MakeMin
+            MovementMinAmps = Amperage.MakeMax
+            MovementMaxHertz = Hertz.MakeMin
+            MovementMinHertz = Hertz.MakeMax
 
             For i As Integer = 0 To _localMovement.DriveHistory.Count - 1 Step 1
 
