@@ -84,6 +84,10 @@ Public Class AnalyzeGroupMovement
     Private _mousePoint As Shapes.Ellipse
     Private _mouseHzPoint As Shapes.Ellipse
 
+    'Axis and curve elements added by the last redraw of each graph.
+    Private _ampsGraphElements As New List(Of UIElement)
+    Private _hzGraphElements As New List(Of UIElement)
+
     Private _mouseAmpsValue As Double
     Private _mouseAmpsPosition As Double
     Private _mouseHertzValue As Double
@@ -456,9 +460,13 @@ Public Class AnalyzeGroupMovement
         End If
 
         ' The previous polylines still hold these collections as their Points, so clearing them
-        ' blanks the old curves, while the old polyline and axis elements stay on the canvas.
+        ' blanks the old curves; the old polyline and axis elements are then removed.
         If Me._ampsDataPoints IsNot Nothing Then Me._ampsDataPoints.Clear()
         If Me._maxAmpsDataPoints IsNot Nothing Then Me._maxAmpsDataPoints.Clear()
+        For Each oldElement In Me._ampsGraphElements
+            Me.CanvasGraph.Children.Remove(oldElement)
+        Next
+        Me._ampsGraphElements.Clear()
 
         ' Create Grid
 
@@ -561,6 +569,7 @@ Public Class AnalyzeGroupMovement
         ' The run curve is added after the red max line so it is drawn on top of it.
         CanvasGraph.Children.Add(maxDataLine)
         CanvasGraph.Children.Add(ampsDataLine)
+        Me._ampsGraphElements.AddRange(New UIElement() {xAxis, yAxis, maxDataLine, ampsDataLine})
 
         ' Have mouse track
 
@@ -580,10 +589,14 @@ Public Class AnalyzeGroupMovement
         Else
             Me.FrequencyGraph.Children.Remove(Me._mouseHzPoint)
         End If
-        ' As in MakeAmpsGraph, clearing these blanks the curves drawn last time, while their
-        ' elements stay on the canvas.
+        ' As in MakeAmpsGraph, clearing these blanks the curves drawn last time, and their
+        ' elements are then removed.
         If Me._hertzsDataPoints IsNot Nothing Then Me._hertzsDataPoints.Clear()
         If Me._maxhzDataPoints IsNot Nothing Then Me._maxhzDataPoints.Clear()
+        For Each oldElement In Me._hzGraphElements
+            Me.FrequencyGraph.Children.Remove(oldElement)
+        Next
+        Me._hzGraphElements.Clear()
         ' Create Grid
 
         Me._graphHzXMax = Me.FrequencyGraph.Width - MARGIN
@@ -674,6 +687,7 @@ Public Class AnalyzeGroupMovement
 
         FrequencyGraph.Children.Add(maxDataLine)
         FrequencyGraph.Children.Add(hzDataLine)
+        Me._hzGraphElements.AddRange(New UIElement() {xAxis, yAxis, maxDataLine, hzDataLine})
 
         ' Have mouse track
 
@@ -796,7 +810,16 @@ Public Class AnalyzeGroupMovement
                     Me.MovementMinAmps = New Amperage(0, Date.Now, 0)
                     Me.MovementMaxHertz = New Hertz(0, Date.Now, 0)
                     Me.MovementMinHertz = New Hertz(0, Date.Now, 0)
+                Else
+                    Me.MovementMaxAmps = Amperage.MakeMin()
+                    Me.MovementMinAmps = Amperage.MakeMax()
+                    Me.MovementMaxHertz = Hertz.MakeMin()
+                    Me.MovementMinHertz = Hertz.MakeMax()
                 End If
+                Me.SelectedMove.MaxAmps = Me.MovementMaxAmps
+                Me.SelectedMove.MinAmps = Me.MovementMinAmps
+                Me.SelectedMove.MaxHertz = Me.MovementMaxHertz
+                Me.SelectedMove.MinHertz = Me.MovementMinHertz
 
                 ' Marks the show's log as changed so the removal is picked up.
                 SpikemarkCore.Show.Instance.IsDirtyLog = True
