@@ -28,6 +28,7 @@ Public Class AppPreferences
         If key Is Nothing Then key = Registry.CurrentUser.CreateSubKey(RegistryPath)
         ' A Boolean is written to the registry as its text, "True" or "False".
         key.SetValue("IsSimulating", Show.Instance.CueSelectionManager.IsSimulating)
+        key.Close()
     End Sub
 
     Public Function GetIsSimulating() As Boolean
@@ -36,7 +37,9 @@ Public Class AppPreferences
         If key Is Nothing Then key = Registry.CurrentUser.CreateSubKey(RegistryPath)
 
         ' Converts the stored text back to Boolean; False when nothing has been saved yet.
-        Return key.GetValue("IsSimulating", False)
+        Dim stored As Object = key.GetValue("IsSimulating", False)
+        key.Close()
+        Return stored
     End Function
 
     Public ReadOnly Property RegistryPath() As String
@@ -52,6 +55,7 @@ Public Class AppPreferences
 
         retVal.UserName = key.GetValue("UserName", "user")
         retVal.Password = ReadPassword(key)
+        key.Close()
         Return retVal
     End Function
 
@@ -76,5 +80,6 @@ Public Class AppPreferences
         key.SetValue("UserName", serial.UserName)
         ' Stored as binary DPAPI output, never as readable text.
         key.SetValue("Password", ProtectedData.Protect(Encoding.UTF8.GetBytes(serial.Password), Nothing, DataProtectionScope.CurrentUser), RegistryValueKind.Binary)
+        key.Close()
     End Sub
 End Class
