@@ -25,6 +25,19 @@ Public Class SecurableCheckbox : Inherits CheckBox
 
     Public Sub New()
         AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler Me.Loaded, AddressOf OnLoaded
+        AddHandler Me.Unloaded, AddressOf OnUnloaded
+    End Sub
+
+    Private Sub OnLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        ' Re-evaluate in case the user changed while the checkbox was not loaded.
+        If Permission IsNot Nothing OrElse Not String.IsNullOrEmpty(PermissionName) Then UpdateIsEnabled()
+    End Sub
+
+    Private Sub OnUnloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
     End Sub
 
 
