@@ -19,6 +19,19 @@ Public Class SecurableComboBox : Inherits ComboBox
 
     Public Sub New()
         AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler Loaded, AddressOf OnLoadedSubscribe
+        AddHandler Unloaded, AddressOf OnUnloadedUnsubscribe
+    End Sub
+
+    Private Sub OnLoadedSubscribe(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        ' Re-evaluate in case the user changed while the combo box was not loaded.
+        If Permission IsNot Nothing OrElse Not String.IsNullOrEmpty(PermissionName) Then UpdateIsEnabled()
+    End Sub
+
+    Private Sub OnUnloadedUnsubscribe(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
     End Sub
 
 
