@@ -18,6 +18,19 @@ Public Class SecurableContainer : Inherits ContentControl
 
     Public Sub New()
         AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler Me.Loaded, AddressOf OnLoaded
+        AddHandler Me.Unloaded, AddressOf OnUnloaded
+    End Sub
+
+    Private Sub OnLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        ' Re-evaluate in case the user changed while the container was not loaded.
+        If Not String.IsNullOrEmpty(PermissionName) Then UpdateIsEnabled()
+    End Sub
+
+    Private Sub OnUnloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
     End Sub
 
     Public Property PermissionName() As String
