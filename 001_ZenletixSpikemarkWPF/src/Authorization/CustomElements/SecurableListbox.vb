@@ -14,8 +14,26 @@ Public Class SecurableListbox : Inherits ListBox
     ''' </summary>
     Public Shared ReadOnly PermissionNameProperty As DependencyProperty = DependencyProperty.Register("PermissionName", GetType(String), GetType(SecurableListbox), New PropertyMetadata(String.Empty, AddressOf OnPermissionNameChanged))
 
+    Private _isSubscribed As Boolean
+
     Public Sub New()
         AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _isSubscribed = True
+        AddHandler Loaded, AddressOf OnLoaded
+        AddHandler Unloaded, AddressOf OnUnloaded
+    End Sub
+
+    Private Sub OnLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        If _isSubscribed Then Return
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _isSubscribed = True
+        UpdateIsEnabled()
+    End Sub
+
+    Private Sub OnUnloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        If Not _isSubscribed Then Return
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _isSubscribed = False
     End Sub
 
 #Region "Dependency *****************************************************************"
