@@ -14,8 +14,26 @@ Namespace Authorization.CustomElements
     ''' </summary>
     Public Shared ReadOnly PermissionNameProperty As DependencyProperty = DependencyProperty.Register("PermissionName", GetType(String), GetType(SecurableMenuItem), New PropertyMetadata(String.Empty, AddressOf OnPermissionNameChanged))
 
+    Private _userChangedHooked As Boolean
+
     Public Sub New()
         AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _userChangedHooked = True
+        AddHandler Loaded, AddressOf OnLoadedHook
+        AddHandler Unloaded, AddressOf OnUnloadedHook
+    End Sub
+
+    Private Sub OnLoadedHook(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        If _userChangedHooked Then Return
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _userChangedHooked = True
+        If Not String.IsNullOrEmpty(PermissionName) Then UpdateIsEnabled()
+    End Sub
+
+    Private Sub OnUnloadedHook(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        If Not _userChangedHooked Then Return
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _userChangedHooked = False
     End Sub
 
 #Region "Dependency *******************************************"
