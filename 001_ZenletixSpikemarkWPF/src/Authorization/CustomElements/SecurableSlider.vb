@@ -14,8 +14,26 @@ Public Class SecurableSlider : Inherits Slider
     ''' </summary>
     Public Shared ReadOnly PermissionNameProperty As DependencyProperty = DependencyProperty.Register("PermissionName", GetType(String), GetType(SecurableSlider), New PropertyMetadata(String.Empty, AddressOf OnPermissionNameChanged))
 
+    Private _isSubscribed As Boolean
+
     Public Sub New()
         AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _isSubscribed = True
+        AddHandler Me.Loaded, AddressOf OnSliderLoaded
+        AddHandler Me.Unloaded, AddressOf OnSliderUnloaded
+    End Sub
+
+    Private Sub OnSliderLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        If _isSubscribed Then Return
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _isSubscribed = True
+        UpdateIsEnabled()
+    End Sub
+
+    Private Sub OnSliderUnloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        If Not _isSubscribed Then Return
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        _isSubscribed = False
     End Sub
 
 #Region "Dependency *****************************************************************"
