@@ -31,6 +31,8 @@ Public Class SecurableTextBox : Inherits TextBox
         Me.SetBinding(IsEnabledProperty, binding)
 
         AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler Me.Loaded, AddressOf OnSelfLoaded
+        AddHandler Me.Unloaded, AddressOf OnSelfUnloaded
     End Sub
 
     Protected Overrides Sub OnVisualParentChanged(ByVal oldParent As System.Windows.DependencyObject)
@@ -40,6 +42,17 @@ Public Class SecurableTextBox : Inherits TextBox
     Private Sub OnUserChanged(ByVal sender As Object, ByVal e As EventArgs)
         ' Forces the converter to run again for the new user.
         Me.GetBindingExpression(IsEnabledProperty).UpdateTarget()
+    End Sub
+
+    Private Sub OnSelfLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        Dim expression As BindingExpression = Me.GetBindingExpression(IsEnabledProperty)
+        If expression IsNot Nothing Then expression.UpdateTarget()
+    End Sub
+
+    Private Sub OnSelfUnloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
     End Sub
 
 
