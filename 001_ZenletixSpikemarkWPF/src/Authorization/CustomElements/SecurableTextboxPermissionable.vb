@@ -15,8 +15,10 @@ Public Class SecurableTextBoxPermissionable : Inherits TextBox
     Public Shared ReadOnly PermissionNameProperty As DependencyProperty = DependencyProperty.Register("PermissionName", GetType(String), GetType(SecurableTextBoxPermissionable), New PropertyMetadata(String.Empty, AddressOf OnPermissionNameChanged))
 
     Public Sub New()
-        ' Never unsubscribed here; every user change re-runs the check.
+        ' Dropped while unloaded and taken again on Loaded; every user change re-runs the check.
         AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler Loaded, AddressOf OnLoaded
+        AddHandler Unloaded, AddressOf OnUnloaded
     End Sub
 
 #Region "Dependency *******************************************"
@@ -59,6 +61,17 @@ Public Class SecurableTextBoxPermissionable : Inherits TextBox
 
     Private Sub OnUserChanged(ByVal sender As Object, ByVal e As EventArgs)
         UpdateIsEnabled()
+    End Sub
+
+    Private Sub OnLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        AddHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
+        ' Re-evaluate in case the user changed while the text box was not loaded.
+        If Not String.IsNullOrEmpty(PermissionName) Then UpdateIsEnabled()
+    End Sub
+
+    Private Sub OnUnloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        RemoveHandler AuthProvider.Instance.UserChanged, AddressOf OnUserChanged
     End Sub
 
 End Class
