@@ -113,6 +113,7 @@ Public MustInherit Class BaseSceneryVisual
         SetFrontMarkerVisibility(True)
 
         Visual.Children.Add(_outline.Visual)
+        Visual.Children.Add(_boldedOutline.Visual)
     End Sub
 
     ''' <summary>
