@@ -27,6 +27,8 @@ Public Class CircularLineTrackModel
 
     _axis = axis
     _transform = Transform
+    _startPosition = startPosition
+    _endPosition = endPosition
 
     Dim circleNormal As Vector3D
     Dim defaultRightVector As Vector3D
