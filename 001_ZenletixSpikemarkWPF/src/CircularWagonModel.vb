@@ -25,6 +25,7 @@ Public Class CircularWagonModel
             New PropertyMetadata(1.0, AddressOf OnDiameterChanged))
 
     Public Sub New()
+        GenerateCylinderMesh()
         Fill = New SolidColorBrush(Colors.LightSalmon)
         ArrowFill = New SolidColorBrush(Colors.LightSalmon)
     End Sub
