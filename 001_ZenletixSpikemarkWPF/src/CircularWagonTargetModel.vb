@@ -41,7 +41,7 @@ Public Class CircularWagonTargetModel
             New RotateTransform3D(New AxisAngleRotation3D( _
                 New Vector3D(0, 1, 0), 0)))
         arrowModel.Transform = arrowTransforms
-        arrowModel.Freeze()
+        arrowTransforms.Freeze()
 
         'Add the arrow model in a model group
         Dim modelGroup3d As New Model3DGroup
