@@ -21,7 +21,17 @@ Public Class AddLibraryMachineCommand
         End If
     End Function
 
-    Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements ICommand.CanExecuteChanged
+    Public Custom Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
+        AddHandler(ByVal value As EventHandler)
+            AddHandler CommandManager.RequerySuggested, value
+        End AddHandler
+        RemoveHandler(ByVal value As EventHandler)
+            RemoveHandler CommandManager.RequerySuggested, value
+        End RemoveHandler
+        RaiseEvent(ByVal sender As Object, ByVal e As System.EventArgs)
+            CommandManager.InvalidateRequerySuggested()
+        End RaiseEvent
+    End Event
 
     Public Sub Execute(ByVal parameter As Object) Implements ICommand.Execute
         Dim al As ActivityLog = ActivityLog.Instance
