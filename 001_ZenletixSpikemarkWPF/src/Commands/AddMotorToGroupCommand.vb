@@ -9,7 +9,17 @@ Public Class AddMotorToGroupCommand
     Implements ICommand
 
 #Region "ICommand Members"
-    Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements ICommand.CanExecuteChanged
+    Public Custom Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
+        AddHandler(ByVal value As EventHandler)
+            AddHandler CommandManager.RequerySuggested, value
+        End AddHandler
+        RemoveHandler(ByVal value As EventHandler)
+            RemoveHandler CommandManager.RequerySuggested, value
+        End RemoveHandler
+        RaiseEvent(ByVal sender As Object, ByVal e As System.EventArgs)
+            CommandManager.InvalidateRequerySuggested()
+        End RaiseEvent
+    End Event
 
     Public Function CanExecute(ByVal parameter As Object) As Boolean Implements ICommand.CanExecute
         Dim selectedStagehand As Stagehand = Show.Instance.SelectedStagehand
