@@ -14,6 +14,18 @@ Public Class ConnectStagehandCommand
 
     Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements ICommand.CanExecuteChanged
 
+    ' CommandManager keeps only a weak reference to this handler, so it is held here.
+    Private ReadOnly _requerySuggestedHandler As EventHandler
+
+    Public Sub New()
+        _requerySuggestedHandler = AddressOf OnRequerySuggested
+        AddHandler CommandManager.RequerySuggested, _requerySuggestedHandler
+    End Sub
+
+    Private Sub OnRequerySuggested(ByVal sender As Object, ByVal e As System.EventArgs)
+        RaiseEvent CanExecuteChanged(Me, e)
+    End Sub
+
     Public Sub Execute(ByVal parameter As Object) Implements ICommand.Execute
         Dim al As ActivityLog = ActivityLog.Instance
         al.AddLogItem(New LogItem(Me, "Executed", Diagnostics.TraceEventType.Information))
