@@ -76,7 +76,7 @@ Namespace Commands.CueCommands
             Dim previousCue As Cue = _cue.PreviousCue
             ' A cue whose PreviousCue is itself marks the start of the chain, so it is treated as
             ' having no predecessor.
-            If previousCue Is previousCue.PreviousCue Then previousCue = Nothing
+            If previousCue Is _cue Then previousCue = Nothing
 
             Do While previousCue IsNot Nothing
 
