@@ -17,6 +17,10 @@ Public MustInherit Class CurrentCueCommand : Implements ICommand
         _cueSelectionManager = cueSelectionManager
         _cueExecutionManager = cueExecutionManager
         AddHandler CType(_cueSelectionManager, System.ComponentModel.INotifyPropertyChanged).PropertyChanged, AddressOf HandleCueSelectionManagerPropertyChanged
+        _cue = _cueSelectionManager.CurrentCue
+        If Not _cue Is Nothing Then
+            AddHandler _cue.PropertyChanged, AddressOf CueChanged
+        End If
     End Sub
 
 #Region "ICommand implementation"
@@ -48,8 +52,8 @@ Public MustInherit Class CurrentCueCommand : Implements ICommand
 
 #Region "HandleCueSelectionManagerPropertyChanged"
     Protected Overridable Sub HandleCueSelectionManagerPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
-        ' A change of CurrentCue only rehooks the cue and raises no CanExecuteChanged; that waits
-        ' for the new cue's next Status change.
+        ' A change of CurrentCue rehooks the cue and raises CanExecuteChanged so bound controls
+        ' re-query against the new cue.
         If e.PropertyName.Equals("CurrentCue") Then
             ' Unhook the previous cue first, or it keeps a reference to this command and keeps
             ' triggering CueChanged.
@@ -60,6 +64,7 @@ Public MustInherit Class CurrentCueCommand : Implements ICommand
             If Not _cue Is Nothing Then
                 AddHandler _cue.PropertyChanged, AddressOf CueChanged
             End If
+            CueCommands.GetADispatcher().Invoke(Sub() RaiseEvent CanExecuteChanged(Me, New EventArgs()))
         End If
     End Sub
 
