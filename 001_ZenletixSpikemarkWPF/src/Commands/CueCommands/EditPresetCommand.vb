@@ -25,7 +25,17 @@ Public Class EditPresetCommand : Implements ICommand
         cpDialog.ShowDialog()
     End Sub
 
-    Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As EventArgs) Implements ICommand.CanExecuteChanged
+    Public Custom Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
+        AddHandler(ByVal value As EventHandler)
+            AddHandler CommandManager.RequerySuggested, value
+        End AddHandler
+        RemoveHandler(ByVal value As EventHandler)
+            RemoveHandler CommandManager.RequerySuggested, value
+        End RemoveHandler
+        RaiseEvent(ByVal sender As Object, ByVal e As EventArgs)
+            CommandManager.InvalidateRequerySuggested()
+        End RaiseEvent
+    End Event
 #End Region
 
     Public Overrides Function ToString() As String
