@@ -17,7 +17,7 @@ Public Class DeleteMotorFromGroupAndWorldCommand
             Return False
         Else
             ' An empty selection disables the command.
-            If parameter.Count = 0 Then
+            If parameter Is Nothing OrElse parameter.Count = 0 Then
                 Return False
             Else
                 Return True
