@@ -65,7 +65,7 @@ Namespace Commands.FileCommands
             BrararenCommands.RegisterCommand(_exit, "Quit", "Exit", gesture, AddressOf ExecuteQuit, AddressOf CanExecuteQuit)
 
             gesture = New KeyGesture(Key.N, ModifierKeys.Control Or ModifierKeys.Shift)
-            BrararenCommands.RegisterCommand(_newFromShow, "ImportStagehands", "Import Stagehands", gesture, AddressOf ExecuteNewFromShow, AddressOf CanExecuteNewFromShow)
+            BrararenCommands.RegisterCommand(_newFromShow, "NewFromShow", "New From Show...", gesture, AddressOf ExecuteNewFromShow, AddressOf CanExecuteNewFromShow)
 
             gesture = New KeyGesture(Key.P, ModifierKeys.Control)
 
@@ -331,7 +331,8 @@ Namespace Commands.FileCommands
 
         ''' <summary>
         ''' Returns True when the caller may go on to replace the show: after Discard, or after a
-        ''' save attempt. Returns False only on Cancel.
+        ''' save attempt. Returns False on Cancel, or when the show still has no file after Save (Save
+        ''' As was cancelled).
         ''' </summary>
         Private Function HandleDirtyShow() As Boolean
             Dim dlg = New SaveChangesDialog()
@@ -351,6 +352,7 @@ Namespace Commands.FileCommands
                         Dim saveAsCmd As New SaveAsCommand(_show, _stagehandSource)
                         saveAsCmd.Execute(Nothing)
                     End If
+                    If String.IsNullOrEmpty(_show.FileName) Then Return False
                     Return True
             End Select
         End Function
