@@ -56,8 +56,9 @@ Namespace Commands.FileCommands
         End Sub
 
         ''' <summary>
-        ''' Returns False only on Cancel. Discard and Save both clear the show before returning
-        ''' True. Save falls back to Save As when Save cannot run.
+        ''' Returns False on Cancel, or when the show still has no file after Save (Save As was
+        ''' cancelled). Otherwise Discard and Save both clear the show before returning True. Save
+        ''' falls back to Save As when Save cannot run.
         ''' </summary>
         Private Function HandleDirtyShow() As Boolean
             Dim dialog As SaveChangesDialog = New SaveChangesDialog
@@ -75,6 +76,9 @@ Namespace Commands.FileCommands
                 Else
                     Dim saveAs As New SaveAsCommand(_show, _stagehandSource)
                     saveAs.Execute(Nothing)
+                End If
+                If String.IsNullOrEmpty(_show.FileName) Then
+                    Return False
                 End If
                 _show.ClearShow()
             End If
