@@ -34,7 +34,9 @@ Public Class ImportStagehandsCommand
                 End If
 
                 ' The open dialog follows the save, so the file dialog only comes up once the save
-                ' has run.
+                ' has run. A show that still has no file name was not saved (Save As was cancelled),
+                ' so nothing is opened.
+                If String.IsNullOrEmpty(Show.Instance.FileName) Then Return
                 DisplayOpenDlg()
             End If
         Else
