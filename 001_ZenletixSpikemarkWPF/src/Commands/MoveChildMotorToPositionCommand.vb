@@ -16,7 +16,9 @@ Public Class MoveChildMotorToPositionCommand : Implements ICommand
         If parameter.Count = 0 Then Return False
 
         Dim mtr As Motor = CType(parameter.Item(0), Motor)
-        Return Show.Instance.Stagehands.GetGroupMotorFromChildMotor(mtr).AllowIndependantGroupChildMotion
+        Dim grp = Show.Instance.Stagehands.GetGroupMotorFromChildMotor(mtr)
+        If grp Is Nothing Then Return False
+        Return grp.AllowIndependantGroupChildMotion
     End Function
 
     Public Sub Execute(ByVal parameter As Object) Implements ICommand.Execute
