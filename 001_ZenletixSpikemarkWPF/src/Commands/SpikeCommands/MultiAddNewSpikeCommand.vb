@@ -15,7 +15,6 @@ Public Class MultiAddNewSpikeCommand
 		If _selectionManager.SelectedStagehands.Count = 1 Then
             ' A single selection passes NaN; a multi-selection passes 0.
             _selectionManager.SelectedStagehand.AddNewSpike(newSpikeName, Double.NaN)
-			Return
 		Else
 			' Iterates a snapshot, so selection changes during the adds do not disturb the loop.
 			For Each stagehand In _selectionManager.SelectedStagehands.ToList
