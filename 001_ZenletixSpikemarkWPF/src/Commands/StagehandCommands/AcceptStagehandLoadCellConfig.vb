@@ -14,6 +14,8 @@ Namespace Commands.StagehandCommands
 
         Private ReadOnly _selectionManager As ViewModels.IStagehandSelectionManager
 
+        Private ReadOnly _subscribedMotors As New List(Of MotorVM)
+
         Private _Name As String = "Accept Stagehand Load Cell Config"
 
         Public Sub New(selectionManager As ViewModels.IStagehandSelectionManager)
@@ -65,13 +67,14 @@ Namespace Commands.StagehandCommands
         End Sub
 
         Private Sub StagehandSelectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs)
-            ' Only Add and Remove change subscriptions, but CanExecuteChanged is raised for every
+            ' Only Add, Remove and Reset change subscriptions, but CanExecuteChanged is raised for every
             ' action.
             If e.Action = Specialized.NotifyCollectionChangedAction.Add Then
                 For Each vm As Object In e.NewItems
                     Dim mVm As MotorVM = TryCast(vm, MotorVM)
                     If mVm IsNot Nothing Then
                         AddHandler mVm.LoadCellVM.PropertyChanged, AddressOf HandleSelectedItemPropertyChanged
+                        _subscribedMotors.Add(mVm)
                     End If
                 Next
             End If
@@ -81,7 +84,19 @@ Namespace Commands.StagehandCommands
                     Dim mVm As MotorVM = TryCast(vm, MotorVM)
                     If mVm IsNot Nothing Then
                         RemoveHandler mVm.LoadCellVM.PropertyChanged, AddressOf HandleSelectedItemPropertyChanged
+                        _subscribedMotors.Remove(mVm)
                     End If
+                Next
+            End If
+
+            If e.Action = Specialized.NotifyCollectionChangedAction.Reset Then
+                For Each mVm As MotorVM In _subscribedMotors
+                    RemoveHandler mVm.LoadCellVM.PropertyChanged, AddressOf HandleSelectedItemPropertyChanged
+                Next
+                _subscribedMotors.Clear()
+                For Each mVm As MotorVM In _selectionManager.SelectedStagehands.OfType(Of MotorVM)()
+                    AddHandler mVm.LoadCellVM.PropertyChanged, AddressOf HandleSelectedItemPropertyChanged
+                    _subscribedMotors.Add(mVm)
                 Next
             End If
 
