@@ -33,6 +33,8 @@ Public Class RemoveStagehandCommand
     Protected Overrides Function SecureCanExecute(parameter As Object) As Boolean
         ' An explicit parameter takes precedence over the current selection.
         If parameter IsNot Nothing Then
+            Dim vm = TryCast(parameter, StagehandVM)
+            If vm IsNot Nothing Then Return Show.Instance.Stagehands.Contains(vm.BackingStagehand)
             Return Show.Instance.Stagehands.Contains(parameter)
         End If
 
