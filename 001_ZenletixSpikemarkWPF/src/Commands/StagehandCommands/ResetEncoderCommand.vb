@@ -17,8 +17,8 @@ Public Class ResetEncoderCommand
     End Sub
 
     Private Sub HandlePositionPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
-        ' Only a change to IsAbsoluteEncoder raises a requery here.
-        If e.PropertyName = "IsAbsoluteEncoder" Then
+        ' Only a change to IsAbsoluteEncoder or IsEncoderError raises a requery here.
+        If e.PropertyName = "IsAbsoluteEncoder" OrElse e.PropertyName = "IsEncoderError" Then
             Me.RaiseCanExecuteChanged(Nothing, Nothing)
         End If
     End Sub
