@@ -69,6 +69,7 @@ Public Class StagehandCommands
         BrararenCommands.RegisterCommand(_connect, "Connect", "Connect To Stagehand", New KeyGesture(Key.T, ModifierKeys.Control), New ExecutedRoutedEventHandler(AddressOf ExecuteConnect), New CanExecuteRoutedEventHandler(AddressOf CanExecuteConnect))
         BrararenCommands.RegisterCommand(_disconnect, "Disconnect", "Disconnect From Stagehand", New KeyGesture(Key.T, ModifierKeys.Alt), New ExecutedRoutedEventHandler(AddressOf ExecuteDisconnect), New CanExecuteRoutedEventHandler(AddressOf CanExecuteDisconnect))
         BrararenCommands.RegisterCommand(_addLibraryMachine, "AddLibraryMachine", "Add Library Machine", Nothing , New ExecutedRoutedEventHandler(AddressOf ExecuteAddLibraryMachine), New CanExecuteRoutedEventHandler(AddressOf CanExecuteAddLibraryMachine))
+        BrararenCommands.RegisterCommand(_addMotorToGroup, "AddMotorToGroup", "Add Motor To Group", Nothing , New ExecutedRoutedEventHandler(AddressOf ExecuteAddMotorToGroup), New CanExecuteRoutedEventHandler(AddressOf CanExecuteAddMotorToGroup))
         BrararenCommands.RegisterCommand(_toggleActive, "ToggleActive", "Toggle Active", Nothing , New ExecutedRoutedEventHandler(AddressOf ExecuteToggleActive), New CanExecuteRoutedEventHandler(AddressOf CanExecuteToggleActive))
         ' Key.D1 is the 1 on the main key row. Alt with the numeric keypad 1 does not raise this
         ' command.
