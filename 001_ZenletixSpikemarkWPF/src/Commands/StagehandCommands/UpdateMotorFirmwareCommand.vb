@@ -86,6 +86,10 @@ Public Class UpdateMotorFirmwareCommand
         End If
     End Sub
     Private Sub updateWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
+        If e.Error IsNot Nothing Then
+            MessageBox.Show($"There was a problem updating the firmware.  {e.Error.Message}")
+            Return
+        End If
         Dim result As Integer = e.Result
         Dim msg As String
         ' Zero means success. Any other value is shown to the user as the result code.
