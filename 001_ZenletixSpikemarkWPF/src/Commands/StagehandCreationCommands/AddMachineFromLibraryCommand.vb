@@ -60,10 +60,12 @@ Public Class AddMachineFromLibraryCommand
                 Dim pitchDiameter As Double = If(machine.Name.Equals("Revolver V2", StringComparison.OrdinalIgnoreCase), 12, 12.56636)
                 Try
                     ' diameter is an Integer, so the parsed Double is rounded (e.g. "24.6" becomes
-                    ' 25). Text that fails to parse leaves it at 1.
+                    ' 25). Text that fails to parse is reported, as with a cancelled dialog the
+                    ' revolver is then not configured.
                     diameter = Double.Parse(rawDialogDiameter)
                 Catch ex As Exception
-
+                    MessageBox.Show("The diameter """ & rawDialogDiameter & """ is not a valid number.", _Name, MessageBoxButton.OK, MessageBoxImage.Warning)
+                    Exit Sub
                 End Try
                 newMotor.ConfigureAsRevolver(diameter, PPR, pitchDiameter)
             End If
