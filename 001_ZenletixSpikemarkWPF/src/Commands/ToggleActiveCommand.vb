@@ -10,8 +10,9 @@ Public Class ToggleActiveCommand
     Public Event CanExecuteChanged(sender As Object, e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
     Public Sub Execute(parameter As Object) Implements System.Windows.Input.ICommand.Execute
-        ' CanExecute does not check for a selection, so a stagehand must be selected before this
-        ' runs.
+        ' CanExecute does not check for a selection, so this does nothing when no stagehand is
+        ' selected.
+        If Show.Instance.SelectedStagehand Is Nothing Then Return
         Show.Instance.SelectedStagehand.Active = Not (Show.Instance.SelectedStagehand.Active)
     End Sub
     Public Overrides Function ToString() As String
