@@ -72,6 +72,10 @@ Public Class UpdateMotorFirmwareCommand
     Private Sub updateWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
         Dim message As String
         ' A result code of 0 means success. Any other code is shown to the user.
+        If e.Error IsNot Nothing Then
+            MessageBox.Show("There was a problem updating the firmware.  " & e.Error.Message)
+            Return
+        End If
         Dim returnCode = CInt(e.Result)
         If returnCode = 0 Then
             message = "Firmware update completed."
