@@ -42,6 +42,13 @@ Partial Public Class StagehandGuidSelection
                 Return
             End If
 
+            If e.OldValue IsNot Nothing Then
+                Dim oldVM = CType(CType(e.OldValue, IEnumerable).Cast(Of Object)().FirstOrDefault(Function(hand As Object) CType(hand.ID, Guid) = RelevantGuid), StagehandVM)
+                If oldVM IsNot Nothing Then
+                    RemoveTheHandler(oldVM)
+                End If
+            End If
+
             Dim provider = d.GetValue(StagehandProviderProperty)
             If provider IsNot Nothing Then
                 ' Matches on ID through late binding; no matching stagehand means nothing is
@@ -50,10 +57,6 @@ Partial Public Class StagehandGuidSelection
                 If shVM IsNot Nothing Then
                     If e.NewValue IsNot Nothing Then
                         AddTheHandler(shVM, Toggle)
-                    End If
-
-                    If e.OldValue IsNot Nothing Then
-                        RemoveTheHandler(shVM)
                     End If
                 End If
             End If
