@@ -27,6 +27,18 @@ Partial Public Class ControlDevices
 		DataContext = Me
 		' Pendant status follows the shared WebServer instance, whichever show is set.
 		AddHandler WebServer.Instance.PropertyChanged, AddressOf HandleWebServerPropertyChanged
+		AddHandler Loaded, AddressOf HandleControlLoaded
+		AddHandler Unloaded, AddressOf HandleControlUnloaded
+	End Sub
+
+	Private Sub HandleControlLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+		RemoveHandler WebServer.Instance.PropertyChanged, AddressOf HandleWebServerPropertyChanged
+		AddHandler WebServer.Instance.PropertyChanged, AddressOf HandleWebServerPropertyChanged
+		NotifyPropertyChanged("PendantStatusString")
+	End Sub
+
+	Private Sub HandleControlUnloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+		RemoveHandler WebServer.Instance.PropertyChanged, AddressOf HandleWebServerPropertyChanged
 	End Sub
 
 	''' <summary>
@@ -106,6 +118,9 @@ Partial Public Class ControlDevices
 				AddHandler _myShow.ShowstopperNet.Connection.PropertyChanged, AddressOf HandleShowstopperConsoletteConnectionPropertyChanged
 				AddHandler _myShow.ShowstopperNet.PropertyChanged, AddressOf HandleShowstopperConsolettePropertyChanged
 			End If
+			NotifyPropertyChanged("ConsoletteStatusString")
+			NotifyPropertyChanged("PendantStatusString")
+			NotifyPropertyChanged("IsHTRMode")
 		End Set
 	End Property
 
