@@ -39,6 +39,7 @@ Partial Public Class CueControl
             If value Is _cue Then Exit Property
             _cue = value
             cntCue.Content = _cue
+            BindBorderToCueSelection()
         End Set
     End Property
 
