@@ -78,6 +78,11 @@ Public Class CueGridCells
         _colLefts.Clear()
         _colWidths.Clear()
 
+        ' Measure every cell so its desired size is current before rows and columns are sized.
+        For Each child As UIElement In Children
+            child.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
+        Next
+
         'For this pass, walk the columns and rows, get the desired sizes,
         'and track how much space they take up in terms of height and width.
         _sizeChildrenTotal = New Size(0, 0)
