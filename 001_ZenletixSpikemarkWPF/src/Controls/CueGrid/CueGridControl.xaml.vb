@@ -84,7 +84,12 @@ Public Class CueGridControl
     Private Sub CueGridControl_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' The handler is attached on Loaded, so cue changes are followed only after the control is
         ' loaded.
+        RemoveHandler CType(Show.Instance, BaseComponent).PropertyChanged, AddressOf ShowChanged
         AddHandler CType(Show.Instance, BaseComponent).PropertyChanged, AddressOf ShowChanged
+    End Sub
+
+    Private Sub CueGridControl_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler CType(Show.Instance, BaseComponent).PropertyChanged, AddressOf ShowChanged
     End Sub
 
 #Region "ISettings Members"
