@@ -108,8 +108,8 @@ Namespace Controls.CueGrid
                 ' The rotation is centred on the end point, so the arrow tip stays fixed.
                 Dim rotate As New RotateTransform(Vector.AngleBetween(v1, v2), _endPoint.X, _endPoint.Y)
 
+                arrowSeg.Points(0) = rotate.Transform(arrowSeg.Points(0))
                 arrowSeg.Points(1) = rotate.Transform(arrowSeg.Points(1))
-                arrowSeg.Points(2) = rotate.Transform(arrowSeg.Points(2))
 
 
 
