@@ -193,7 +193,7 @@ Namespace Controls.CueGrid
         Private Sub StagehandControlButton_PreviewMouseMove(sender As Object, e As MouseEventArgs)
             If _isDragging Then
                 _newX = Mouse.GetPosition(Me).X
-                _adorner.RenderTransform = New TranslateTransform(Mouse.GetPosition(Parent).X - _refX, 0)
+                _adorner.RenderTransform = New TranslateTransform(Mouse.GetPosition(Me).X - _refX, 0)
                 ' The ghost appears only after the mouse moves 5 pixels or more from the press
                 ' point.
                 If (Math.Abs(_newX - _refX) < 5) = False Then
@@ -218,6 +218,8 @@ Namespace Controls.CueGrid
                     If travel > _logic.Columns.Item(a).DesiredWidth / 2 Then
                         travel -= _logic.Columns.Item(a).DesiredWidth
                         _logic.MoveColumnRight(_selectedColumn)
+                    Else
+                        Exit For
                     End If
                 Next
             ElseIf travel < -(_columnWidth / 2) Then
@@ -228,6 +230,8 @@ Namespace Controls.CueGrid
                     If travel < -(_logic.Columns.Item(a).DesiredWidth / 2) Then
                         travel += _logic.Columns.Item(a).DesiredWidth
                         _logic.MoveColumnLeft(_selectedColumn)
+                    Else
+                        Exit For
                     End If
                 Next
             End If
