@@ -41,8 +41,14 @@ Namespace Controls.Library
         ''' Existing items are shown first; later adds and removes arrive through LibraryChanged.
         ''' </summary>
         Private Sub MachineLibraryControl_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+            lstItems.Children.Clear()
             AddNewItems(MachineLibrary.Instance.Items)
+            RemoveHandler MachineLibrary.Instance.Items.CollectionChanged, AddressOf LibraryChanged
             AddHandler MachineLibrary.Instance.Items.CollectionChanged, AddressOf LibraryChanged
+        End Sub
+
+        Private Sub MachineLibraryControl_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+            RemoveHandler MachineLibrary.Instance.Items.CollectionChanged, AddressOf LibraryChanged
         End Sub
 
         ''' <summary>
