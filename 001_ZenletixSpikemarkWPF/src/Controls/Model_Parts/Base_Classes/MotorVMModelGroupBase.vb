@@ -80,7 +80,10 @@ Namespace Controls.Model_Parts.Base_Classes
         Protected Overrides Sub OnDataChanged(ByVal oldValue As Object, ByVal newValue As Object)
             ' Detach from previous motorVM
             UnBindFromMotorViewModel()
-            UnRegisterSpikeCollectionListener()
+            Dim oldMotorVM As MotorVM = TryCast(oldValue, MotorVM)
+            If oldMotorVM IsNot Nothing AndAlso oldMotorVM.BackingMotor IsNot Nothing Then
+                RemoveHandler oldMotorVM.BackingMotor.Spikes.CollectionChanged, AddressOf OnSpikeCollectionChanged
+            End If
             ' Old spike models are removed before the new motor's spikes are added, so models from
             ' two motors never mix in _spikes.
             ClearSpikes()
