@@ -171,6 +171,7 @@ Namespace Controls.Model_Parts
             System.Windows.Data.BindingOperations.ClearAllBindings(_wagonModel)
             System.Windows.Data.BindingOperations.ClearAllBindings(_wagonTargetModel)
             System.Windows.Data.BindingOperations.ClearAllBindings(_trackModel)
+            System.Windows.Data.BindingOperations.ClearAllBindings(_selectionBounds)
         End Sub
 
         ''' <summary>
@@ -359,6 +360,7 @@ Namespace Controls.Model_Parts
             System.Windows.Data.BindingOperations.ClearAllBindings(_wagonModel)
             System.Windows.Data.BindingOperations.ClearAllBindings(_wagonTargetModel)
             System.Windows.Data.BindingOperations.ClearAllBindings(_trackModel)
+            System.Windows.Data.BindingOperations.ClearAllBindings(_selectionBounds)
         End Sub
 
         ''' <summary>
