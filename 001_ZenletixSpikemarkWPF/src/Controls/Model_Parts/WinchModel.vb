@@ -128,6 +128,7 @@ Namespace Controls.Model_Parts
             BindingOperations.ClearAllBindings(_wagonModel)
             BindingOperations.ClearAllBindings(_wagonTargetModel)
             BindingOperations.ClearAllBindings(_trackModel)
+            BindingOperations.ClearAllBindings(_selectionBounds)
         End Sub
 
         Protected Overrides Sub AddSpike(spike As Spike)
