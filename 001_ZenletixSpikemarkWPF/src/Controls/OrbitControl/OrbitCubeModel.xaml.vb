@@ -40,6 +40,7 @@ Public Class OrbitCubeModel
         left.RotationY = 270
         Dim back = New CubeFaceModel(BACK_TEXT, Colors.CornflowerBlue)
         back.OriginZ = -0.5
+        back.RotationY = 180
         Dim top = New CubeFaceModel(TOP_TEXT, Colors.CornflowerBlue)
         top.OriginY = 0.5
         top.RotationX = 270
