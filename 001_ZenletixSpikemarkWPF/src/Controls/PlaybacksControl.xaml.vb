@@ -33,10 +33,14 @@ Partial Public Class PlaybacksControl
             ' built twice.
             If Not Object.ReferenceEquals(_playbackManager, value) Then
                 _playbackManager = value
+                grdPlaybacks.Children.Clear()
+                grdPlaybacks.ColumnDefinitions.Clear()
+                _playbackControls.Clear()
                 InitPlaybacks()
                 StuffPlaybacksIntoGrid()
                 ' Later adds, removes and resets of the show's playbacks are mirrored in the grid
                 ' by Playbacks_CollectionChanged.
+                RemoveHandler Show.Instance.Playbacks.CollectionChanged, AddressOf Playbacks_CollectionChanged
                 AddHandler Show.Instance.Playbacks.CollectionChanged, AddressOf Playbacks_CollectionChanged
                 ' Do NOT invalidate the command manager.
                 ' It was causing infinite loops in the WPF framework, and when I would hit F5 to update cues, 
