@@ -93,8 +93,8 @@ Public Class PresetsControl
             Me.ModelColumn.Width = New GridLength(0, GridUnitType.Star)
             Me.PresetColumn.Width = New GridLength(total, GridUnitType.Star)
         Else
-            Me.ModelColumn.Width = New GridLength(_modelColumnLastWidth, GridUnitType.Star)
-            Me.PresetColumn.Width = New GridLength(total - _modelColumnLastWidth, GridUnitType.Star)
+            Me.ModelColumn.Width = New GridLength(System.Math.Min(_modelColumnLastWidth, total), GridUnitType.Star)
+            Me.PresetColumn.Width = New GridLength(System.Math.Max(total - _modelColumnLastWidth, 0), GridUnitType.Star)
         End If
     End Sub
 
@@ -114,6 +114,8 @@ Public Class PresetsControl
     ''' </summary>
     Private Sub OnControlLoaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         Dim total As Double = (Me.ModelColumn.ActualWidth + Me.PresetColumn.ActualWidth)
+        ' Narrower than 700, the even split from XAML is kept, so the preset weight is never negative.
+        If total < MODEL_COLUMN_INITIAL_WIDTH Then Return
         Me.ModelColumn.Width = New GridLength(MODEL_COLUMN_INITIAL_WIDTH, GridUnitType.Star)
         Me.PresetColumn.Width = New GridLength(total - MODEL_COLUMN_INITIAL_WIDTH, GridUnitType.Star)
     End Sub
