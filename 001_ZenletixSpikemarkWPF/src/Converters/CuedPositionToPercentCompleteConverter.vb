@@ -48,9 +48,9 @@ Public Class CuedPositionToPercentCompleteConverter
 
         ' Which formula applies depends on whether the motor is above or below its start position.
         If currentPosition > movementStartPosition Then
-            percentComplete = ((movementStartPosition / currentPosition) + movementTargetPosition)
+            percentComplete = (currentPosition - movementStartPosition) / (movementTargetPosition - movementStartPosition)
         Else
-            percentComplete = 1.0# - (movementStartPosition / cuedPosition) + movementTargetPosition
+            percentComplete = (movementStartPosition - currentPosition) / (movementStartPosition - movementTargetPosition)
         End If
 
         ' The result is clamped for the progress display: for example, -0.2 shows as 0 and 1.4
