@@ -16,9 +16,9 @@ Public Class EmptyCollectionToNoRecordingsConverter
         Dim collection = values(0)
         Dim count = values(1)
 
-        ' The count is compared late-bound. Only a count above 1 shows the run label: 0 and 1 both
-        ' show "No Data Recorded".
-        If count > 1 Then
+        ' The count is compared late-bound. Only a count above 0 shows the run label: 0
+        ' shows "No Data Recorded".
+        If count > 0 Then
 
             Return String.Format("Run on {0}", collection)
         End If
