@@ -76,15 +76,14 @@ Public Class DriveHisotryAnalyze
                             Group By Name = New With {Key .Position = x.Position} Into Count(), Itemss = Group
 
         For Each group In groupedPoints
-            Dim timeStampList As New List(Of Integer)
+            Dim timeStampList As New List(Of Double)
             Dim valuesList As New List(Of Double)
             ' Needs at least four readings per position. Smaller groups produce no log entry.
             If group.Count > 3 Then
 
                 For Each myItems In group.Itemss
-                    ' ToOADate gives days as a Double, and storing it in an Integer list rounds it
-                    ' to a whole day. Readings from the same day share one x value, so a group
-                    ' taken within one day has xSD 0 and is not logged.
+                    ' ToOADate gives days as a Double, kept with its fraction of a day so
+                    ' readings taken within one day still have distinct x values.
                     timeStampList.Add(myItems.TimeStamp.ToOADate)
                     valuesList.Add(myItems.Value)
                 Next
