@@ -153,9 +153,12 @@ Public Class GoableVisualizerVM
 
   Private Sub GenerateSceneryFromMotor(motor As Motor, movement As MotorMovement)
 
-    ' There is no skip here. If no MotorVM is found, vm is Nothing and BoundTrackAxisController
-    ' throws ArgumentException.
+    ' The motor is skipped when no MotorVM is found, since BoundTrackAxisController
+    ' throws ArgumentException on a null vm.
     Dim vm = CType(_filterableStagehands.GetStagehandVmFromStagehand(motor), MotorVM)
+    If vm Is Nothing Then
+      Return
+    End If
     Dim sceneryController = New StaticTargetSceneryController(movement, motor)
     Dim trackController = New BoundTrackAxisController(vm)
 
