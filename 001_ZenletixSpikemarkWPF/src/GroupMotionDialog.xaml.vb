@@ -76,6 +76,7 @@ Public Class GroupMotionDialog
     Private Sub BtnOK_OnClick(sender As Object, e As RoutedEventArgs)
 
         Dim group = CType(lstMotorGroups.SelectedItem, MotorGroup)
+        If group Is Nothing Then Return
 
         Dim sb As New StringBuilder()
         sb.Append("The following motors have incompatible hardware for groups: ")
