@@ -75,7 +75,7 @@ Public Class LogItemSubjectSorter
         Dim oI As ZENLETIX.Logging.LogItem = CType(y1, ZENLETIX.Logging.LogItem)
         ' String.Equals also compares Nothing subjects without a call on either one.
         If Not String.Equals(tI.Subject, oI.Subject) Then
-            Return tI.Subject.CompareTo(oI.Subject)
+            Return String.Compare(tI.Subject, oI.Subject)
         Else
             Return tI.ID.CompareTo(oI.ID)
         End If
