@@ -170,6 +170,11 @@ Class LoadCellConfigWindow
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
 
+    Protected Overrides Sub OnClosed(e As System.EventArgs)
+        RemoveHandler _motor.LoadCell.PropertyChanged, AddressOf HandleLoadCellPropertyChanged
+        MyBase.OnClosed(e)
+    End Sub
+
     Private Sub ScaleWizard_Click(sender As Object, e As RoutedEventArgs)
         Dim scaleStager = New LoadCellScalingWizard(_motor)
         ' ShowDialog returns a nullable Boolean. Only True applies the result, so cancelling or
