@@ -97,9 +97,10 @@ Partial Public Class FilterableCues
             Next
         End If
         If e.Action = NotifyCollectionChangedAction.Reset Then
-            For Each vm As CueVM In _filteredCues.ToList
+            For Each vm As CueVM In _unfilteredCues.ToList
                 RemoveRawCueVM(vm.BackingCue)
             Next
+            _unfilteredCues.Clear()
             _filteredCues.Clear()
         End If
     End Sub
