@@ -53,7 +53,7 @@ Namespace Models
         End Sub
 
         Public Function CurrentSelectedItem() As Object
-            If _currentListBox Is Nothing Then Return Nothing
+            If _currentListBox Is Nothing OrElse _currentListBox.SelectedItems.Count = 0 Then Return Nothing
             Return _currentListBox.SelectedItems(0)
         End Function
 
