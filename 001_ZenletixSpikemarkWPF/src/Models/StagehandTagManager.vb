@@ -123,7 +123,12 @@ Namespace Models
         End Function
 
         Public Sub Clear()
-            Tags.Clear()
+            For Each tag As Tag(Of StagehandVM) In Tags.ToList()
+                If tag Is _allStagehandsTag Then Continue For
+                RemoveHandler tag.IsDirtyChanged, AddressOf HandleDirtyTag
+                RemoveHandler tag.PropertyChanged, AddressOf HandleTagPropertyChanged
+                _tags.Remove(tag)
+            Next
             AllStagehandsTag.TaggedItems.Clear()
             IsDirty = True
         End Sub
