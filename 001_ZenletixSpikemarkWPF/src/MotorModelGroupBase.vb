@@ -144,9 +144,11 @@ Public Class MotorModelGroupBase
                 Me.UpdatePreviewPosition()
 
             Case NotifyCollectionChangedAction.Reset
-                For Each movement As Movement In e.OldItems
-                    AddHandler movement.PropertyChanged, AddressOf OnMotorMovementChanged
-                Next
+                If e.OldItems IsNot Nothing Then
+                    For Each movement As Movement In e.OldItems
+                        RemoveHandler movement.PropertyChanged, AddressOf OnMotorMovementChanged
+                    Next
+                End If
                 Me.UpdatePreviewPosition()
 
         End Select
@@ -175,7 +177,7 @@ Public Class MotorModelGroupBase
                 ' If there is no cue, initialize the reeler to the bottom
                 Me.PreviewPosition = 0
 
-            Else
+            ElseIf TypeOf Data Is Motor Then
                 Dim motor As Motor = CType(Data, Motor)
                 Dim movement As Movement = motor.Movements.GetMovementByParent(Me.PreviewCue)
 
@@ -283,8 +285,12 @@ Public Class MotorModelGroupBase
 
         If TypeOf oldValue Is Motor Then
             motor = CType(oldValue, Motor)
+            RemoveHandler motor.Spikes.CollectionChanged, AddressOf Me.OnSpikeCollectionChanged
             ' Detached so edits to the old motor's movements no longer move this preview.
             RemoveHandler motor.Movements.CollectionChanged, AddressOf Me.OnMotorMovementCollectionChanged
+            For Each movement As Movement In motor.Movements
+                RemoveHandler movement.PropertyChanged, AddressOf OnMotorMovementChanged
+            Next
         End If
 
         If TypeOf newValue Is Motor Then
@@ -295,6 +301,9 @@ Public Class MotorModelGroupBase
             Me.StuffSpikes()
             Me.RegisterSpikeCollectionListener(motor)
             AddHandler motor.Movements.CollectionChanged, AddressOf Me.OnMotorMovementCollectionChanged
+            For Each movement As Movement In motor.Movements
+                AddHandler movement.PropertyChanged, AddressOf OnMotorMovementChanged
+            Next
         End If
 
     End Sub
