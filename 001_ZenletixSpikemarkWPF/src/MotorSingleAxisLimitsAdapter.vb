@@ -15,6 +15,8 @@ Public Class MotorSingleAxisLimitsAdapter
     Public Sub New(motorVM As MotorVM)
         _motorVM = motorVM
         _motor = motorVM.BackingMotor
+        AddHandler _motor.PropertyChanged, AddressOf OnMotorPropertyChanged
+        If _motor.Position IsNot Nothing Then UpdateMotorLimitsFromSource()
     End Sub
 
     Public Property Position As Position
