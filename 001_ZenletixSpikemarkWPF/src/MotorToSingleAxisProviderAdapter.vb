@@ -43,8 +43,10 @@ Public Class MotorToSingleAxisProviderAdapter
             RemoveHandler _position.PropertyChanged, AddressOf OnMotorPositionPropertyChanged
         End If
 
-        Position = _motor.Position
+        Dim positionReplaced As Boolean = Not (_motor.Position Is _position)
+        _position = _motor.Position
         ConvertPosition()
+        If positionReplaced Then NotifyAxisPositionChanged()
 
         If _position IsNot Nothing Then
             AddHandler _position.PropertyChanged, AddressOf OnMotorPositionPropertyChanged
