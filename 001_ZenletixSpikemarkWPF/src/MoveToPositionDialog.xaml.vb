@@ -95,6 +95,10 @@ Partial Public Class MoveToPositionDialog
         End If
 
         If _motorGroup IsNot Nothing Then
+            For Each m In _groupMove.Children
+                CType(m, Movements.MotorMovement).CopyFrom(MotorMove)
+            Next
+
             _motorGroup.RunMovement(_groupMove)
         End If
     End Sub
