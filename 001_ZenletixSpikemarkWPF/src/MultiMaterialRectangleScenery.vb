@@ -76,7 +76,7 @@ Public Class MultiMaterialRectangleScenery
             ' ToList takes a snapshot of the keys. On .NET Framework, assigning dictionary values
             ' while enumerating its own Keys throws InvalidOperationException.
             For Each key In _faceMaterials.Keys.ToList()
-                _faceMaterials(key) = Nothing
+                UpdateFaceMaterial(key, Nothing)
             Next
             UpdateMaterial(material)
         Else
