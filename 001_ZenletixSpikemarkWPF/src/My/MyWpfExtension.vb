@@ -93,8 +93,8 @@ Namespace My
                 ' instance leaves the table as it was.
                 If instance Is Nothing Then
                     If s_WindowBeingCreated IsNot Nothing Then
-                        ' A key for T means a window of this type has already gone through the
-                        ' creation path on this thread. In particular, a window whose constructor
+                        ' A key for T means a window of this type is still being created on this
+                        ' thread. In particular, a window whose constructor
                         ' reads its own My.Windows property finds its key here. It gets
                         ' InvalidOperationException instead of re-entering New T() until the stack
                         ' overflows.
@@ -116,7 +116,11 @@ Namespace My
                     ' If the window's constructor throws, the exception propagates out of the
                     ' property getter before the assignment back to the field. That field
                     ' therefore keeps its previous value, Nothing.
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
