@@ -56,10 +56,14 @@ Public Class OSCCommandLibraryDialog
         dlg.InitialDirectory = _stagehand.LastLibrary
         Dim result As Boolean? = dlg.ShowDialog()
         If result = True Then
-            LoadXml(dlg.FileName)
-            ' The path is remembered only after LoadXml returns, so a file that throws while
-            ' loading is not stored.
-            _stagehand.LastLibrary = dlg.FileName
+            Try
+                LoadXml(dlg.FileName)
+                ' The path is remembered only after LoadXml returns, so a file that throws while
+                ' loading is not stored.
+                _stagehand.LastLibrary = dlg.FileName
+            Catch ex As Exception
+                MessageBox.Show(ex.Message, "Command Library", MessageBoxButton.OK, MessageBoxImage.Error)
+            End Try
         End If
 
     End Sub
