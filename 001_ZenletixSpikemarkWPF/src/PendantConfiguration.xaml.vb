@@ -25,6 +25,7 @@ Partial Public Class PendantConfiguration
         ' The label refreshes only when the server reports a ServerStatus change, which is passed
         ' on as a PendantStatus change.
         AddHandler WebServer.Instance.PropertyChanged, AddressOf HandleWebServerPropertyChanged
+        AddHandler Me.Closed, Sub(s, ev) RemoveHandler WebServer.Instance.PropertyChanged, AddressOf HandleWebServerPropertyChanged
     End Sub
 
     Private Sub HandleWebServerPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
