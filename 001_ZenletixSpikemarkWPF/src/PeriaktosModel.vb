@@ -112,6 +112,7 @@ Public Class PeriaktosModel
     BindingOperations.ClearAllBindings(_wagonTargetModel)
     BindingOperations.ClearAllBindings(_wagonPreviewModel)
     BindingOperations.ClearAllBindings(_trackModel)
+    BindingOperations.ClearAllBindings(_selectionBounds)
   End Sub
 
   Protected Overrides Sub OnWagonTargetVisibilityChanged(ByVal oldValue As Boolean, ByVal newValue As Boolean)
