@@ -28,6 +28,11 @@ Public Class PositionScaleDialog
 
   Private _model As PositionScaleModel
 
+  Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
+    _model.Release()
+    MyBase.OnClosed(e)
+  End Sub
+
 
   ''' <summary>
   ''' Counts then follow through MotorPropChanged when the position raises "Value".
@@ -70,6 +75,15 @@ Public Class PositionScaleDialog
 
     Public Sub New(ByVal m As Motor)
       Motor = m
+    End Sub
+
+    Friend Sub Release()
+      If _selectionManager IsNot Nothing Then
+        RemoveHandler _selectionManager.PropertyChanged, AddressOf SelectionManagerChanged
+      End If
+      If _motor IsNot Nothing Then
+        RemoveHandler _motor.Position.PropertyChanged, AddressOf MotorPropChanged
+      End If
     End Sub
 
     ''' <summary>
