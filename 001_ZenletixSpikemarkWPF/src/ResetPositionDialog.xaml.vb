@@ -71,7 +71,11 @@ Public Class ResetPositionDialog
     Try
       ' If the conversion or the assignment fails, the box shows the current position, turns red,
       ' and the dialog stays open.
-      enteredValue = CDbl(txtNewPosition.Text)
+      If txtNewPosition.Text = NewPosition Then
+        enteredValue = _newPosition
+      Else
+        enteredValue = CDbl(txtNewPosition.Text)
+      End If
       
       prevValue = _motor.Position.Value
       _motor.Position.Value = enteredValue
