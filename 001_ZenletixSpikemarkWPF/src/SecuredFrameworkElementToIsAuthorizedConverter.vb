@@ -44,6 +44,9 @@ Implements IValueConverter
             ' The binding path is looked up as a public property name on the DataContext's type.
             Dim propName As String = expression.ParentBinding.Path.Path
             Dim propInfo As PropertyInfo = dataContext.GetType().GetProperty(propName)
+            If propInfo Is Nothing Then
+                Return True
+            End If
 
 
             Return IsAuthorizedByPermission(propInfo)
