@@ -35,7 +35,7 @@ Public Class SecuringDecorator(Of T As {FrameworkElement, ISecurable})
     ''' </summary>
     Public Property PermissionName() As String
         Get
-            Return _element.GetValue(PermissionNameProperty).ToString()
+            Return Convert.ToString(_element.GetValue(PermissionNameProperty))
         End Get
         Set(ByVal value As String)
             _element.SetValue(PermissionNameProperty, value)
@@ -54,6 +54,7 @@ Public Class SecuringDecorator(Of T As {FrameworkElement, ISecurable})
             ' the instance members.
             Dim securingDecorator = New SecuringDecorator(Of T)(DirectCast(element, T))
             securingDecorator.UpdateIsEnabled()
+            RemoveHandler AuthProvider.Instance.UserChanged, AddressOf securingDecorator.OnUserChanged
         End If
     End Sub
 
