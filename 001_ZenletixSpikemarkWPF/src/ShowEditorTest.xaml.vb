@@ -167,7 +167,7 @@ Partial Public Class ShowEditorTest
     ''' LinkItemTemplate.
     ''' </summary>
     Private Sub btnMotorToWatch_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim link As CueLinks.MotorPositionCueLink = CType(lstLinks.SelectedItem, CueLinks.MotorPositionCueLink)
+        Dim link As CueLinks.MotorPositionCueLink = CType(CType(sender, System.Windows.FrameworkElement).DataContext, CueLinks.MotorPositionCueLink)
         Dim motorSelection As New MotorLinkSelectionDialog(link.ParentCue)
         motorSelection.ShowDialog()
         ' Both operands are evaluated, since And does not short-circuit. A True result with no
