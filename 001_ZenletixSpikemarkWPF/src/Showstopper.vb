@@ -91,6 +91,10 @@ Public Class Showstopper
 	Public Sub StopConnecting()
 		_enumerateTimer.IsEnabled = False
 		_readTimer.IsEnabled = False
+		If IsConnected Then
+			CleanupInterface(_deviceID)
+			IsConnected = False
+		End If
 	End Sub
 	Private Sub Enumerate(sender As Object, e As EventArgs)
 		' Loop thru list and assign device ID if both dev ID and VID match
