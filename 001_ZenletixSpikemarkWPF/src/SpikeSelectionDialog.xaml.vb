@@ -56,6 +56,7 @@ Public Class SpikeSelectionDialog
     Private Sub btnRemoveSpike_Click(sender As Object, e As RoutedEventArgs) Handles btnRemoveSpike.Click
 
         Dim tmpSpike As Spike = CType(lstSpikes.SelectedItem, Spike)
+        If tmpSpike Is Nothing Then Return
         tmpSpike.Name = ""
         DirectCast(DataContext, Motor).Spikes.Remove(tmpSpike)
 
