@@ -106,6 +106,7 @@ Public Class StaticTurntableModel
         BindingOperations.ClearAllBindings(_wagonModel)
         BindingOperations.ClearAllBindings(_wagonTargetModel)
         BindingOperations.ClearAllBindings(_trackModel)
+        BindingOperations.ClearAllBindings(_selectionBounds)
     End Sub
 
     Protected Overrides Sub RebindPreviewMove()
