@@ -78,6 +78,10 @@ Public Class TagBase
             _color = value
             IsDirty = True
             NotifyPropertyChanged(NameOf(Color))
+            NotifyPropertyChanged(NameOf(TextColor))
+            NotifyPropertyChanged(NameOf(BorderColor))
+            NotifyPropertyChanged(NameOf(ShowWhiteIcon))
+            NotifyPropertyChanged(NameOf(ShowBlackIcon))
         End Set
     End Property
 
