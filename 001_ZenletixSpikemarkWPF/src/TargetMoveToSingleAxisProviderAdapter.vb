@@ -23,6 +23,14 @@ Public Class TargetMoveToSingleAxisProviderAdapter
             RemoveHandler _motor.PropertyChanged, AddressOf OnMotorPropertyChanged
         End If
 
+        If _motorPosition IsNot Nothing Then
+            RemoveHandler _motorPosition.PropertyChanged, AddressOf OnMotorPositionPropertyChanged
+        End If
+
+        If _movementPosition IsNot Nothing Then
+            RemoveHandler _movementPosition.PropertyChanged, AddressOf OnMovementPositionPropertyChanged
+        End If
+
         _movement = movement
         ' The movement, its Motor, the motor's Position and the movement's Position are all
         ' dereferenced directly here, so none of them may be Nothing.
