@@ -124,12 +124,12 @@ Public Class ThemeManager
         ' An invalid name is logged and replaced by the built-in default rather than stopping the
         ' switch.
         If Not VerifyTheme(mainTheme, "main") Then
-            ActivityLog.LogError("Theme Manager", $"There is a problem with the {mainTheme.ToString()} theme. The default theme will be used instead.")
+            ActivityLog.LogError("Theme Manager", $"There is a problem with the {mainTheme} theme. The default theme will be used instead.")
             mainTheme = CType(_ZENLETIXDefaultTheme, String)
         End If
 
         If Not VerifyTheme(accessibilityThemeName, "accessibility") Then
-            ActivityLog.LogError("Theme Manager", $"There is a problem with the {accessibilityThemeName.ToString()} theme. The default theme will be used instead.")
+            ActivityLog.LogError("Theme Manager", $"There is a problem with the {accessibilityThemeName} theme. The default theme will be used instead.")
             accessibilityThemeName = CType(_ZENLETIXDefaultAccessibilityTheme, String)
         End If
 
@@ -298,7 +298,7 @@ Public Class ThemeManager
     ''' written.
     ''' </summary>
     Public Shared Sub SetTheme(newTheme As String, themeType As String)
-        Dim regKey As Microsoft.Win32.RegistryKey = GetRegisterKey(True)
+        Using regKey As Microsoft.Win32.RegistryKey = GetRegisterKey(True)
         If Not IsNothing(regKey) Then
             Select Case themeType
                 Case "main"
@@ -309,6 +309,7 @@ Public Class ThemeManager
                     Throw New ArgumentException("Invalid theme type. Must be either 'main' or 'accessibility'")
             End Select
         End If
+        End Using
     End Sub
 
 #End Region 'Set New Theme
