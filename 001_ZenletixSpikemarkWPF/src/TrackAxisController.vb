@@ -67,6 +67,7 @@ Public Class TrackAxisController
         _currentMotionType = newMotionType
         _currentAxisOrientation = newAxis
 
+        UpdateTrackRadius()
         BuildTrack()
     End Sub
     Public Sub SwitchMotionType(newMotionType As MotionType)
@@ -78,6 +79,8 @@ Public Class TrackAxisController
     Public Sub SwitchAxisOrientation(newAxis As Axis)
         If newAxis <> _currentAxisOrientation Then
             _currentAxisOrientation = newAxis
+            ' An existing rotational spike controller is reused, so it needs the new radius.
+            UpdateTrackRadius()
             BuildTrack()
         End If
     End Sub
