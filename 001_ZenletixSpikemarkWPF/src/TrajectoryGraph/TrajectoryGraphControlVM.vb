@@ -91,6 +91,7 @@ Namespace TrajectoryGraph
 		Public Sub AddTrajectory(tjGraphModel As TrajectoryGraphModel, showRampLines As Boolean, showSpeedLines As Boolean, showDimensions As Boolean)
 
 			Dim trajectory As New TrajectoryLine(tjGraphModel, showRampLines, showSpeedLines, showDimensions)
+			_trajectories.Add(trajectory)
 
 			' Calling this twice with the same model puts a second set of elements on the canvas.
 			For Each setting In trajectory.Children
