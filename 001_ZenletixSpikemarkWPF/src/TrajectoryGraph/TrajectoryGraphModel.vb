@@ -600,6 +600,7 @@ Namespace TrajectoryGraph
             Dim dispatcher = GetADispatcher()
             Dim action As Action = Sub()
                                        NotifyPropertyChanged(NameOf(GraphPoints))
+                                       NotifyPropertyChanged(NameOf(XAxisPoints))
                                        NotifyPropertyChanged(NameOf(GraphTargetSpeedLinePoints))
                                        NotifyPropertyChanged(NameOf(GraphSpeedLinePoints))
                                        NotifyPropertyChanged(NameOf(GraphAccelRampLinePoints))
