@@ -283,7 +283,7 @@ Public Class TrajectoryLine
         ' Labels are placed with Margin as (left, top) offsets taken from the model. Right and
         ' bottom stay 0.
         SLZAbortLabel.Margin = New Thickness(TrajectoryGraphModel.SLZAbortTextTranslation,
-                                             TrajectoryGraphModel.DimensionTextTopTranslation, 0, 0)
+                                             TrajectoryGraphModel.SLZAbortTextTopTranslation, 0, 0)
         SLZAbortSpeedLabel.Label = TrajectoryGraphModel.SLZAbortSpeedLabel
         SLZAbortSpeedLabel.Margin = New Thickness(0, TrajectoryGraphModel.SLZAbortSpeedTextTopTranslation, 0, 0)
         SLZAbortSpeedXCursor.LinePoints = TrajectoryGraphModel.SLZAbortSpeedXCursor
