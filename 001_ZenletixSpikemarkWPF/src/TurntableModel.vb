@@ -144,6 +144,7 @@ Public Class TurntableModel
         Bind("IsPreviewMode", Me, CircularWagonModel.ArrowFillProperty, Me._wagonPreviewModel, pttoaf, True)
 
         Bind("Fill", Me._wagonTargetModel, CircularWagonModel.ArrowFillProperty, Me._wagonTargetModel, Nothing)
+        OnWagonTargetVisibilityChanged(False, CBool(Me.GetValue(WagonTargetVisibleProperty)))
 
     End Sub
     ''' <summary>
@@ -158,6 +159,10 @@ Public Class TurntableModel
         BindingOperations.ClearAllBindings(Me._wagonTargetModel)
         BindingOperations.ClearAllBindings(Me._wagonPreviewModel)
         BindingOperations.ClearAllBindings(Me._trackModel)
+        BindingOperations.ClearAllBindings(Me._selectionBounds)
+        For Each spikeModel As SpikeModel In Me._spikes
+            BindingOperations.ClearAllBindings(spikeModel)
+        Next
     End Sub
 
     Protected Overrides Sub OnWagonTargetVisibilityChanged(oldValue As Boolean, newValue As Boolean)
