@@ -52,9 +52,14 @@ Public Class UpdatePendantFirmware
     End Sub
 
     Private Sub HandleThreadCompletion(sender As Object, e As RunWorkerCompletedEventArgs)
-        ' Reading e.Result rethrows any exception from UpdateFirmware; the window is not closed
-        ' here.
-        Dim result As String = e.Result.ToString()
+        ' An exception from UpdateFirmware is reported by its message, since reading e.Result
+        ' would rethrow it; the window is not closed here.
+        Dim result As String
+        If e.Error IsNot Nothing Then
+            result = e.Error.Message
+        Else
+            result = e.Result.ToString()
+        End If
         RaiseEvent UpdatePenFirmwareResult(result)
     End Sub
 End Class
