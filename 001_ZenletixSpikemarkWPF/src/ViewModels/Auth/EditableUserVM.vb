@@ -137,7 +137,12 @@ Namespace ViewModels.Auth
         <AuthorizationAspect(AdminOnly:=True)>
         Private Sub OnUserSelectedExecute()
             ' Selecting a user discards pending edits by recloning the target.
+            RemoveHandler TempUser.PropertyChanged, AddressOf OnTempUserPropertyChanged
             TempUser = TargetUser.Clone
+            AddHandler TempUser.PropertyChanged, AddressOf OnTempUserPropertyChanged
+            NotifyPropertyChanged(NameOf(HasUnsavedChanges))
+            RaiseAllCanExecuteChanged()
+            SetStatusText()
 
             If UserEditor IsNot Nothing Then
                 UserEditor.DataContext = Me
@@ -149,12 +154,16 @@ Namespace ViewModels.Auth
             TempUser.SaveChanges()
             ' The target becomes a fresh clone of the saved copy, so the two compare equal and
             ' HasUnsavedChanges turns false.
+            RemoveHandler TargetUser.PropertyChanged, AddressOf OnTargetUserPropertyChanged
             TargetUser = TempUser.Clone
+            AddHandler TargetUser.PropertyChanged, AddressOf OnTargetUserPropertyChanged
 
             If UserManager IsNot Nothing Then
                 UserManager.UpdateUser(TempUser.UserData)
             End If
 
+            NotifyPropertyChanged(NameOf(HasUnsavedChanges))
+            RaiseAllCanExecuteChanged()
             SetStatusText()
         End Sub
 
