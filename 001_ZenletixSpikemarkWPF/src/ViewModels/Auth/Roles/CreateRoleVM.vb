@@ -204,6 +204,7 @@ Public Class CreateRoleVM
                 ErrorMessage = CreationError
                 Return
             End If
+            RaiseEvent RoleCreated(Me, EventArgs.Empty)
             If CreateRoleWindow IsNot Nothing Then
                 CreateRoleWindow.Close()
             End If
