@@ -126,7 +126,7 @@ Public Class EditableRoleVM
     End Property
     Public ReadOnly Property IsDeleteable As Boolean
         Get
-            Return Not TargetRole.IsDeletable
+            Return TargetRole.IsDeletable
         End Get
     End Property
     Public ReadOnly Property HasUnsavedChanges As Boolean
@@ -219,10 +219,14 @@ Public Class EditableRoleVM
     <SpikemarkCore.Auth.Aspects.AuthorizationAspect(AdminOnly:=True)>
     Private Sub OnRoleSelectedExecute()
         ' The role is re-cloned from TargetRole, which drops any unsaved edits.
+        RemoveHandler Me.TempRole.PropertyChanged, AddressOf Me.OnTempRolePropertyChanged
         Me.TempRole = TargetRole.Clone()
+        AddHandler Me.TempRole.PropertyChanged, AddressOf Me.OnTempRolePropertyChanged
         If RoleEditor IsNot Nothing Then
             RoleEditor.DataContext = Me.TempRole
         End If
+        ReloadPermissions()
+        RaiseCommandChanged()
     End Sub
     <SpikemarkCore.Auth.Aspects.AuthorizationAspect(AdminOnly:=True)>
     Private Sub OnSaveRoleExecute()
@@ -379,9 +383,14 @@ Public Class EditableRoleVM
     Public Sub UpdateRoleData(roleData As SpikemarkRole)
         ' Both the target and the working copy are replaced with fresh wrappers, and any unsaved
         ' edits are discarded.
+        RemoveHandler TargetRole.PropertyChanged, AddressOf Me.OnTargetRolePropertyChanged
+        RemoveHandler TempRole.PropertyChanged, AddressOf Me.OnTempRolePropertyChanged
         TargetRole = New RoleDataVM(roleData)
         TempRole = TargetRole.Clone
+        AddHandler TargetRole.PropertyChanged, AddressOf Me.OnTargetRolePropertyChanged
+        AddHandler TempRole.PropertyChanged, AddressOf Me.OnTempRolePropertyChanged
         ReloadPermissions()
+        RaiseCommandChanged()
     End Sub
 
 #End Region 'Methods
@@ -474,9 +483,9 @@ Public Class RoleDataVM
     Public ReadOnly Property IsDeletable As Boolean
         Get
             If _roleData = Nothing Then
-                Return True
+                Return False
             End If
-            Return Not _roleData.Deletable
+            Return _roleData.Deletable
         End Get
     End Property
     Public ReadOnly Property IsAdmin As Boolean
@@ -587,13 +596,13 @@ Public Class RoleDataVM
         End If
 
         Dim otherRole = DirectCast(obj, RoleDataVM)
-        ' SequenceEqual is order-sensitive, so two roles holding {A, B} and {B, A} compare
-        ' unequal. _roleData is read on both sides, so both roles must wrap a role.
-        Return Me.RoleName = otherRole.RoleName AndAlso Me.Permissions.SequenceEqual(otherRole.Permissions) AndAlso Me._roleData.GUID = otherRole._roleData.GUID
+        ' Permissions are compared as sets, so two roles holding {A, B} and {B, A} compare
+        ' equal. Two empty roles compare equal on their role data.
+        Return Me.RoleName = otherRole.RoleName AndAlso Me.Permissions.Count = otherRole.Permissions.Count AndAlso Me.Permissions.All(Function(p) otherRole.Permissions.Contains(p)) AndAlso Me._roleData.GUID = otherRole._roleData.GUID
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return RoleName.GetHashCode Xor Me.Permissions.GetHashCode Xor Me._roleData.GUID.GetHashCode
+        Return RoleName.GetHashCode Xor Me.Permissions.Count.GetHashCode Xor Me._roleData.GUID.GetHashCode
     End Function
 
     Public Overrides Function ToString() As String
