@@ -855,6 +855,21 @@ Namespace ViewModels
             If Me.BackingGoable IsNot Nothing Then
                 RemoveHandler _BackingGoable.PropertyChanged, AddressOf HandleBackingGoablePropertyChanged
             End If
+
+            If Application.Current IsNot Nothing AndAlso _backgroundAnimation IsNot Nothing Then
+                GetADispatcher().Invoke(Sub()
+                                            Dim window As Window = Application.Current.MainWindow
+                                            If window IsNot Nothing Then
+                                                _backgroundAnimation.Remove(window)
+                                                If _stop2Name IsNot Nothing AndAlso window.FindName(_stop2Name) IsNot Nothing Then
+                                                    window.UnregisterName(_stop2Name)
+                                                End If
+                                                If _stop3Name IsNot Nothing AndAlso window.FindName(_stop3Name) IsNot Nothing Then
+                                                    window.UnregisterName(_stop3Name)
+                                                End If
+                                            End If
+                                        End Sub)
+            End If
         End Sub
 
 #End Region
