@@ -59,6 +59,8 @@ Public Class ConsoleManagerVM
 
         InitializeCommands()
 
+        GenerateConnectionStatusList()
+
         ' Must run before CalculateConsoleConnectionStatus, which reads PlaybacksConnectionStatus.
         CalculateTotalPlaybackStatus()
 
