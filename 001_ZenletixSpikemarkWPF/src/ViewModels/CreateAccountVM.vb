@@ -173,7 +173,7 @@ Public Class CreateAccountVM
         CurrentUsername = ""
         ' Called directly so the empty-username message shows before any typing.
         CheckUserValidity()
-        AddHandler AuthProvider.PropertyChanged, AddressOf OnAuthProviderPropertyChanged
+        PropertyChangedEventManager.AddHandler(AuthProvider, AddressOf OnAuthProviderPropertyChanged, String.Empty)
     End Sub
 
     ''' <summary>
