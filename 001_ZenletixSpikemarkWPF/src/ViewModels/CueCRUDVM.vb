@@ -231,15 +231,16 @@ Namespace ViewModels
             Dim windowsKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
             'make registry keys if they are not present
             If windowsKey Is Nothing Then
-                ' The key returned by CreateSubKey is discarded. The key is then reopened with
+                ' The key returned by CreateSubKey is closed at once. The key is then reopened with
                 ' write access.
-                Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH)
+                Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH).Close()
                 windowsKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
             End If
 
             For index As Integer = 0 To 15 Step 1
                 windowsKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}{index}", customColors(index))
             Next
+            windowsKey.Close()
         End Sub
     End Class
 
