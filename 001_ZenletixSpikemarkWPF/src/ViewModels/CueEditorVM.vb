@@ -155,7 +155,7 @@ Namespace ViewModels
             ' Created after CueColor is set, so the picker starts with the cue's colour.
             ColorPickerVM = New ColorPickerVM(CueColor)
             _LaunchColorPickerCommand = New LaunchColorPickerCommand(ColorPickerVM)
-            AddHandler _BackingCue.PropertyChanged, AddressOf HandleBackingCuePropertyChanged
+            WeakEventManager(Of Cue, System.ComponentModel.PropertyChangedEventArgs).AddHandler(_BackingCue, "PropertyChanged", AddressOf HandleBackingCuePropertyChanged)
             ' Colours from the picker come back only through the ShouldUpdate handshake below.
             AddHandler ColorPickerVM.PropertyChanged, AddressOf HandleColorPickerVMPropertyChanged
         End Sub
