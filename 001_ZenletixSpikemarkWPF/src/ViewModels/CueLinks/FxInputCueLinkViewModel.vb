@@ -37,7 +37,7 @@ Namespace ViewModels.CueLinks
                 AddFxVm(vm)
             Next
 
-            AddHandler _stagehandSource.CollectionChanged, AddressOf HandleStagehandSourceCollectionChanged
+            Specialized.CollectionChangedEventManager.AddHandler(_stagehandSource, AddressOf HandleStagehandSourceCollectionChanged)
 
             AddHandler _backingFxInputLink.PropertyChanged, AddressOf HandleBackingFxInputLinkPropertyChanged
             AddHandler _backingFxInputLink.FxToWatch.PropertyChanged, AddressOf HandleBackingFxPropertyChanged
@@ -89,7 +89,7 @@ Namespace ViewModels.CueLinks
             Set(ByVal value As FxVM)
                 ' Setting the same view model again raises no notifications. Otherwise the four
                 ' input-name labels are refreshed too, because they follow the selected effect.
-                If _temporaryFxToWatch = value Then Return
+                If _temporaryFxToWatch Is value Then Return
                 _temporaryFxToWatch = value
                 NotifyPropertyChanged("TemporaryFxToWatch")
                 NotifyPropertyChanged("TemporaryFxInput1Name")
@@ -243,7 +243,9 @@ Namespace ViewModels.CueLinks
         ''' value. LinkError is cleared because a current selection has just been written back.
         ''' </summary>
         Public Overrides Sub UpdateFromTemporaryValue()
+            RemoveHandler BackingFxInputLink.FxToWatch.PropertyChanged, AddressOf HandleBackingFxPropertyChanged
             BackingFxInputLink.FxToWatch = TemporaryFxToWatch.BackingFx
+            AddHandler BackingFxInputLink.FxToWatch.PropertyChanged, AddressOf HandleBackingFxPropertyChanged
             If TemporaryInput1Checked Then
                 BackingFxInputLink.Input = 1
             End If
