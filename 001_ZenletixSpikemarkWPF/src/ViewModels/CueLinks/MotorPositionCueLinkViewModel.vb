@@ -119,7 +119,12 @@ Namespace ViewModels.CueLinks
         Public Overrides Sub UpdateFromTemporaryValue()
             BackingMotorPositionLink.Position = TemporaryPosition
             ' Requires a selected motor whose BackingStagehand is a Motor; otherwise CType throws.
-            BackingMotorPositionLink.MotorToWatch = CType(TemporaryMotorToWatch.BackingStagehand, Motor)
+            Dim newMotor As Motor = CType(TemporaryMotorToWatch.BackingStagehand, Motor)
+            RemoveHandler BackingMotorPositionLink.MotorToWatch.PropertyChanged, AddressOf HandleBackingMotorPropertyChanged
+            RemoveHandler BackingMotorPositionLink.MotorToWatch.Position.PropertyChanged, AddressOf HandleBackingMotorPropertyChanged
+            BackingMotorPositionLink.MotorToWatch = newMotor
+            AddHandler BackingMotorPositionLink.MotorToWatch.PropertyChanged, AddressOf HandleBackingMotorPropertyChanged
+            AddHandler BackingMotorPositionLink.MotorToWatch.Position.PropertyChanged, AddressOf HandleBackingMotorPropertyChanged
             LinkError = False
         End Sub
 
@@ -178,6 +183,8 @@ Namespace ViewModels.CueLinks
             End If
             If e.PropertyName = "MotorToWatch" Then
                 NotifyPropertyChanged("MotorName")
+                NotifyPropertyChanged("PositionSymbol")
+                NotifyPropertyChanged("DisplayPosition")
             End If
         End Sub
         Private Sub HandleBackingMotorPropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
