@@ -81,7 +81,9 @@ Public Class CueVM
     _RestoreCueCmd = New RestoreCueCommand(_cue, stagehandSource, playbackManager)
     PasteCmd = New PasteCueCommand(Me)
 
-    AddHandler _playbackManager.Playbacks.CollectionChanged, AddressOf HandlePlaybacksCollectionChanged
+    If Not _playbackManager Is Nothing Then
+      AddHandler _playbackManager.Playbacks.CollectionChanged, AddressOf HandlePlaybacksCollectionChanged
+    End If
     AddHandler _cue.PropertyChanged, AddressOf HandleCuePropertyChanged
     AddHandler _cue.Children.CollectionChanged, AddressOf HandleCuePlaybackTriggersCollectionChanged
   End Sub
@@ -146,6 +148,7 @@ Public Class CueVM
       If Not value.Equals(_color) Then
         _color = value
         NotifyPropertyChanged("Color")
+        NotifyPropertyChanged("TextColor")
       End If
     End Set
   End Property
@@ -213,7 +216,8 @@ Public Class CueVM
     Dim result As New ObservableCollection(Of Inline)
     Dim isBold As Boolean = False
     ' Wrapping in a root element lets plain text and several elements parse as one XML document.
-    ' Notes that are not well-formed XML make the reader throw.
+    ' Notes that are not well-formed XML are shown as plain text.
+    Try
     Using reader As XmlReader = XmlReader.Create(New System.IO.StringReader(String.Format("<root>{0}</root>", Notes)))
       Do While reader.Read
         ' Text inside elements other than bold is still shown, as plain or bold depending on the
@@ -233,6 +237,10 @@ Public Class CueVM
         End If
       Loop
     End Using
+    Catch ex As XmlException
+      result = New ObservableCollection(Of Inline)
+      result.Add(New Run(Notes))
+    End Try
     _parsedNote = result
     NotifyPropertyChanged("ParsedNote")
   End Sub
