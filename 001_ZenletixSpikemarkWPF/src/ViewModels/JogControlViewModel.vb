@@ -463,14 +463,14 @@ Namespace ViewModels
             Dim listTemp = StagehandVM.GetStagehands(Me.SelectionManager.SelectedStagehands)
             Dim identityStagehandList As IdentityStagehandList = New IdentityStagehandList(listTemp, MotorGroupProvider)
 
-            ' If the chain throws, the assignment is skipped and the previous handler stays
+            ' If the chain throws, the head of the chain (the empty selection handler) becomes
             ' current. The quick cue below is rebuilt either way.
             Try
                 ' The returned handler becomes current. Its setter ends the previous handler's jog
                 ' and swaps the jog control.
                 CurrentJogHandler = _jogHandlerHead.HandleJog(Me, CurrentJogHandler, identityStagehandList)
             Catch ex As Exception
-
+                CurrentJogHandler = _jogHandlerHead
             End Try
             CreateNewQuickCue(identityStagehandList)
 
