@@ -154,6 +154,9 @@ Public Class LoadCellOverviewViewModel
         End If
 
         If e.Action = NotifyCollectionChangedAction.Reset Then
+            For Each motor As Stagehands.MotorVM In _motors.ToList()
+                Call RemoveMotor(motor)
+            Next
             _motors.Clear()
         End If
     End Sub
