@@ -119,7 +119,7 @@ Namespace ViewModels
         End Property
 
 
-        Private _stageProvider As IStagehandProvider
+        Private _stageProvider As IStageProvider
         Public Property StageProvider() As IStageProvider
             Get
                 Return _stageProvider
