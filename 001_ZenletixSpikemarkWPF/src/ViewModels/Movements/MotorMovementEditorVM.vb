@@ -572,6 +572,7 @@ ExitSimply:
         Private Sub SpikePropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
             NotifyPropertyChanged("Position")
             If e.PropertyName = "Value" Then
+                UpdateTimes()
                 NotifyTrajectoryChanged(Speed, Accel, Decel)
             End If
             If e.PropertyName = "Name" Then
