@@ -96,7 +96,9 @@ Public Class MovementVM : Inherits BaseSequenceStepChildVM
       If stagehandSource IsNot Nothing Then
          ' The match is by reference to the movement's Stagehand, not by name.
          _StagehandVM = StagehandVMSource.FirstOrDefault(Function(s) s.BackingStagehand Is backingMovement.Stagehand)
-         AddHandler StagehandVM.PropertyChanged, AddressOf HandleStagehandVMPropertyChanged
+         If _StagehandVM IsNot Nothing Then
+            AddHandler _StagehandVM.PropertyChanged, AddressOf HandleStagehandVMPropertyChanged
+         End If
       End If
    End Sub
 
