@@ -13,8 +13,8 @@ Namespace ViewModels.Movements
         Private ReadOnly _backingStagehandVm As MotorVM
         ''' <summary>
         ''' The three cached positions stay 0.0 until CachePositionsForCalculation runs. That
-        ''' happens only when the move's status becomes Paused or when the progress comes out
-        ''' infinite.
+        ''' happens only when the move's status becomes Paused or InProgress or when the progress
+        ''' comes out infinite.
         ''' </summary>
         Private _cachedStartPosition As Double = 0.0
         Private _cachedMove1Position As Double = 0.0
@@ -230,6 +230,7 @@ Namespace ViewModels.Movements
             ' TargetPosition and Speed both include the unit symbol, so a unit change must refresh
             ' them.
             If (e.PropertyName = "Units") Then
+                NotifyPropertyChanged("PreviousPosition")
                 NotifyPropertyChanged("TargetPosition")
                 NotifyPropertyChanged("Speed")
             End If
@@ -260,8 +261,8 @@ Namespace ViewModels.Movements
             If (e.PropertyName = "Speed") Then NotifyPropertyChanged("Speed")
 
             ' Pausing re-snapshots positions, so a resumed or reversed move measures progress from
-            ' where it stopped.
-            If (e.PropertyName = "Status" And BackingOldMovement.Status = MovementStateEnum.Paused) Then
+            ' where it stopped. Starting or resuming re-snapshots them so current positions are used.
+            If (e.PropertyName = "Status" And (BackingOldMovement.Status = MovementStateEnum.Paused Or BackingOldMovement.Status = MovementStateEnum.InProgress)) Then
                 CachePositionsForCalculation()
             End If
         End Sub
