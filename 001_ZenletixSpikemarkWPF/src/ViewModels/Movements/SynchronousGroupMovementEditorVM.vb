@@ -403,16 +403,19 @@ Public Class SynchronousGroupMovementEditorVM
 
         If e.PropertyName = "TotalTime" Then
             Me.TotalTime = -1
+            Me._totalTimeChanged = False
             NotifyPropertyChanged("TotalTimeLabel")
         End If
 
         If e.PropertyName = "AccelRampTime" Then
             Me.AccelRampTime = -1
+            Me._accelRampTimeChanged = False
             NotifyPropertyChanged("AccelRampTimeLabel")
         End If
 
         If e.PropertyName = "DecelRampTime" Then
             Me.DecelRampTime = -1
+            Me._decelRampTimeChanged = False
             NotifyPropertyChanged("DecelRampTimeLabel")
         End If
     End Sub
