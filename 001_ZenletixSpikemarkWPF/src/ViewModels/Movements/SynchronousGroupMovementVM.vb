@@ -90,15 +90,21 @@ Public Class SynchronousGroupMovementVM
 
 
     ''' <summary>
-    ''' Only Add and Remove are mirrored; either may carry several items.
+    ''' Add, Remove, Replace and Reset are mirrored; Add and Remove may carry several items.
     ''' </summary>
     Private Sub HandleBackingChildrenCollectionChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
-        If e.Action = NotifyCollectionChangedAction.Add Then
+        If e.Action = NotifyCollectionChangedAction.Reset Then
+            Me.ChildrenVm.Clear()
+            For Each child In Me.BackingGroupMovement.Children
+                Me.CreateChild(child)
+            Next
+        End If
+        If e.Action = NotifyCollectionChangedAction.Add OrElse e.Action = NotifyCollectionChangedAction.Replace Then
             For Each child In e.NewItems
                 Me.CreateChild(child)
             Next
         End If
-        If e.Action = NotifyCollectionChangedAction.Remove Then
+        If e.Action = NotifyCollectionChangedAction.Remove OrElse e.Action = NotifyCollectionChangedAction.Replace Then
             For Each child In e.OldItems
                 Me.RemoveChild(child)
             Next
