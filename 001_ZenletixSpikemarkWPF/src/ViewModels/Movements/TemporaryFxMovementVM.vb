@@ -59,7 +59,7 @@ Namespace ViewModels.Movements
 
             ' Output names on the effect can change while this movement is being edited. The
             ' handler keeps the four name bindings current.
-            AddHandler _fxMove.Fx.PropertyChanged, AddressOf Me.HandleFxPropertyChanged
+            System.ComponentModel.PropertyChangedEventManager.AddHandler(_fxMove.Fx, AddressOf Me.HandleFxPropertyChanged, String.Empty)
 
         End Sub
 
