@@ -66,7 +66,7 @@ Namespace ViewModels.Movements
 
             ' Keeps the displayed position and the graph in step with edits made to the spike
             ' itself. The Position setter moves this handler to the new spike.
-            AddHandler _position.PropertyChanged, AddressOf SpikePropertyChanged
+            PropertyChangedEventManager.AddHandler(_position, AddressOf SpikePropertyChanged, String.Empty)
 
             ' The graph is drawn from GetPreviousPosition to the target, with the motor's maximum
             ' speed passed alongside.
@@ -438,9 +438,9 @@ Namespace ViewModels.Movements
 
                 ' The handler must be removed before _position is reassigned, otherwise the old
                 ' spike keeps raising SpikePropertyChanged.
-                RemoveHandler _position.PropertyChanged, AddressOf SpikePropertyChanged
+                PropertyChangedEventManager.RemoveHandler(_position, AddressOf SpikePropertyChanged, String.Empty)
                 _position = value
-                AddHandler _position.PropertyChanged, AddressOf SpikePropertyChanged
+                PropertyChangedEventManager.AddHandler(_position, AddressOf SpikePropertyChanged, String.Empty)
 
                 ' The display shows the spike's name. DisplayPosition's setter replaces this with
                 ' the formatted number right after.
