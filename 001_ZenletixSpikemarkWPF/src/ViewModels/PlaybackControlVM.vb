@@ -360,7 +360,9 @@ Namespace ViewModels
 					If (_playback.ArmedPlaybackGoTrigger Is Nothing) Then
 						ClearArmedPlaybackGoTriggerVM()
 					Else
+						Dim previousTriggerVM = ArmedPlaybackGoTriggerVM
 						ArmedPlaybackGoTriggerVM = New PlaybackGoTriggerVM(_playback.ArmedPlaybackGoTrigger, Nothing, Nothing, Nothing, False)
+						If Not previousTriggerVM Is Nothing Then previousTriggerVM.Dispose()
 					End If
 					NotifyPropertyChanged("BackingArmedGoTrigger")
 					NotifyPropertyChanged("IsPlaybackArmed")
@@ -411,7 +413,13 @@ Namespace ViewModels
 			If e.Action = NotifyCollectionChangedAction.Reset Then
 				' A Reset carries no old items, so the whole list is cleared instead of matched
 				' item by item.
-				GetADispatcher.Invoke(Sub() _activeSequenceVMs.Clear())
+				GetADispatcher.Invoke(Sub()
+										  Dim oldSequenceVMs = _activeSequenceVMs.ToList()
+										  _activeSequenceVMs.Clear()
+										  For Each oldSequenceVM In oldSequenceVMs
+											  oldSequenceVM.Dispose()
+										  Next
+									  End Sub)
 			End If
 
 		End Sub
