@@ -105,7 +105,7 @@ Public Class PresetVM
             ' following each trigger's Executee, so a step no trigger points at is left out, and a
             ' step targeted by two triggers appears twice.
             Dim firstStep = _backingPreset.GetOrderedListOfGoables(Of SequenceStep)(Nothing).ElementAtOrDefault(0)
-            CreateSequenceStepParagraph(firstStep, paragraphBuilder)
+            If firstStep IsNot Nothing Then CreateSequenceStepParagraph(firstStep, paragraphBuilder)
             Return paragraphBuilder.ToString()
 
         End Get
