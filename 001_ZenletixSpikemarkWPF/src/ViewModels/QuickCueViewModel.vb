@@ -259,6 +259,7 @@ Public Class QuickCueViewModel
 
         If e.PropertyName = "IsEnabled" Then
             NotifyPropertyChanged("QuickCueEnabled")
+            NotifyPropertyChanged("Message")
         End If
     End Sub
 
