@@ -386,6 +386,7 @@ Namespace ViewModels
         If synchMovementVM IsNot Nothing Then
           ' The group is read as a Motor to get its speed range.
           newMaxSpeed = Math.Min(newMaxSpeed, DirectCast(synchMovementVM.BackingGroupMovement.MotorGroup, Motor).Speed.Max)
+          MaxSpeed = newMaxSpeed
           ' Defaults are copied only while a value is zero. After the first motor or group move
           ' sets them, later selections keep them.
           If Doubles.IsZero(_speed) Then
@@ -402,6 +403,7 @@ Namespace ViewModels
         Dim lockedMovementVM = TryCast(moveVM, LockedGroupMovementVM)
         If lockedMovementVM IsNot Nothing Then
           newMaxSpeed = Math.Min(newMaxSpeed, DirectCast(lockedMovementVM.GroupVM.BackingMotorGroup, Motor).Speed.Max)
+          MaxSpeed = newMaxSpeed
           If Doubles.IsZero(_speed) Then
             Speed = DirectCast(lockedMovementVM.GroupVM.BackingMotorGroup, Motor).Speed.DefaultValue
           End If
@@ -417,6 +419,7 @@ Namespace ViewModels
         Dim motorMovementVM = TryCast(moveVM, MotorMovementVM)
         If motorMovementVM IsNot Nothing Then
           newMaxSpeed = Math.Min(newMaxSpeed, motorMovementVM.MotorVM.BackingMotor.Speed.Max)
+          MaxSpeed = newMaxSpeed
           If Doubles.IsZero(_speed) Then
             Speed = motorMovementVM.MotorVM.BackingMotor.Speed.DefaultValue
           End If
