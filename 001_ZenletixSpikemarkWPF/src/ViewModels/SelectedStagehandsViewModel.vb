@@ -78,7 +78,7 @@ Namespace ViewModels
                 End If
             End Get
             <AuthorizationAspect(PermissionName:="Stagehand Active")> Set(ByVal value As Boolean?)
-                If SelectedStagehands.Count <> 0 Then
+                If SelectedStagehands.Count <> 0 AndAlso value.HasValue Then
                     For Each stagehand In SelectedStagehands
                         stagehand.BackingStagehand.Active = value.Value
                     Next
