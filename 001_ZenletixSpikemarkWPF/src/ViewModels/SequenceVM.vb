@@ -59,6 +59,8 @@ Namespace ViewModels
             Set(value As String)
                 BackingSequence.DisplayName = value
                 NotifyPropertyChanged(NameOf(DisplayName))
+                NotifyPropertyChanged(NameOf(DisplayNameVisible))
+                NotifyPropertyChanged(NameOf(CueNumberVisible))
             End Set
         End Property
         ''' <summary>
@@ -188,8 +190,8 @@ Namespace ViewModels
 
         ''' <summary>
         ''' Only Add and Remove are handled. When several steps arrive in one Add, each gets a new
-        ''' VM and the last one becomes current. On Remove, the current VM is cleared only if it
-        ''' wraps a removed step.
+        ''' VM and the last one becomes current. On Remove, the current VM is replaced only if it
+        ''' wraps a removed step, by a VM for the first remaining step, or cleared if none remain.
         ''' </summary>
         Private Sub HandleSequenceChildrenChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
             Select Case e.Action
@@ -202,6 +204,7 @@ Namespace ViewModels
                     For Each seqStep As SequenceStep In e.OldItems
                         If SequenceStepVM IsNot Nothing AndAlso SequenceStepVM.BackingSequenceStep Is seqStep Then
                             SequenceStepVM = Nothing
+                            InitChildren()
                         End If
                     Next
                     ' This runs after every Remove, but it acts only once the sequence has no
