@@ -22,6 +22,7 @@ Namespace ViewModels.SpikemarkActions
 
             ' Assigning through the property attaches the PropertyChanged handler.
             Me.BackingSpikemarkAction = spikemarkAction
+            Me._TargetPropertyLabel = Me.SetPropertyName
         End Sub
 
         Private _IsActionVM As Boolean = True
@@ -99,7 +100,7 @@ Namespace ViewModels.SpikemarkActions
         End Property
 
         ''' <summary>
-        ''' This readonly field is evaluated once, before the constructor body assigns
+        ''' This readonly field is set once, in the constructor after it assigns
         ''' BackingSpikemarkAction. Later name changes on the action do not reach it.
         ''' </summary>
         Private ReadOnly _TargetPropertyLabel As String = Me.SetPropertyName
