@@ -20,7 +20,7 @@ Namespace ViewModels.SpikemarkActions
 
         ''' <summary>
         ''' With no action, BackingMotorMethodAction is Nothing and Motors is empty. Motor and
-        ''' SelectedMethodName dereference the action, so they need a non-null one.
+        ''' SelectedMethodName then return Nothing.
         ''' </summary>
         Public Sub New()
             Me.New(Nothing, Nothing, Nothing)
@@ -72,7 +72,7 @@ Namespace ViewModels.SpikemarkActions
 
                 Dim targetVm As Stagehands.MotorVM
 
-                If Me.BackingMotorMethodAction.TargetMotor IsNot Nothing Then
+                If Me.BackingMotorMethodAction IsNot Nothing AndAlso Me.BackingMotorMethodAction.TargetMotor IsNot Nothing Then
                     ' The match is by ID, not by reference. It gives Nothing when the target motor
                     ' has no entry in Motors. If IDs repeat, the first entry wins.
                     targetVm = Me.Motors.FirstOrDefault(Function(m) m.ID = Me.BackingMotorMethodAction.TargetMotor.ID)
@@ -86,7 +86,7 @@ Namespace ViewModels.SpikemarkActions
 
         Public ReadOnly Property SelectedMethodName As String
             Get
-                Return Me.BackingMotorMethodAction.SetActionableName
+                Return If(Me.BackingMotorMethodAction Is Nothing, Nothing, Me.BackingMotorMethodAction.SetActionableName)
             End Get
         End Property
 
@@ -153,7 +153,7 @@ Namespace ViewModels.SpikemarkActions
             If Me.BackingSpikemarkAction IsNot Nothing Then
                 Return Me.BackingSpikemarkAction
             Else
-                Return New MotorUpdateAction()
+                Return New MotorMethodAction()
             End If
         End Function
 
