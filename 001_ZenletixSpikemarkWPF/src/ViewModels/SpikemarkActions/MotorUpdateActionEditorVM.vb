@@ -209,10 +209,11 @@ Namespace ViewModels.SpikemarkActions
 
         Public Overrides Sub CancelChanges()
             Me.Motor = BackingActionVM.Motor
-            ' This goes through the clamping setter, so it uses the limits of the property still
-            ' selected here.
-            Me.DoubleValue = BackingActionVM.DoubleValue
+            ' Set through the field, as in the constructor, so the limits of the property still
+            ' selected here do not drop or clamp the saved value.
+            _doubleValue = BackingActionVM.DoubleValue
             Me.SelectedPropertyName = BackingActionVM.SelectedPropertyName
+            NotifyPropertyChanged("DoubleValue")
         End Sub
 
         Public Overrides Sub Delete()
