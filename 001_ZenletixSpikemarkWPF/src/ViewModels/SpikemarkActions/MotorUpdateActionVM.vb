@@ -45,7 +45,7 @@ Namespace ViewModels.SpikemarkActions
 
         Public ReadOnly Property Motor As MotorVM
             Get
-                If Me.BackingMotorUpdateAction.TargetMotor IsNot Nothing Then
+                If Me.BackingMotorUpdateAction IsNot Nothing AndAlso Me.BackingMotorUpdateAction.TargetMotor IsNot Nothing Then
                     ' Matched by ID. Returns Nothing if the target motor has no entry in Motors.
                     Return Me.Motors.FirstOrDefault(Function(m As MotorVM) m.ID = Me.BackingMotorUpdateAction.TargetMotor.ID)
                 Else
