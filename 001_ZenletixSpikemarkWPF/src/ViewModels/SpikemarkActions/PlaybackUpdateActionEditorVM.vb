@@ -214,10 +214,11 @@ Namespace ViewModels.SpikemarkActions
 
         Public Overrides Sub CancelChanges()
             Me.Playback = BackingActionVM.Playback
-            ' This goes through the clamping setter, so it uses the limits of the property still
-            ' selected here.
-            Me.IntValue = BackingActionVM.IntValue
+            ' Set through the field, as in the constructor, so the limits of the property still
+            ' selected here are not applied; setting SelectedPropertyName below then clamps it.
+            _intValue = BackingActionVM.IntValue
             Me.SelectedPropertyName = BackingActionVM.SelectedPropertyName
+            NotifyPropertyChanged("IntValue")
         End Sub
 
         Public Overrides Sub Delete()
