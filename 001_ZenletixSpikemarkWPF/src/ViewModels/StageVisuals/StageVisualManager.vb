@@ -303,7 +303,7 @@ Public Class StageVisualManager
 
     Private Sub OnIndependentViewportClosing(sender As Object, e As EventArgs)
         _independentViewports.Remove(CType(sender, DXViewportView))
-        RemoveHandler CType(sender, DXViewportView).DXSceneInitialized, AddressOf OnIndependentViewportClosing
+        RemoveHandler CType(sender, DXViewportView).Unloaded, AddressOf OnIndependentViewportClosing
     End Sub
 
 
