@@ -126,7 +126,7 @@ Public Class VisualizerVM
                 If _stage IsNot Nothing Then RemoveHandler _stage.PropertyChanged, AddressOf OnStagePropertyChanged
                 _stage = value
                 RebuildStage()
-                AddHandler _stage.PropertyChanged, AddressOf OnStagePropertyChanged
+                If _stage IsNot Nothing Then AddHandler _stage.PropertyChanged, AddressOf OnStagePropertyChanged
             End If
         End Set
     End Property
@@ -143,6 +143,7 @@ Public Class VisualizerVM
 
         _stageControl.DataContext = Me
         AddHandler _stageControl.Unloaded, AddressOf OnControlUnloaded
+        AddHandler _stageControl.Loaded, AddressOf OnControlLoaded
 
         _viewport = viewport
         _eventManager = New DXEventManager3D(_viewport)
@@ -268,13 +269,33 @@ Public Class VisualizerVM
 
     ''' <summary>
     ''' The viewport is disposed only when no child views remain on it. Closing is raised either
-    ''' way, so the owner stops tracking this view.
+    ''' way, so the owner stops tracking this view. The shared handlers are removed here and
+    ''' attached again by OnControlLoaded if the control is shown again.
     ''' </summary>
     Protected Overridable Sub OnControlUnloaded()
         If (_viewport.ChildDXViews Is Nothing OrElse _viewport.ChildDXViews.Count = 0) Then
             _viewport.Dispose()
         End If
+        RemoveHandler _stageProvider.PropertyChanged, AddressOf OnStageProviderPropertyChanged
+        If _stage IsNot Nothing Then RemoveHandler _stage.PropertyChanged, AddressOf OnStagePropertyChanged
+        RemoveHandler Show.Instance.CueSelectionManager.PropertyChanged, AddressOf OnCueSelectionManagerPropertyChanged
+        _handlersRemoved = True
         RaiseEvent Closing(Me, EventArgs.Empty)
+    End Sub
+
+    Private _handlersRemoved As Boolean = False
+    ''' <summary>
+    ''' Attaches again only what OnControlUnloaded removed, so the first Loaded adds nothing, and
+    ''' catches up with stage and simulation changes made while the control was unloaded.
+    ''' </summary>
+    Private Sub OnControlLoaded()
+        If Not _handlersRemoved Then Return
+        _handlersRemoved = False
+        AddHandler _stageProvider.PropertyChanged, AddressOf OnStageProviderPropertyChanged
+        If _stage IsNot Nothing Then AddHandler _stage.PropertyChanged, AddressOf OnStagePropertyChanged
+        AddHandler Show.Instance.CueSelectionManager.PropertyChanged, AddressOf OnCueSelectionManagerPropertyChanged
+        If _stage Is _stageProvider.Stage Then RebuildStage() Else Stage = _stageProvider.Stage
+        CalculateGradientColors()
     End Sub
 
     ''' <summary>
