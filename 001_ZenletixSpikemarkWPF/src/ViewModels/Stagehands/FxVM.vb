@@ -367,6 +367,22 @@ Public Class FxVM
         If e.PropertyName = "Input4Name" Then
             NotifyPropertyChanged("Input4Name")
         End If
+
+        If e.PropertyName = "Output1Name" Then
+            NotifyPropertyChanged("Output1Name")
+        End If
+
+        If e.PropertyName = "Output2Name" Then
+            NotifyPropertyChanged("Output2Name")
+        End If
+
+        If e.PropertyName = "Output3Name" Then
+            NotifyPropertyChanged("Output3Name")
+        End If
+
+        If e.PropertyName = "Output4Name" Then
+            NotifyPropertyChanged("Output4Name")
+        End If
     End Sub
 
 End Class
