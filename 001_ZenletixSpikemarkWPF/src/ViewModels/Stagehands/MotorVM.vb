@@ -925,6 +925,21 @@ Public Class MotorVM
         If e.PropertyName = "HardwareInfo" Then
             NotifyPropertyChanged("LegacyAdvancedStatusVisibility")
         End If
+        If e.PropertyName = "AlarmsDisabled" Then
+            NotifyPropertyChanged("AlarmOnVisibility")
+        End If
+        If e.PropertyName = "AlarmsDisabled" Then
+            NotifyPropertyChanged("AlarmOffVisibility")
+        End If
+        If e.PropertyName = "AlarmsDisabled" Then
+            NotifyPropertyChanged("AlarmUnknownVisibility")
+        End If
+        If e.PropertyName = "IsConnected" Then
+            NotifyPropertyChanged("IsLoadCellAttached")
+        End If
+        If e.PropertyName = "IsConnected" Then
+            NotifyPropertyChanged("IsLoadCellInfoVisible")
+        End If
     End Sub
 
     ''' <summary>
