@@ -323,7 +323,8 @@ Namespace ViewModels.Stagehands
                 _parentVm = value
 
                 NotifyPropertyChanged("ParentVm")
-                NotifyPropertyChanged("ParentVm")
+                NotifyPropertyChanged("HasParent")
+                NotifyPropertyChanged("IsChild")
                 NotifyPropertyChanged("ParentId")
                 NotifyPropertyChanged("HasChildren")
                 NotifyPropertyChanged("VisibilityInJogMode")
