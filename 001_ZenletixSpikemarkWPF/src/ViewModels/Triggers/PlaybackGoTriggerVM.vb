@@ -75,6 +75,10 @@ Namespace ViewModels.Triggers
 
 		Public Overrides Property DeleteCmd As ICommand
 			Set(value As ICommand)
+				Dim oldCmd As DisposableCommand = TryCast(_deleteCmd, DisposableCommand)
+				If oldCmd IsNot Nothing AndAlso oldCmd IsNot value Then
+					oldCmd.Dispose()
+				End If
 				_deleteCmd = value
 
 				Me.NotifyPropertyChanged("DeleteCmd")
@@ -303,6 +307,8 @@ Namespace ViewModels.Triggers
 				_backingPlaybackGoTrigger.DisplayName = value
 
 				Me.NotifyPropertyChanged("DisplayName")
+				Me.NotifyPropertyChanged("DisplayNameVisible")
+				Me.NotifyPropertyChanged("CueNumberVisible")
 			End Set
 		End Property
 
