@@ -49,6 +49,7 @@ Namespace ViewModels.Triggers
 					_watchPosition = value
 
 					Me.NotifyPropertyChanged("WatchPosition")
+					Me.NotifyPropertyChanged("DisplayWatchPosition")
 				End If
 			End Set
 		End Property
