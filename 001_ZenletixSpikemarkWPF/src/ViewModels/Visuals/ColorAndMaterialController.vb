@@ -69,10 +69,10 @@ Public Class ColorAndMaterialController
         End Get
         Set(value As SolidColorBrush)
             If value Is _currentColor Then Exit Property
-            _currentColor = value
-            If _currentColor Is Nothing Then
+            If value Is Nothing Then
                 Throw New ArgumentNullException(NameOf(value), $"CurrentColor cannot be null.")
             End If
+            _currentColor = value
             ' Opacity goes on a separate brush so _currentColor stays opaque. AddColorBorder
             ' paints the border with _currentColor, and opacity is applied to the finished brush
             ' afterwards.
