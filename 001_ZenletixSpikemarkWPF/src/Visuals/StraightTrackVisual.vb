@@ -69,7 +69,7 @@ Public Class StraightTrackVisual
 #Region "Interface Implementation"
     Public Overrides Sub ToggleVisibility(isVisible As Boolean)
         GetADispatcher().Invoke(Sub()
-                                    _isVisible = True
+                                    _isVisible = isVisible
                                     _track.IsVisible = isVisible
                                     _startMarker.IsVisible = isVisible
                                     _endMarker.IsVisible = isVisible
