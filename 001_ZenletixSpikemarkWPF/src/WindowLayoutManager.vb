@@ -256,6 +256,7 @@ Public Class WindowLayoutManager
             XMLHelper.ParseDouble(modelAb3dViewer.Camera.Distance, windowKey.Elements(XName.Get("cameraDistance")).Value)
             XMLHelper.ParseDouble(modelAb3dViewer.Camera.Heading, windowKey.Elements(XName.Get("cameraHeading")).Value)
             XMLHelper.ParseDouble(modelAb3dViewer.Camera.Attitude, windowKey.Elements(XName.Get("cameraAttitude")).Value)
+            XMLHelper.ParseDouble(modelAb3dViewer.Camera.Bank, windowKey.Elements(XName.Get("cameraBank")).Value)
 
             ' An owned window stays in front of the main window and is minimized and closed
             ' along with it.
