@@ -56,8 +56,17 @@ Public Class BooleanAuthInterceptorAspect : Inherits MethodInterceptionAspect
         ' AdminOnly never consults a named permission, so an unresolved name does not reject it.
         If AdminOnly Then Return True
 
-        If PermissionName Is Nothing OrElse RequiredPermission Is Nothing Then
-            Message.Write(method, SeverityType.Error, "InvalidPermissionName", "The permission name '{0}' is not valid. The BooleanAuthInterceptorAspect will not be applied.", PermissionName)
+        Dim resolvedName As String = PermissionName
+        Dim resolvedPermission As Permission = RequiredPermission
+        If resolvedPermission IsNot Nothing Then
+            resolvedName = resolvedPermission.Name
+        Else
+            If String.IsNullOrEmpty(resolvedName) Then resolvedName = method.Name
+            resolvedPermission = SpikemarkPermissions.GetPermissionByName(resolvedName)
+        End If
+
+        If resolvedName Is Nothing OrElse resolvedPermission Is Nothing Then
+            Message.Write(method, SeverityType.Error, "InvalidPermissionName", "The permission name '{0}' is not valid. The BooleanAuthInterceptorAspect will not be applied.", resolvedName)
             Return False
         End If
 
