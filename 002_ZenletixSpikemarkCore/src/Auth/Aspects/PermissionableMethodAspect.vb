@@ -7,6 +7,7 @@ Namespace Auth.Aspects
 ''' read through reflection at run time.
 ''' </summary>
 <PostSharp.Extensibility.MulticastAttributeUsage(PersistMetaData:=True)>
+<System.Serializable>
 Public Class PermissionableMethodAspect
     Inherits PostSharp.Aspects.OnMethodBoundaryAspect
     Implements IPermissionable
