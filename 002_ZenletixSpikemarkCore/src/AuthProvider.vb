@@ -173,7 +173,10 @@ Public Class AuthProvider
             authStrategyType = CType([Enum].Parse(GetType(AuthStrategyType), storedStrategyString), AuthStrategyType)
         End If
 
-        SetAuthStrategy(authStrategyType)
+        If Not SetAuthStrategy(authStrategyType) Then
+            'a custom strategy must be supplied by the app; use the default until then
+            _authStrategy = New NoAuthStrategy
+        End If
 
         CurrentPrincipal = GuestPrincipal
     End Sub
