@@ -371,9 +371,9 @@ Partial Public MustInherit Class BaseGoable
         ' item in that order. It can be outside this item's own subtree.
         Do Until toBeProcessed.Count = 0
             Dim currentNode = toBeProcessed.Dequeue
+            If currentNode Is Me Then startProcessing = True
             Dim currentT = TryCast(currentNode, T)
             If currentT IsNot Nothing Then
-                If currentT Is Me Then startProcessing = True
                 If RecursivePreviousNodeSearchCriteriaMatch(currentT) And
                     Not currentT Is Me And
                     startProcessing Then
