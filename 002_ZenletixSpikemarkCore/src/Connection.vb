@@ -235,7 +235,8 @@ Public Class Connection
     Public Sub Disconnect() Implements IConnection.Disconnect
 
         'Raise event with no duration if disconnected
-        If _socket IsNot Nothing Then
+        Dim sock As TcpClient = Interlocked.Exchange(_socket, Nothing)
+        If sock IsNot Nothing Then
             Try
                 ' Cancelling wakes a Take that is blocked in PopCommand. If the token source
                 ' was already disposed, the exception is ignored so the socket still gets
@@ -246,10 +247,9 @@ Public Class Connection
             Catch ex As ObjectDisposedException
             End Try
             ' Closing the client makes any pending read or write in ProcessCommands throw.
-            ' That ends the pump loop, which then calls Disconnect again. A repeated call
-            ' finds _socket Nothing and only resets the status and the sync flags.
-            _socket.Close()
-            _socket = Nothing
+            ' That ends the pump loop, which, cancelled here, does not call Disconnect again. A
+            ' repeated call finds _socket Nothing and only resets the status and the sync flags.
+            sock.Close()
 
         End If
 
@@ -269,13 +269,17 @@ Public Class Connection
     ''' </summary>
     Public Sub Connect() Implements IConnection.Connect
 
-        ' The early return applies only when already connected. Otherwise a new TcpClient
-        ' replaces any earlier one.
+        ' The early return applies only when already connected. Otherwise any earlier client
+        ' is closed and a new TcpClient replaces it.
         If _socket IsNot Nothing And Status = ConnectionState.Connected Then
             Exit Sub
         End If
 
+        Dim earlier As TcpClient = _socket
         _socket = New TcpClient()
+        If earlier IsNot Nothing Then
+            earlier.Close()
+        End If
 
         Try
 
@@ -300,7 +304,9 @@ Public Class Connection
     Private Sub ConnectFinished(ar As IAsyncResult)
 
         Try
-            _socket = CType(ar.AsyncState, Sockets.TcpClient)
+            ' A client that a later Connect or Disconnect has closed and replaced is left alone,
+            ' so its failed attempt cannot disconnect the current one.
+            If ar.AsyncState IsNot _socket Then Exit Sub
             _socket.EndConnect(ar)
             ' Queues are created only once a connection succeeds. Each reconnect gets new
             ' queues, so commands still queued from the previous session are dropped.
@@ -384,6 +390,7 @@ Public Class Connection
         End If
 
         Dim response As New StringBuilder()
+        Dim cancelSource = _cancelPumpMessages
 
         Using networkStream As NetworkStream = _socket.GetStream()
             While True
@@ -413,9 +420,9 @@ Public Class Connection
                         Dim rc As Integer = networkStream.ReadByte()
 
                         If rc < 0 Then
-                            ' This leaves only the inner loop. The outer loop then sends the
-                            ' next command without having received a reply.
-                            Exit While
+                            ' The remote side has closed the stream, so the pump ends and
+                            ' disconnects.
+                            Throw New IOException("Connection closed by remote device")
                         End If
 
                         'We have a body response
@@ -464,8 +471,9 @@ Public Class Connection
         End Using
 
         LogWarn(Me, "Stopped sending messages to Stagehand")
-        ' This runs however the loop ended, so Status reflects that the pump has stopped.
-        Disconnect()
+        ' Unless Disconnect cancelled this pump, Status must reflect that it has stopped. A
+        ' cancelled pump leaves alone a session that a later Connect has opened.
+        If Not cancelSource.IsCancellationRequested Then Disconnect()
     End Sub
 
     ''' <summary>
