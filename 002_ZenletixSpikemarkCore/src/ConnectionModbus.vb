@@ -144,7 +144,8 @@ Public Class ConnectionModbus
     ''' Disconnected, even when there was no socket, and a repeat call only sets Status.
     ''' </summary>
     Public Overridable Sub Disconnect() Implements IConnection.Disconnect
-        If _socket IsNot Nothing Then
+        Dim sock As TcpClient = Interlocked.Exchange(_socket, Nothing)
+        If sock IsNot Nothing Then
             Try
                 If _cancelPumpMessages IsNot Nothing Then
                     _cancelPumpMessages.Cancel()
@@ -152,21 +153,25 @@ Public Class ConnectionModbus
             Catch ex As ObjectDisposedException
             End Try
 
-            _socket.Close()
-            _socket = Nothing
+            sock.Close()
         End If
         Status = ConnectionState.Disconnected
     End Sub
 
     Public Overridable Sub Connect() Implements IConnection.Connect
-        ' Returns only when already connected; a call while Connecting starts another attempt with
-        ' a new client.
-        If _socket IsNot Nothing And Status = ConnectionState.Connected Then Exit Sub
+        ' Returns when already connected or while an attempt is still Connecting.
+        If _socket IsNot Nothing And (Status = ConnectionState.Connected Or Status = ConnectionState.Connecting) Then Exit Sub
+        Dim ip = IPAddress.Parse(Me.Address)
         _socket = New TcpClient()
+        Status = ConnectionState.Connecting
         ' The client is passed as the async state so ConnectFinished finishes the attempt that
         ' created it.
-        _socket.BeginConnect(IPAddress.Parse(Me.Address), Me.Port, AddressOf ConnectFinished, _socket)
-        Status = ConnectionState.Connecting
+        Try
+            _socket.BeginConnect(ip, Me.Port, AddressOf ConnectFinished, _socket)
+        Catch
+            Disconnect()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
@@ -219,9 +224,10 @@ Public Class ConnectionModbus
         master.Transport.WriteTimeout = TimeoutMS
         master.Transport.ReadTimeout = TimeoutMS
         dim request as ModbusRequest = Nothing
+        Dim cancelSource = _cancelPumpMessages
         Do
             Try
-                request = _commands.Take(_cancelPumpMessages.Token)
+                request = _commands.Take(cancelSource.Token)
                 ' Request coil numbers are 1-based and protocol addresses 0-based: Coil 1 writes
                 ' address 0.
                 master.WriteSingleCoil(request.UnitId, request.Coil- 1, request.CoilValue)
@@ -250,7 +256,7 @@ Public Class ConnectionModbus
         ActivityLog.LogWarn(Me,
                              "Stopped sending messages to Modbus effect.")
         ' Setting Status to Disconnected here is what stops an attached poller.
-        Disconnect()
+        If Not cancelSource.IsCancellationRequested Then Disconnect()
     End Sub
 
     ''' <summary>
