@@ -84,7 +84,7 @@ Public Class ConnectionPoller
 
     Private Sub UpdatePollingInterval()
         ' When not connected, the new interval is used at the next StartPolling.
-        If _con.Status = ConnectionState.Connected Then
+        If _con.Status = ConnectionState.Connected AndAlso PollingStatus = PollingStatusEnum.Polling Then
             _pollingTimer.Change(0, _pollingInterval)
         End If
     End Sub
@@ -94,11 +94,16 @@ Public Class ConnectionPoller
     ''' queue does not keep growing.
     ''' </summary>
     Private Sub Poll(state As Object)
-        If _con Is Nothing OrElse _con.IsBusy() Then Return
-        _requestToSend = _pollMethod.Invoke()
-        For Each request As String In _requestToSend
-            _con.IssueRequest(request)
-        Next
+        Try
+            If _con Is Nothing OrElse _con.IsBusy() Then Return
+            _requestToSend = _pollMethod.Invoke()
+            For Each request As String In _requestToSend
+                _con.IssueRequest(request)
+            Next
+        Catch ex As Exception
+            PollingStatus = PollingStatusEnum.Aborted
+            _pollingTimer.Change(Timeout.Infinite, Timeout.Infinite)
+        End Try
     End Sub
 
     ''' <summary>
