@@ -34,9 +34,10 @@ Public MustInherit Class ConnectionProviderBase
     End Function
 
     Public Overridable Sub AddMapping(id As Integer, address As String)
-        ' Replacing an existing id does not mark dirty; only adding a new id does.
+        ' Both replacing an existing id and adding a new id mark dirty.
         If IdToAddressMapping.ContainsKey(id) Then
             IdToAddressMapping(id) = address
+            IsDirty = True
         Else
             IdToAddressMapping.Add(id, address)
             IsDirty = True
