@@ -13,7 +13,7 @@ Public Class ConnectionSerial : Inherits PersistableComponent : Implements IConn
     Private _sendMsgQueue As New BlockingCollection(Of String)(New ConcurrentQueue(Of String))
     ''' <summary>
     ''' Manual reset, so a DataReceived that arrives while a read is in progress stays set until
-    ''' RecvMsg resets it after draining.
+    ''' RecvMsg resets it before its next drain.
     ''' </summary>
     Private _recvMessageSignal As New EventWaitHandle(False, EventResetMode.ManualReset)
     ''' <summary>
@@ -312,8 +312,8 @@ Public Class ConnectionSerial : Inherits PersistableComponent : Implements IConn
                     ActivityLog.LogInfo(Me, String.Format("{0} Receiving thread exiting", Me.Address))
                     Exit While
                 End If
-                ReadPendingMsgs(token)
                 Me._recvMessageSignal.Reset()
+                ReadPendingMsgs(token)
             End While
         Catch ex As OperationCanceledException
             ActivityLog.LogInfo(Me, String.Format("{0} Receiving thread exiting", Me.Address))
@@ -371,7 +371,7 @@ Public Class ConnectionSerial : Inherits PersistableComponent : Implements IConn
 
                 If Not currentMessage Is Nothing Then
                     Try
-                        Me._port.WriteLine(currentMessage)
+                        Me._port.WriteLine(currentMessage.Remove(currentMessage.Length - DELIMETER.Length))
                     Catch ex As IOException
                         ' The failed message is dropped and sending continues with the next one.
                         ActivityLog.LogError(Me, String.Format("{0} Could not write message to serial port ", Me.Address) & currentMessage.Replace(";", ""))
