@@ -14,6 +14,8 @@ Public Class ConnectionWatchdog
 	''' </summary>
 	Public Event WatchdogTimeout(sender As ConnectionWatchdog, conn As IConnection)
 	Private _timer As Timer
+	Private ReadOnly _timerLock As New Object()
+	Private _timerToken As Object
 	Private _kicked As Boolean
 	Private _currentTimeoutMS As Integer
 	''' <summary>
@@ -144,11 +146,14 @@ Public Class ConnectionWatchdog
 	Public Sub StartTimer()
 		' Does nothing while a timer already exists. Due time and period both use
 		' CurrentTimeoutMS, so a later change takes effect only on the next start.
-		If Me._timer Is Nothing Then
-			Me.IsRunning = True
-			Me.Kicked = False
-			Me._timer = New Timer(AddressOf Me.TimerEllapsed, Nothing, Me.CurrentTimeoutMS, Me.CurrentTimeoutMS)
-		End If
+		SyncLock Me._timerLock
+			If Me._timer Is Nothing Then
+				Me.IsRunning = True
+				Me.Kicked = False
+				Me._timerToken = New Object()
+				Me._timer = New Timer(AddressOf Me.TimerEllapsed, Me._timerToken, Me.CurrentTimeoutMS, Me.CurrentTimeoutMS)
+			End If
+		End SyncLock
 
 	End Sub
 
@@ -157,6 +162,13 @@ Public Class ConnectionWatchdog
 	''' </summary>
 	''' <remarks></remarks>
 	Public Sub StopTimer()
+		SyncLock Me._timerLock
+			Me._timerToken = Nothing
+			Me.StopTimerCore()
+		End SyncLock
+	End Sub
+
+	Private Sub StopTimerCore()
 		If Me._timer IsNot Nothing Then
 			Try
 				Me.IsRunning = False
@@ -191,14 +203,21 @@ Public Class ConnectionWatchdog
 	''' periods before the event.
 	''' </summary>
 	Private Sub TimerEllapsed(ByVal state As Object)
-		If Me.Kicked Then
-			Me.Kicked = False
-			Return
-		End If
+		Dim conn As IConnection
+		SyncLock Me._timerLock
+			If state Is Nothing OrElse state IsNot Me._timerToken Then
+				Return
+			End If
+			If Me.Kicked Then
+				Me.Kicked = False
+				Return
+			End If
+			' The timer is stopped before the event is raised. After a timeout, the watchdog stays stopped
+			' until StartTimer runs again, for example on a new Connected status.
+			Me.StopTimer()
+			conn = Me._connection
+		End SyncLock
 
-		RaiseEvent WatchdogTimeout(Me, Me._connection)
-		' The event is raised before stopping. After a timeout, the watchdog stays stopped
-		' until StartTimer runs again, for example on a new Connected status.
-		Me.StopTimer()
+		RaiseEvent WatchdogTimeout(Me, conn)
 	End Sub
 End Class
