@@ -58,7 +58,11 @@ Public Class ConsoleControlsManager
 
     Protected Sub TryJogSpeedChange(args As List(Of String))
         ' HandleMessage has already checked that exactly one argument is present.
-        Dim newSpeed = Integer.Parse(args.Item(0))
+        Dim newSpeed As Integer
+        If Not Integer.TryParse(args.Item(0), newSpeed) Then
+            ActivityLog.LogWarn(Me, "Invalid jog speed received from console: " & args.Item(0))
+            Return
+        End If
         HandleJogSpeedChangeRequest(newSpeed)
     End Sub
 
@@ -146,9 +150,12 @@ Public Class ConsoleControlsManager
         Set(value As IJogModule)
             If value Is Me._jogModule Then Return
 
-            If Not Me._jogModule Is Nothing Then _
-                Me._jogModule.RemoveJogHandler(Me)
+            Dim oldModule As IJogModule = Me._jogModule
             Me._jogModule = value
+            If Not oldModule Is Nothing Then _
+                oldModule.RemoveJogHandler(Me)
+            If Not Me._jogModule Is Nothing Then _
+                Me._jogModule.AddJogHandler(Me)
         End Set
     End Property
 
@@ -582,7 +589,11 @@ Public Class ConsoleControlsManager
         ' told.
         Me.EStopStatus = ShowstopperNode.ShowstopperNodeStatus.Unknown
         ' Releases jog on the module so that jogging does not continue without a console link.
-        JogModule.JogButtonUp()
+        If Me.IsJogBtnDown Then
+            HandleEndJoggingRequest()
+        Else
+            JogModule.JogButtonUp()
+        End If
         RaiseEvent HardwareConnectionLost()
     End Sub
 
