@@ -11,7 +11,7 @@ Public Class CrudManager(Of ManagedType As Identifiable)
         Items = New ObservableDictionary(Of String, ManagedType)
         Me.FilePath = filePath
         Dim d As String = Path.GetDirectoryName(filePath)
-        If Not Directory.Exists(d) Then Directory.CreateDirectory(d)
+        If Not String.IsNullOrEmpty(d) AndAlso Not Directory.Exists(d) Then Directory.CreateDirectory(d)
         LoadFromSource()
     End Sub
 
