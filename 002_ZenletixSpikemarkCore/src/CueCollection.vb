@@ -189,6 +189,7 @@ Public Class CueCollection
         _cues.RemoveAt(index)
         ' The neighbours of the removed cue must be relinked to point past it.
         ReLinkList(index)
+        If index < _cues.Count Then _cues(index).UpdateAllMotorMovementTimes()
 
         RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(
                               NotifyCollectionChangedAction.Remove,
@@ -255,6 +256,11 @@ Public Class CueCollection
 
         Dim movingItem As Cue = _cues(index)
         _cues(index) = newItem
+        RemoveHandler movingItem.PropertyChanged, AddressOf HandleCuePropertyChanged
+        RemoveHandler movingItem.IsDirtyChanged, AddressOf HandleCueIsDirtyChanged
+        ReLinkList(index)
+        AddHandler newItem.PropertyChanged, AddressOf HandleCuePropertyChanged
+        AddHandler newItem.IsDirtyChanged, AddressOf HandleCueIsDirtyChanged
 
         RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(
                               NotifyCollectionChangedAction.Replace,
@@ -263,6 +269,9 @@ Public Class CueCollection
                               index
                               ))
         ActivityLog.LogInfo(Me, $"Replaced {movingItem} with {newItem}")
+        IsDirty = True
+        newItem.UpdateAllMotorMovementTimes()
+        newItem.NextCue.UpdateAllMotorMovementTimes()
     End Sub
 
     ''' <summary>
@@ -273,14 +282,20 @@ Public Class CueCollection
     Public Sub Move(index As Integer, movingItem As Cue)
 
         If movingItem Is Nothing Then Return
+        Dim oldIndex As Integer = _cues.IndexOf(movingItem)
         _cues.Remove(movingItem)
         _cues.Insert(index, movingItem)
+        ReLinkList(index)
+        For Each movedCue As Cue In _cues
+            movedCue.UpdateAllMotorMovementTimes()
+        Next
 
 
         RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(
                                    NotifyCollectionChangedAction.Move,
                                    movingItem,
-                                   index
+                                   index,
+                                   oldIndex
                                    ))
 
         ActivityLog.LogInfo(Me, $"Moved {movingItem} to index {index}")
