@@ -70,8 +70,9 @@ Namespace Commands.FileCommands
         End Sub
 
         ''' <summary>
-        ''' Returns False only on Cancel. Unlike New, this does not clear the show, because loading
-        ''' replaces it. Any result other than Cancel or Discard saves.
+        ''' Returns False on Cancel, or when the show still has no file after Save (Save As was
+        ''' cancelled). Unlike New, this does not clear the show, because loading replaces it. Any
+        ''' result other than Cancel or Discard saves.
         ''' </summary>
         Private Function HandleDirtyShow() As Boolean
             Dim dialog As SaveChangesDialog = New SaveChangesDialog
@@ -89,6 +90,7 @@ Namespace Commands.FileCommands
                 Dim saveAs As New SaveAsCommand(_show, _stagehandSource)
                 saveAs.Execute(Nothing)
             End If
+            If String.IsNullOrEmpty(_show.FileName) Then Return False
             Return True
         End Function
 
