@@ -45,8 +45,14 @@ Public Class CommunicateWithPendantDlg
 
     Private Sub HandleThreadCompletion(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
 
-        ' Whatever the DoWork handler set as e.Result is passed on as text.
-        Dim l As String = e.Result.ToString()
+        ' Whatever the DoWork handler set as e.Result is passed on as text. An exception from it
+        ' is passed on by its message, since reading e.Result would rethrow it.
+        Dim l As String
+        If e.Error IsNot Nothing Then
+            l = e.Error.Message
+        Else
+            l = e.Result.ToString()
+        End If
 
         RaiseEvent GetPenComResult(l)
 
