@@ -410,7 +410,7 @@ Namespace ViewModels
             ' Opened writable. The key is created first when it doesn't exist yet.
             Dim registryKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
             If registryKey Is Nothing Then
-                Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH)
+                Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH).Close()
                 registryKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
             End If
             ' SetValue with an Integer stores a DWORD. GetCustomColors reads it back via CStr as a
@@ -429,6 +429,7 @@ Namespace ViewModels
             registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}11", Me.ColorToInt(Me.CustomColor12.Color))
             registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}12", Me.ColorToInt(Me.CustomColor13.Color))
             registryKey.SetValue($"{Zenletix.SpikemarkCore.Authorization.COLOR_PREFIX}13", Me.ColorToInt(Me.CustomColor14.Color))
+            registryKey.Close()
         End Sub
 
         Private Function ColorToARGB(color As Color, Optional addHash As Boolean = True) As String
