@@ -18,7 +18,14 @@ Public Class GetPendantLogDlg
     ''' Runs on the UI thread, since the worker was started from Loaded there.
     ''' </summary>
     Private Sub HandleThreadCompletion(sender As Object, e As RunWorkerCompletedEventArgs)
-        Dim resultStr As String = e.Result.ToString
+        ' An exception from GetRemoteLog is passed on by its message, since reading e.Result
+        ' would rethrow it.
+        Dim resultStr As String
+        If e.Error IsNot Nothing Then
+            resultStr = e.Error.Message
+        Else
+            resultStr = e.Result.ToString
+        End If
         RaiseEvent GetPenLogResult(resultStr)
     End Sub
 End Class
