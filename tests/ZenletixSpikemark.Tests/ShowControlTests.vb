@@ -187,6 +187,41 @@ Public Class ShowControlTests
     End Sub
 
     <Fact>
+    Public Sub AConsoleTimeoutReleasesAHeldJog()
+        Dim console As New ConsoleOnSerialPort()
+        Dim controls = ConnectConsole(console)
+        Dim released, lost As Boolean
+        AddHandler controls.OnJogStatusChange, Sub(isDown) If Not isDown Then released = True
+        AddHandler controls.HardwareConnectionLost, Sub() lost = True
+        Try
+            console.Send("10,0;")
+            Assert.True(WaitFor(Function() controls.IsJogBtnDown))
+            console.Alive = False
+            Assert.True(WaitFor(Function() lost, 10), "no timeout")
+            Assert.False(controls.IsJogBtnDown)
+            Assert.True(released)
+        Finally
+            controls.DisconnectFromHardware()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnUnreadableJogSpeedIsDropped()
+        Dim controls As New ConsoleControlsManager(New JogModule())
+        Assert.Null(Record.Exception(Sub() controls.HandleMessage(controls.ConsoleConnection, "12,0,fast")))
+    End Sub
+
+    <Fact>
+    Public Sub TheConsoleJogsWithTheJogModuleItIsGiven()
+        Dim first As New JogModule(), second As New JogModule()
+        Dim controls As New ConsoleControlsManager(first)
+        controls.JogModule = second
+        Assert.Same(second, controls.JogModule)
+        Assert.Contains(controls, second.JogHandlers)
+        Assert.DoesNotContain(controls, first.JogHandlers)
+    End Sub
+
+    <Fact>
     Public Sub ShowstopperDeadmanOverTcpAndItsWatchdog()
         Dim net = Show.Instance.ShowstopperNet
         Dim playbacks = Show.Instance.PlaybackManager
