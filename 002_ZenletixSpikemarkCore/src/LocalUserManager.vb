@@ -29,7 +29,7 @@ Public Class LocalUserManager
 
         Dim d As String = Path.GetDirectoryName(filePath)
 
-        If Not Directory.Exists(d) Then
+        If Not String.IsNullOrEmpty(d) AndAlso Not Directory.Exists(d) Then
             Directory.CreateDirectory(d)
         End If
         Users = New ObservableDictionary(Of String, UserData)
