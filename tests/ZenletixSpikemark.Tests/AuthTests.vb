@@ -90,4 +90,24 @@ Public Class AuthTests
         Assert.True(reloaded.RemoveItemByName("Crew"))
     End Sub
 
+    <Fact>
+    Public Sub RolesAndUsersCanBeKeptUnderAPlainFileName()
+        Dim rolesName = "spikemark-roles-" & Guid.NewGuid().ToString("N") & ".json"
+        Dim usersName = "spikemark-users-" & Guid.NewGuid().ToString("N") & ".json"
+        Try
+            Dim roles As New CrudManager(Of SpikemarkRole)(rolesName)
+            Assert.True(roles.AddItem(New SpikemarkRole("Crew", New List(Of Permission) From {SpikemarkPermissions.Save})))
+            roles.SaveToSource()
+            Assert.NotNull(New CrudManager(Of SpikemarkRole)(rolesName).GetItemByName("crew"))
+
+            Dim users As New LocalUserManager(_roles, usersName)
+            Assert.True(users.AddUser("ana", "pw", _roles.DefaultRole))
+            users.SaveToSource()
+            Assert.NotNull(New LocalUserManager(_roles, usersName).Authenticate("ana", "pw"))
+        Finally
+            File.Delete(rolesName)
+            File.Delete(usersName)
+        End Try
+    End Sub
+
 End Class
