@@ -110,4 +110,22 @@ Public Class AuthTests
         End Try
     End Sub
 
+    Private Class StartingAuthProvider
+        Inherits AuthProvider
+    End Class
+
+    <Fact>
+    Public Sub AStoredCustomStrategyStartsWithTheDefault()
+        Dim persister As New Persistence.RegistryPersister("Auth")
+        Dim stored = persister.LoadValue("AuthStrategy")
+        Try
+            persister.SaveValue("AuthStrategy", AuthProvider.AuthStrategyType.Custom.ToString())
+            Dim provider As New StartingAuthProvider()
+            Assert.Equal(AuthProvider.AuthStrategyType.None, provider.CurrentAuthType)
+            Assert.True(provider.IsAuthorized("RunCue"))
+        Finally
+            persister.SaveValue("AuthStrategy", stored)
+        End Try
+    End Sub
+
 End Class
