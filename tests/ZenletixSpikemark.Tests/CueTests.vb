@@ -159,6 +159,53 @@ Public Class CueTests
     End Sub
 
     <Fact>
+    Public Sub MovedAndReplacedCuesAreRelinked()
+        Dim cues = Show.Instance.Cues
+        Dim c1 As New Cue(1), c2 As New Cue(2), c3 As New Cue(3), c4 As New Cue(4)
+        cues.InsertOrdered(c1)
+        cues.InsertOrdered(c2)
+        cues.InsertOrdered(c3)
+
+        Dim moves As New List(Of Specialized.NotifyCollectionChangedEventArgs)
+        Dim record As Specialized.NotifyCollectionChangedEventHandler = Sub(sender, e) moves.Add(e)
+        AddHandler cues.CollectionChanged, record
+        Try
+            cues.Move(0, c3)
+        Finally
+            RemoveHandler cues.CollectionChanged, record
+        End Try
+        Assert.Equal(2, moves.Single().OldStartingIndex)
+        Assert.Equal({c3, c1, c2}, cues.ToArray())
+        Assert.Same(c3, c3.PreviousCue)
+        Assert.Same(c1, c3.NextCue)
+        Assert.Same(c2, c2.NextCue)
+
+        cues.IsDirty = False
+        cues.Item(1) = c4
+        Assert.Equal({c3, c4, c2}, cues.ToArray())
+        Assert.Same(c4, c3.NextCue)
+        Assert.Same(c4, c2.PreviousCue)
+        Assert.True(cues.IsDirty)
+        c4.CueNumber = 5
+        Assert.Equal({c3, c2, c4}, cues.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub RemovingACueRetimesTheMovesThatFollowedIt()
+        Dim motor = AddMotor(), other = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        AddMoveCue(pb, motor, 2, 1)
+        Dim removed = AddMoveCue(pb, motor, 5, 1)
+        AddMoveCue(pb, other, 1, 1)
+        Dim last = AddMoveCue(pb, motor, 9, 1).GetChildrenOfType(Of MotorMovement)().Single()
+        Dim retimed As Boolean
+        AddHandler last.PropertyChanged, Sub(sender, e) If e.PropertyName = "TotalTime" Then retimed = True
+
+        Show.Instance.Cues.Remove(removed)
+        Assert.True(retimed)
+    End Sub
+
+    <Fact>
     Public Sub UnloadedCueDisarmsItsPlaybackAndAnEmptyCueNeverLoads()
         Dim motor = AddMotor()
         Dim pb = Show.Instance.PlaybackManager.AddPlayback()
