@@ -153,9 +153,10 @@ Public Class PresetCollection
     ''' </summary>
     Public Sub Move(ByVal index As Integer, ByVal movingItem As Preset)
         If movingItem Is Nothing Then Exit Sub
+        Dim oldIndex As Integer = _presets.IndexOf(movingItem)
         _presets.Remove(movingItem)
         _presets.Insert(index, movingItem)
-        RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Move, movingItem, index))
+        RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Move, movingItem, index, oldIndex))
         ActivityLog.LogInfo(Me, $"Moved {movingItem} to index {index}")
     End Sub
 
