@@ -45,8 +45,9 @@ Public Class AuthorizationAspect : Inherits OnMethodBoundaryAspect
 
         If AdminOnly Then Return True
 
-        If SpikemarkPermissions.GetPermissionByName(PermissionName) Is Nothing Then
-            Message.Write(method, SeverityType.Error, "InvalidPermissionName", "The permission name '{0}' is not valid. The AuthorizationAspect will not be applied.", PermissionName)
+        Dim resolvedName As String = If(String.IsNullOrEmpty(PermissionName), method.Name, PermissionName)
+        If SpikemarkPermissions.GetPermissionByName(resolvedName) Is Nothing Then
+            Message.Write(method, SeverityType.Error, "InvalidPermissionName", "The permission name '{0}' is not valid. The AuthorizationAspect will not be applied.", resolvedName)
             Return False
         End If
 
