@@ -10,6 +10,7 @@ Namespace Auth.Aspects
 ''' read through reflection at run time.
 ''' </summary>
 <PostSharp.Extensibility.MulticastAttributeUsage(PersistMetaData:=True)>
+<PSerializable>
 Public Class PermissionablePropertyAspect
     Inherits PostSharp.Aspects.LocationInterceptionAspect
     Implements IPermissionable
