@@ -33,8 +33,8 @@ Public Class ShowstopperNetWatchdog
             EndTimer()
         Else
             If _kicked = False Then
-                _showstopper.WatchdogTimeout()
                 EndTimer()
+                _showstopper.WatchdogTimeout()
             End If
 
             _kicked = False
