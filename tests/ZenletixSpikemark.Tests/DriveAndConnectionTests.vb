@@ -65,4 +65,64 @@ Public Class DriveAndConnectionTests
             End Try
         End Using
     End Sub
+
+#Region "Modbus device on 127.0.0.1"
+    ''' <summary>
+    ''' A Modbus connection pointed at a device listening on 127.0.0.1.
+    ''' </summary>
+    Private Shared Function DeviceConnection(device As TcpListener) As ConnectionModbus
+        device.Start()
+        Dim connection As New ConnectionModbus("127.0.0.1")
+        connection.Port = DirectCast(device.LocalEndpoint, IPEndPoint).Port
+        Return connection
+    End Function
+
+    ''' <summary>
+    ''' A poll that throws stops the poller as Aborted; the program goes on.
+    ''' </summary>
+    <Fact>
+    Public Sub PollerWhosePollFailsIsAborted()
+        Dim device As New TcpListener(IPAddress.Loopback, 0)
+        Dim connection = DeviceConnection(device)
+        Try
+            Dim poller As New ConnectionPoller(connection, Function() As String()
+                                                               Throw New InvalidOperationException("poll failed")
+                                                           End Function)
+            connection.Connect()
+            Assert.True(WaitFor(Function() poller.PollingStatus = ConnectionPoller.PollingStatusEnum.Aborted, 5), $"poller {poller.PollingStatus}")
+            Threading.Thread.Sleep(300)
+            Assert.Equal(ConnectionPoller.PollingStatusEnum.Aborted, poller.PollingStatus)
+        Finally
+            connection.Disconnect()
+            device.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The device stays silent; the first timeout's handler reconnects, and the watchdog goes on
+    ''' watching the new link, so the silence times out again.
+    ''' </summary>
+    <Fact>
+    Public Sub WatchdogKeepsWatchingALinkReconnectedOnItsTimeout()
+        Dim device As New TcpListener(IPAddress.Loopback, 0)
+        Dim connection = DeviceConnection(device)
+        Dim watchdog As New ConnectionWatchdog(connection, 1000, 1000)
+        Dim timeouts As Integer
+        AddHandler watchdog.WatchdogTimeout, Sub(w, conn)
+                                                 If Threading.Interlocked.Increment(timeouts) = 1 Then
+                                                     conn.Disconnect()
+                                                     conn.Connect()
+                                                     WaitFor(Function() conn.Status = ConnectionState.Connected, 5)
+                                                 End If
+                                             End Sub
+        Try
+            connection.Connect()
+            Assert.True(WaitFor(Function() timeouts >= 2, 10), $"timeouts {timeouts}, running {watchdog.IsRunning}")
+        Finally
+            watchdog.StopTimer()
+            connection.Disconnect()
+            device.Stop()
+        End Try
+    End Sub
+#End Region
 End Class

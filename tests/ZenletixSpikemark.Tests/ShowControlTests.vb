@@ -186,6 +186,18 @@ Public Class ShowControlTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Moving a console component to another serial port marks the mapping for saving.
+    ''' </summary>
+    <Fact>
+    Public Sub ChangedConsolePortIsMarkedForSaving()
+        Dim provider As New SerialConnectionProvider()
+        Assert.False(provider.IsDirty)
+        provider.AddMapping(0, "COM105")
+        Assert.Equal("COM105", provider.GetAddressForComponent(0))
+        Assert.True(provider.IsDirty)
+    End Sub
+
     <Fact>
     Public Sub AConsoleTimeoutReleasesAHeldJog()
         Dim console As New ConsoleOnSerialPort()
