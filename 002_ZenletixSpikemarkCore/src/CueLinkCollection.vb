@@ -31,7 +31,13 @@ Public Class CueLinkCollection
             Return _links.Item(index)
         End Get
         Set(value As CueLinks.BaseCueLink)
-            _links(index) = value
+            Dim oldLink As CueLinks.BaseCueLink = _links.Item(index)
+            If value Is oldLink Then Exit Property
+            If (value.ParentCue IsNot oldLink.ParentCue OrElse value.ChildCue IsNot oldLink.ChildCue) AndAlso HasLinkForParentAndChild(value.ParentCue, value.ChildCue) Then
+                Throw New Exceptions.DuplicateLinkException
+            End If
+            RemoveAt(index)
+            Insert(index, value)
         End Set
     End Property
 
