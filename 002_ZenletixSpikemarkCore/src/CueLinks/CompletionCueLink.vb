@@ -51,6 +51,8 @@ Public Class CompletionCueLink
     Public Overrides Sub Deactivate()
         _active = False
         RemoveHandler _parentCue.PropertyChanged, AddressOf CuePropertyChanged
+        RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
+        RemoveHandler _childCue.PropertyChanged, AddressOf ChildCuePropertyChanged
     End Sub
 
     Private Sub CuePropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
