@@ -186,8 +186,10 @@ Namespace CueLinks
             _active = False
             If _fx IsNot Nothing Then
                 RemoveHandler _fx.PropertyChanged, AddressOf FxPropertyChanged
-                RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
             End If
+            RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
+            RemoveHandler _parentCue.PropertyChanged, AddressOf ParentCuePropertyChanged
+            RemoveHandler _childCue.PropertyChanged, AddressOf ChildCuePropertyChanged
         End Sub
 
     End Class
