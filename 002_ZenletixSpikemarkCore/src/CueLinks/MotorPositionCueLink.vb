@@ -42,7 +42,9 @@ Namespace CueLinks
                     Throw New Exception("Parent cue and child cue cannot be the same.")
                 Else
                     If value IsNot _parentCue Then
+                        If _parentCue IsNot Nothing Then RemoveHandler _parentCue.PropertyChanged, AddressOf ParentCuePropertyChanged
                         _parentCue = value
+                        If _parentCue IsNot Nothing Then AddHandler _parentCue.PropertyChanged, AddressOf ParentCuePropertyChanged
                         NotifyPropertyChanged("ParentCue")
                     End If
                 End If
@@ -97,6 +99,9 @@ Namespace CueLinks
             _active = False
             RemoveHandler _motor.Position.PropertyChanged, AddressOf MotorPropertyChanged
             RemoveHandler _motor.PropertyChanged, AddressOf MotorPropertyChanged
+            If _parentCue IsNot Nothing Then RemoveHandler _parentCue.PropertyChanged, AddressOf ParentCuePropertyChanged
+            RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
+            RemoveHandler _childCue.PropertyChanged, AddressOf ChildCuePropertyChanged
         End Sub
 
         Private Sub MotorPropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
