@@ -16,7 +16,7 @@ Public Class Doubles
     Public Shared Function IsGreaterThanOrEqualTo(left As Double, right As Double, Optional threshold As Double = 0.01) As Boolean
 
         ' Returns False whenever left is below right, even inside threshold. Otherwise it is True
-        ' only when the magnitudes differ by more than threshold or by about threshold. For
+        ' when the magnitudes differ by more than threshold, by about threshold, or are equal within threshold. For
         ' example, 5.02 against 5.0 gives True.
         If left < right Then
             Return False
@@ -25,7 +25,7 @@ Public Class Doubles
             right = Math.Abs(right)
             Dim dif As Double = Math.Abs(left - right)
             If dif > threshold Then Return True
-            Return AreEqual(dif, threshold)
+            Return AreEqual(left, right, threshold) OrElse AreEqual(dif, threshold)
         End If
 
     End Function
@@ -51,7 +51,7 @@ Public Class Doubles
             right = Math.Abs(right)
             Dim dif As Double = Math.Abs(left - right)
             If dif > threshold Then Return True
-            Return AreEqual(dif, threshold)
+            Return AreEqual(left, right, threshold) OrElse AreEqual(dif, threshold)
         End If
     End Function
 
