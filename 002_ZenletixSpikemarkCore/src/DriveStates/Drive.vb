@@ -337,6 +337,7 @@ Namespace DriveStates
             MyBase.ResetState()
             _drive.CurrentAmps = 0
             _drive.CurrentHertz = 0
+            _current = False
         End Sub
 
         Public Overrides Function ToString() As String
