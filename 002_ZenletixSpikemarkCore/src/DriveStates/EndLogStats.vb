@@ -35,7 +35,7 @@ Namespace DriveStates
                 _drive.LiveCurrent = 0.0R
                 _drive.LiveVoltage = 0.0R
                 _drive.LoggedStats.Add(New DriveStats(response.Position, _drive.LiveFrequency, _drive.LiveCurrent, _drive.LiveVoltage))
-                _drive.LoggingMovement.MovementStats.Add(_drive.LoggedStats)
+                If _drive.LoggingMovement IsNot Nothing Then _drive.LoggingMovement.MovementStats.Add(_drive.LoggedStats)
                 _drive.LoggingMovement = Nothing
                 _drive.State = _drive.States(Drive.DriveStateEnum.Idle)
             End If
