@@ -3,7 +3,7 @@ Imports Zenletix.SpikemarkCore.DriveStates
 Namespace DriveStates
 
     ''' <summary>
-    ''' Stops rotation, clears tuning mode, restores PLC function on A700 and A800, and returns the
+    ''' Stops rotation, clears tuning mode, restores PLC function on models other than D700, and returns the
     ''' drive to external mode. It then records the tuned values as applied settings.
     ''' </summary>
     Public Class FinishAutoTune
@@ -34,9 +34,8 @@ Namespace DriveStates
                                     MitsubishiModbusOffsets.AUTO_TUNE,
                                     0))
 
-            ' PLC function is written back and the drive reset only for A700 and A800.
-            If _drive.DriveModelNumber = Drive.DriveModelEnum.A700 Or _
-                              _drive.DriveModelNumber = Drive.DriveModelEnum.A800 Then
+            ' PLC function is written back and the drive reset for every model other than D700.
+            If _drive.DriveModelNumber <> Drive.DriveModelEnum.D700 Then
                 _drive.PollingQue.Enqueue(
                                       String.Format("{0},{1},{2}",
                                       MotorOpcodes.MODBUS_WRITE_REGISTER,
