@@ -47,6 +47,8 @@ Namespace DriveStates
                      New LogItem(Me, "No Fault On " & _currentNode.Register & " History Register", TraceEventType.Information))
 
                 NextFaultRegister()
+            Else
+                NextFaultRegister()
             End If
         End Sub
 
@@ -56,9 +58,9 @@ Namespace DriveStates
         ''' </summary>
         Protected Overrides Sub HandleNoResponse()
             CurrentTry = 0
-            NextFaultRegister()
             ActivityLog.Instance.AddLogItem(
                    New LogItem(Me, "All Attempts Hit On " & _currentNode.Register & " History Register", TraceEventType.Information))
+            NextFaultRegister()
         End Sub
 
         Private Sub NextFaultRegister()
