@@ -58,7 +58,7 @@ Public Enum FastStatusFields
     LoadCell3Value
     LoadCell3Alarm
     LoadCell3AuxWeightSafe
-    LoadCell4Value = 39
+    LoadCell4Value = 29
     LoadCell4Alarm = 30
     LoadCell4AuxWeightSafe
     SafetyOverride
