@@ -147,7 +147,7 @@ Public Class Fx
     ''' </summary>
     Private Sub InputActionsCollectionChanged(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         Me.IsDirty = True
-        If e.Action = Specialized.NotifyCollectionChangedAction.Add Then
+        If e.Action = Specialized.NotifyCollectionChangedAction.Add OrElse e.Action = Specialized.NotifyCollectionChangedAction.Replace Then
             For Each cmp In e.NewItems
                 Dim pc As PersistableComponent = TryCast(cmp, PersistableComponent)
                 If pc IsNot Nothing Then
@@ -155,7 +155,7 @@ Public Class Fx
                 End If
             Next
         End If
-        If e.Action = Specialized.NotifyCollectionChangedAction.Remove Then
+        If e.Action = Specialized.NotifyCollectionChangedAction.Remove OrElse e.Action = Specialized.NotifyCollectionChangedAction.Replace Then
             For Each cmp In e.OldItems
                 Dim pc As PersistableComponent = TryCast(cmp, PersistableComponent)
                 If pc IsNot Nothing Then
@@ -170,6 +170,16 @@ Public Class Fx
     ''' flag.
     ''' </summary>
     Private Sub InputActionIsDirtyChanged(ByVal sender As IPersistable)
+        ' A cleared list reports no old items, so an action that is no longer on any input is
+        ' unsubscribed here instead.
+        Dim action As IFXAction = TryCast(sender, IFXAction)
+        If action Is Nothing OrElse Not (_input1Actions.Contains(action) OrElse _input2Actions.Contains(action) OrElse _input3Actions.Contains(action) OrElse _input4Actions.Contains(action)) Then
+            Dim pc As PersistableComponent = TryCast(sender, PersistableComponent)
+            If pc IsNot Nothing Then
+                RemoveHandler pc.IsDirtyChanged, AddressOf InputActionIsDirtyChanged
+            End If
+            Return
+        End If
         If sender.IsDirty Then
             Me.IsDirty = True
         End If
