@@ -32,6 +32,7 @@ Public Class FxMovement
 
         AddHandler _fx.PropertyChanged, AddressOf FxPropertyChanged
         AddHandler _position.PropertyChanged, AddressOf SpikePropertyChanged
+        AddHandler _position.IsDirtyChanged, AddressOf SpikeIsDirtyChanged
 
     End Sub
 
