@@ -198,6 +198,9 @@ Public Class GoableCollection
                 If index < _goables.Count Then
                     itemExists = True
                     currentItemAtIndex = _goables.Item(index)
+                Else
+                    itemExists = False
+                    currentItemAtIndex = Nothing
                 End If
 
             End If
@@ -314,6 +317,13 @@ Public Class GoableCollection
         End If
 
         Dim movingItem As IGoable = _goables(index)
+        If newItem IsNot movingItem Then
+            For Each itemCheck In _goables.ToList
+                If itemCheck IsNot movingItem AndAlso (itemCheck Is newItem OrElse itemCheck.UniquenessCheck(newItem) = False) Then
+                    Throw New ArgumentException("Item already exists")
+                End If
+            Next
+        End If
         _goables(index) = newItem
         RaiseEvent CollectionChanged(
                Me,
