@@ -399,6 +399,7 @@ Public Class GroupMovement
 
     Public Overrides Sub Remove(movement As Movement)
         RemoveHandler movement.PropertyChanged, AddressOf MovementPropertyChanged
+        RemoveHandler movement.IsDirtyChanged, AddressOf MovementIsDirtyChanged
         _movements.Remove(movement)
         IsDirty = True
     End Sub
@@ -436,7 +437,7 @@ Public Class GroupMovement
 
     Public Overrides Sub SetDuration(aRampTime As Double, dRampTime As Double, toteTime As Double)
         For Each move In _movements
-            move.SetDuration(RampTime, DecelRampTime, toteTime)
+            move.SetDuration(aRampTime, dRampTime, toteTime)
         Next
     End Sub
 
