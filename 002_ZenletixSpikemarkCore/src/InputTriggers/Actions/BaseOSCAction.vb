@@ -77,6 +77,7 @@ Namespace InputTriggers.Actions
 			End If
 
 			' Otherwise, pass the message on to the next link in the chain
+			If Me.NextAction Is Nothing Then Return Nothing
 			Return Me.NextAction.HandleOSC(oscMsg)
 		End Function
 
