@@ -118,11 +118,12 @@ Namespace Jogging
         End Sub
 
         ''' <summary>
-        ''' Each child applies its own throttle on top of this one.
+        ''' This throttle governs the whole selection; accepted speeds go straight to each child.
         ''' </summary>
         Public Overrides Sub HandleNewJogSpeed(ByVal newSpeed As Integer)
             For Each child In Me.Children
-                child.ChangeJogSpeed(newSpeed)
+                Dim baseChild As BaseJogManager = TryCast(child, BaseJogManager)
+                If baseChild IsNot Nothing Then baseChild.HandleNewJogSpeed(newSpeed) Else child.ChangeJogSpeed(newSpeed)
             Next
 
         End Sub
