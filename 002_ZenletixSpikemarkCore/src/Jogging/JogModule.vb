@@ -30,7 +30,7 @@ Namespace Jogging
             Else
                 _jogManagerProvider = jogManagerProvider
             End If
-            _jogManager = _jogManagerProvider.JogManager
+            JogManager = _jogManagerProvider.JogManager
             AddHandler _jogManagerProvider.PropertyChanged, AddressOf HandleJogManagerChanged
         End Sub
 
