@@ -103,8 +103,9 @@ Namespace Jogging
 
         Public Overrides Sub IncrementJogPosition(increment As Double, Optional delayStartMS As Integer = 700)
             For Each motor In Motors
-                ' The clamped increment carries on to the following motors and into
-                ' IncrementOffset. For example, start 10, amount 2, increment 1 and MaxForward
+                ' The increment is clamped against every motor before any motor moves, and the
+                ' clamped value is applied to all motors and to IncrementOffset. For example,
+                ' start 10, amount 2, increment 1 and MaxForward
                 ' 12.5 gives 13 > 12.5, so the increment becomes 0. A move back toward the limit
                 ' is still allowed.
                 If motor.IncrementalJogStartPosition + motor.IncrementalJogIncrementAmount + increment > motor.Position.MaxForward Then
@@ -113,7 +114,9 @@ Namespace Jogging
                 If motor.IncrementalJogStartPosition + motor.IncrementalJogIncrementAmount + increment < motor.Position.MinReverse Then
                     increment = If(increment < 0, 0, increment)
                 End If
+            Next
 
+            For Each motor In Motors
                 motor.IncrementalJogIncrementAmount += increment
                 motor.MoveToPosition(motor.IncrementalJogStartPosition + motor.IncrementalJogIncrementAmount)
             Next
