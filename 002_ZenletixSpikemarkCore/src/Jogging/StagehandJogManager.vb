@@ -14,6 +14,7 @@ Namespace Jogging
 
         Private Const GROUP_PADDLE_JOG_THROTTLE As Integer = 3
         Private _incrementOffset As Double = 0
+        Private _incrementDelayStartMS As Integer = 700
         Private _selectedStagehands As ObservableCollection(Of Stagehand) = New ObservableCollection(Of Stagehand)
 
         Public Sub New()
@@ -37,7 +38,7 @@ Namespace Jogging
             Get
                 If SelectedMotor IsNot Nothing Then Return SelectedMotor.Name
                 If SelectedGroup IsNot Nothing Then Return SelectedGroup.Name
-                If SelectedStagehands IsNot Nothing Then Return "Multi-Select"
+                If SelectedStagehands IsNot Nothing AndAlso SelectedStagehands.Count > 0 Then Return "Multi-Select"
                 Return "NO MOTOR"
             End Get
         End Property
@@ -147,6 +148,7 @@ Namespace Jogging
         End Function
 
         Public Sub IncrementJogPosition(increment As Double, Optional delayStartMS As Integer = 700) Implements IJogManager.IncrementJogPosition
+            _incrementDelayStartMS = delayStartMS
             If SelectedMotor IsNot Nothing Then
                 IncrementMotorJogPosition(SelectedMotor, increment)
             ElseIf SelectedGroup IsNot Nothing Then
@@ -241,7 +243,7 @@ Namespace Jogging
 
         Private Sub IncrementGroupJogPosition(ByVal group As MotorGroup, ByVal increment As Double)
             If group Is Nothing Then Return
-            group.StartIncrementalMove(increment, 700)
+            group.StartIncrementalMove(increment, _incrementDelayStartMS)
         End Sub
 
         Private Sub EndGroupJog(ByVal group As MotorGroup)
