@@ -145,7 +145,7 @@ Public Class LocalUserManager
     Public Function Authenticate(username As String, password As String) As ISpikemarkPrincipal Implements IAuthStrategy.Authenticate
         Dim user As UserData? = GetUser(username)
 
-        If user Is Nothing Then
+        If user Is Nothing OrElse Not UserExists(username) Then
             ActivityLog.LogWarn("Authorization ", $"Failed to log in {username}")
             Return Nothing
         End If
