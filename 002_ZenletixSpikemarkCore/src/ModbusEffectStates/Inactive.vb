@@ -21,11 +21,11 @@ Public Class Inactive
 
     Public Overrides ReadOnly Property StateName As String
         Get
-            Return "Idle"
+            Return "Inactive"
         End Get
     End Property
     Public Overrides Function ToString() As String
-        Return "Idle"
+        Return "Inactive"
     End Function
 End Class
 End Namespace
