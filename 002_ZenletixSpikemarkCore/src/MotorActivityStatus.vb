@@ -88,7 +88,7 @@ Public Class MotorActivityStatus : Inherits BaseComponent
 
     Public ReadOnly Property CurrentProfileMode As ProfileMode
         Get
-            Return _value And ActivityRegisterMask.CurrentProfileMode
+            Return (_value And ActivityRegisterMask.CurrentProfileMode) >> 3
         End Get
     End Property
 
@@ -235,14 +235,14 @@ Public Class MotorActivityStatus : Inherits BaseComponent
     End Sub
 
     ''' <summary>
-    ''' Bit masks over the register. 28 covers bits 2 to 4 and 57344 covers bits 13 to 15. Bits
+    ''' Bit masks over the register. 24 covers bits 3 and 4 and 57344 covers bits 13 to 15. Bits
     ''' 5 and 6 are not decoded.
     ''' </summary>
     Private Enum ActivityRegisterMask
         PhasingInitialized = 1
         AtMaxVelocity = 2
         Tracking = 4
-        CurrentProfileMode = 28
+        CurrentProfileMode = 24
         Settled = 128
         PositionLoopEnabled = 256
         PositionCapture = 512
