@@ -66,7 +66,7 @@ Public Class MotorArmFirmwareUpdater
     _motor.Connection.Disconnect()
 
     ' Get hash code and number of chunks to send
-    Dim len As Double = (Math.Floor(FileLen(_firmwarePath) / CHUNK_LEN)) + 1
+    Dim len As Double = Math.Ceiling(FileLen(_firmwarePath) / CHUNK_LEN)
     ActivityLog.LogInfo("Arm Firmware Updater", String.Format("File {0} has {1} chunks", _firmwarePath, len))
     Dim hashCode As String = GetHashString()
     ActivityLog.LogInfo("Arm Firmware Updater", String.Format("File {0} is {1}", _firmwarePath, hashCode))
@@ -80,25 +80,37 @@ Public Class MotorArmFirmwareUpdater
       listen.Start()
     Catch ex As System.Net.Sockets.SocketException
       ActivityLog.LogError("Arm Firmware Updater", "Error -2: Spikemark IP address incorrect")
+      If reconnect Then
+        Thread.Sleep(20000)
+        _motor.Connection.Connect()
+      End If
       Return -2
     End Try
 
     ' Receive Buffer
     Dim receivebuf(CHUNK_LEN) As Byte
+    Dim clientSocket As System.Net.Sockets.Socket = Nothing
 
-    ' TcpListener.AcceptSocket waits for connection by Spikemark TCP Client
-    Dim clientSocket As System.Net.Sockets.Socket = listen.AcceptSocket()
+    Try
+      ' TcpListener.AcceptSocket waits for connection by Spikemark TCP Client
+      clientSocket = listen.AcceptSocket()
 
-    ' send first message over socket
-    Dim sndString As String = String.Format("{0},{1},", len, hashCode)
-    ' Header is "chunks,hash,", e.g. "4,<64 hex digits>,"; the reply is read but not checked.
-    clientSocket.Send(Encoding.ASCII.GetBytes(sndString))
-    clientSocket.Receive(receivebuf)
+      ' send first message over socket
+      Dim sndString As String = String.Format("{0},{1},", len, hashCode)
+      ' Header is "chunks,hash,", e.g. "4,<64 hex digits>,"; the reply is read but not checked.
+      clientSocket.Send(Encoding.ASCII.GetBytes(sndString))
+      clientSocket.Receive(receivebuf)
+    Catch
+      If clientSocket IsNot Nothing Then clientSocket.Close()
+      listen.Stop()
+      Throw
+    End Try
 
     ' Send File
+    Dim streamReader As FileStream = Nothing
     Try
       Dim buffer(CHUNK_LEN - 1) As Byte
-      Dim streamReader As FileStream = File.Open(_firmwarePath, FileMode.Open)
+      streamReader = File.Open(_firmwarePath, FileMode.Open)
       Dim chunkLen As Integer = streamReader.Read(buffer, 0, CHUNK_LEN)
       Do While chunkLen > 0
         clientSocket.Send(buffer, chunkLen, SocketFlags.None)
@@ -112,6 +124,8 @@ Public Class MotorArmFirmwareUpdater
       ' Send errors are only logged; the socket is still closed and 0 is returned.
       ActivityLog.LogError("Arm Firmware Updater", "Error sending file")
       ActivityLog.LogException(ex)
+    Finally
+      If streamReader IsNot Nothing Then streamReader.Close()
     End Try
 
     ' Close and release socket
