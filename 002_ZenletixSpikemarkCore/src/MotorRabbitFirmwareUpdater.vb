@@ -39,12 +39,13 @@ Public Class MotorRabbitFirmwareUpdater
 
         ' The tool must sit in the application base directory. WaitForExit has no timeout, so this
         ' call blocks until the tool ends.
-        Dim proc As System.Diagnostics.Process = System.Diagnostics.Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UDPDownload.exe"), arguments)
-        proc.WaitForExit()
         Dim result As Integer = -1
-        If proc.HasExited Then
-            result = proc.ExitCode
-        End If
+        Using proc As System.Diagnostics.Process = System.Diagnostics.Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UDPDownload.exe"), arguments)
+            proc.WaitForExit()
+            If proc.HasExited Then
+                result = proc.ExitCode
+            End If
+        End Using
         If wasConnected Then
             'wait for the motor to restart
             System.Threading.Thread.Sleep(8000)
