@@ -108,6 +108,12 @@ Namespace MotorStates
                     ' movement is running.
                     _motor.CurrentMovement.GetHead.EStopHappened()
                 End If
+            Else
+                ' Released while another fault is shown: the flag is recorded and the drive told,
+                ' as the EStop state does, so a later press is heard again.
+                _motor.Faults.EStop = stopped
+                _motor.Drive.LeavingEStop()
+                Me.Faults.Remove(_motor.States(MotorState.MotorStateEnum.EStop))
             End If
         End Sub
 
