@@ -34,10 +34,9 @@ Public Class GroupError
     ''' </summary>
     ''' <param name="position"></param>
     Public Overrides Sub BeginMoveToPosition(position As Double, Optional needsToSendAccel As Boolean = False)
-        ' The caller's needsToSendAccel is not forwarded; the replay from Idle always passes
-        ' False.
+        ' The caller's needsToSendAccel is forwarded to the replay from Idle.
         SetMotorState(MotorState.MotorStateEnum.Idle)
-        _motor.State.BeginMoveToPosition(position, False)
+        _motor.State.BeginMoveToPosition(position, needsToSendAccel)
     End Sub
 
     ''' <summary>
