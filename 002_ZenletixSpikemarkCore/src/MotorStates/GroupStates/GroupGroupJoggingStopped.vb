@@ -34,6 +34,9 @@ Namespace MotorStates.GroupStates
                 _group.State = New GroupGroupJoggingForward(_group)
 
             End If
+            If direction <> 0 AndAlso direction <> 1 Then
+                Exit Sub
+            End If
             _group.State.BeginChangeJogSpeed(direction, speed)
 
         End Sub
