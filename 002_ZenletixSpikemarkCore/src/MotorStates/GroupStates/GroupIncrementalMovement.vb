@@ -7,6 +7,7 @@ Namespace MotorStates.GroupStates
 Public Class GroupIncrementalMovement
     Inherits MotorState
     Private _group As MotorGroup
+    Private ReadOnly _incrementLock As New Object()
 
     Public Sub New(mg As MotorGroup)
         MyBase.New(mg)
@@ -56,10 +57,12 @@ Public Class GroupIncrementalMovement
     Public Overrides Sub BeginIncrementalMove(offset As Double, Optional delayStartMS As Integer = 700)
         ' The switchboard is started on every call, not only the first.
         _group.HandleSwitchboard(MotorGroup.SwitchboardActionEnum.StartSwitchboard)
-        If IncrementalTimer Is Nothing Then
-            IncrementalTimer = New Threading.Timer(AddressOf IncrementPosition, Nothing, delayStartMS, delayStartMS)
-        End If
-        _group.IncrementAmount += offset
+        SyncLock _incrementLock
+            If IncrementalTimer Is Nothing Then
+                IncrementalTimer = New Threading.Timer(AddressOf IncrementPosition, Nothing, delayStartMS, delayStartMS)
+            End If
+            _group.IncrementAmount += offset
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -79,9 +82,11 @@ Public Class GroupIncrementalMovement
     ''' or inactive switchboard returns the group to Idle and zeroes IncrementAmount.
     ''' </summary>
     Private Sub IncrementPosition(state As Object)
+        SyncLock _incrementLock
         If _group.IsSimulating = False Then
             If _group.MySwitchboard Is Nothing OrElse Not _group.MySwitchboard.IsActive Then
                 SetGroupState(New GroupIdle(_group))
+                Return
             End If
         End If
         ' All motors are range-checked before any is moved, so one motor out of range cancels the
@@ -106,6 +111,7 @@ Public Class GroupIncrementalMovement
         ' from zero.
         _group.IncrementAmount = 0.0
         EndIncrementalTimer()
+        End SyncLock
     End Sub
 
     ''' <summary>
