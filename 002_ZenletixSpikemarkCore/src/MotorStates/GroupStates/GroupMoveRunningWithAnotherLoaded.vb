@@ -127,10 +127,13 @@ Public Class GroupMoveRunningWithAnotherLoaded
     End Sub
 
     Public Overrides Sub BeginSoftStop()
-        ' Soft stop goes straight to GroupIdle without passing through GroupStopping.
+        ' Soft stop unloads the queued movement and passes through GroupStopping while the motors decelerate.
         _group.SoftStopChildren()
         _group.HandleSwitchboard(MotorGroup.SwitchboardActionEnum.ScheduleStop)
-        _group.State = New GroupIdle(_group)
+        CType(_group.LoadedMovement, BaseGroupMovement).UnloadChildren()
+        _group.PendingMovement = Nothing
+        _group.LoadedMovement = Nothing
+        _group.State = New GroupStopping(_group)
     End Sub
 
     Public Overrides ReadOnly Property StateName() As String
