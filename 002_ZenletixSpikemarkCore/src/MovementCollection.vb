@@ -35,7 +35,12 @@ Public Class MovementCollection
 			Return _moves.Item(index)
 		End Get
 		Set(Value As OldMovement)
-			_moves.Item(index) = Value
+			Dim old As OldMovement = _moves.Item(index)
+			If _moves.Any(Function(x) x IsNot old AndAlso Math.Abs(x.ID - Value.ID) < 0.0001) Then
+				Throw New InvalidOperationException("Duplicate movement ID not allowed")
+			End If
+			Me.RemoveAt(index)
+			Me.Insert(index, Value)
 		End Set
 	End Property
 
@@ -143,6 +148,7 @@ Public Class MovementCollection
 	Public Overridable Sub Clear() Implements ICollection(Of OldMovement).Clear
 		For Each m As OldMovement In _moves.ToList
 			RemoveMovement(m)
+			RemoveHandler m.IsDirtyChanged, AddressOf HandleDirtyChildren
 		Next
 
 		_moves.Clear()
@@ -178,7 +184,10 @@ Public Class MovementCollection
 	End Function
 
 	Private Sub RemoveMovement(oldOldMovement As OldMovement)
-		If oldOldMovement Is _firstOldMovement Then
+		If oldOldMovement Is _firstOldMovement AndAlso oldOldMovement Is _lastOldMovement Then
+			_firstOldMovement = Nothing
+			_lastOldMovement = Nothing
+		ElseIf oldOldMovement Is _firstOldMovement Then
 			_firstOldMovement = oldOldMovement.Next_
 			_firstOldMovement.Previous = _firstOldMovement
 			oldOldMovement.Previous = oldOldMovement
@@ -299,6 +308,7 @@ Public Class MovementCollection
 	''' chain order agree afterwards.
 	''' </summary>
 	Public Sub Sort()
+		If Me.Count = 0 Then Return
 		' First move all the items
 		Dim l As Integer = 0
 		For Each movement As OldMovement In Me.GetSortedList()
