@@ -293,6 +293,7 @@ Namespace Movements
         Else
           Position.Value = anotherMovement.Position.Value
         End If
+      End If
 
         If anotherMovement.MovementStats IsNot Nothing Then
           For Each statsList As List(Of DriveStats) In anotherMovement.MovementStats
@@ -305,7 +306,6 @@ Namespace Movements
             MovementStats.Add(newStatsList)
           Next
         End If
-      End If
     End Sub
 
     Public Overrides Function Duplicate(Optional ByVal newExecutor As IGoable = Nothing) As IGoable
