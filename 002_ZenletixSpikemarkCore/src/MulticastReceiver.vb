@@ -40,7 +40,7 @@ Public Class MulticastReceiver
     ''' <summary>
     ''' Binds to the multicast port on the local address, then joins the group on that same
     ''' interface. Any parse or socket failure is only logged, so the socket may be missing or
-    ''' unbound when receiving starts.
+    ''' closed when receiving starts.
     ''' </summary>
     Sub InitializeSocket()
         Try
@@ -54,6 +54,9 @@ Public Class MulticastReceiver
             _socket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, optionValue)
 
         Catch ex As Exception
+            If _socket IsNot Nothing Then
+                _socket.Close()
+            End If
             ActivityLog.LogError(Me, "Initialization error")
             ActivityLog.LogException(ex)
         End Try
