@@ -18,7 +18,7 @@ Namespace OSCMessengerStates
 
         Public Overrides ReadOnly Property StateName As String
             Get
-                Return "Idle"
+                Return "Inactive"
             End Get
         End Property
 
