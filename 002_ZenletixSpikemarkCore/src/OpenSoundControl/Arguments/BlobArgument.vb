@@ -32,9 +32,10 @@ Public Class BlobArgument
         Get
             Dim output As Byte()
 
-            ' The 4-byte size prefix comes straight from BitConverter, without the reversal used
+            ' The 4-byte size prefix comes from BitConverter, reversed to big-endian as done
             ' by the integer and float arguments.
             output = BitConverter.GetBytes(Me.Data.Length)
+            If BitConverter.IsLittleEndian Then Array.Reverse(output)
             output = output.Concat(Me.Data).ToArray
 
             ' Worked example: 5 data bytes give 4 + 5 = 9, and 9 Mod 4 = 1, so three nulls are
