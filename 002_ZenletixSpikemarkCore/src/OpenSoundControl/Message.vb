@@ -161,7 +161,7 @@ Namespace OpenSoundControl
                             Me.AddIntArgument(intTest)
                         Else
                             Dim floatTest As Single
-                            If Single.TryParse(items(cpt), floatTest) Then
+                            If Single.TryParse(items(cpt), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, floatTest) Then
                                 Me.AddFloatArgument(floatTest)
                             Else
                                 Me.AddStringArgument(items(cpt))
@@ -302,10 +302,19 @@ Namespace OpenSoundControl
                     ElseIf b Mod 4 = 3 Then
                         b += 1
                     End If
+                ElseIf typeTag(cpt) = Asc(BLOB_CHAR) Then
+                    returnBytes = GetLeadingBytes(msg)
+                    If returnBytes.Length < 4 Then Exit Sub
+                    Dim blobSize As Integer = BitConverter.ToInt32(returnBytes.Reverse.ToArray, 0)
+                    If blobSize < 0 OrElse msg.Length - 4 < blobSize Then Exit Sub
+                    Me.AddBlobArgument(msg.Skip(4).Take(blobSize).ToArray())
+                    ' Size field plus data, rounded up to a multiple of 4.
+                    b = 4 + blobSize
+                    If b Mod 4 <> 0 Then b += 4 - (b Mod 4)
                 End If
 
                 returnBytes = New Byte() {}
-                ' A tag other than i, f or s leaves b at 0, so it consumes no bytes.
+                ' A tag other than i, f, s or b leaves b at 0, so it consumes no bytes.
                 msg = msg.Skip(b).ToArray()
             Next
         End Sub
