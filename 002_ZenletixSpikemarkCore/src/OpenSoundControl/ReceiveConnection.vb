@@ -63,6 +63,7 @@ Namespace OpenSoundControl
             Try
                 ' IPAddress.Any receives on every local interface.
                 Dim endpoint = New IPEndPoint(IPAddress.Any, Me.Port)
+                Me.Disconnect()
                 Me._socket = New UdpClient
                 ' This has to be set before Bind, because the socket rejects changes to it once
                 ' bound.
@@ -72,6 +73,7 @@ Namespace OpenSoundControl
             Catch ex As Exception
                 ' If the bind fails, IsConnected stays False and listeners get PortInUse instead
                 ' of an exception.
+                If Me._socket IsNot Nothing Then Me._socket.Close()
                 ActivityLog.LogException(ex)
                 RaiseEvent PortInUse()
                 Exit Sub
@@ -118,8 +120,8 @@ Namespace OpenSoundControl
             Try
                 ' EndReceive overwrites senderEndpoint with the sender's actual address.
                 Dim message = Me._socket.EndReceive(asyncResult, senderEndpoint)
-                ' Every exception path below ends the loop, because the next receive is started
-                ' only in MessageReceived.
+                ' Every exception path below except a socket error ends the loop, because the next
+                ' receive is otherwise started only in MessageReceived.
                 MessageReceived(message, senderEndpoint.Address.ToString())
             Catch ex As ArgumentNullException
                 ' Should not happen as we're providing the callback...
@@ -127,6 +129,7 @@ Namespace OpenSoundControl
                 ' Should not happen as the endpoint is provided
             Catch ex As System.Net.Sockets.SocketException
                 ' Will happen if you disconnect while receiving
+                RestartReceive()
             Catch ex As ObjectDisposedException
                 ' Will get thrown in the case where we disconnect
             Catch ex As InvalidOperationException
@@ -140,10 +143,23 @@ Namespace OpenSoundControl
 
         Private Sub MessageReceived(ByVal message As Byte(), ByVal senderIp As String)
             ' Handlers run on the receive thread, and the next datagram is not read until they
-            ' return. An exception from a handler skips the re-arm below.
-            RaiseEvent OSCMessageReceived(message, senderIp)
+            ' return. An exception from a handler is logged and the re-arm below still runs.
+            Try
+                RaiseEvent OSCMessageReceived(message, senderIp)
+            Catch ex As Exception
+                ActivityLog.LogException(ex)
+            End Try
 
             Me._socket.BeginReceive(New AsyncCallback(AddressOf ReceiveCallback), Nothing)
+        End Sub
+
+        Private Sub RestartReceive()
+            Try
+                Me._socket.BeginReceive(New AsyncCallback(AddressOf ReceiveCallback), Nothing)
+            Catch ex As ObjectDisposedException
+            Catch ex As Net.Sockets.SocketException
+                ActivityLog.LogException(ex)
+            End Try
         End Sub
     End Class
 End Namespace
