@@ -122,6 +122,7 @@ Namespace Persistence.Common
 
             ' This is cleared after all assignments so that setting the fields above does not
             ' leave the loaded device marked as changed.
+            fxItem.Connection.IsDirty = False
             fxItem.IsDirty = False
             Return fxItem
         End Function
