@@ -76,6 +76,8 @@ Namespace Persistence.Common
             udp = CType(m.Connection, ConnectionUDP)
             XMLHelper.ParseString(m.Name, e.Elements("name").Value)
             XMLHelper.ParseString(udp.Address, e.Elements("ipAddress").Value)
+            Dim autoRepair As Boolean
+            If Boolean.TryParse(e.Elements("autoRepair").Value, autoRepair) Then udp.IsAutoReconnect = autoRepair
             XMLHelper.ParseInteger(udp.Port, e.Elements("port").Value)
 
             ' Both flags are cleared after every assignment so the loaded messenger and its
