@@ -198,6 +198,10 @@ Namespace Persistence.Common
 
             ' Load the name, timeouts and child motion
             XMLHelper.ParseString(group.Name, e.Elements("name").Value)
+
+            ' Load the IP address and the auto connect setting
+            XMLHelper.ParseString(group.Connection.Address, e.Elements("ipAddress").Value)
+            XMLHelper.ParseBoolean(group.Connection.IsAutoReconnect, e.Elements("autoRepair").Value)
             XMLHelper.ParseInteger(group.FastWatchDogTimeout, e.Elements("fastTimeout").Value)
             XMLHelper.ParseInteger(group.SlowWatchDogTimeout, e.Elements("slowTimeout").Value)
             XMLHelper.ParseInteger(group.SwitchboardKillTime, e.Elements("killTime").Value)
@@ -254,6 +258,7 @@ Namespace Persistence.Common
                 group.Spikes.Add(spk)
             Next
 
+            group.Connection.IsDirty = False
             group.IsDirty = False
 
             ' Runs after all parsing, so assignments made while loading do not leave the group or
