@@ -36,8 +36,8 @@ Namespace Persistence.Common
 #Region "Methods"
 
         ''' <summary>
-        ''' Create reads back name, id, ipAddress and port, but not autoRepair, so a loaded
-        ''' stagehand keeps its constructor's reconnect setting.
+        ''' Create reads back name, id, ipAddress, autoRepair and port; a missing autoRepair
+        ''' leaves the constructor's reconnect setting.
         ''' </summary>
         Public Sub Save(ByVal writer As System.Xml.XmlWriter, ByVal item As Object) Implements IDataMapper.Save
             Dim stagehand = CType(item, OSCStagehand)
@@ -92,6 +92,11 @@ Namespace Persistence.Common
             XMLHelper.ParseString(stagehand.Name, e.Elements("name").Value)
 
             XMLHelper.ParseString(osdc.Address, e.Elements("ipAddress").Value)
+
+            Dim autoRepair As Boolean
+            If Boolean.TryParse(e.Elements("autoRepair").Value, autoRepair) Then
+                osdc.IsAutoReconnect = autoRepair
+            End If
 
             ' The port is parsed through an Integer local and then assigned back to the
             ' connection.
