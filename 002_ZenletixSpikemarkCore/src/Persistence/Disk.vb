@@ -75,8 +75,7 @@ Public Class Disk
     Public Shared Sub UpdateShouldSaveRegistry(val As Boolean)
         Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True) ' open path
         If key Is Nothing Then ' if we did not find the path
-            Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
-            key = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+            key = Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
         End If
         ' SetValue stores a Boolean as the string "True" or "False", which CBool in
         ' LoadShouldSaveFromRegistry reads back.
@@ -87,8 +86,7 @@ Public Class Disk
     Public Shared Function LoadShouldSaveFromRegistry() As Boolean
         Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
         If key Is Nothing Then
-            Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
-            key = Registry.CurrentUser.OpenSubKey(Authorization.REGISTRY_PATH, True)
+            key = Registry.CurrentUser.CreateSubKey(Authorization.REGISTRY_PATH, True)
         End If
 
         Dim shouldSaveMultiple = key.GetValue(Authorization.SHOULD_SAVE_MULTILPLE_BACKUPS)
@@ -168,7 +166,9 @@ Public Class Disk
     End Sub
 
     Public Sub Save(writer As XmlWriter, settings As List(Of ISettings))
-        If Saver Is Nothing Then CreateLoaderSaver()
+        If Saver Is Nothing Then
+            If Loader Is Nothing Then CreateLoaderSaver() Else Me.Saver = New V3.Version3Saver(Me.Show)
+        End If
 
         Saver.Save(writer, settings)
     End Sub
