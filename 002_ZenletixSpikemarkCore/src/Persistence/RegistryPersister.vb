@@ -53,7 +53,7 @@ Public Class RegistryPersister
         If Me.EditingEnabled Then
             If value Is Nothing Then
                 ' Passing Nothing removes the setting instead of storing an empty value.
-                RegistryKey.DeleteValue(key)
+                RegistryKey.DeleteValue(key, False)
             Else
                 RegistryKey.SetValue(key, value)
             End If
