@@ -78,7 +78,7 @@ Public Class BaseCueLinkDataMapper : Implements IBaseCueLinkDataMapper
 
 
         ' A freshly loaded link is marked clean, so it is not reported as unsaved.
-        baseLink.IsDirty = False
+        If baseLink IsNot Nothing Then baseLink.IsDirty = False
 
         Return baseLink
     End Function
