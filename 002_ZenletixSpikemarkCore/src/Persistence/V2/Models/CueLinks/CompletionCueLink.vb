@@ -15,8 +15,8 @@ Public Class CompletionCueLink
 
     Public Sub New(parentOldCue As OldCue, childOldCue As OldCue)
         MyBase.New(parentOldCue, childOldCue)
-        ' Watches the parent's Status and the shared global link flag. Deactivate removes only the
-        ' parent handler.
+        ' Watches the parent's Status and the shared global link flag. Deactivate removes both
+        ' handlers.
         AddHandler _parentOldCue.PropertyChanged, AddressOf Me.CuePropertyChanged
         AddHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
     End Sub
@@ -56,6 +56,8 @@ Public Class CompletionCueLink
     Public Overrides Sub Deactivate()
         _active = False
         RemoveHandler _parentOldCue.PropertyChanged, AddressOf Me.CuePropertyChanged
+        RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
+        RemoveHandler _childOldCue.PropertyChanged, AddressOf Me.ChildCuePropertyChanged
     End Sub
 
     ''' <summary>
