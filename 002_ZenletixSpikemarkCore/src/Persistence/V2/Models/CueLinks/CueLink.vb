@@ -49,7 +49,9 @@ Namespace Persistence.V2.Models.CueLinks
             Set(value As OldCue)
                 If value Is _childOldCue Then Throw New Exception("Parent cue and child cue cannot be the same.")
                 If value IsNot _parentOldCue Then
+                    RemoveHandler _parentOldCue.PropertyChanged, AddressOf ParentCuePropertyChanged
                     _parentOldCue = value
+                    AddHandler _parentOldCue.PropertyChanged, AddressOf ParentCuePropertyChanged
                     NotifyPropertyChanged("ParentOldCue")
                 End If
             End Set
@@ -105,6 +107,9 @@ Namespace Persistence.V2.Models.CueLinks
             _active = False
             RemoveHandler _motor.Position.PropertyChanged, AddressOf MotorPropertyChanged
             RemoveHandler _motor.PropertyChanged, AddressOf MotorPropertyChanged
+            RemoveHandler _parentOldCue.PropertyChanged, AddressOf ParentCuePropertyChanged
+            RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
+            RemoveHandler _childOldCue.PropertyChanged, AddressOf Me.ChildCuePropertyChanged
         End Sub
 
         Private Sub MotorPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
@@ -263,6 +268,7 @@ Namespace Persistence.V2.Models.CueLinks
             _active = False
             RemoveHandler _parentOldCue.PropertyChanged, AddressOf ParentCuePropertyChanged
             RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
+            RemoveHandler _childOldCue.PropertyChanged, AddressOf Me.ChildCuePropertyChanged
             ' The timers are disposed here, so this link cannot be restarted after Deactivate.
             If _timer IsNot Nothing Then
                 StopTimer()
