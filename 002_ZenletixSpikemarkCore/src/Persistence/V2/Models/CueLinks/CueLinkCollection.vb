@@ -43,7 +43,14 @@ Public Class CueLinkCollection
             Return _links(index)
         End Get
         Set(Value As BaseCueLink)
-            _links(index) = Value
+            Dim oldLink = _links(index)
+            If Value Is oldLink Then Return
+            If Not (oldLink.ParentOldCue Is Value.ParentOldCue AndAlso oldLink.ChildOldCue Is Value.ChildOldCue) AndAlso
+                HasLinkForParentAndChild(Value.ParentOldCue, Value.ChildOldCue) Then
+                Throw New DuplicateLinkException
+            End If
+            RemoveAt(index)
+            Insert(index, Value)
         End Set
     End Property
 
