@@ -196,8 +196,12 @@ Public Class InputCueLink
         _active = False
         If _fx IsNot Nothing Then
             RemoveHandler _fx.PropertyChanged, AddressOf FxPropertyChanged
-            RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
         End If
+        If _parentOldCue IsNot Nothing Then
+            RemoveHandler _parentOldCue.PropertyChanged, AddressOf ParentCuePropertyChanged
+        End If
+        RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
+        RemoveHandler _childOldCue.PropertyChanged, AddressOf Me.ChildCuePropertyChanged
     End Sub
 
 #End Region
