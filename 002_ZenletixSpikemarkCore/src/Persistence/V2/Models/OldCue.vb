@@ -33,26 +33,36 @@ Namespace Persistence.V2.Models
 
         Private Sub HandleChildCollectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs)
             Select Case e.Action
-                Case Specialized.NotifyCollectionChangedAction.Add
+                Case Specialized.NotifyCollectionChangedAction.Add, Specialized.NotifyCollectionChangedAction.Replace
                     For Each new_item As OldMovement In e.NewItems
                         ' Each movement added must have a non-null Stagehand. The base OldMovement
                         ' returns Nothing, and AddHandler on Nothing throws
                         ' NullReferenceException.
                         AddHandler new_item.Stagehand.PropertyChanged, AddressOf Me.HandleChildMoveStagehandPropertyChanged
+                        _stagehandSubscribed.Add(new_item)
                     Next
             End Select
 
             Select Case e.Action
-                Case Specialized.NotifyCollectionChangedAction.Remove
+                Case Specialized.NotifyCollectionChangedAction.Remove, Specialized.NotifyCollectionChangedAction.Replace
                     ' Detaching on removal stops a removed movement's stagehand from still raising
                     ' MovementStagehandChanged on this cue and from holding a reference to it.
                     For Each new_item As OldMovement In e.OldItems
                         RemoveHandler new_item.Stagehand.PropertyChanged, AddressOf Me.HandleChildMoveStagehandPropertyChanged
+                        _stagehandSubscribed.Remove(new_item)
                     Next
             End Select
 
             Select Case e.Action
                 Case Specialized.NotifyCollectionChangedAction.Reset
+                    For Each old_item As OldMovement In _stagehandSubscribed
+                        RemoveHandler old_item.Stagehand.PropertyChanged, AddressOf Me.HandleChildMoveStagehandPropertyChanged
+                    Next
+                    _stagehandSubscribed.Clear()
+                    For Each new_item As OldMovement In _movements
+                        AddHandler new_item.Stagehand.PropertyChanged, AddressOf Me.HandleChildMoveStagehandPropertyChanged
+                        _stagehandSubscribed.Add(new_item)
+                    Next
             End Select
         End Sub
 
@@ -61,6 +71,7 @@ Namespace Persistence.V2.Models
         Public Event AttemptingToLoad(ByVal sender As OldCue)
         Private _cueList As MovementCollection
         Private _movements As ChildMoveCollection
+        Private _stagehandSubscribed As New List(Of OldMovement)
         Private _timeRemaining As Double
 
         Public Event MovementStagehandChanged(ByVal stagehand As Stagehand)
@@ -340,9 +351,10 @@ Namespace Persistence.V2.Models
         End Sub
 
         Public Overrides Sub Remove(ByVal oldMovement As OldMovement)
-            ' Only PropertyChanged is detached here. The stagehand handler is removed by the
+            ' PropertyChanged and IsDirtyChanged are detached here. The stagehand handler is removed by the
             ' collection-change handler when the item leaves.
             RemoveHandler oldMovement.PropertyChanged, AddressOf Me.MovementPropertyChanged
+            RemoveHandler oldMovement.IsDirtyChanged, AddressOf Me.MovementIsDirtyChanged
             _movements.Remove(oldMovement)
             IsDirty = True
             NotifyPropertyChanged("HasChildren")
