@@ -48,6 +48,7 @@ Namespace Persistence.V2.Models
             ' cue.
             For Each m In _moves.ToList
                 RemoveCue(m)
+                RemoveHandler m.PropertyChanged, AddressOf HandlePropertyChanged
             Next
 
             ActivityLog.LogInfo(Me, "Cue collection reset")
@@ -86,13 +87,15 @@ Namespace Persistence.V2.Models
             'Unlink parent and child
             RemoveCue(m)
 
-            MyBase.Remove(m)
+            Dim removed = MyBase.Remove(m)
 
             RemoveHandler m.PropertyChanged, AddressOf HandlePropertyChanged
 
             ActivityLog.LogInfo(Me, $"Removed {m}")
 
             RaiseEvent CueRemoved(m)
+
+            Return removed
 
         End Function
 
