@@ -354,6 +354,7 @@ Namespace Persistence.V2.Models
 
         Public Overrides Sub Remove(oldMovement As OldMovement)
             RemoveHandler oldMovement.PropertyChanged, AddressOf MovementPropertyChanged
+            RemoveHandler oldMovement.IsDirtyChanged, AddressOf MovementIsDirtyChanged
             _movements.Remove(oldMovement)
             IsDirty = True
         End Sub
@@ -392,7 +393,7 @@ Namespace Persistence.V2.Models
             ' OldMotorMovement.
             For Each move As OldMovement In moveGroup.Children
                 Dim mtrMove As OldMotorMovement = CType(move, OldMotorMovement)
-                Dim newMtrMove As New OldMotorMovement(CType(mtrMove.Stagehand, Motor), Me._OldCue, True)
+                Dim newMtrMove As New OldMotorMovement(CType(mtrMove.Stagehand, Motor), Me, True)
                 newMtrMove.CopyFrom(mtrMove)
                 Me.Add(newMtrMove)
             Next
