@@ -30,6 +30,7 @@ Namespace Persistence.V2.Models
 
             ' watch for property changes on the position
             AddHandler _position.PropertyChanged, AddressOf SpikePropertyChanged
+            AddHandler _position.IsDirtyChanged, AddressOf SpikeIsDirtyChanged
         End Sub
 
         Public Overrides ReadOnly Property Stagehand() As Stagehand
