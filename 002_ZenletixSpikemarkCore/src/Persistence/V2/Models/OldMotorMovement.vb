@@ -322,6 +322,7 @@ Public Class OldMotorMovement : Inherits OldMovement
 
     Public Overrides Property TimeRemaining() As Double
         Get
+            If _countdownTimer Is Nothing Then Return 0
             Return _countdownTimer.TimeRemaining
         End Get
         Protected Set(value As Double)
@@ -344,7 +345,7 @@ Public Class OldMotorMovement : Inherits OldMovement
     End Sub
 
     Public Overrides Sub UpdateTimeRemaining()
-        _countdownTimer.UpdateCountdown()
+        If _countdownTimer IsNot Nothing Then _countdownTimer.UpdateCountdown()
     End Sub
 
     Public Overrides Sub PreviousMovementChanged()
