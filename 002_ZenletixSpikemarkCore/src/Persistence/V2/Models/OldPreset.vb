@@ -15,7 +15,7 @@ Public Class OldPreset
 
     Public Sub New(oldCue As OldCue)
         _presetSequence = New PresetSequence(oldCue)
-        _Id = New Guid()
+        _Id = Guid.NewGuid()
         ' Every change to the sequence, its cues' children or their stagehands re-raises
         ' MotorParagraph, so bound views re-read the text.
         AddHandler _presetSequence.BaseOldCue.Children.CollectionChanged, AddressOf HandleCueChildCollectionChange
