@@ -40,6 +40,7 @@ Namespace Persistence.V2.Models
                 Return _presets(index)
             End Get
             Set
+                Me.RemoveAt(index)
                 Me.Insert(index, Value)
             End Set
         End Property
