@@ -99,8 +99,8 @@ Public Class Version2NewFromShow
         ' Clearing comes first so stagehands from the previous show do not survive into the loaded
         ' one.
         Show.Instance.ClearShow()
-        ' Captured after ClearShow and before the file's runOnlyMode is parsed below; this
-        ' captured value, not the parsed one, is what remains set when Load returns.
+        ' Captured after ClearShow; the file's runOnlyMode is parsed into this value below and
+        ' applied to the show once everything has loaded.
         Dim runOnlyMode As Boolean = Show.Instance.RunOnlyMode
         ' These mappers must hold the show before their Load or Create calls further down run.
         OldCueMapper.Show = Show.Instance
@@ -118,7 +118,7 @@ Public Class Version2NewFromShow
         XMLHelper.ParseDouble(Show.Instance.Stage.StageDepth, xDoc.Descendants(XName.Get("stageDepth", "")).Value)
         XMLHelper.ParseDouble(Show.Instance.Stage.StageWidth, xDoc.Descendants(XName.Get("stageWidth", "")).Value)
         XMLHelper.ParseDouble(Show.Instance.Stage.StageHeight, xDoc.Descendants(XName.Get("stageHeight", "")).Value)
-        XMLHelper.ParseBoolean(Show.Instance.RunOnlyMode, xDoc.Descendants(XName.Get("runOnlyMode", "")).Value)
+        XMLHelper.ParseBoolean(runOnlyMode, xDoc.Descendants(XName.Get("runOnlyMode", "")).Value)
 
         ' Stagehands are added in this fixed order: motors, fx, messengers, OSC, Modbus, then
         ' groups, all before fx actions and settings run.
