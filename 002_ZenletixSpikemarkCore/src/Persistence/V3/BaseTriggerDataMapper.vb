@@ -278,13 +278,14 @@ Namespace Persistence.V3
 
         ''' <summary>
         ''' Each nested trigger is loaded with the parent trigger as its executor, so it is also
-        ''' added to the parent's Executees, and it shares the parent's Executee. A triggerType that
+        ''' added to the parent's Executees, and it shares the parent's Executee, except a
+        ''' playback-go trigger, which keeps the sequence it was saved with. A triggerType that
         ''' matches no case is skipped without error.
         ''' </summary>
         Protected Overridable Sub LoadCompositeTriggers(ByVal e As System.Xml.Linq.XElement, ByVal trigger As Triggers.BaseTrigger)
 
             ' Load and triggers
-            Dim andTrigs = e.<andTriggers>.Descendants("andTrigger")
+            Dim andTrigs = e.<andTriggers>.Elements("andTrigger")
             For Each andTrig As XElement In andTrigs
                 Select Case andTrig.<triggerType>.Value
                     Case "Delay"
@@ -303,11 +304,14 @@ Namespace Persistence.V3
                         Dim oOnFxInputTrigger As Triggers.BaseTrigger = Me.FxInputTriggerDataMapper.Load(andTrig, trigger)
                         oOnFxInputTrigger.Executee = trigger.Executee
                         trigger.AndTriggers.Add(oOnFxInputTrigger)
+                    Case "PlaybackGo"
+                        Dim oOnPlaybackGoTrigger As Triggers.BaseTrigger = Me.PlaybackGoTriggerDataMapper.Load(andTrig, trigger)
+                        trigger.AndTriggers.Add(oOnPlaybackGoTrigger)
                 End Select
             Next andTrig
 
             ' Load or triggers
-            Dim orTrigs = e.<orTriggers>.Descendants("orTrigger")
+            Dim orTrigs = e.<orTriggers>.Elements("orTrigger")
             For Each orTrig As XElement In orTrigs
                 Select Case orTrig.<triggerType>.Value
                     Case "Delay"
@@ -326,6 +330,9 @@ Namespace Persistence.V3
                         Dim oOnFxInputTrigger As Triggers.BaseTrigger = Me.FxInputTriggerDataMapper.Load(orTrig, trigger)
                         oOnFxInputTrigger.Executee = trigger.Executee
                         trigger.OrTriggers.Add(oOnFxInputTrigger)
+                    Case "PlaybackGo"
+                        Dim oOnPlaybackGoTrigger As Triggers.BaseTrigger = Me.PlaybackGoTriggerDataMapper.Load(orTrig, trigger)
+                        trigger.OrTriggers.Add(oOnPlaybackGoTrigger)
                 End Select
             Next orTrig
 
