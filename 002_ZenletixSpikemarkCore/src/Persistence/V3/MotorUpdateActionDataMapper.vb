@@ -98,8 +98,8 @@ Namespace Persistence.V3
                 Dim sPropertyValue As String = e.Elements("settingValue").Value
                 Dim iPropertyType = Type.GetType(e.Elements("settingType").Value)
 
-                ' Convert.ChangeType parses the text with the current thread culture.
-                Dim newVal = Convert.ChangeType(sPropertyValue, iPropertyType)
+                ' Convert.ChangeType parses the text with the invariant culture.
+                Dim newVal = Convert.ChangeType(sPropertyValue, iPropertyType, System.Globalization.CultureInfo.InvariantCulture)
 
                 action.SetProperty(sPropertyName, newVal)
 
