@@ -47,8 +47,8 @@ Public Class PlaybackUpdateActionDataMapper
         If trigger.SetPropertyType Is Nothing Then
             writer.WriteValue("")
         Else
-            ' Only FullName is stored, so Type.GetType on load finds the type only in mscorlib or
-            ' the calling assembly. For any other type the setting is not applied.
+            ' Only FullName is stored; on load the type is looked up in mscorlib, the calling
+            ' assembly and then the other loaded assemblies.
             writer.WriteValue(trigger.SetPropertyType.FullName)
         End If
         writer.WriteEndElement()
@@ -85,10 +85,10 @@ Public Class PlaybackUpdateActionDataMapper
 
             settingName = e.Elements("settingToChange").Value
             settingValue = e.Elements("settingValue").Value
-            settingType = System.Type.GetType(e.Elements("settingType").Value)
-            ' Convert.ChangeType parses the text with the current culture. For example, a Double
-            ' saved as "1.5" reads back correctly only where "." is the decimal separator.
-            settingTypedValue = Convert.ChangeType(settingValue, settingType)
+            settingType = ResolveType(e.Elements("settingType").Value)
+            ' Convert.ChangeType parses the text with the invariant culture, matching how the
+            ' value was written.
+            settingTypedValue = Convert.ChangeType(settingValue, settingType, System.Globalization.CultureInfo.InvariantCulture)
 
             'apply the setting
             trigger.SetProperty(settingName, settingTypedValue)
@@ -104,6 +104,16 @@ Public Class PlaybackUpdateActionDataMapper
 
         trigger.IsDirty = False
         Return trigger
+    End Function
+
+    Private Shared Function ResolveType(name As String) As Type
+        Dim t As Type = System.Type.GetType(name)
+        If t IsNot Nothing Then Return t
+        For Each asm In AppDomain.CurrentDomain.GetAssemblies()
+            t = asm.GetType(name)
+            If t IsNot Nothing Then Return t
+        Next
+        Return Nothing
     End Function
 
 
