@@ -121,22 +121,21 @@ Namespace Persistence.V3
             XMLHelper.ParseInteger(sequenceNumber, e.Elements("sequenecNumber").Value)
             loadedSequence.SequenceNumber = sequenceNumber
             loadedSequence.Executor = _executor
-            ' Children are restored grouped by kind: all steps, then delay, state, position and
-            ' effects-input triggers. Mixed orders written by Save do not come back interleaved.
-            For Each subElement As XElement In e.Elements("executees").Elements("sequenceStep")
-                SequenceStepDataMapper.Load(subElement, loadedSequence)
-            Next
-            For Each subElement As XElement In e.Elements("executees").Elements("delayTrigger")
-                DelayTriggerDataMapper.Load(subElement, loadedSequence)
-            Next
-            For Each subElement As XElement In e.Elements("executees").Elements("stateTrigger")
-                StateTriggerDataMapper.Load(subElement, loadedSequence)
-            Next
-            For Each subElement As XElement In e.Elements("executees").Elements("positionTrigger")
-                PositionTriggerDataMapper.Load(subElement, loadedSequence)
-            Next
-            For Each subElement As XElement In e.Elements("executees").Elements("fxInputTrigger")
-                FxInputTriggerDataMapper.Load(subElement, loadedSequence)
+            ' Children are restored in the order Save wrote them, each by the mapper for its tag:
+            ' steps and delay, state, position and effects-input triggers.
+            For Each subElement As XElement In e.Elements("executees").Elements()
+                Select Case subElement.Name.ToString()
+                    Case "sequenceStep"
+                        SequenceStepDataMapper.Load(subElement, loadedSequence)
+                    Case "delayTrigger"
+                        DelayTriggerDataMapper.Load(subElement, loadedSequence)
+                    Case "stateTrigger"
+                        StateTriggerDataMapper.Load(subElement, loadedSequence)
+                    Case "positionTrigger"
+                        PositionTriggerDataMapper.Load(subElement, loadedSequence)
+                    Case "fxInputTrigger"
+                        FxInputTriggerDataMapper.Load(subElement, loadedSequence)
+                End Select
             Next
             ' The sequence is marked clean only after all child mappers have loaded into it.
             loadedSequence.IsDirty = False
