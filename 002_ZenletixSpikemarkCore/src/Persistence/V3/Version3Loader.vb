@@ -77,8 +77,8 @@ Namespace Persistence.V3
          ' The single Show.Instance is cleared and refilled, not replaced; the same instance is
          ' returned.
          Show.Instance.ClearShow()
-         ' Captured before anything is parsed so the mode in force before loading can be put back
-         ' at the end; it stays off while the file is read.
+         ' Captured before anything is parsed; the file's value, when present, replaces it and is
+         ' applied at the end. The mode stays off while the file is read.
          Dim runOnlyMode = Show.Instance.RunOnlyMode
 
          Show.Instance.RunOnlyMode = False
@@ -99,7 +99,7 @@ Namespace Persistence.V3
          XMLHelper.ParseDouble(Show.Instance.Stage.StageDepth, xDoc.Descendants("stageDepth").Value)
          XMLHelper.ParseDouble(Show.Instance.Stage.StageWidth, xDoc.Descendants("stageWidth").Value)
          XMLHelper.ParseDouble(Show.Instance.Stage.StageHeight, xDoc.Descendants("stageHeight").Value)
-         XMLHelper.ParseBoolean(Show.Instance.RunOnlyMode, xDoc.Descendants("runOnlyMode").Value)
+         XMLHelper.ParseBoolean(runOnlyMode, xDoc.Descendants("runOnlyMode").Value)
 
          ' IsSimulating must be set before Load is called, since every motor, fx, Modbus effect
          ' and motor group copies it. Messengers and OSC stagehands do not receive it.
@@ -267,8 +267,8 @@ Namespace Persistence.V3
          ' Runs after everything above, so changes made while loading do not count as unsaved
          ' edits.
          Show.Instance.ResetDirtyStatus()
-         ' This runs after runOnlyMode was parsed from the file, so the mode captured before
-         ' loading is the value left in place.
+         ' This runs after runOnlyMode was parsed from the file, so the file's mode, or the mode
+         ' captured before loading when the file has none, is the value left in place.
          Show.Instance.RunOnlyMode = runOnlyMode
 
          Show.Instance.CueSelectionManager.IsSimulating = IsSimulating
