@@ -105,9 +105,10 @@ Namespace Persistence.V3
             End With
 
             With Show.Instance
-                ' This is overwritten later by the mode captured right after ClearShow, so this
-                ' parsed value does not outlast Load.
+                ' The parsed value is recorded here so that it is applied again at the end of
+                ' Load.
                 XMLHelper.ParseBoolean(.RunOnlyMode, xDoc.Descendants(XName.Get("runOnlyMode")).Value)
+                runOnlyMode = .RunOnlyMode
             End With
 
             ' Descendants matches at any depth, so every motor element in the file is loaded here,
