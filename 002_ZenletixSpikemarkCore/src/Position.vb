@@ -353,8 +353,8 @@ Public Class Position
         Set(value As Double)
             value = Math.Abs(value)
             ' Stores the magnitude of the error. The setter returns early when the new value is
-            ' within the tolerances of the current peak, and ResetPeakPositionError writes the
-            ' field directly to bring it back to zero.
+            ' not above the current peak or within 0.001 of it, and ResetPeakPositionError writes
+            ' the field directly to bring it back to zero.
             If Doubles.AreEqual(_peakPositionError, value, 0.001) OrElse Doubles.IsLessThanOrEqualTo(value, _peakPositionError, 0.01) Then
                 Return
             End If
@@ -675,6 +675,7 @@ Public Class Position
     Public Sub ClearEncoderOffset()
         _stagehand.Connection.IssueRequestNow($"{MotorOpcodes.CLEAR_ENCODER_OFFSET},1")
         _isEncoderError = False
+        NotifyPropertyChanged(NameOf(IsEncoderError))
         SetAbsoluteOffset(0)
         NotifyPropertyChanged(NameOf(IsAbsoluteEncoder))
         NotifyPropertyChanged(NameOf(AbsoluteEncoderOffset))
