@@ -38,7 +38,12 @@ Partial Public Class Preset
         AddHandler _presetSequence.PropertyChanged, AddressOf OnSequencePropertyChanged
 
         ' Throws ArgumentException when the sequence has no PlaybackGoTrigger executor.
-        UpdatePlaybackGoTriggerFromSequence()
+        Try
+            UpdatePlaybackGoTriggerFromSequence()
+        Catch
+            RemoveHandler _presetSequence.PropertyChanged, AddressOf OnSequencePropertyChanged
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
