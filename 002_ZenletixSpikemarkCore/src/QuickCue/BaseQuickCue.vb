@@ -695,6 +695,7 @@ Public Class QuickGroupsAndMotorsCueManager
         If mustComplete And Not mustUnload Then Return MovementStateEnum.partiallyLoaded
         If mustUnload Then Return MovementStateEnum.loaded
         If mustFault Then Return MovementStateEnum.unloaded
+        Return MovementStateEnum.unloaded
     End Function
 
 #End Region
