@@ -19,6 +19,7 @@ Public Class QuickCueManager
     Private ReadOnly _stagehands As IdentityStagehandList
 
     Private _cue As Cue
+    Private _cueHoldsQuickStep As Boolean
 
     Private _position As Double
     Private _speed As Double
@@ -33,6 +34,16 @@ Public Class QuickCueManager
 
         _sequenceStep = New SequenceStep
         _stagehandsToRestore = New HashSet(Of Stagehand)
+        ' Unloading the old manager first reactivates any motors it deactivated, so they are
+        ' recorded again when the sequence step is built.
+        If oldManager IsNot Nothing Then
+            If oldManager.State.IsLoaded Then
+                oldManager.Unload()
+            End If
+            If oldManager.State.IsRunning Then
+                oldManager.EndQuickCue()
+            End If
+        End If
         ' Movements are built with the values at this point (speed and acceleration zero). The
         ' setters below push the real values through UpdateMovementValues.
         BuildTheSequenceStep()
@@ -55,14 +66,26 @@ Public Class QuickCueManager
             If Not Doubles.IsZero(oldManager.Speed) Then Me.Speed = oldManager.Speed
             If Not Doubles.IsZero(oldManager.Acceleration) Then Me.Acceleration = oldManager.Acceleration
 
-            ' Unloading the old manager reactivates any motors it deactivated.
-            If oldManager.State.IsLoaded Then
-                oldManager.Unload()
-            End If
-            If oldManager.State.IsRunning Then
-                oldManager.EndQuickCue()
-            End If
+            oldManager.RemoveMotorHandlers()
         End If
+    End Sub
+
+    Public Sub RemoveMotorHandlers()
+        If _stagehands Is Nothing Then Exit Sub
+        For Each thisMotor In _stagehands.UngroupedMotors
+            RemoveHandler thisMotor.Position.PropertyChanged, AddressOf HandleMotorPropertyChanged
+            RemoveHandler thisMotor.Speed.PropertyChanged, AddressOf HandleMotorPropertyChanged
+        Next
+        For Each thisGroup In _stagehands.Groups
+            For Each thisMotor In thisGroup.Motors
+                RemoveHandler thisMotor.Position.PropertyChanged, AddressOf HandleMotorPropertyChanged
+                RemoveHandler thisMotor.Speed.PropertyChanged, AddressOf HandleMotorPropertyChanged
+            Next
+        Next
+        For Each thisMotor In _stagehands.PartialGroups
+            RemoveHandler thisMotor.Position.PropertyChanged, AddressOf HandleMotorPropertyChanged
+            RemoveHandler thisMotor.Speed.PropertyChanged, AddressOf HandleMotorPropertyChanged
+        Next
     End Sub
 
 #End Region ' Construction
@@ -267,9 +290,9 @@ Public Class QuickCueManager
             AddChildrenToCue(playback)
         End If
 
-        ' Moving to another playback drops the old trigger and builds a new one. On first creation
-        ' _playback already matches, so this is skipped.
-        If _playback IsNot playback Then
+        ' Moving to another playback, or a cue built for a step, drops the old triggers and builds
+        ' a new one. On first creation _playback already matches, so this is skipped.
+        If _playback IsNot playback OrElse Not _cueHoldsQuickStep Then
             _cue.Children.Clear()
             AddChildrenToCue(playback)
         End If
@@ -290,9 +313,8 @@ Public Class QuickCueManager
 
         End If
 
-        If _playback IsNot playback Then
-            _cue.Children.Clear()
-        End If
+        _cue.Children.Clear()
+        _cueHoldsQuickStep = False
 
         ' The step's executor from before the Add is written back afterwards, so the link stays as
         ' it was.
@@ -319,6 +341,7 @@ Public Class QuickCueManager
         newSequence.DisplayName = "Move To Position"
 
         newSequence.Children.Add(_sequenceStep)
+        _cueHoldsQuickStep = True
         If _playback IsNot Nothing Then _playback.ClearQuickCues()
         _playback = playback
     End Sub
