@@ -112,7 +112,7 @@ Public Class Scenery
                 ' Z to 5, and Z's setter sets X to 5 again; that call finds X already equal
                 ' and stops.
                 If WagonStyle = WagonType.turntable Or WagonStyle = WagonType.periaktos Then
-                    WagonSizeZ = value
+                    WagonSizeZ = _wagonSizeX
                 End If
             End If
         End Set
@@ -147,7 +147,7 @@ Public Class Scenery
                 ' This mirrors the X setter: both sizes stay equal for turntable and periaktos
                 ' styles, and the equality check on the echoed value ends the exchange.
                 If WagonStyle = WagonType.turntable Or WagonStyle = WagonType.periaktos Then
-                    WagonSizeX = value
+                    WagonSizeX = _wagonSizeZ
                 End If
             End If
         End Set
@@ -554,7 +554,7 @@ Public Class PresetSequence
                 Dim mm = TryCast(m, OldGroupMovement)
                 If mm IsNot Nothing Then
                     If move.Parent.ID.Equals(mm.ID) Then       ' if the move is a group move
-                        If mm.ID.Equals(r.ID) Then Return True
+                        Return True
                     End If
                 End If
             Next
