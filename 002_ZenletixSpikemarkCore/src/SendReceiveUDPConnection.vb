@@ -39,7 +39,9 @@ Public Class SendReceiveUDPConnection
         _socket.ExclusiveAddressUse = False
 
         ' Binds to myport. Status is set to Connected right away, since UDP has no handshake.
+        _socket.Close()
         _socket = New UdpClient(myport)
+        _socket.EnableBroadcast = True
         Me.Status = ConnectionState.Connected
         Me.Address = ip
         Me.Port = myport
@@ -77,7 +79,9 @@ Public Class SendReceiveUDPConnection
     End Sub
 
     Public Sub RebindSocket()
+        _socket.Close()
         _socket = New UdpClient(Convert.ToInt32(Me.Port))
+        _socket.EnableBroadcast = True
     End Sub
 
     ''' <summary>
