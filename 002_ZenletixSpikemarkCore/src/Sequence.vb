@@ -254,6 +254,9 @@ Public Class Sequence
                 'renumbering the steps doesn't trigger the timestep display to re-render
                 Dim cue = TryCast(Me.GetHead(), Cue)
                 If cue IsNot Nothing Then cue.UpdateAllMotorMovementTimes()
+            Else
+                Me.Children.Add(movingStep)
+                RenumberSteps()
             End If
         End If
     End Sub
