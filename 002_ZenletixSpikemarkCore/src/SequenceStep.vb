@@ -547,7 +547,7 @@ Public Class SequenceStep
 
         ' When movingStep comes earlier, Me's own trigger may hang off movingStep. It is moved up
         ' to movingStepParent before the loop below, so the loop never moves Me's trigger into Me.
-        If movingStep.StepNumber < Me.StepNumber Then
+        If movingStep.StepNumber < Me.StepNumber AndAlso movingStep.Executees.Contains(Me.Executor) Then
             movingStepParent.Executees.Add(Me.Executor)
             movingStep.Executees.Remove(Me.Executor)
 
@@ -668,16 +668,13 @@ Public Class SequenceStep
         Dim areAllComplete As Boolean = True
 
         For Each goable In otherChildren
-            If Not goable.State.IsIdle AndAlso Not goable.State.IsComplete Then
-                areAllIdle = False
-                areAllComplete = False
-            End If
+            If Not goable.State.IsIdle Then areAllIdle = False
+            If Not goable.State.IsComplete Then areAllComplete = False
         Next
 
-        ' Both flags are cleared together, so Complete comes back when every other child is Idle
-        ' or Complete, for example one Idle and one Complete. A mix such as one Running and one
-        ' Loaded gives Idle.
-        If areAllIdle And areAllComplete Then Return New Complete(Me, New GoableExecutorStrategy(Me))
+        ' Each flag is cleared on its own, so Complete comes back only when every other child is
+        ' Complete. All Idle, a mix of Idle and Complete, or one Running and one Loaded gives Idle.
+        If areAllComplete Then Return New Complete(Me, New GoableExecutorStrategy(Me))
         Return New Idle(Me, New GoableExecutorStrategy(Me))
     End Function
     Public Overrides Function CalculateTotalTimeWithoutChild(ByVal childToIgnore As IGoable) As Double
