@@ -37,7 +37,7 @@ Public Class SerialPortWrapper
             Return If(_port Is Nothing, False, _port.DtrEnable)
         End Get
         Set(value As Boolean)
-            _port.DtrEnable = value
+            If _port IsNot Nothing Then _port.DtrEnable = value
         End Set
     End Property
     Public ReadOnly Property IsOpen As Boolean Implements ISerialPort.IsOpen
