@@ -42,7 +42,7 @@ Public Class Showstopper
             _showstopperConnection.InitializeSocket()
             _showstopperConnection.ReceiveBroadcastMessages()
         Catch ex As Exception
-
+            ActivityLog.LogError(Me, $"Error changing Showstopper IP address to {newIP}: {ex.Message}")
         End Try
     End Sub
 
