@@ -18,7 +18,7 @@ Public Class ShowstopperNet
         _cueSelectionManager = cueSelectionManager
         _playbackManager = playbackManager
         _jogManagerProvider = jogManagerProvider
-        _jogManager = _jogManagerProvider.JogManager
+        JogManager = _jogManagerProvider.JogManager
         AddHandler _jogManagerProvider.PropertyChanged, AddressOf HandleJogManagerChanged
         AddHandler _playbackManager.PropertyChanged, AddressOf HandlePlaybackManagerPropertyChanged
         _connection = New ShowstopperNetConnection
@@ -193,7 +193,13 @@ Public Class ShowstopperNet
         End Get
         Set(value As IServerConnection)
             If value IsNot _connection Then
+                If _connection IsNot Nothing Then
+                    RemoveHandler _connection.PropertyChanged, AddressOf ConnectionPropertyChanged
+                End If
                 _connection = value
+                If _connection IsNot Nothing Then
+                    AddHandler _connection.PropertyChanged, AddressOf ConnectionPropertyChanged
+                End If
 
                 NotifyPropertyChanged("Connection")
             End If
