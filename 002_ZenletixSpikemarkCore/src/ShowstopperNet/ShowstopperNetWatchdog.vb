@@ -42,6 +42,10 @@ Public Class ShowstopperNetWatchdog
     End Sub
 
     Public Sub StartWatchdog()
+        If _timer IsNot Nothing Then
+            EndTimer()
+        End If
+        _stop = False
         _timer = New Timer(AddressOf Watchdog, Nothing, _periodMs, _periodMs)
     End Sub
 
