@@ -29,7 +29,7 @@ Public Class ShowstopperNode
 
     Public Sub New(id As Integer, Optional ByVal name As String = Nothing, Optional requireFreshness As Boolean = True)
         Me.Id = id
-        Me.Name = ""
+        Me.Name = name
         Me.RequiresFreshness = requireFreshness
         _status = ShowstopperNodeStatus.Unknown
         _lastStatus = ShowstopperNodeStatus.Unknown
@@ -111,7 +111,7 @@ Public Class ShowstopperNode
         Get
             ' Stale once 5000 ms pass since the last pending or committed change. Repeating the
             ' current value does not renew it.
-            Return (GetTick() - _lastUpdatedAt) < FRESH_THRESHOLD
+            Return ((CLng(GetTick()) - _lastUpdatedAt) And Integer.MaxValue) < FRESH_THRESHOLD
         End Get
     End Property
 
@@ -153,7 +153,10 @@ Public Class ShowstopperNode
     End Sub
 
     Public Sub Reset()
-        Status = ShowstopperNodeStatus.Unknown
+        If _status <> ShowstopperNodeStatus.Unknown Then
+            _status = ShowstopperNodeStatus.Unknown
+            NotifyPropertyChanged(NameOf(Status))
+        End If
         RequiresFreshness = True
         Active = False
         Name = ""
@@ -163,8 +166,8 @@ Public Class ShowstopperNode
     End Sub
 
     Private Function GetTick() As Integer
-        ' Masking keeps the tick non-negative. When it wraps to 0 after about 24.9 days, the
-        ' difference in IsFresh goes negative and counts as fresh.
+        ' Masking keeps the tick non-negative. It wraps to 0 after about 24.9 days, so IsFresh
+        ' takes the difference modulo 2^31.
         Return Environment.TickCount And Integer.MaxValue
     End Function
 End Class
