@@ -72,7 +72,7 @@ Public Class MovementRunningWithAnotherMovementLoaded
         End Try
 
         If Not (IsPositionValid(msPosition)) Or Not (IsSpeedValid(msSpeed)) Or Not (IsAccelValid(msAccel)) Or Not (IsAccelValid(msDecel)) Then
-            _motorSim.State = New Idle(_motorSim)
+            _motorSim.State = New MovementRunning(_motorSim, TrajectorySim)
             Return StagehandSim.GenerateResponse(MotorOpcodes.LOAD_TRAJECTORY, Stagehand.ErrorCode.AP_OO_RANGE)
         End If
 
