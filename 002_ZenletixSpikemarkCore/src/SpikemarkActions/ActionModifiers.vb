@@ -183,9 +183,10 @@ Public Class MotorUpdateAction
 
     Public Overrides Function Duplicate(Optional newExecutor As IGoable = Nothing) As IGoable
         Dim duplicateAction As New MotorUpdateAction(Me.TargetMotor, _actionableList)
-        ' This Duplicate copies ExecuteUpdate before CopyFrom and leaves Executor untouched.
+        ' This Duplicate copies ExecuteUpdate before CopyFrom and sets Executor afterwards.
         duplicateAction.ExecuteUpdate = Me.ExecuteUpdate
         duplicateAction.CopyFrom(Me)
+        duplicateAction.Executor = newExecutor
         Return duplicateAction
     End Function
 
@@ -371,7 +372,7 @@ Public Class ActionablePropertiesList(Of T)
             Dim beforeCount = nestedActionableProperties.Count + nestedProperties.Count
             ' Rebuilds the dictionary after each property; Union discards pairs that compare
             ' equal.
-            nestedActionableProperties = nestedActionableProperties.Union(nestedProperties).ToDictionary(Function(pair) pair.Key, Function(pair) pair.Value)
+            nestedActionableProperties = nestedActionableProperties.Union(nestedProperties).GroupBy(Function(pair) pair.Key).ToDictionary(Function(group) group.Key, Function(group) group.First().Value)
             If beforeCount <> nestedActionableProperties.Count Then
                 ActivityLog.LogWarn(Me, $"Duplicate property name found in actionable properties for types {targetType} and {GetType(T)}. Extra properties have been removed.")
             End If
