@@ -47,7 +47,11 @@ Public Class ActionableMethodsList(Of T)
     End Property
 
     Public Function GetExpectedValueType(methodName As String) As Type Implements IActionableList(Of T).GetExpectedValueType
-        Return GetMethodInfoByName(methodName).ReturnType
+        Dim actionableMethod As ActionableMethod = GetMethodInfoByName(methodName)
+        If actionableMethod Is Nothing Then
+            Throw New ArgumentException($"Method {methodName} is not found in the list of ActionableMethodNames.")
+        End If
+        Return actionableMethod.ReturnType
     End Function
 
     ''' <summary>
@@ -75,7 +79,11 @@ Public Class ActionableMethodsList(Of T)
     End Function
 
     Public Function GetMethodInfo(methodName As String) As MethodInfo Implements IActionableList(Of T).GetMethodInfo
-        Return GetMethodInfoByName(methodName).BackingMethodInfo
+        Dim actionableMethod As ActionableMethod = GetMethodInfoByName(methodName)
+        If actionableMethod Is Nothing Then
+            Throw New ArgumentException($"Method {methodName} is not found in the list of ActionableMethodNames.")
+        End If
+        Return actionableMethod.BackingMethodInfo
     End Function
 
     Public Function GetPropertyInfo(propertyName As String) As PropertyInfo Implements IActionableList(Of T).GetPropertyInfo
