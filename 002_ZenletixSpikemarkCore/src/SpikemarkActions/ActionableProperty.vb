@@ -134,7 +134,7 @@ Namespace SpikemarkActions
                 Throw New ArgumentException($"The target object must be of type {Me.ParentClassType.Name}.")
             End If
 
-            If Not Me.PropertyType.IsAssignableFrom(newPropValue.GetType) Then
+            If Not Me.PropertyType.IsAssignableFrom(newPropValue.GetType) AndAlso Not TypeOf newPropValue Is IConvertible Then
                 Throw New ArgumentException($"The new property value must be of type {Me.PropertyType.Name}.")
             End If
 
