@@ -73,7 +73,7 @@ Namespace SpikemarkActions
                 Return _setPropertyValue
             End Get
             Protected Set(value As Object)
-                If Not value = _setPropertyValue Then
+                If Not Object.Equals(value, _setPropertyValue) Then
                     _setPropertyValue = value
                     NotifyPropertyChanged("SetPropertyValue")
                 End If
