@@ -81,7 +81,7 @@ Public MustInherit Class CalculatedValueStrategy
                 'If we need to go further than that distance, then we need to go further by
                 'the number of factors that the distance is from
                 'the current value. (in Abs terms)
-                Dim deficitCount As Double = Math.Ceiling(Math.Abs(rampDistance / modifier))
+                Dim deficitCount As Double = Math.Ceiling(Math.Abs((rampDistance - distance) / modifier))
                 'now we add that number of factors to our calculated value.
 
                 Me._value += deficitCount * modifier
