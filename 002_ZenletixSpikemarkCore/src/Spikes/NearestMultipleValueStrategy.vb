@@ -49,7 +49,7 @@ Public Class NearestMultipleValueStrategy
         ' Example with Factor 360, Offset 300 and start 400: the candidates are 660, 300 and 1020,
         ' at distances 260, 100 and 620, so 300 is chosen.
         If Math.Abs(valueDistanceToLowerOne) < Math.Abs(valueDistanceToLowerMultiple) AndAlso
-            Math.Abs(valueDistanceToLowerMultiple) < Math.Abs(valueDistanceToHigherMultiple) Then
+            Math.Abs(valueDistanceToLowerOne) < Math.Abs(valueDistanceToHigherMultiple) Then
             _value = higherMultipleToOffset
         ElseIf Math.Abs(valueDistanceToLowerMultiple) < Math.Abs(valueDistanceToHigherMultiple) Then
             _value = lowerMultipleToOffset
