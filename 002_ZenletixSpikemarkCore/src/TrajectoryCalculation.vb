@@ -48,7 +48,7 @@ Public Class TrajectoryCalculation
         'Find ramp distance
         accelDistance = CalculateRampDistance(topSpeed, accel, startSpeed)
 
-        If accelDistance > targetPosition Then
+        If accelDistance > totalDistance Then
 
             ' Time from rest under constant acceleration, from d = a·t²/2: distance 100 at accel
             ' 50 gives 2 s. A negative ratio gives NaN, which is returned as 0.
