@@ -12,6 +12,7 @@ Public Class DelayTrigger
 
 #Region "Class Data"
     Private _delayTimer As Timer
+    Private ReadOnly _timerLock As New Object()
     ''' <summary>
     ''' Milliseconds. The DelayMs setter clamps negative input to zero.
     ''' </summary>
@@ -85,18 +86,18 @@ Public Class DelayTrigger
 
 #Region "Public Methods"
     Public Overrides Sub Unload()
-        MyBase.Unload()
         DisposeTimer()
+        MyBase.Unload()
     End Sub
 
     Public Overrides Sub SoftStop()
-        MyBase.SoftStop()
         DisposeTimer()
+        MyBase.SoftStop()
     End Sub
 
     Public Overrides Sub EStopHappened()
-        MyBase.EStopHappened()
         DisposeTimer()
+        MyBase.EStopHappened()
     End Sub
 
     Public Overrides Sub CopyFrom(otherGoable As IGoable)
@@ -147,9 +148,16 @@ Public Class DelayTrigger
     ''' the delay.
     ''' </summary>
     Private Sub DelayTimerElapsed(sender As Object, e As ElapsedEventArgs)
+        ' Only the current timer loads the step, and it is disposed before the load, so a stop
+        ' that disposed it first wins. The load runs outside the lock.
+        SyncLock _timerLock
+            If _delayTimer Is Nothing OrElse sender IsNot _delayTimer Then
+                Return
+            End If
+            DisposeTimer()
+        End SyncLock
         _triggerHappened = True
         _executionStrategy.DoLoad()
-        DisposeTimer()
     End Sub
 
     Protected Overrides Sub HandleExecutorStateChange()
@@ -172,12 +180,14 @@ Public Class DelayTrigger
     ''' no longer reaches DelayTimerElapsed.
     ''' </summary>
     Private Sub DisposeTimer()
-        If _delayTimer IsNot Nothing Then
-            RemoveHandler _delayTimer.Elapsed, AddressOf DelayTimerElapsed
-            _delayTimer.Stop()
-            _delayTimer.Dispose()
-            _delayTimer = Nothing
-        End If
+        SyncLock _timerLock
+            If _delayTimer IsNot Nothing Then
+                RemoveHandler _delayTimer.Elapsed, AddressOf DelayTimerElapsed
+                _delayTimer.Stop()
+                _delayTimer.Dispose()
+                _delayTimer = Nothing
+            End If
+        End SyncLock
     End Sub
 #End Region
 
