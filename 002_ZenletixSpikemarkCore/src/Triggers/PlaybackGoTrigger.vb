@@ -154,7 +154,7 @@ Public Class PlaybackGoTrigger
     End Sub
 
     Public Overrides Function Duplicate(Optional newExecutor As IGoable = Nothing) As IGoable
-        Dim duplicateExectuee As IGoable = Executee.Duplicate()
+        Dim duplicateExectuee As IGoable = Executee?.Duplicate()
         ' The copy shares the playback and so subscribes to the same go event.
         Return New PlaybackGoTrigger(_playback, newExecutor, duplicateExectuee, New IndependentExecutionStrategy(duplicateExectuee))
     End Function
