@@ -128,8 +128,8 @@ Public Class StateTrigger
 
 #Region "Public Methods"
     Public Overrides Function ShouldBeRemovedByStagehand(stagehand As Stagehand) As Boolean
-        ' Delegates to the watched goable, so WatchGoable must be set.
-        Return WatchGoable.ShouldBeRemovedByStagehand(stagehand)
+        ' Delegates to the watched goable. With no watched goable set yet, the trigger is not removed.
+        Return WatchGoable IsNot Nothing AndAlso WatchGoable.ShouldBeRemovedByStagehand(stagehand)
     End Function
 
     Public Overrides Sub CopyFrom(otherGoable As IGoable)
@@ -164,7 +164,7 @@ Public Class StateTrigger
             'a loaded copy in the current context should be kept the same
         End If
         Dim duplicateExectuee As IGoable = Executee.Duplicate()
-        Return New StateTrigger(watch, newExecutor, duplicateExectuee, New IndependentExecutionStrategy(duplicateExectuee))
+        Return New StateTrigger(watch, newExecutor, duplicateExectuee, New IndependentExecutionStrategy(duplicateExectuee)) With {.WatchState = WatchState}
     End Function
 
     Public Sub RelinkWatchGoable()
