@@ -157,12 +157,14 @@ Public Class UDPShowControlConnection
     End Sub
 
     Private Sub PumpMessagesOut()
+        Dim cancelSource As CancellationTokenSource = _cancelPumpMessages
         While True
             Try
                 ' Blocks until a message arrives or cancellation is requested.
-                Dim message As Byte() = _queue.Take(_cancelPumpMessages.Token)
-                If CanSend Then
-                    _socket.Send(message, message.Length, RemoteAddress.ToString, Port)
+                Dim message As Byte() = _queue.Take(cancelSource.Token)
+                Dim socket As UdpClient = _socket
+                If CanSend AndAlso socket IsNot Nothing Then
+                    socket.Send(message, message.Length, RemoteAddress.ToString, Port)
                     Dim nowTick As Int32 = Environment.TickCount
                     ' Rate is messages per second, taken from the gap between the last two sends.
                     ' For example, sends 25 ms apart give 1000 / 25 = 40. A gap of 0 ms leaves the
@@ -173,6 +175,8 @@ Public Class UDPShowControlConnection
                 End If
             Catch ex As IO.IOException
                 Exit While
+            Catch ex As SocketException
+                Exit While
             Catch ex As ObjectDisposedException
                 Exit While
             Catch ex As OperationCanceledException
@@ -180,9 +184,9 @@ Public Class UDPShowControlConnection
             End Try
         End While
         ' However the loop ended, the rate is reset and the connection is torn down.
-        ' StopSendingMessages does nothing if the socket is already cleared.
+        ' The teardown is skipped when a stop has already cancelled this pump.
         OutputRate = 0
-        StopSendingMessages()
+        If Not cancelSource.IsCancellationRequested Then StopSendingMessages()
     End Sub
 
     Private Sub ListenForServerResponse()
