@@ -62,7 +62,7 @@ Public Structure UserData
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return Name.GetHashCode() Xor HashedPassword.GetHashCode() Xor Salt.GetHashCode() Xor RoleName.GetHashCode() Xor ForceResetPassword.GetHashCode()
+        Return If(Name, "").GetHashCode() Xor If(HashedPassword, "").GetHashCode() Xor If(Salt, "").GetHashCode() Xor If(RoleName, "").GetHashCode() Xor ForceResetPassword.GetHashCode()
 
     End Function
 
