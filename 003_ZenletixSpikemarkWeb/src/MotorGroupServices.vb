@@ -239,7 +239,7 @@ Public Class MotorGroupServices
 
     Sub ActivateAllChildren(ByVal mid As String)
         Dim tg As MotorGroup
-        tg = WebServer.Instance.Pendant.GetSelectedMotorGroup()
+        tg = TryCast(Show.Instance.Stagehands.GetById(New Guid(mid)), MotorGroup)
         If tg IsNot Nothing Then
             For Each m In tg.Motors
                 m.Active = True
@@ -250,7 +250,7 @@ Public Class MotorGroupServices
 
     Sub DeactivateAllChildren(ByVal mid As String)
         Dim tg As MotorGroup
-        tg = WebServer.Instance.Pendant.GetSelectedMotorGroup()
+        tg = TryCast(Show.Instance.Stagehands.GetById(New Guid(mid)), MotorGroup)
         If tg IsNot Nothing Then
             For Each m In tg.Motors
                 m.Active = False
