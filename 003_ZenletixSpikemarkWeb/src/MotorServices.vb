@@ -622,15 +622,17 @@ Public Class MotorServices
         If (WebServer.Instance.Pendant.SelectedStageHand <> "0") Then
             Dim m As Motor = WebServer.Instance.Pendant.GetSelectedMotor()
             If (m IsNot Nothing) Then
+                Dim positionSet As Boolean = False
                 Try
                     Dim ov As Double = m.Position.Value
                     m.Position.Value = val
+                    positionSet = True
                     ActivityLog.Instance.AddLogItem(New LogItem("Pendant Reset Position", $"Old position: {ov} New position: {val}", TraceEventType.Information))
                 Catch ex As Exception
                     ActivityLog.Instance.LogException(ex)
                 End Try
                 Dim g As MotorGroup = Show.Instance.Stagehands.GetGroupMotorFromChildMotor(m)
-                While Not (Math.Abs(m.Position.Value - val) < 0.001)
+                While positionSet AndAlso Not (Math.Abs(m.Position.Value - val) < 0.001)
                     Threading.Thread.Sleep(100)
                 End While
                 UpdateMotorPosition(m.Position.Value, m.ID, g IsNot Nothing)
