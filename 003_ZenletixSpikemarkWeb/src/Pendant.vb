@@ -295,6 +295,7 @@ Public Class Pendant
             errorString = ex.Message
         Catch ex As Exception
             ActivityLog.Instance.LogException(ex)
+            errorString = ex.Message
         End Try
 
 
@@ -323,6 +324,7 @@ Public Class Pendant
             errorString = ex.Message
         Catch ex As Exception
             ActivityLog.Instance.LogException(ex)
+            errorString = ex.Message
         End Try
 
 
@@ -375,7 +377,7 @@ Public Class Pendant
                 e.Result = "Pendant firmware directory not found."
                 Exit Sub
             Else
-                updateVersion = updateVersion.Split("-"c)(1)
+                updateVersion = IO.Path.GetFileName(updateVersion).Split("-"c)(1)
             End If
             If WebServer.Instance.Pendant.Version = "-1" Or
                 WebServer.Instance.Pendant.Version = "-2" Then
@@ -423,9 +425,9 @@ Public Class Pendant
                     For Each path As String In (IO.Directory.GetFiles(LatestFirmware, "*.*", SearchOption.AllDirectories)).ToArray()
                         Dim dirParts As String() = path.Split(remoteBase, StringSplitOptions.None)(1).Split("\"c)
                         Dim remotePath As String = String.Concat(REMOTE_BASE, String.Join("/", dirParts))
-                        Dim f = New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read)
-                        sftp.UploadFile(f, remotePath)
-                        f.Close()
+                        Using f = New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read)
+                            sftp.UploadFile(f, remotePath)
+                        End Using
 
                     Next
 
