@@ -99,7 +99,7 @@ Public Class SpikeService
 
     Public Sub UpdateSpikePosition(mid As String, sid As String)
         If Not sid = "0" Then
-            Dim smid = New Guid(WebServer.Instance.Pendant.SelectedStageHand)
+            Dim smid = New Guid(mid)
             Dim ssid = New Guid(sid)
             Dim motor = TryCast(Show.Instance.Stagehands.GetById(smid), Motor)
             If Not motor Is Nothing Then
