@@ -77,6 +77,7 @@ Namespace CueLinks
             _active = False
             RemoveHandler _parentCue.PropertyChanged, AddressOf ParentCuePropertyChanged
             RemoveHandler SharedGlobalCueLink.Instance.PropertyChanged, AddressOf GlobalLinkChanged
+            RemoveHandler _childCue.PropertyChanged, AddressOf ChildCuePropertyChanged
             ' StopTimer calls Change, so it has to run before the timers are disposed.
             If _timer IsNot Nothing Then
                 StopTimer()
