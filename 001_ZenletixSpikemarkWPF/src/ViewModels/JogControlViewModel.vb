@@ -491,6 +491,7 @@ Namespace ViewModels
             ' An empty or Nothing selection starts a fresh manager. Otherwise the previous manager
             ' is handed to the new one.
             If stagehandsToBeMoved Is Nothing OrElse stagehandsToBeMoved.IsEmpty Then
+                If QuickCueManager IsNot Nothing Then QuickCueManager.RemoveMotorHandlers()
                 QuickCueManager = New QuickCueManager(stagehandsToBeMoved, Nothing)
             Else
                 QuickCueManager = New QuickCueManager(stagehandsToBeMoved, QuickCueManager)
