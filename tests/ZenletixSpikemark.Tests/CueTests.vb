@@ -227,6 +227,121 @@ Public Class CueTests
     End Sub
 
     ''' <summary>
+    ''' Setting a link in the show's list replaces the one there: only the new link's child runs
+    ''' when the parent completes.
+    ''' </summary>
+    <Fact>
+    Public Sub ReplacedLinkNoLongerRunsItsChild()
+        Dim lead = AddMotor(), first = AddMotor(), second = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim parent = AddMoveCue(pb, lead, 2)
+        Dim newChild = AddMoveCue(pb, second, 3)
+        Dim oldChild = AddMoveCue(pb, first, 3)
+        Show.Instance.Links.Add(New CueLinks.CompletionCueLink(parent, oldChild))
+        Show.Instance.Links.Item(0) = New CueLinks.CompletionCueLink(parent, newChild)
+        Show.Instance.PlaybackManager.LoadCue(parent)
+
+        pb.Go()
+
+        Assert.True(WaitFor(Function() newChild.State.IsComplete), $"new child {newChild.Status}")
+        Threading.Thread.Sleep(300)
+        Assert.Equal(0.0, first.Position.Value)
+    End Sub
+
+    ''' <summary>
+    ''' A cue loaded from a step of another cue, then the quick move on the same playback: the go
+    ''' moves the quick cue's motor and not the step's.
+    ''' </summary>
+    <Fact>
+    Public Sub QuickCueLoadedAfterAStepMovesToPosition()
+        Dim motor = AddMotor(), other = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim stp = AddMoveCue(pb, other, 5).GetChildrenOfType(Of SequenceStep)().First()
+        Dim manager As New QuickCueManager(New IdentityStagehandList({motor}, Show.Instance.Stagehands))
+        manager.Position = 3
+        manager.LoadStepToPlayback(pb, Show.Instance.PlaybackManager, stp)
+
+        manager.LoadToPlayback(pb, Show.Instance.PlaybackManager)
+        pb.Go()
+
+        Assert.True(WaitFor(Function() IsAt(motor, 3)), $"motor {motor.State} at {motor.Position.Value}")
+        Assert.Equal(0.0, other.Position.Value)
+    End Sub
+
+    ''' <summary>
+    ''' A new quick cue for one motor of a group, made while the old one is loaded: the group's
+    ''' other motor is kept out while the new one is loaded and given back at unload.
+    ''' </summary>
+    <Fact>
+    Public Sub NewQuickCueForPartOfAGroupKeepsTheOtherMotorOutWhileLoaded()
+        Dim a = NewIdleMotor(), b = NewIdleMotor()
+        Dim group = Show.Instance.Stagehands.AddNewMotorGroup(False)
+        group.AddMotorFromShowToGroup(a)
+        group.AddMotorFromShowToGroup(b)
+        Assert.True(WaitFor(Function() group.State.IsIdle), $"group {group.State.StateName}")
+        Dim oldManager As New QuickCueManager(New IdentityStagehandList({a}, Show.Instance.Stagehands))
+        oldManager.Load()
+        Assert.False(b.Active)
+
+        Dim manager As New QuickCueManager(New IdentityStagehandList({a}, Show.Instance.Stagehands), oldManager)
+        manager.Load()
+
+        Assert.False(b.Active)
+        manager.Unload()
+        Assert.True(b.Active)
+    End Sub
+
+    ''' <summary>
+    ''' As the link editor does when the parent is changed: the new parent's run arms the position
+    ''' link.
+    ''' </summary>
+    <Fact>
+    Public Sub PositionLinkArmsWhenItsNewParentRuns()
+        Dim lead = AddMotor(), watched = AddMotor(), follower = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim first = AddMoveCue(pb, lead, 1)
+        Dim child = AddMoveCue(pb, follower, 3)
+        Dim parent = AddMoveCue(pb, lead, 2)
+        Dim link As New CueLinks.MotorPositionCueLink(first, child, watched)
+        Show.Instance.Links.Add(link)
+        link.ParentCue = parent
+        Show.Instance.PlaybackManager.LoadCue(parent)
+
+        pb.Go()
+
+        Assert.True(WaitFor(Function() parent.State.IsComplete), $"parent {parent.Status}")
+        Assert.Equal(CueLinks.CueLinkStatus.Loaded, link.LinkStatus)
+    End Sub
+
+    ''' <summary>
+    ''' Links taken out of the show no longer follow the global link switch or their parent's run.
+    ''' </summary>
+    <Fact>
+    Public Sub RemovedLinksStayIdle()
+        Dim lead = AddMotor(), follower = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim parent = AddMoveCue(pb, lead, 2)
+        Dim child = AddMoveCue(pb, follower, 3)
+        Dim completion As New CueLinks.CompletionCueLink(parent, child)
+        Dim input As New CueLinks.InputCueLink(parent, child, Nothing)
+        Show.Instance.Links.Add(completion)
+        Show.Instance.Links.Remove(completion)
+        Show.Instance.Links.Add(input)
+        Show.Instance.Links.Remove(input)
+
+        Try
+            CueLinks.SharedGlobalCueLink.Instance.AllLinksEnabled = False
+            Assert.Equal(CueLinks.CueLinkStatus.Idle, completion.LinkStatus)
+        Finally
+            CueLinks.SharedGlobalCueLink.Instance.AllLinksEnabled = True
+        End Try
+        Show.Instance.PlaybackManager.LoadCue(parent)
+        pb.Go()
+        Assert.True(WaitFor(Function() parent.State.IsComplete), $"parent {parent.Status}")
+        Assert.Equal(CueLinks.CueLinkStatus.Idle, input.LinkStatus)
+    End Sub
+
+    ''' <summary>
     ''' The start as the program makes it: Application_Startup loads the machine library, then
     ''' LoadZENLETIXDefaultShow in App.xaml.vb builds the show, call for call, on the path the
     ''' default library takes (it holds "Pushstick V2").
