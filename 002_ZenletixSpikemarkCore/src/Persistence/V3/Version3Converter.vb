@@ -233,6 +233,8 @@ Public Class Version3Converter
             ' If adding a link throws, the link is logged and removed so no partial entry stays.
             ' Loading then carries on with the next link.
             Dim link As OldModels.CueLinks.BaseCueLink = LinkMapper.Load(linkElement)
+            ' A link of no known type loads as Nothing and is skipped.
+            If link Is Nothing Then Continue For
             Try
                 OldLinks.Add(link)
             Catch ex As Exception
