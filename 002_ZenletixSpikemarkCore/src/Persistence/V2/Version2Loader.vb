@@ -97,8 +97,7 @@ Namespace Persistence.V2
             ' devices and cues from mixing with this file's.
             Show.Instance.ClearShow()
 
-            ' Capture run-only mode before the file's <runOnlyMode> overwrites it. It is put back
-            ' at the end, so the file's value only applies while loading.
+            ' The file's <runOnlyMode> is parsed into this value below and applied at the end.
             Dim runOnlyMode = Show.Instance.RunOnlyMode
 
             OldCueMapper.Show = Show.Instance
@@ -115,9 +114,7 @@ Namespace Persistence.V2
             XMLHelper.ParseDouble(Show.Instance.Stage.StageWidth, xDoc...<stageWidth>.Value)
             XMLHelper.ParseDouble(Show.Instance.Stage.StageHeight, xDoc...<stageHeight>.Value)
 
-            ' This overwrites RunOnlyMode from the file. The end of Load restores the value
-            ' captured above.
-            XMLHelper.ParseBoolean(Show.Instance.RunOnlyMode, xDoc...<runOnlyMode>.Value)
+            XMLHelper.ParseBoolean(runOnlyMode, xDoc...<runOnlyMode>.Value)
 
             ' The ... axis finds <motor> at any depth in the document, not only at the top level.
             ' The same holds for every element kind below.
@@ -296,7 +293,6 @@ Namespace Persistence.V2
             ' count as having unsaved changes.
             Show.Instance.ResetDirtyStatus()
 
-            ' Restore runOnlyMode variable to original state
             Show.Instance.RunOnlyMode = runOnlyMode
             ' The cue selection manager follows the same simulation flag as the loaded devices.
             Show.Instance.CueSelectionManager.IsSimulating = Me.IsSimulating
