@@ -34,6 +34,7 @@ Namespace Persistence.V2.Models
             FxStateChanged()
             AddHandler _fx.PropertyChanged, AddressOf FxPropertyChanged
             AddHandler _position.PropertyChanged, AddressOf SpikePropertyChanged
+            AddHandler _position.IsDirtyChanged, AddressOf SpikeIsDirtyChanged
         End Sub
 
 #End Region
