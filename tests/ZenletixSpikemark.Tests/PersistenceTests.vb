@@ -93,6 +93,29 @@ Public Class PersistenceTests
     End Sub
 
     <Fact>
+    Public Sub VersionTwoLinkWithoutATypeIsSkippedAndTheRestOpens()
+        Dim file = Path.Combine(_dir, "Old.avs")
+        Call <show><version>2</version>
+                 <cue><id>1</id><description>First</description></cue>
+                 <cue><id>2</id><description>Second</description></cue>
+                 <link><parentCue>1</parentCue><childCue>2</childCue></link>
+             </show>.Save(file)
+
+        Dim opened = New Disk(file, Show.Instance).Load()
+
+        Assert.Equal(2, opened.Cues.Count)
+    End Sub
+
+    <Fact>
+    Public Sub VersionTwoNewFromShowTakesTheFilesRunOnlyMode()
+        Dim doc = <?xml version="1.0"?><show><version>2</version><runOnlyMode>true</runOnlyMode></show>
+
+        Dim loaded = New V2.Version2NewFromShow().Load(doc, New List(Of ISettings))
+
+        Assert.True(loaded.RunOnlyMode)
+    End Sub
+
+    <Fact>
     Public Sub VersionTwoFileIsConvertedIntoCuesWithSequences()
         Dim motorId = Guid.NewGuid()
         Dim move = Function(pos As Integer) <motorMovement><motorID><%= motorId %></motorID><speed>3</speed><accel>2</accel>
