@@ -112,9 +112,8 @@ Public Class PlaybackGoTriggerDataMapper
     ''' </summary>
     Protected Overrides Sub LoadCompositeTriggers(e As XElement, trigger As BaseTrigger)
         'and triggers
-        Dim andTriggers = e.Elements("andTriggers").Descendants("andTrigger")
+        Dim andTriggers = e.Elements("andTriggers").Elements("andTrigger")
 
-        ' Descendants matches andTrigger elements at any depth below andTriggers.
         For Each XE In andTriggers
             Dim curAndTrigger As BaseTrigger
             Select Case XE.Elements("triggerType").Value
@@ -131,11 +130,14 @@ Public Class PlaybackGoTriggerDataMapper
                 Case "FxInput"
                     curAndTrigger = FxInputTriggerDataMapper.Load(XE, trigger)
                     trigger.AndTriggers.Add(curAndTrigger)
+                Case "PlaybackGo"
+                    curAndTrigger = PlaybackGoTriggerDataMapper.Load(XE, trigger)
+                    trigger.AndTriggers.Add(curAndTrigger)
             End Select
         Next
 
         'or triggers
-        Dim orTriggers = e.Elements("orTriggers").Descendants("orTrigger")
+        Dim orTriggers = e.Elements("orTriggers").Elements("orTrigger")
 
         For Each XE In orTriggers
             Dim curOrTrigger As BaseTrigger
@@ -151,6 +153,9 @@ Public Class PlaybackGoTriggerDataMapper
                     trigger.OrTriggers.Add(curOrTrigger)
                 Case "FxInput"
                     curOrTrigger = FxInputTriggerDataMapper.Load(XE, trigger)
+                    trigger.OrTriggers.Add(curOrTrigger)
+                Case "PlaybackGo"
+                    curOrTrigger = PlaybackGoTriggerDataMapper.Load(XE, trigger)
                     trigger.OrTriggers.Add(curOrTrigger)
             End Select
         Next
