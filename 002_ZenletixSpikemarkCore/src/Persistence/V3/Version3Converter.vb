@@ -124,8 +124,8 @@ Public Class Version3Converter
         Show.Instance.ClearShow()
         Show.Instance.PlaybackManager.AddPlayback()
 
-        ' This is the mode in effect before loading. The value parsed from the file only applies
-        ' while loading, because this value is written back once everything else is restored.
+        ' This is the mode in effect before loading. The value parsed from the file replaces it
+        ' below and is written back once everything else is restored.
         Dim runOnlyMode As Boolean = Show.Instance.RunOnlyMode
 
         ' Load casts these mappers back to their concrete classes, so any replacement assigned
@@ -156,6 +156,7 @@ Public Class Version3Converter
         Dim runOnlyValue As Boolean = Show.Instance.RunOnlyMode
         XMLHelper.ParseBoolean(runOnlyValue, xDoc...<runOnlyMode>.Value)
         Show.Instance.RunOnlyMode = runOnlyValue
+        runOnlyMode = runOnlyValue
 
 
         ' Stagehands are all added before the cues and links are read, and motor groups come after
