@@ -87,8 +87,8 @@ Namespace Persistence.V3
         Public Function Load(xDoc As XDocument, settings As List(Of ISettings)) As Show Implements ILoader.Load
             Show.Instance.ClearShow()
             Show.Instance.PlaybackManager.AddPlayback()
-            ' The run mode in effect before the load is kept here and put back at the end, so the
-            ' runOnlyMode read from the file only holds while loading.
+            ' The run mode in effect before the load is kept here; the runOnlyMode read from the
+            ' file replaces it and is put back at the end.
             Dim runMode As Boolean = Show.Instance.RunOnlyMode
             ' Mappers get the show before any Load call below.
             OldCueMapper.Show = Show.Instance
@@ -110,6 +110,7 @@ Namespace Persistence.V3
             End With
             With Show.Instance
                 XMLHelper.ParseBoolean(.RunOnlyMode, xDoc...<runOnlyMode>.Value)
+                runMode = .RunOnlyMode
             End With
             ' Stagehands are added in a fixed order: motors, effects, messengers, OSC stagehands,
             ' Modbus effects, then groups. Entries a mapper returns Nothing for are skipped.
@@ -184,7 +185,7 @@ Namespace Persistence.V3
             ' Dirty status is reset after all loading steps, so changes made while loading do not
             ' mark the show as modified.
             Show.Instance.ResetDirtyStatus()
-            ' Restores the mode captured before loading, replacing the value parsed from the file.
+            ' Puts back the file's mode, or the mode captured before loading when the file has none.
             Show.Instance.RunOnlyMode = runMode
             Show.Instance.CueSelectionManager.IsSimulating = IsSimulating
             ' Raised last, after selection, run mode and simulator flag are set.
