@@ -123,12 +123,11 @@ Public MustInherit Class BaseGoableEditorVM
 
 	Private Sub SaveDisplayTimeUnits()
 		Try
-			' The key is opened for writing, and created and reopened if missing. Any registry
+			' The key is opened for writing, and created if missing. Any registry
 			' error is swallowed, so the preference is simply not persisted.
 			Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
 			If (key Is Nothing) Then
-				Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
-				key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
+				key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
 			End If
 			key.SetValue(Zenletix.SpikemarkCore.Authorization.SHOULD_DISPLAY_TIME_UNITS, DisplayTimeUnits)
 			key.Close()
