@@ -186,12 +186,11 @@ Namespace ViewModels
             Dim shouldSave = ShouldSaveBackups
 
             ' OpenSubKey returns Nothing when the key does not exist. In that case the key is
-            ' created and then reopened writable.
+            ' created writable.
             Dim pathKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
 
             If pathKey Is Nothing Then
-                Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
-                pathKey = Registry.CurrentUser.OpenSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
+                pathKey = Registry.CurrentUser.CreateSubKey(Zenletix.SpikemarkCore.Authorization.REGISTRY_PATH, True)
             End If
             pathKey.SetValue(Zenletix.SpikemarkCore.Authorization.DEFAULT_SHOW_REGISTER_NAME, showPath)
             pathKey.SetValue(Zenletix.SpikemarkCore.Authorization.DEFAULT_CUE_COLOR_REGISTER_NAME, defaultCueColor)
