@@ -61,8 +61,7 @@ Namespace Commands.CueCommands
                 ' The key is created when missing, so the reads below return values or Nothing
                 ' instead of failing.
                 If rkStartup Is Nothing Then
-                    Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
-                    rkStartup = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
+                    rkStartup = Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 End If
                 Dim regValueTop As Object = rkStartup.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_TOP)
                 Dim regValueLeft As Object = rkStartup.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_LEFT)
@@ -101,8 +100,7 @@ Namespace Commands.CueCommands
             Try
                 Dim rkStartup As RegistryKey = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 If rkStartup Is Nothing Then
-                    Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
-                    rkStartup = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
+                    rkStartup = Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 End If
                 Dim regValueDisplayTimeUnits As Object = rkStartup.GetValue(SpikemarkCore.Authorization.SHOULD_DISPLAY_TIME_UNITS)
                 rkStartup.Close()
