@@ -55,8 +55,7 @@ Namespace Commands.PresetCommands
                 ' Per-user key under HKCU, created on first use.
                 Dim mtrEdtr As RegistryKey = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 If mtrEdtr Is Nothing Then
-                    Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
-                    mtrEdtr = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
+                    mtrEdtr = Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
                 End If
 
                 Dim pwr2MoveEdtrTop = mtrEdtr.GetValue(SpikemarkCore.Authorization.MOVE_EDITOR_TOP)
