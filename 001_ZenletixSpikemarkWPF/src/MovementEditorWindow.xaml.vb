@@ -88,9 +88,7 @@ Public Class MovementEditorWindow
 
             ' create if non existent (this shouldn't happen)
             If key Is Nothing Then
-                Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
-                ' Reopened after CreateSubKey so the write below goes through a writable key.
-                key = Registry.CurrentUser.OpenSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
+                key = Registry.CurrentUser.CreateSubKey(SpikemarkCore.Authorization.REGISTRY_PATH, True)
             End If
 
             'save dialog position to the registry
