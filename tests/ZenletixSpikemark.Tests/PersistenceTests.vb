@@ -309,4 +309,123 @@ Public Class PersistenceTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SequenceTriggersOpenInTheOrderTheyWereSaved()
+        Dim m = AddMotor()
+        Dim cue = AddMoveCue(Show.Instance.PlaybackManager.AddPlayback(), m, 5)
+        Dim sequence = cue.GetChildrenOfType(Of Sequence)().Single()
+        sequence.AddNewPositionTrigger(m).WatchPosition = 2
+        sequence.AddNewDelayTrigger().DelayMs = 500
+        Dim file = Path.Combine(_dir, "Show.avs")
+        Call New Disk(file, Show.Instance).Save()
+        Show.Instance.ClearShow()
+
+        Dim opened = New Disk(file, Show.Instance).Load()
+
+        Dim back = opened.Cues.Single().GetChildrenOfType(Of Sequence)().Single()
+        Assert.Equal({GetType(SequenceStep), GetType(Triggers.PositionTrigger), GetType(Triggers.DelayTrigger)}, back.Children.Select(Function(c) c.GetType()))
+    End Sub
+
+    <Fact>
+    Public Sub NestedTriggersOpenUnderTheTriggerTheyWereSavedUnder()
+        Dim m = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue = AddMoveCue(pb, m, 5)
+        Dim position = cue.GetChildrenOfType(Of Sequence)().Single().AddNewPositionTrigger(m)
+        For Each parent In {cue.Executees.OfType(Of Triggers.PlaybackGoTrigger)().Single(), position}
+            Dim delay As New Triggers.DelayTrigger(Guid.NewGuid(), New Triggers.ChainedExecutionStrategy())
+            delay.AndTriggers.Add(New Triggers.DelayTrigger(Guid.NewGuid(), New Triggers.ChainedExecutionStrategy()))
+            parent.AndTriggers.Add(delay)
+            parent.OrTriggers.Add(New Triggers.PlaybackGoTrigger(Guid.NewGuid(), pb, New Triggers.ChainedExecutionStrategy()))
+        Next
+        Dim file = Path.Combine(_dir, "Show.avs")
+        Call New Disk(file, Show.Instance).Save()
+        Show.Instance.ClearShow()
+
+        Dim opened = New Disk(file, Show.Instance).Load()
+
+        Dim c = opened.Cues.Single()
+        For Each back In {c.Executees.OfType(Of Triggers.PlaybackGoTrigger)().Single(), c.GetChildrenOfType(Of Triggers.PositionTrigger)().Single()}
+            Assert.Single(Assert.Single(back.AndTriggers).AndTriggers)
+            Dim go = Assert.IsType(Of Triggers.PlaybackGoTrigger)(Assert.Single(back.OrTriggers))
+            Assert.Same(opened.PlaybackManager.GetPlaybackByNumber(pb.Number), go.Playback)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub MotorActionValueOpensUnchangedUnderACommaDecimalCulture()
+        Dim m = AddMotor()
+        Dim cue = AddMoveCue(Show.Instance.PlaybackManager.AddPlayback(), m, 5)
+        Dim action = cue.GetChildrenOfType(Of SequenceStep)().Single().AddNewMotorAction()
+        action.TargetMotor = m
+        action.SetProperty("Scenery Length", 1.5)
+        Dim file = Path.Combine(_dir, "Show.avs")
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Call New Disk(file, Show.Instance).Save()
+            Show.Instance.ClearShow()
+
+            Dim opened = New Disk(file, Show.Instance).Load()
+
+            Dim back = opened.Cues.Single().GetChildrenOfType(Of SpikemarkActions.MotorUpdateAction)().Single()
+            Assert.Equal(1.5, CDbl(back.SetPropertyValue))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShowSavedInRunOnlyModeOpensInRunOnlyMode()
+        Dim file = Path.Combine(_dir, "Show.avs")
+        Show.Instance.RunOnlyMode = True
+        Call New Disk(file, Show.Instance).Save()
+        Dim old = Path.Combine(_dir, "Old.avs")
+        Call <show><version>2</version><runOnlyMode>true</runOnlyMode></show>.Save(old)
+        Dim settings As New List(Of ISettings) From {New Disk.EmptySettings}
+
+        For Each name In {file, old}
+            Show.Instance.ClearShow()
+            Assert.True(New Disk(name, Show.Instance).Load().RunOnlyMode, name)
+            Show.Instance.ClearShow()
+            Assert.True(New Disk(name, Show.Instance).LoadNewFromShow(settings).RunOnlyMode, name)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub StagehandConnectionSettingsOpenAsSaved()
+        Dim hands = Show.Instance.Stagehands
+        Dim messenger = hands.AddNewMessenger()
+        messenger.Connection.IsAutoReconnect = True
+        Dim osc = hands.AddNewOSCStagehand()
+        osc.Connection.IsAutoReconnect = True
+        Dim group = hands.AddNewMotorGroup(False)
+        group.AddMotorFromShowToGroup(hands.AddNewMotor())
+        group.Connection.Address = "127.0.0.1"
+        group.Connection.IsAutoReconnect = True
+        Dim file = Path.Combine(_dir, "Show.avs")
+        Call New Disk(file, Show.Instance).Save()
+        Show.Instance.ClearShow()
+
+        Dim opened = New Disk(file, Show.Instance).Load()
+
+        Assert.True(opened.Stagehands.OfType(Of Messenger).Single().Connection.IsAutoReconnect)
+        Assert.True(opened.Stagehands.OfType(Of OSCStagehand).Single().Connection.IsAutoReconnect)
+        Dim g = opened.Stagehands.OfType(Of MotorGroup).Single()
+        Assert.Equal("127.0.0.1", g.Connection.Address)
+        Assert.True(g.Connection.IsAutoReconnect)
+    End Sub
+
+    <Fact>
+    Public Sub OldShowOpenedAsNewIsSavedUnderTheNameTheDiskGives()
+        Dim old = Path.Combine(_dir, "Old.avs")
+        Call <show><version>2</version></show>.Save(old)
+        Dim disk As New Disk(old, Show.Instance)
+        disk.LoadNewFromShow(New List(Of ISettings) From {New Disk.EmptySettings})
+
+        disk.Save()
+
+        Assert.True(IO.File.Exists(disk.FileName), disk.FileName)
+    End Sub
+
 End Class
