@@ -277,72 +277,40 @@ Namespace Persistence.V3
                 ' StepNumber is read as a Double, so fractional step numbers such as 2.5 survive a
                 ' round trip.
                 XMLHelper.ParseDouble(.StepNumber, e.Elements("stepNumber").Value)
-                ' Children are read back grouped by tag in this fixed order: motor, fx, messenger,
-                ' OSC, Modbus, group, locked group, delay, state, position, fx input, then the
-                ' three actions. Their interleaved order in the file is not kept, and this order
-                ' differs from the order Save writes them in, with state triggers read before
-                ' position triggers.
-                Dim mms = e.Elements("executees").Elements("motorMovement")
-                For Each x In mms
-                    ' The new step is passed as the owner of each loaded movement.
-                    MotorMoveDataMapper.Load(Of MotorMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
-                Next
-                Dim fxm = e.Elements("executees").Elements("fxMovement")
-                For Each x In fxm
-                    FxMoveDataMapper.Load(Of FxMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
-                Next
-                Dim mgm = e.Elements("executees").Elements("messengerMovement")
-                For Each x In mgm
-                    MessengerMoveDataMapper.Load(Of MessengerMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
-                Next
-                Dim osm = e.Elements("executees").Elements("oscMessageMovement")
-                For Each x In osm
-                    OSCMoveDataMapper.Load(Of OSCMessengerMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
-                Next
-                Dim msm = e.Elements("executees").Elements("modbusWriteCoilMovement")
-                For Each x In msm
-                    ModbusWriteCoilMoveDataMapper.Load(Of ModbusWriteCoilMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
-                Next
-
-                Dim gm = e.Elements("executees").Elements("groupMovement")
-                For Each x In gm
-                    GroupMoveDataMapper.Load(Of GroupMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
-                Next
-                Dim lgm = e.Elements("executees").Elements("lockedGroupMovement")
-                For Each x In lgm
-                    LockedGroupMoveDataMapper.Load(x, New StagehandMoveLoadParameters3(sst, Nothing))
-                Next
-
-                Dim dt = e.Elements("executees").Elements("delayTrigger")
-                For Each x In dt
-                    ' Triggers and actions get the step itself as their executor. Movements get it
-                    ' wrapped in load parameters instead.
-                    DelayTriggerDataMapper.Load(x, sst)
-                Next
-                Dim st = e.Elements("executees").Elements("stateTrigger")
-                For Each x In st
-                    StateTriggerDataMapper.Load(x, sst)
-                Next
-                Dim pt = e.Elements("executees").Elements("positionTrigger")
-                For Each x In pt
-                    PositionTriggerDataMapper.Load(x, sst)
-                Next
-                Dim fxt = e.Elements("executees").Elements("fxInputTrigger")
-                For Each x In fxt
-                    FxInputTriggerDataMapper.Load(x, sst)
-                Next
-
-                Dim ma = e.Elements("executees").Elements("motorUpdateAction")
-                For Each x In ma
-                    MotorUpdateActionDataMapper.Load(x, sst)
-                Next
-                Dim mma = e.Elements("executees").Elements("motorMethodAction")
-                For Each x In mma
-                    MotorMethodActionDataMapper.Load(x, sst)
-                Next
-                Dim pbu = e.Elements("executees").Elements("playbackUpdateAction")
-                For Each x In pbu
-                    PlaybackUpdateActionDataMapper.Load(x, sst)
+                ' Children are read back in the order Save wrote them, each by the mapper for its
+                ' tag. Movements get the new step wrapped in load parameters as their owner;
+                ' triggers and actions get the step itself as their executor.
+                For Each x In e.Elements("executees").Elements()
+                    Select Case x.Name.ToString()
+                        Case "motorMovement"
+                            MotorMoveDataMapper.Load(Of MotorMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
+                        Case "fxMovement"
+                            FxMoveDataMapper.Load(Of FxMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
+                        Case "messengerMovement"
+                            MessengerMoveDataMapper.Load(Of MessengerMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
+                        Case "oscMessageMovement"
+                            OSCMoveDataMapper.Load(Of OSCMessengerMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
+                        Case "modbusWriteCoilMovement"
+                            ModbusWriteCoilMoveDataMapper.Load(Of ModbusWriteCoilMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
+                        Case "groupMovement"
+                            GroupMoveDataMapper.Load(Of GroupMovement)(x, New StagehandMoveLoadParameters3(sst, Nothing))
+                        Case "lockedGroupMovement"
+                            LockedGroupMoveDataMapper.Load(x, New StagehandMoveLoadParameters3(sst, Nothing))
+                        Case "delayTrigger"
+                            DelayTriggerDataMapper.Load(x, sst)
+                        Case "stateTrigger"
+                            StateTriggerDataMapper.Load(x, sst)
+                        Case "positionTrigger"
+                            PositionTriggerDataMapper.Load(x, sst)
+                        Case "fxInputTrigger"
+                            FxInputTriggerDataMapper.Load(x, sst)
+                        Case "motorUpdateAction"
+                            MotorUpdateActionDataMapper.Load(x, sst)
+                        Case "motorMethodAction"
+                            MotorMethodActionDataMapper.Load(x, sst)
+                        Case "playbackUpdateAction"
+                            PlaybackUpdateActionDataMapper.Load(x, sst)
+                    End Select
                 Next
 
                 ' Only a Sequence executor takes the step as its Executor and adds it to its
