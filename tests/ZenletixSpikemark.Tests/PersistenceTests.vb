@@ -327,6 +327,25 @@ Public Class PersistenceTests
     End Sub
 
     <Fact>
+    Public Sub StepMovesOpenInTheOrderTheyWereSaved()
+        Dim m = AddMotor()
+        Dim fx = Show.Instance.Stagehands.AddNewFx()
+        Dim cue = AddMoveCue(Show.Instance.PlaybackManager.AddPlayback(), m, 5)
+        Dim stp = cue.GetChildrenOfType(Of SequenceStep)().Single()
+        stp.AddNewFxMovement(fx)
+        stp.AddNewMotorMovement(AddMotor()).Position = New Spikes.Spike(7)
+        Dim file = Path.Combine(_dir, "Show.avs")
+        Call New Disk(file, Show.Instance).Save()
+        Show.Instance.ClearShow()
+
+        Dim opened = New Disk(file, Show.Instance).Load()
+
+        Dim back = opened.Cues.Single().GetChildrenOfType(Of SequenceStep)().Single()
+        Assert.Equal({GetType(MotorMovement), GetType(FxMovement), GetType(MotorMovement)}, back.Children.Select(Function(c) c.GetType()))
+        Assert.Equal(7.0, DirectCast(back.Children(2), MotorMovement).Position.Value)
+    End Sub
+
+    <Fact>
     Public Sub NestedTriggersOpenUnderTheTriggerTheyWereSavedUnder()
         Dim m = AddMotor()
         Dim pb = Show.Instance.PlaybackManager.AddPlayback()
