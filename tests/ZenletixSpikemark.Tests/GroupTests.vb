@@ -53,6 +53,25 @@ Public Class GroupTests
                     $"group {group.State.StateName} at {String.Join(", ", group.Motors.Select(Function(m) m.Position.Value))}")
     End Sub
 
+    ''' <summary>
+    ''' A soft stop while the next group movement waits loaded: the group reports stopping until
+    ''' both motors have stopped, and the waiting movement no longer stands loaded.
+    ''' </summary>
+    <Fact>
+    Public Sub SoftStopWithTheNextMovementLoadedWaitsForBothMotorsToStop()
+        Dim group = NewGroupOfTwo()
+        RunGroupTo(group, 50000)
+        Assert.True(WaitFor(Function() group.Motors.All(Function(m) m.Speed.Value > 0)), $"group {group.State.StateName}")
+        Dim nextMove As New GroupMovement(group, True)
+        group.LoadMovement(nextMove)
+        Assert.True(WaitFor(Function() group.State.StateName = "GroupMoveRunningWithAnotherLoaded"), $"group {group.State.StateName}")
+        group.SoftStop()
+        Assert.False(group.State.IsIdle AndAlso group.Motors.Any(Function(m) m.Speed.Value > 0), $"group {group.State.StateName} while its motors still move")
+        Assert.True(WaitFor(Function() group.State.IsIdle AndAlso group.Motors.All(Function(m) m.IsIdle AndAlso m.Speed.Value = 0)),
+                    $"group {group.State.StateName} at {String.Join(", ", group.Motors.Select(Function(m) m.Position.Value))}")
+        Assert.Null(group.LoadedMovement)
+    End Sub
+
     <Fact>
     Public Sub OnlyMotorsWithTheSameKindOfControllerJoinAGroup()
         Dim group = NewGroupOfTwo()

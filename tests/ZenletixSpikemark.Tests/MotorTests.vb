@@ -97,6 +97,29 @@ Public Class MotorTests
     End Sub
 
     ''' <summary>
+    ''' The e-stop is released while a drive fault is shown: once the drive fault clears the motor
+    ''' leaves the faults, and a second press is an e-stop again. Each report goes to the state
+    ''' only when it differs from the flag, as a status does.
+    ''' </summary>
+    <Fact>
+    Public Sub EStopReleasedDuringADriveFaultIsNotReturnedToAndIsHeardWhenPressedAgain()
+        Dim m As New Motor()
+        Dim report = Sub(stopped As Boolean)
+                         If stopped <> m.Faults.EStop Then m.State.EStopChanged(stopped)
+                     End Sub
+        Dim eStop = m.States(MotorState.MotorStateEnum.EStop)
+        report(True)
+        Assert.Same(eStop, m.State)
+        m.Faults.DriveFault = Stagehand.SwitchState.Activated
+        Assert.Same(m.States(MotorState.MotorStateEnum.DriveFault), m.State)
+        report(False)
+        m.Faults.DriveFault = Stagehand.SwitchState.Clear
+        Assert.NotSame(eStop, m.State)
+        report(True)
+        Assert.Same(eStop, m.State)
+    End Sub
+
+    ''' <summary>
     ''' As the Load Cells menu's Alarms Off and Alarms On commands pass False and True.
     ''' </summary>
     <Fact>
