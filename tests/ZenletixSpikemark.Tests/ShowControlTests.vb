@@ -143,6 +143,82 @@ Public Class ShowControlTests
     End Sub
 
     ''' <summary>
+    ''' A jog panel whose selection, and so its jog manager, can change while a jog is held.
+    ''' </summary>
+    Private Class JogPanel
+        Implements IJogManagerProvider
+
+        Private _jogManager As IJogManager
+
+        Public Sub New(jogManager As IJogManager)
+            _jogManager = jogManager
+        End Sub
+
+        Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+        Public ReadOnly Property JogManager As IJogManager Implements IJogManagerProvider.JogManager
+            Get
+                Return _jogManager
+            End Get
+        End Property
+
+        Public Sub SelectJogManager(jogManager As IJogManager)
+            _jogManager = jogManager
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("JogManager"))
+        End Sub
+    End Class
+
+    Private Shared Function JogSelection(ParamArray hands As Stagehand()) As IdentityStagehandList
+        Return New IdentityStagehandList(hands, Show.Instance.Stagehands)
+    End Function
+
+    ''' <summary>
+    ''' A selection changed while the console's jog button is held is taken once the button is let go.
+    ''' </summary>
+    <Fact>
+    Public Sub TheJogModuleTakesASelectionMadeDuringAJogWhenTheJogEnds()
+        Dim first = NewIdleMotor(), second = NewIdleMotor()
+        first.Name = "Stage Left"
+        second.Name = "Stage Right"
+        Dim panel As New JogPanel(New MotorsJogManager(JogSelection(first)))
+        Dim jog As New JogModule(panel)
+        jog.JogButtonDown()
+        panel.SelectJogManager(New MotorsJogManager(JogSelection(second)))
+        Assert.Equal(first.Name, jog.JogStatus.JoggingName)
+        jog.JogButtonUp()
+        Assert.Equal(second.Name, jog.JogStatus.JoggingName)
+    End Sub
+
+    ''' <summary>
+    ''' A step that one motor of a multi-jog cannot take past its limit is taken by none of them.
+    ''' </summary>
+    <Fact>
+    Public Sub AMultiJogStepStopsAtTheLimitOfAnyOfItsMotors()
+        Dim free = NewIdleMotor(), nearLimit = NewIdleMotor()
+        nearLimit.Position.MaxForward = nearLimit.Position.Value + 0.5
+        Dim jog As New MotorsJogManager(JogSelection(free, nearLimit))
+        jog.PrepJog()
+        jog.IncrementJogPosition(1, 0)
+        Assert.Equal(0.0, free.IncrementalJogIncrementAmount)
+        Assert.Equal(0.0, nearLimit.IncrementalJogIncrementAmount)
+        Assert.Equal("0.00", jog.IncrementAmount)
+        jog.EndJog()
+    End Sub
+
+    ''' <summary>
+    ''' An e-stop node that was reported engaged shows Unknown once it is reset.
+    ''' </summary>
+    <Fact>
+    Public Sub AResetEStopNodeNoLongerShowsEngaged()
+        Dim node As New ShowstopperNode(3)
+        node.Status = ShowstopperNode.ShowstopperNodeStatus.Engaged
+        node.Status = ShowstopperNode.ShowstopperNodeStatus.Engaged
+        Assert.True(node.IsFaulted)
+        node.Reset()
+        Assert.Equal(ShowstopperNode.ShowstopperNodeStatus.Unknown, node.Status)
+    End Sub
+
+    ''' <summary>
     ''' The go button on playback 1's port runs the playback's loaded cue and the motor moves.
     ''' </summary>
     <Fact>
