@@ -51,8 +51,8 @@ Public Class CubeFaceModel
 
     Private Sub PreviewMouseUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonUp
         Dim upTick = GetTick()
-        ' Both ticks are non-negative, so this subtraction cannot overflow Integer.
-        If upTick - _downTick <= FACE_TICK_THRESHOLD Then
+        ' The ticks wrap to 0 after about 24.9 days, so the difference is taken modulo 2^31.
+        If ((CLng(upTick) - _downTick) And Integer.MaxValue) <= FACE_TICK_THRESHOLD Then
             RaiseEvent FaceClicked(Me)
         End If
     End Sub
