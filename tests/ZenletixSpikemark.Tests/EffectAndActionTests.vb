@@ -166,6 +166,28 @@ Public Class EffectAndActionTests
             IO.File.Delete(file)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' An action put in place of another on an input: edits to the new one mark the Fx for saving,
+    ''' edits to the one it replaced no longer do.
+    ''' </summary>
+    <Fact>
+    Public Sub FxActionReplacedOnAnInputMarksTheFxDirty()
+        Dim fx = Show.Instance.Stagehands.AddNewFx()
+        Dim replaced As New ActivateOutputFxAction(fx, 1)
+        Dim replacement As New ActivateOutputFxAction(fx, 2)
+        fx.AddInputAction(1, replaced)
+        fx.Input1Actions(0) = replacement
+
+        fx.IsDirty = False
+        replaced.IsDirty = False
+        replaced.Output = 4
+        Assert.False(fx.IsDirty, "the replaced action still marks the Fx")
+
+        replacement.IsDirty = False
+        replacement.Output = 3
+        Assert.True(fx.IsDirty, "the new action does not mark the Fx")
+    End Sub
 #End Region
 
 End Class

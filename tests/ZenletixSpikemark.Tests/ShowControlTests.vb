@@ -484,4 +484,110 @@ Public Class ShowControlTests
     End Sub
 #End Region
 
+#Region "OSC and UDP wire"
+    ''' <summary>
+    ''' A blob goes out as OSC 1.0 lays it out (big-endian size, data, nulls to a multiple of 4), and
+    ''' a message read back from those bytes keeps the blob and the argument after it.
+    ''' </summary>
+    <Fact>
+    Public Sub OscBlobIsSentBigEndianAndReadBackWithTheArgumentAfterIt()
+        Dim message As New OpenSoundControl.Message("/a")
+        message.AddBlobArgument(New Byte() {1, 2, 3})
+        message.AddIntArgument(7)
+        Dim bytes = message.EncodeMessage()
+        Assert.Equal(New Byte() {AscW("/"c), AscW("a"c), 0, 0, AscW(","c), AscW("b"c), AscW("i"c), 0,
+                                 0, 0, 0, 3, 1, 2, 3, 0, 0, 0, 0, 7}, bytes)
+
+        Dim read As New OpenSoundControl.Message(bytes, DateTime.Now)
+        Assert.Equal(2, read.NumberOfArguments)
+        Assert.Equal(New Byte() {1, 2, 3}, DirectCast(read.Arguments(0).Data, Byte()))
+        Assert.Equal(7, read.Arguments(1).Data)
+    End Sub
+
+    ''' <summary>
+    ''' A message typed as text, as an OSC messenger movement holds it, reads "1.5" as 1.5 on a
+    ''' machine whose culture writes decimals with a comma.
+    ''' </summary>
+    <Fact>
+    Public Sub OscMessageTextReadsAFloatTheSameInACommaDecimalCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim message As New OpenSoundControl.Message()
+            message.ParseString("/cue/12/go,1.5")
+            Assert.Equal(1.5F, message.Arguments(0).Data)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A handler that fails on one datagram does not stop the OSC listener: the next datagram is
+    ''' still received.
+    ''' </summary>
+    <Fact>
+    Public Sub OscListenerGoesOnAfterAHandlerFails()
+        Dim connection As OpenSoundControl.ReceiveConnection
+        Using free As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            connection = New OpenSoundControl.ReceiveConnection(DirectCast(free.Client.LocalEndPoint, IPEndPoint).Port)
+        End Using
+        Dim received As New ConcurrentQueue(Of String)
+        AddHandler connection.OSCMessageReceived,
+            Sub(bytes, senderIp)
+                received.Enqueue(Text.Encoding.ASCII.GetString(bytes))
+                If received.Count = 1 Then Throw New InvalidOperationException("handler failed")
+            End Sub
+        connection.Connect()
+        Try
+            Using sender As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+                For Each datagram In {"first", "second"}
+                    Dim bytes = Text.Encoding.ASCII.GetBytes(datagram)
+                    sender.Send(bytes, bytes.Length, "127.0.0.1", connection.Port)
+                    Assert.True(WaitFor(Function() received.Contains(datagram), 5), $"{datagram} not received")
+                Next
+            End Using
+        Finally
+            connection.Disconnect()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' An output stopped and at once started again keeps sending, while a display of its output
+    ''' rate takes its time to show the rate going to 0: the stopped pump does not close the new
+    ''' connection.
+    ''' </summary>
+    <Fact>
+    Public Sub ShowControlOutputStoppedAndStartedAgainKeepsSending()
+        Using receiver As New UdpClient()
+            receiver.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+            receiver.Client.Bind(New IPEndPoint(IPAddress.Loopback, 0))
+            receiver.Client.ReceiveTimeout = 5000
+            Dim connection As New UDPShowControl.UDPShowControlConnection("127.0.0.1", DirectCast(receiver.Client.LocalEndPoint, IPEndPoint).Port)
+            Dim remote As New IPEndPoint(IPAddress.Any, 0)
+            connection.StartSendingMessages()
+            Try
+                For Each message In {"GO 1", "GO 2"}
+                    Threading.Thread.Sleep(50)
+                    connection.AddOutputMessageToQueue(message)
+                    Assert.Equal(message, Text.Encoding.ASCII.GetString(receiver.Receive(remote)))
+                Next
+                Assert.True(WaitFor(Function() connection.OutputRate > 0, 5))
+                AddHandler connection.PropertyChanged,
+                    Sub(sender, e)
+                        If e.PropertyName = "OutputRate" AndAlso connection.OutputRate = 0 Then Threading.Thread.Sleep(500)
+                    End Sub
+
+                connection.StopSendingMessages()
+                connection.StartSendingMessages()
+                Threading.Thread.Sleep(1000)
+                Assert.True(connection.IsSending, "stopped by the old pump")
+                connection.AddOutputMessageToQueue("GO 5")
+                Assert.Equal("GO 5", Text.Encoding.ASCII.GetString(receiver.Receive(remote)))
+            Finally
+                connection.StopSendingMessages()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
