@@ -67,6 +67,29 @@ Public Class EffectAndActionTests
             device.Stop()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' A step's playback update action that sets playback 2's speed to 0, in a cue duplicated as
+    ''' the cue list's duplicate command does: running the copy on playback 1 stops playback 2.
+    ''' </summary>
+    <Fact>
+    Public Sub DuplicatedCueKeepsAPlaybackActionSettingSpeedZero()
+        Dim pb1 = Show.Instance.PlaybackManager.AddPlayback()
+        Dim pb2 = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue As Cue = Nothing
+        Dim action = AddCueStep(pb1, cue).AddNewPlaybackAction()
+        action.TargetPlayback = pb2
+        action.SetProperty("Speed", 0)
+
+        Dim copy = DirectCast(cue.Duplicate(Nothing), Cue)
+        copy.CueNumber = Show.Instance.Cues.GetNextNewValidID()
+        Show.Instance.Cues.InsertOrdered(copy)
+        Show.Instance.PlaybackManager.LoadCue(copy)
+        pb1.Go()
+
+        Assert.True(WaitFor(Function() copy.Status = MovementStateEnum.complete), $"copy {copy.Status}")
+        Assert.Equal(0, pb2.Speed)
+    End Sub
 #End Region
 
 #Region "Fx input actions"

@@ -144,4 +144,33 @@ Public Class TriggerTests
         Assert.True(IsAt(follower, 3), $"follower at {follower.Position.Value}")
     End Sub
 
+    ''' <summary>
+    ''' A completion trigger watching a step of a cue on another playback that has run before:
+    ''' loading that cue again resets the step, which does not fire the trigger; the step's next
+    ''' arrival does.
+    ''' </summary>
+    <Fact>
+    Public Sub CompletionTriggerWaitsForTheReloadedStepToArriveAgain()
+        Dim lead = AddMotor(), other = AddMotor(), follower = AddMotor()
+        Dim pb2 = Show.Instance.PlaybackManager.AddPlayback()
+        Dim pb As Playback = Nothing, cue As Cue = Nothing
+        Dim stepOne = FirstStep(lead, 8, 2, pb, cue)
+        Dim watchedCue = AddMoveCue(pb2, other, 2)
+        Dim watched = watchedCue.GetChildrenOfType(Of SequenceStep)().Single()
+        AddMove(DirectCast(stepOne.AddNewStateTrigger(watched).Executee, SequenceStep), follower, 3)
+        Show.Instance.PlaybackManager.LoadCue(watchedCue)
+        pb2.Go()
+        Assert.True(WaitFor(Function() watchedCue.State.IsComplete), $"watched {watchedCue.Status}")
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        Assert.True(WaitFor(Function() lead.Position.Value > 0), $"lead {lead.State}")
+
+        Show.Instance.PlaybackManager.LoadCue(watchedCue)
+
+        Threading.Thread.Sleep(300)
+        Assert.Equal(0.0, follower.Position.Value)
+        pb2.Go()
+        Assert.True(WaitFor(Function() IsAt(follower, 3)), $"follower at {follower.Position.Value}")
+    End Sub
+
 End Class
