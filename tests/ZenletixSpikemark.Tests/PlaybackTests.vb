@@ -63,6 +63,43 @@ Public Class PlaybackTests
         Assert.Equal(MovementStateEnum.unloaded, first.Status)
     End Sub
 
+    ''' <summary>
+    ''' As the cue list does when the operator loads a later cue: the cue between stays unloaded.
+    ''' </summary>
+    <Fact>
+    Public Sub LoadingALaterCueLeavesTheCueBetweenUnloaded()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim first = AddMoveCue(pb, motor, 2)
+        Dim between = AddMoveCue(pb, motor, 4)
+        Dim later = AddMoveCue(pb, motor, 6)
+        Show.Instance.PlaybackManager.LoadCue(first)
+
+        Show.Instance.PlaybackManager.LoadCue(later)
+
+        Assert.Same(later, Show.Instance.PlaybackManager.CurrentCue)
+        Assert.Equal(MovementStateEnum.unloaded, between.Status)
+    End Sub
+
+    ''' <summary>
+    ''' As the quick cue panel does when the operator picks another playback: the quick move loaded
+    ''' there runs on its go.
+    ''' </summary>
+    <Fact>
+    Public Sub QuickCueLoadedOnAnotherPlaybackRunsThere()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim pb2 = Show.Instance.PlaybackManager.AddPlayback()
+        Dim manager As New QuickCueManager(New IdentityStagehandList({motor}, Show.Instance.Stagehands))
+        manager.Position = 3
+        manager.LoadToPlayback(pb, Show.Instance.PlaybackManager)
+
+        manager.LoadToPlayback(pb2, Show.Instance.PlaybackManager)
+        pb2.Go()
+
+        Assert.True(WaitFor(Function() IsAt(motor, 3)), $"motor {motor.State} at {motor.Position.Value}")
+    End Sub
+
     <Fact>
     Public Sub GoWaitsForHoldToRunWhenEnforced()
         Dim motor = AddMotor()
