@@ -143,8 +143,11 @@ Public Class PresetCollection
         If newItem Is Nothing Then Exit Sub
         Dim oldItem As Preset = _presets(index)
         _presets(index) = newItem
+        RemoveHandler oldItem.IsDirtyChanged, AddressOf HandlePresetIsDirtyChanged
+        AddHandler newItem.IsDirtyChanged, AddressOf HandlePresetIsDirtyChanged
         RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Replace, newItem, oldItem, index))
         ActivityLog.LogInfo(Me, $"Replaced {oldItem} with {newItem}")
+        IsDirty = True
     End Sub
 
     ''' <summary>
