@@ -170,6 +170,40 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub UpdateSpikePositionSetsTheNamedMotorsSpikeWithNoStagehandSelected()
+        Dim spike As New Spikes.Spike("Mark", _motor.Position.Value + 1000)
+        _motor.Spikes.Add(spike)
+        Dim spikes = Connect("/Spike", New ConcurrentQueue(Of JObject))
+
+        spikes.Send(JsonConvert.SerializeObject(New With {.Action = "UpdateSpikePosition", .MotorId = _motor.ID.ToString(), .SpikeId = spike.ID.ToString()}))
+        Assert.True(WaitFor(Function() spike.Value = _motor.Position.Value), $"spike {spike.Value}, motor at {_motor.Position.Value}")
+    End Sub
+
+    <Fact>
+    Public Sub DeactivateAllOnAGroupDeactivatesItsMotorsWithNoStagehandSelected()
+        Dim group = Show.Instance.Stagehands.OfType(Of MotorGroup)().Single()
+        Assert.True(WaitFor(Function() group.Motors.All(Function(m) m.Active)), "group motors not active")
+        Dim groups = Connect("/MotorGroup", New ConcurrentQueue(Of JObject))
+
+        groups.Send(JsonConvert.SerializeObject(New With {.Action = "DeactivateAll", .Id = group.ID.ToString(), .Value = 0}))
+        Assert.True(WaitFor(Function() group.Motors.All(Function(m) Not m.Active)), "group motors still active")
+    End Sub
+
+    ''' <summary>
+    ''' A position the drive cannot take (too many counts) is only logged; the next message on
+    ''' the same socket is still handled.
+    ''' </summary>
+    <Fact>
+    Public Sub ResetPositionThatFailsLeavesTheMotorSocketWorking()
+        PostStagehand(_motor.ID)
+        Dim motors = Connect("/Motor", New ConcurrentQueue(Of JObject))
+
+        motors.Send(JsonConvert.SerializeObject(New With {.Action = "ResetPosition", .Id = _motor.ID.ToString(), .Value = 1.0E+15}))
+        motors.Send(JsonConvert.SerializeObject(New With {.Action = "ChangeMaxFwd", .Id = _motor.ID.ToString(), .Value = 12345}))
+        Assert.True(WaitFor(Function() _motor.Position.MaxForward = 12345), $"MaxForward {_motor.Position.MaxForward}")
+    End Sub
+
+    <Fact>
     Public Sub WithoutHtrPingTheWatchdogStopsMotion()
         Dim motion = Connect("/Motor/Motion", New ConcurrentQueue(Of JObject))
         StartJogging(motion)
