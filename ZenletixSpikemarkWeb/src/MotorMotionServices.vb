@@ -30,57 +30,57 @@ Public Class MotorMotionServices
     Protected Overrides Sub OnMessage(ByVal e As MessageEventArgs)
 
 
-        Dim json As MotorMotionSocketMessage = JsonConvert.DeserializeObject(Of MotorMotionSocketMessage)(e.Data)
-        If json.Action = "StopMotion" Then
+        Dim message As MotorMotionSocketMessage = JsonConvert.DeserializeObject(Of MotorMotionSocketMessage)(e.Data)
+        If message.Action = "StopMotion" Then
             Me.StopMovement()
             Return
         End If
-        If json.Action = "EndGroupEJog" Then
+        If message.Action = "EndGroupEJog" Then
             Me.EndGroupEncoderJog()
             Return
         End If
-        If json.Action = "AllowMotion" Then
+        If message.Action = "AllowMotion" Then
             Me.AllowMotion()
             Return
         End If
-        If json.Action = "SwitchToManualMode" Then
-            Me.SwitchToManualMode(json.Id)
+        If message.Action = "SwitchToManualMode" Then
+            Me.SwitchToManualMode(message.Id)
             Return
         End If
-        If json.Action = "HtrPing" Then
+        If message.Action = "HtrPing" Then
             Me.HtrPing()
             Return
         End If
-        If json.Action = "JogIt" Then
-            Me.JogIt(json.IntValue, json.Id)
+        If message.Action = "JogIt" Then
+            Me.JogIt(message.IntValue, message.Id)
             Return
         End If
-        If json.Action = "MoveMotorBy" Then
-            Me.MoveMotorBy(json.DoubleValue, json.Id)
+        If message.Action = "MoveMotorBy" Then
+            Me.MoveMotorBy(message.DoubleValue, message.Id)
             Return
         End If
 
-        If json.Action = "MotorIncrementIs" Then
-            Me.MotorIncrementIs(json.DoubleValue)
+        If message.Action = "MotorIncrementIs" Then
+            Me.MotorIncrementIs(message.DoubleValue)
             Return
         End If
-        If json.Action = "JogMode" Then
-            JogMode(json.Mode)
+        If message.Action = "JogMode" Then
+            JogMode(message.Mode)
             Return
         End If
-        If json.Action = "RunMode" Then
-            RunMode(json.Mode)
+        If message.Action = "RunMode" Then
+            RunMode(message.Mode)
             Return
         End If
-        If json.Action = "SpikeMode" Then
-            SpikeMode(json.Mode)
+        If message.Action = "SpikeMode" Then
+            SpikeMode(message.Mode)
             Return
         End If
-        If json.Action = "MoveToPosition" Then
-            Me.ExecuteSpike(json.Id)
+        If message.Action = "MoveToPosition" Then
+            Me.ExecuteSpike(message.Id)
             Return
         End If
-        If json.Action = "Success" Then
+        If message.Action = "Success" Then
             Sessions.Broadcast(JsonConvert.SerializeObject(New With {.Action = "Success", .Message = "You did it!"}))
             Return
         End If
@@ -117,10 +117,10 @@ Public Class MotorMotionServices
     ''' </summary>
     Public Shared Sub SetMotorIncrement(ByVal inc As Double)
         If SocketServer Is Nothing Then Return
-        Dim tObj = New With {.Action = "SetMotorIncrament", .Amount = inc}
+        Dim msg = New With {.Action = "SetMotorIncrament", .Amount = inc}
 
 
-        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(msg))
     End Sub
     ''' <summary>
     '''  Tells the client what the Run mode is
@@ -128,9 +128,9 @@ Public Class MotorMotionServices
     Public Shared Sub RunMode(ByVal mode As String)
         If SocketServer Is Nothing Then Return
         WebServer.Instance.Pendant.RunMode = mode
-        Dim tObj = New With {.Action = "RunMode", .Mode = mode}
+        Dim msg = New With {.Action = "RunMode", .Mode = mode}
 
-        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(msg))
     End Sub
 
     ''' <summary>
@@ -139,9 +139,9 @@ Public Class MotorMotionServices
     Public Shared Sub JogMode(ByVal mode As String)
         If SocketServer Is Nothing Then Return
         WebServer.Instance.Pendant.JogMode = mode
-        Dim tObj = New With {.Action = "JogMode", .Mode = mode}
+        Dim msg = New With {.Action = "JogMode", .Mode = mode}
 
-        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(msg))
     End Sub
     ''' <summary>
     '''  Tells the client what the Spike mode is
@@ -149,22 +149,22 @@ Public Class MotorMotionServices
     Public Shared Sub SpikeMode(ByVal mode As String)
         If SocketServer Is Nothing Then Return
         WebServer.Instance.Pendant.SpikeMode = mode
-        Dim tObj = New With {.Action = "SpikeMode", .Mode = mode}
-        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+        Dim msg = New With {.Action = "SpikeMode", .Mode = mode}
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(msg))
     End Sub
     ''' <summary>
     '''  Updates the spiking windows when things are running
     ''' </summary>
     Public Shared Sub UpdateSpikeStatus(ByVal status As String)
         If SocketServer Is Nothing Then Return
-        Dim tObj = New With {.Action = "MoveToSpikeStatus", .Status = status}
-        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+        Dim msg = New With {.Action = "MoveToSpikeStatus", .Status = status}
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(msg))
     End Sub
 
     Public Shared Sub NoJogPastSoftLimit()
         If SocketServer Is Nothing Then Return
-        Dim tObj = New With {.Action = "NoJogPastLimit"}
-        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(tObj))
+        Dim msg = New With {.Action = "NoJogPastLimit"}
+        SocketServer.WebSocketServices.Item(Path).Sessions.Broadcast(JsonConvert.SerializeObject(msg))
     End Sub
 
 #End Region
@@ -273,17 +273,17 @@ Public Class MotorMotionServices
     End Sub
 
     Sub SwitchToManualMode(ByVal mid As String)
-        Dim tS = WebServer.Instance.Pendant.SelectedStageHand
-        If tS = "0" Then Return
+        Dim selectedId = WebServer.Instance.Pendant.SelectedStageHand
+        If selectedId = "0" Then Return
         CreateJogManager()
         If JogManager IsNot Nothing Then
 
-            Dim x As Integer = 1
+            Dim startValue As Integer = 1
 
             If JogManager.GetType Is GetType(FxsJogManager) Then
-                x = Integer.Parse(CStr(tS(tS.Length - 1)))
+                startValue = Integer.Parse(CStr(selectedId(selectedId.Length - 1)))
             End If
-            JogManager.StartJog(x)
+            JogManager.StartJog(startValue)
             ShowGroupPosition()
         End If
     End Sub
@@ -301,22 +301,22 @@ Public Class MotorMotionServices
         If WebServer.Instance.Pendant.SelectedSpike = "0" Then Exit Sub
         If WebServer.Instance.Pendant.SelectedStageHand = "0" Then Exit Sub
         If WebServer.Instance.Pendant.MotionAllowed = False Then Exit Sub
-        Dim tm As Motor
-        tm = WebServer.Instance.Pendant.GetSelectedMotor()
+        Dim selectedMotor As Motor
+        selectedMotor = WebServer.Instance.Pendant.GetSelectedMotor()
 
-        If tm Is Nothing Then Exit Sub
+        If selectedMotor Is Nothing Then Exit Sub
 
         ' The pendant's move is the one LoadSpike loaded: a movement of no cue.
-        Dim mt As MotorMovement = TryCast(tm.LoadedMovement, MotorMovement)
-        If mt IsNot Nothing AndAlso mt.Executor Is Nothing Then
-            If Not mt.State.IsLoaded Then
+        Dim movement As MotorMovement = TryCast(selectedMotor.LoadedMovement, MotorMovement)
+        If movement IsNot Nothing AndAlso movement.Executor Is Nothing Then
+            If Not movement.State.IsLoaded Then
                 UpdateSpikeStatus("stopped")
                 Return
             End If
-            _mtsMotor = tm
+            _mtsMotor = selectedMotor
             AddHandler _mtsMotor.PropertyChanged, AddressOf HandleMotorProperty
 
-            tm.RunMovement(mt)
+            selectedMotor.RunMovement(movement)
             UpdateSpikeStatus("running")
         End If
 

@@ -624,10 +624,10 @@ Public Class MotorServices
             If (m IsNot Nothing) Then
                 Dim positionSet As Boolean = False
                 Try
-                    Dim ov As Double = m.Position.Value
+                    Dim oldPosition As Double = m.Position.Value
                     m.Position.Value = val
                     positionSet = True
-                    ActivityLog.Instance.AddLogItem(New LogItem("Pendant Reset Position", $"Old position: {ov} New position: {val}", TraceEventType.Information))
+                    ActivityLog.Instance.AddLogItem(New LogItem("Pendant Reset Position", $"Old position: {oldPosition} New position: {val}", TraceEventType.Information))
                 Catch ex As Exception
                     ActivityLog.Instance.LogException(ex)
                 End Try

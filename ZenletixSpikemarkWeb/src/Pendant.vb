@@ -186,9 +186,9 @@ Public Class Pendant
 
         For Each st In Show.Instance.Stagehands
             st.SoftStop()
-            Dim tempmotor = TryCast(st, Motor)
-            If tempmotor IsNot Nothing Then
-                tempmotor.SetAutoMode()
+            Dim m = TryCast(st, Motor)
+            If m IsNot Nothing Then
+                m.SetAutoMode()
             End If
         Next
     End Sub
@@ -284,9 +284,9 @@ Public Class Pendant
 
                 client.Connect()
 
-                Dim errors = client.RunCommand("sudo reboot")
-                If errors.Error <> "" Then
-                    errorString = errors.Error
+                Dim command = client.RunCommand("sudo reboot")
+                If command.Error <> "" Then
+                    errorString = command.Error
                 End If
 
                 client.Disconnect()
@@ -313,9 +313,9 @@ Public Class Pendant
 
                 client.Connect()
 
-                Dim errors = client.RunCommand("sudo shutdown -h now")
-                If errors.Error <> "" Then
-                    errorString = errors.Error
+                Dim command = client.RunCommand("sudo shutdown -h now")
+                If command.Error <> "" Then
+                    errorString = command.Error
                 End If
 
                 client.Disconnect()
@@ -434,14 +434,14 @@ Public Class Pendant
                     'Run update
                     RaiseEvent PendantFirmwareProgress("Executing upgrade", New EventArgs())
                     client.RunCommand("cd /home/pi")
-                    Dim errors = client.RunCommand("python3 upgrade_pendant.py")
-                    If errors.Error <> "" Then
+                    Dim command = client.RunCommand("python3 upgrade_pendant.py")
+                    If command.Error <> "" Then
 
-                        ActivityLog.Instance.AddLogItem(New LogItem("Pendant Firmware Update", errors.Error, TraceEventType.[Error]))
-                        Throw New Exception(errors.Error)
+                        ActivityLog.Instance.AddLogItem(New LogItem("Pendant Firmware Update", command.Error, TraceEventType.[Error]))
+                        Throw New Exception(command.Error)
                     Else
                         'Successful update
-                        Dim output = errors.Result.Split(vbLf)
+                        Dim output = command.Result.Split(vbLf)
                         ActivityLog.Instance.AddLogItem(New LogItem("Pendant Firmware Update", output(output.Count - 2), TraceEventType.Information))
                         If output(output.Count - 2).Trim <> "Pendant upgrade was successfully completed" Then
                             RaiseEvent PendantFirmwareProgress("Upgrade failed attempting to rollback.", New EventArgs())

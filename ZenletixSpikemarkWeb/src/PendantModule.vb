@@ -69,17 +69,17 @@ Public Class PendantModule
                  'Find the motor group
                  id = CStr(postdata("stagehandID"))
                  stagehandID = New Guid(id)
-                 Dim sh1 = spikemarkShow.Stagehands.GetById(stagehandID)
-                 If sh1 IsNot Nothing Then
-                     WebServer.Instance.Pendant.SelectedStageHand = sh1.ID.ToString
+                 Dim sh = spikemarkShow.Stagehands.GetById(stagehandID)
+                 If sh IsNot Nothing Then
+                     WebServer.Instance.Pendant.SelectedStageHand = sh.ID.ToString
                  End If
 
-                 Dim mg As MotorGroup = TryCast(sh1, MotorGroup)
+                 Dim mg As MotorGroup = TryCast(sh, MotorGroup)
                  If mg IsNot Nothing Then
                      Return JsonConvert.SerializeObject(New SimpleMotorGroup(mg))
                  Else
                      'Is it a motor?
-                     Dim m As Motor = TryCast(sh1, Motor)
+                     Dim m As Motor = TryCast(sh, Motor)
                      If m IsNot Nothing AndAlso mg Is Nothing Then
                          Return JsonConvert.SerializeObject(New SimpleMotor(m))
                      End If
@@ -104,12 +104,12 @@ Public Class PendantModule
                               Dim output As String = CStr(id.Chars(id.Length - 1))
                               id = id.Substring(0, id.Length - 1)
                               stagehandID = New Guid(id)
-                              Dim sh1 = spikemarkShow.Stagehands.GetById(stagehandID)
-                              If sh1 IsNot Nothing Then
-                                  WebServer.Instance.Pendant.SelectedStageHand = sh1.ID.ToString & output
+                              Dim sh = spikemarkShow.Stagehands.GetById(stagehandID)
+                              If sh IsNot Nothing Then
+                                  WebServer.Instance.Pendant.SelectedStageHand = sh.ID.ToString & output
                               End If
 
-                              Dim fx As Fx = TryCast(sh1, Fx)
+                              Dim fx As Fx = TryCast(sh, Fx)
                               If fx IsNot Nothing Then
                                   Dim simple As New Models.SimpleFx(fx)
 
@@ -150,23 +150,23 @@ Public Class PendantModule
                                              stagehandID = New Guid(id.Substring(0, id.Length - 1))
                                          End Try
 
-                                         Dim sh1 = spikemarkShow.Stagehands.GetById(stagehandID)
+                                         Dim sh = spikemarkShow.Stagehands.GetById(stagehandID)
 
-                                         Dim mg = TryCast(sh1, MotorGroup)
+                                         Dim mg = TryCast(sh, MotorGroup)
                                          If mg IsNot Nothing Then
                                              Return JsonConvert.SerializeObject(New SimpleMotorGroup(mg))
                                          Else
                                              'Is it a motor?
-                                             Dim m As Motor = TryCast(sh1, Motor)
+                                             Dim m As Motor = TryCast(sh, Motor)
                                              If m IsNot Nothing AndAlso mg Is Nothing Then
                                                  Return JsonConvert.SerializeObject(New SimpleMotor(m))
                                              Else
                                                  'Is it am FX ?
-                                                 Dim f = TryCast(sh1, Fx)
+                                                 Dim f = TryCast(sh, Fx)
                                                  If f IsNot Nothing Then
                                                      Dim simple As New Models.SimpleFx(f)
-                                                     Dim name = CStr(id.Chars(id.Length - 1))
-                                                     simple.Output = CInt(name)
+                                                     Dim output = CStr(id.Chars(id.Length - 1))
+                                                     simple.Output = CInt(output)
 
                                                      Select Case simple.Output
                                                          Case 1

@@ -99,11 +99,11 @@ Public Class SpikeService
 
     Public Sub UpdateSpikePosition(mid As String, sid As String)
         If Not sid = "0" Then
-            Dim smid = New Guid(mid)
-            Dim ssid = New Guid(sid)
-            Dim motor = TryCast(Show.Instance.Stagehands.GetById(smid), Motor)
+            Dim motorId = New Guid(mid)
+            Dim spikeId = New Guid(sid)
+            Dim motor = TryCast(Show.Instance.Stagehands.GetById(motorId), Motor)
             If Not motor Is Nothing Then
-                Dim spike = motor.GetSpikeByID(ssid)
+                Dim spike = motor.GetSpikeByID(spikeId)
                 spike.Value = motor.Position.Value
             End If
         End If

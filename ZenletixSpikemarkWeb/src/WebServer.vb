@@ -88,14 +88,14 @@ Public Class WebServer
     ''' </summary>
     Public ReadOnly Property LocalAddress() As String
         Get
-            Dim temp As String = Zenletix.SpikemarkCore.Show.Instance.SpikemarkIPAddr
-            If temp Is Nothing Then
+            Dim address As String = Zenletix.SpikemarkCore.Show.Instance.SpikemarkIPAddr
+            If address Is Nothing Then
                 Return DEFAULT_IP
             Else
-                If Not _pattern.IsMatch(temp) Then
+                If Not _pattern.IsMatch(address) Then
                     Return DEFAULT_IP
                 End If
-                Return temp
+                Return address
             End If
         End Get
     End Property
@@ -141,9 +141,9 @@ Public Class WebServer
         ActivityLog.Instance.AddLogItem(New LogItem("Web Server", String.Format("Connecting to: http://{0}:{1}", LocalAddress, LocalPort), TraceEventType.Information))
 
         _bootstrapper = New CustomBootstrapper(WebShow)
-        Dim _nancyConfig = New HostConfiguration With {.UrlReservations = New UrlReservations With {.CreateAutomatically = True}}
+        Dim nancyConfig = New HostConfiguration With {.UrlReservations = New UrlReservations With {.CreateAutomatically = True}}
         ' Nancy listens only on loopback. The port must match HttpHost in the proxy configuration.
-        Dim _myUri As New Uri("http://localhost:8081")
+        Dim nancyUri As New Uri("http://localhost:8081")
 
         Dim pendants As New List(Of String)
         ' The whitelist holds only the pendant address read at start. A later change to PendantIP
@@ -161,7 +161,7 @@ Public Class WebServer
             .WhiteList = pendants,
             .EnableWhiteList = _lockDown}
 
-        _httpServer = New NancyHost(_myUri, _bootstrapper, _nancyConfig)
+        _httpServer = New NancyHost(nancyUri, _bootstrapper, nancyConfig)
         ' The port must match WebSocketHost in the proxy configuration.
         _socketServer = New WebSocketServer("ws://0.0.0.0:8082")
         ' Handshakes arrive through the proxy rather than straight from the client, so this lets
@@ -430,16 +430,16 @@ Public Class WebServer
     End Sub
 
     Private Sub HandleStagehandRemoved(sender As Zenletix.SpikemarkCore.Stagehand)
-        Dim eventSender As Zenletix.SpikemarkCore.MotorGroup = TryCast(sender, Zenletix.SpikemarkCore.MotorGroup)
+        Dim mg As Zenletix.SpikemarkCore.MotorGroup = TryCast(sender, Zenletix.SpikemarkCore.MotorGroup)
         Dim m As Zenletix.SpikemarkCore.Motor = TryCast(sender, Zenletix.SpikemarkCore.Motor)
         Dim fx As Zenletix.SpikemarkCore.Fx = TryCast(sender, Zenletix.SpikemarkCore.Fx)
 
 
-        If eventSender IsNot Nothing Then
-            MotorGroupServices.RemoveGroup(eventSender.ID)
+        If mg IsNot Nothing Then
+            MotorGroupServices.RemoveGroup(mg.ID)
         End If
 
-        If m IsNot Nothing AndAlso eventSender Is Nothing Then
+        If m IsNot Nothing AndAlso mg Is Nothing Then
             MotorServices.RemoveMotor(m.ID, False)
         End If
 
@@ -454,21 +454,21 @@ Public Class WebServer
     ''' in HandleStagehandCollectionChanged.
     ''' </summary>
     Private Sub HandleStagehandAdded(sender As Zenletix.SpikemarkCore.Stagehand)
-        Dim eventSender As Zenletix.SpikemarkCore.MotorGroup = TryCast(sender, Zenletix.SpikemarkCore.MotorGroup)
+        Dim mg As Zenletix.SpikemarkCore.MotorGroup = TryCast(sender, Zenletix.SpikemarkCore.MotorGroup)
         Dim m As Zenletix.SpikemarkCore.Motor = TryCast(sender, Zenletix.SpikemarkCore.Motor)
         Dim fx As Zenletix.SpikemarkCore.Fx = TryCast(sender, Zenletix.SpikemarkCore.Fx)
 
-        If eventSender IsNot Nothing Then
+        If mg IsNot Nothing Then
             ' Create takes its arguments by position, so this order must stay in step with
             ' SimpleMotorGroup.Create.
-            MotorGroupServices.NewGroupAdded(SimpleMotorGroup.Create(eventSender.ID, eventSender.Name, eventSender.Position.Value, eventSender.Position.STD, SimpleMotorGroup.PosUnitsToSymbols(eventSender.Position.Units),
-                eventSender.Connection.Status.Equals(Zenletix.SpikemarkCore.ConnectionState.Connected), eventSender.Faults.DriveFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
-                eventSender.Faults.BrakeFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), eventSender.Faults.UltimateLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
-                eventSender.Faults.FwdLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), eventSender.Faults.RevLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
-                eventSender.Faults.EStop, eventSender.Speed.DefaultValue, eventSender.Speed.DefaultAccel, eventSender.Speed.MinJoggingPercentage, eventSender.Speed.MaxJoggingPercentage, eventSender.Active, False,
-                eventSender.State.IsFaulted))
+            MotorGroupServices.NewGroupAdded(SimpleMotorGroup.Create(mg.ID, mg.Name, mg.Position.Value, mg.Position.STD, SimpleMotorGroup.PosUnitsToSymbols(mg.Position.Units),
+                mg.Connection.Status.Equals(Zenletix.SpikemarkCore.ConnectionState.Connected), mg.Faults.DriveFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                mg.Faults.BrakeFault.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), mg.Faults.UltimateLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                mg.Faults.FwdLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated), mg.Faults.RevLimitSwitch.Equals(Zenletix.SpikemarkCore.Stagehand.SwitchState.Activated),
+                mg.Faults.EStop, mg.Speed.DefaultValue, mg.Speed.DefaultAccel, mg.Speed.MinJoggingPercentage, mg.Speed.MaxJoggingPercentage, mg.Active, False,
+                mg.State.IsFaulted))
         End If
-        If m IsNot Nothing AndAlso eventSender Is Nothing Then
+        If m IsNot Nothing AndAlso mg Is Nothing Then
             ' Positional arguments must match SimpleMotor.Create. The fault-tolerance, weight and
             ' not-moving flags are true only when m.State is that exact instance from m.States.
             MotorServices.NewMotorAdded(
@@ -568,9 +568,9 @@ Public Class WebServer
     Private Sub CheckMotorState(ByVal m As Zenletix.SpikemarkCore.Motor, ByVal isGrouped As Boolean)
         Dim motorEStopped As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.EStop))
         Dim motorDriveFault As Boolean = Object.ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.DriveFault))
-        Dim motorPBFault As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.StagehandBusyFault))
-        Dim motorFaultTriggered As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.PositionError))
-        Dim motorMightBeFaulted As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.GroupError))
+        Dim motorBusyFault As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.StagehandBusyFault))
+        Dim motorPositionError As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.PositionError))
+        Dim motorGroupError As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.GroupError))
         Dim motorIsConnected As Boolean = m.Connection.Status = Zenletix.SpikemarkCore.ConnectionState.Connected
 
         Dim motorOverweight As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.OverWeight))
@@ -580,17 +580,17 @@ Public Class WebServer
         Dim motorFwdInterlock As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.FwdInterlock))
         Dim motorRevInterlock As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.RevInterlock))
         Dim motorExternalFault As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.ExternalFault))
-        Dim motorStopped As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.SoftStopping))
+        Dim motorStopping As Boolean = ReferenceEquals(m.State, m.States(Zenletix.SpikemarkCore.MotorStates.MotorState.MotorStateEnum.SoftStopping))
 
         MotorServices.UpdateActive(m.Active, m.ID, isGrouped)
         If m.Active Then
-            If motorStopped Then
+            If motorStopping Then
                 MotorServices.StoppingTripped(True, m.ID, isGrouped)
             ElseIf motorEStopped Then
                 MotorServices.EStopTripped(True, m.ID, isGrouped)
-            ElseIf motorDriveFault Or motorPBFault Then
+            ElseIf motorDriveFault Or motorBusyFault Then
                 MotorServices.DriveFaultTripped(True, m.ID, isGrouped)
-            ElseIf motorFaultTriggered Then
+            ElseIf motorPositionError Then
                 MotorServices.UpdatePositionError(True, m.ID, isGrouped)
             ElseIf motorOverweight Then
                 MotorServices.OverweightTriggered(True, m.ID, isGrouped)
@@ -606,7 +606,7 @@ Public Class WebServer
                 MotorServices.RevInterlockTriggered(True, m.ID, isGrouped)
             ElseIf motorExternalFault Then
                 MotorServices.ExternalFaultTriggered(True, m.ID, isGrouped)
-            ElseIf motorMightBeFaulted Then
+            ElseIf motorGroupError Then
                 MotorServices.UpdateGroupError(True, m.ID, isGrouped)
             Else
                 MotorServices.UpdateMotorConnection(motorIsConnected, m.ID, isGrouped)
