@@ -96,11 +96,10 @@ Public Class SimpleMotor
                                   posErr As Boolean, grpErr As Boolean,
                                   fwdILock As Boolean, revILock As Boolean, allStp As Boolean,
                                   extFlt As Boolean, xGrv As Boolean, overweight As Boolean, underweight As Boolean, stopping As Boolean)
-        Dim sm As New SimpleMotor With {.ID = id, .Name = name, .Spikes = spikes, .Position = position, .PosUnits = posUnits, .Connected = connected, .DriveFault = driveFault, .BrakeFault = brakeFault, .UltimateLimit = ultimateLimit,
+        Return New SimpleMotor With {.ID = id, .Name = name, .Spikes = spikes, .Position = position, .PosUnits = posUnits, .Connected = connected, .DriveFault = driveFault, .BrakeFault = brakeFault, .UltimateLimit = ultimateLimit,
                                         .FwdLimit = fwdLimit, .RevLimit = revLimit, .EStop = eStop, .MaxFwd = maxFwd, .MinRev = minRev, .Active = active, .DefaultSpeed = speed, .DefaultAcel = acel, .MinJog = minJog, .MaxJog = maxJog,
                                         .PositionFault = posErr, .GroupFault = grpErr, .FwdInterlock = fwdILock, .RevInterlock = revILock, .AllStopInterlock = allStp, .ExternalFault = extFlt, .XGroove = xGrv,
                                         .Overweight = overweight, .Underweight = underweight, .Stopping = stopping}
-        Return sm
     End Function
 
     Public Shared Function PosUnitsToSymbols(units As PositionUnits)
@@ -178,9 +177,8 @@ Public Class SimpleMotorGroup
     ''' Position and STD are formatted exactly as in the MotorGroup constructor.
     ''' </summary>
     Public Shared Function Create(id As Guid, name As String, pos As Double, std As Double, posUnits As String, connected As Boolean, driveFault As Boolean, brakeFault As Boolean, ultLim As Boolean, fwd As Boolean, rev As Boolean, eStop As Boolean, speed As Double, acel As Double, minJog As Double, maxJog As Double, active As Boolean, posErr As Boolean, grpErr As Boolean) As SimpleMotorGroup
-        Dim sm As New SimpleMotorGroup With {.ID = id, .Name = name, .Position = $"{pos:N2} {Chr(177)} {std:N1}", .PosUnits = posUnits, .Connected = connected, .DriveFault = driveFault, .BrakeFault = brakeFault, .UltimateLimit = ultLim, .FwdLimit = fwd, .RevLimit = rev, .EStop = eStop,
+        Return New SimpleMotorGroup With {.ID = id, .Name = name, .Position = $"{pos:N2} {Chr(177)} {std:N1}", .PosUnits = posUnits, .Connected = connected, .DriveFault = driveFault, .BrakeFault = brakeFault, .UltimateLimit = ultLim, .FwdLimit = fwd, .RevLimit = rev, .EStop = eStop,
             .DefaultSpeed = speed, .DefaultAcel = acel, .MinJog = minJog, .MaxJog = maxJog, .Active = active, .PositionFault = posErr, .GroupFault = grpErr}
-        Return sm
     End Function
 
     Public Shared Function PosUnitsToSymbols(units As PositionUnits)
