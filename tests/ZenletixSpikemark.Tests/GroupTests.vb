@@ -124,7 +124,7 @@ Public Class GroupTests
     <Fact>
     Public Sub TheGroupsConnectionDisconnectsAndConnectsItsMotorsAndFollowsThem()
         Dim group = NewGroupOfTwo()
-        Dim connection = CType(group, Stagehand).Connection
+        Dim connection = group.Connection
         Dim statusTold As Integer
         AddHandler connection.PropertyChanged, Sub(s, e) If e.PropertyName = "Status" Then Threading.Interlocked.Increment(statusTold)
         Dim states = Function() $"group {group.State.StateName} {connection.Status}: {String.Join(", ", group.Motors.Select(Function(m) m.Connection.Status))}"
