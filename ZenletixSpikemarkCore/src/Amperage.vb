@@ -4,14 +4,14 @@
 ''' </summary>
 Public Class Amperage
     Public Sub New(value1 As Integer, timeStamp1 As Date, position1 As Integer)
-        _value = CDbl(value1 * MitsubishiConversions.OUTPUT_CURRENT_CONVERSION)
+        _value = value1 * MitsubishiConversions.OUTPUT_CURRENT_CONVERSION
         _TimeStamp = timeStamp1
         _Position = position1
         ' Integer.MinValue marks a reading that belongs to no cue.
         _CueNumber = Integer.MinValue
     End Sub
     Public Sub New(value1 As Double, timeStamp1 As Date, position1 As Integer, cueNumber1 As Integer)
-        _value = value1 * CDbl(MitsubishiConversions.OUTPUT_CURRENT_CONVERSION)
+        _value = value1 * MitsubishiConversions.OUTPUT_CURRENT_CONVERSION
         _TimeStamp = timeStamp1
         _CueNumber = cueNumber1
         _Position = position1

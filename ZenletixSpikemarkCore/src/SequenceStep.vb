@@ -84,7 +84,7 @@ Public Class SequenceStep
                 Dim child As IMotionParameters = TryCast(chidMotor, IMotionParameters)
                 If child Is Nothing Then Continue For
 
-                child.Acceleration = CDbl(value)
+                child.Acceleration = value
             Next
         End Set
     End Property
