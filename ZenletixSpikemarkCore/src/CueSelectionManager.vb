@@ -167,9 +167,7 @@ Public Class CueSelectionManager
 
     Public Function GetMovementsToRestoreCue(cue As Cue) As List(Of IGoable) Implements ICueSelectionManager.GetMovementsToRestoreCue
         Dim prev = cue.PreviousCue
-        Dim movesToRestore As New List(Of IGoable)
-
-        Return movesToRestore
+        Return New List(Of IGoable)
 
 
     End Function

@@ -16,8 +16,7 @@ Public Module Encryption
         Dim encoder As UTF8Encoding = New UTF8Encoding()
         Dim sha384Hasher As SHA384 = SHA384.Create()
         Dim hashedDataBytes As Byte() = sha384Hasher.ComputeHash(encoder.GetBytes(plainText))
-        Dim toBase64 As String = Convert.ToBase64String(hashedDataBytes)
-        Return toBase64
+        Return Convert.ToBase64String(hashedDataBytes)
     End Function
 
     ''' <summary>
