@@ -3,18 +3,18 @@
 ''' drive's output current conversion, as Hertz does for frequency.
 ''' </summary>
 Public Class Amperage
-    Public Sub New(value1 As Integer, timeStamp1 As Date, position1 As Integer)
-        _value = value1 * MitsubishiConversions.OUTPUT_CURRENT_CONVERSION
-        _TimeStamp = timeStamp1
-        _Position = position1
+    Public Sub New(value As Integer, timeStamp As Date, position As Integer)
+        _value = value * MitsubishiConversions.OUTPUT_CURRENT_CONVERSION
+        _TimeStamp = timeStamp
+        _Position = position
         ' Integer.MinValue marks a reading that belongs to no cue.
         _CueNumber = Integer.MinValue
     End Sub
-    Public Sub New(value1 As Double, timeStamp1 As Date, position1 As Integer, cueNumber1 As Integer)
-        _value = value1 * MitsubishiConversions.OUTPUT_CURRENT_CONVERSION
-        _TimeStamp = timeStamp1
-        _CueNumber = cueNumber1
-        _Position = position1
+    Public Sub New(value As Double, timeStamp As Date, position As Integer, cueNumber As Integer)
+        _value = value * MitsubishiConversions.OUTPUT_CURRENT_CONVERSION
+        _TimeStamp = timeStamp
+        _CueNumber = cueNumber
+        _Position = position
     End Sub
     ''' <summary>
     ''' Sentinel readings built from the Integer extremes, stamped with the current time at position

@@ -3,11 +3,11 @@
 ''' selected then (Integer.MinValue when none was).
 ''' </summary>
 Public Class DriveFaults
-    Public Sub New(fault1 As String, timeStamp1 As Date, cueNumber1 As Integer, Optional visable1 As Boolean = True)
-        _Fault = fault1
-        _TimeStamp = timeStamp1
-        _CueNumber = cueNumber1
-        _Visable = visable1
+    Public Sub New(fault As String, timeStamp As Date, cueNumber As Integer, Optional visible As Boolean = True)
+        _Fault = fault
+        _TimeStamp = timeStamp
+        _CueNumber = cueNumber
+        _Visable = visible
     End Sub
 
     Public ReadOnly Property Fault As String

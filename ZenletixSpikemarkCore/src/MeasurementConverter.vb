@@ -33,8 +33,8 @@ Public Class MeasurementConverter
         Return m * 3.2808399
     End Function
 
-    Public Shared Function ConvertInchesToFeet(f As Double)
-        Return f / 12
+    Public Shared Function ConvertInchesToFeet(inches As Double)
+        Return inches / 12
     End Function
 
 End Class
