@@ -287,12 +287,12 @@ Partial Public MustInherit Class BaseGoable
         If myOrderedList.Count = 0 Then Return Nothing
         ' The matches are kept in level order from headNode and filtered by comparisonNode's
         ' criteria. That order decides what First and Last mean here.
-        Dim Q = myOrderedList.Where(Function(node) comparisonNode.RecursivePreviousNodeSearchCriteriaMatch(node)).ToList
+        Dim matches = myOrderedList.Where(Function(node) comparisonNode.RecursivePreviousNodeSearchCriteriaMatch(node)).ToList
 
-        If Q.Count = 0 Then
+        If matches.Count = 0 Then
             Return Nothing
         End If
-        Return Q.First
+        Return matches.First
     End Function
 
     Public Function GetLastOfType(Of T As BaseGoable)(headNode As BaseGoable, comparisonNode As BaseGoable) _
@@ -300,11 +300,11 @@ Partial Public MustInherit Class BaseGoable
         If headNode Is Nothing Then Return Nothing
         Dim myOrderedList As List(Of T) = headNode.GetOrderedListOfGoables(Of T)(headNode).ToList
         If myOrderedList.Count = 0 Then Return Nothing
-        Dim Q = myOrderedList.Where(Function(node) comparisonNode.RecursivePreviousNodeSearchCriteriaMatch(node)).ToList
-        If Q.Count = 0 Then
+        Dim matches = myOrderedList.Where(Function(node) comparisonNode.RecursivePreviousNodeSearchCriteriaMatch(node)).ToList
+        If matches.Count = 0 Then
             Return Nothing
         End If
-        Return Q.Last
+        Return matches.Last
 
     End Function
 

@@ -128,11 +128,11 @@ Public Class ConsoleManager
         _currentConsoleSettings = DefaultCDSConsoleSettings
 
         'initialize connection provider
-        Dim temp As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)(_currentConsoleSettings.PlaybackPorts)
+        Dim addressMapping As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)(_currentConsoleSettings.PlaybackPorts)
         ' The copy above keeps this key out of the shared default dictionary. Dictionary.Add
         ' throws if ComponentId matches a playback key, 1 to 4 in the defaults.
-        temp.Add(_consoleControlsManager.ComponentId, _currentConsoleSettings.ConsoleControlsPort)
-        _currentConnectionProvider = New SerialConnectionProvider(temp, CBool(_defaultAutoConnect))
+        addressMapping.Add(_consoleControlsManager.ComponentId, _currentConsoleSettings.ConsoleControlsPort)
+        _currentConnectionProvider = New SerialConnectionProvider(addressMapping, CBool(_defaultAutoConnect))
 
         'initialize connections
         _consoleControlsManager.ConnectionProvider = _currentConnectionProvider
@@ -478,11 +478,11 @@ Public Class ConsoleManager
         _currentConsoleSettings = consoleSettings
         ActivityLog.LogDebug(Me, "Continuing with console connection.")
         'update connection provider mappings
-        Dim temp As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)(_currentConsoleSettings.PlaybackPorts)
-        temp.Add(_consoleControlsManager.ComponentId, _currentConsoleSettings.ConsoleControlsPort)
+        Dim addressMapping As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)(_currentConsoleSettings.PlaybackPorts)
+        addressMapping.Add(_consoleControlsManager.ComponentId, _currentConsoleSettings.ConsoleControlsPort)
         ' The provider gets a fresh copy each call, so the caller's PlaybackPorts dictionary
         ' is never changed. Add throws on a key clash, as in the constructor.
-        _currentConnectionProvider.IdToAddressMapping = temp
+        _currentConnectionProvider.IdToAddressMapping = addressMapping
 
         'actualy attempt connection - this should actually happen through the connection providers
         'in the future

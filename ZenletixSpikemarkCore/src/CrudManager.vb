@@ -10,8 +10,8 @@ Public Class CrudManager(Of ManagedType As Identifiable)
     Public Sub New(filePath As String)
         Items = New ObservableDictionary(Of String, ManagedType)
         Me.FilePath = filePath
-        Dim d As String = Path.GetDirectoryName(filePath)
-        If Not String.IsNullOrEmpty(d) AndAlso Not Directory.Exists(d) Then Directory.CreateDirectory(d)
+        Dim directoryPath As String = Path.GetDirectoryName(filePath)
+        If Not String.IsNullOrEmpty(directoryPath) AndAlso Not Directory.Exists(directoryPath) Then Directory.CreateDirectory(directoryPath)
         LoadFromSource()
     End Sub
 

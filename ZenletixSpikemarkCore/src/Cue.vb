@@ -309,8 +309,8 @@ Public Class Cue
         Dim newCue As New Cue(0)
 
         ' add copies of all of the playback go triggers contained in this cue
-        For Each playback In Me.Executees
-            Dim newPbGoTrigger As PlaybackGoTrigger = CType(playback.Duplicate(Nothing), PlaybackGoTrigger)
+        For Each pbGoTrigger In Me.Executees
+            Dim newPbGoTrigger As PlaybackGoTrigger = CType(pbGoTrigger.Duplicate(Nothing), PlaybackGoTrigger)
             newPbGoTrigger.Executor = newCue
             newCue.Executees.Add(newPbGoTrigger)
             CType(newPbGoTrigger.Executee, Sequence).RenumberSteps()
@@ -359,12 +359,12 @@ Public Class Cue
             ' is the order they're run in)
             For Each sequenceStep In Me.GetOrderedListOfGoables(Of SequenceStep)(playbackTrigger)
                 For Each move In sequenceStep.Children
-                    Dim me1 = TryCast(move, Movement)
-                    If (me1 IsNot Nothing) Then
+                    Dim childMovement = TryCast(move, Movement)
+                    If (childMovement IsNot Nothing) Then
                         ' Only the first movement per stagehand in run order is kept. Non-movement
                         ' children are skipped.
-                        If Not firstMovements.ContainsKey(me1.Stagehand) Then
-                            firstMovements.Add(me1.Stagehand, me1)
+                        If Not firstMovements.ContainsKey(childMovement.Stagehand) Then
+                            firstMovements.Add(childMovement.Stagehand, childMovement)
                         End If
                     End If
                 Next
@@ -470,12 +470,12 @@ Public Class Cue
             ' is the order they're run in)
             For Each sequenceStep In Me.GetOrderedListOfGoables(Of SequenceStep)(playbackTrigger)
                 For Each move In sequenceStep.Children
-                    Dim me1 = TryCast(move, Movement)
-                    If (me1 IsNot Nothing) Then
+                    Dim childMovement = TryCast(move, Movement)
+                    If (childMovement IsNot Nothing) Then
                         ' A later movement overwrites an earlier one, so each stagehand maps to
                         ' its last movement in run order. Unlike the search methods above, this
                         ' only looks at this cue's own triggers.
-                        finalMovements(me1.Stagehand) = me1
+                        finalMovements(childMovement.Stagehand) = childMovement
                     End If
                 Next
             Next
@@ -550,8 +550,8 @@ Public Class Cue
     End Sub
 
     Private Sub UpdateChildMoves()
-        For Each moveCue As MotorMovement In Me.GetChildrenOfType(Of MotorMovement)()
-            moveCue.PreviousMovementPositionChanged()
+        For Each motorMove As MotorMovement In Me.GetChildrenOfType(Of MotorMovement)()
+            motorMove.PreviousMovementPositionChanged()
         Next
     End Sub
 

@@ -254,10 +254,10 @@ Public Class CueCollection
     Public Sub Replace(index As Integer, newItem As Cue)
         If newItem Is Nothing Then Return
 
-        Dim movingItem As Cue = _cues(index)
+        Dim oldItem As Cue = _cues(index)
         _cues(index) = newItem
-        RemoveHandler movingItem.PropertyChanged, AddressOf HandleCuePropertyChanged
-        RemoveHandler movingItem.IsDirtyChanged, AddressOf HandleCueIsDirtyChanged
+        RemoveHandler oldItem.PropertyChanged, AddressOf HandleCuePropertyChanged
+        RemoveHandler oldItem.IsDirtyChanged, AddressOf HandleCueIsDirtyChanged
         ReLinkList(index)
         AddHandler newItem.PropertyChanged, AddressOf HandleCuePropertyChanged
         AddHandler newItem.IsDirtyChanged, AddressOf HandleCueIsDirtyChanged
@@ -265,10 +265,10 @@ Public Class CueCollection
         RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(
                               NotifyCollectionChangedAction.Replace,
                               newItem,
-                              movingItem,
+                              oldItem,
                               index
                               ))
-        ActivityLog.LogInfo(Me, $"Replaced {movingItem} with {newItem}")
+        ActivityLog.LogInfo(Me, $"Replaced {oldItem} with {newItem}")
         IsDirty = True
         newItem.UpdateAllMotorMovementTimes()
         newItem.NextCue.UpdateAllMotorMovementTimes()

@@ -20,19 +20,19 @@ Public Class DisableFXOutputAction
   Protected Overrides Sub ActivatedAction()
     If MyBase.Stagehand IsNot Nothing Then
       ' The cast guards against a non-Fx unit reaching this action through the base class.
-      Dim sim As Fx = TryCast(MyBase.Stagehand, Fx)
-      If sim IsNot Nothing Then
+      Dim fx As Fx = TryCast(MyBase.Stagehand, Fx)
+      If fx IsNot Nothing Then
         ActivityLog.LogInfo(Me, $"Disabling {MyBase.Stagehand.Name} output #{_output}")
         ' Only outputs 1 to 4 exist. Any other number is still logged but changes nothing.
         Select Case _output
           Case 1
-            sim.Output1Active = False
+            fx.Output1Active = False
           Case 2
-            sim.Output2Active = False
+            fx.Output2Active = False
           Case 3
-            sim.Output3Active = False
+            fx.Output3Active = False
           Case 4
-            sim.Output4Active = False
+            fx.Output4Active = False
         End Select
       End If
     End If
@@ -40,19 +40,19 @@ Public Class DisableFXOutputAction
 
   Protected Overrides Sub DeactivatedAction()
     If MyBase.Stagehand IsNot Nothing Then
-      Dim sim As Fx = TryCast(MyBase.Stagehand, Fx)
-      If sim IsNot Nothing Then
+      Dim fx As Fx = TryCast(MyBase.Stagehand, Fx)
+      If fx IsNot Nothing Then
         ActivityLog.LogInfo(Me, $"Enabling {MyBase.Stagehand.Name} output #{_output}")
         ' This mirrors ActivatedAction, so the output ends up enabled after the cue deactivates.
         Select Case _output
           Case 1
-            sim.Output1Active = True
+            fx.Output1Active = True
           Case 2
-            sim.Output2Active = True
+            fx.Output2Active = True
           Case 3
-            sim.Output3Active = True
+            fx.Output3Active = True
           Case 4
-            sim.Output4Active = True
+            fx.Output4Active = True
         End Select
       End If
     End If

@@ -216,13 +216,13 @@ Public Class GroupPosition
             Dim minMotor As Motor = _motorGroup.Motors(0)
             Dim maxMotor As Motor = _motorGroup.Motors(0)
 
-            For Each info As Motor In _motorGroup.Motors
-                If info.Position.Value < minMotor.Position.Value Then
-                    minMotor = info
+            For Each motor As Motor In _motorGroup.Motors
+                If motor.Position.Value < minMotor.Position.Value Then
+                    minMotor = motor
                 End If
 
-                If info.Position.Value > maxMotor.Position.Value Then
-                    maxMotor = info
+                If motor.Position.Value > maxMotor.Position.Value Then
+                    maxMotor = motor
                 End If
             Next
 

@@ -14,10 +14,10 @@ Public Class LocalUserManager
     Public Sub New(roleManager As ICrudManager(Of SpikemarkRole))
         FilePath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Spikemark", "Users.json")
 
-        Dim d As String = Path.GetDirectoryName(FilePath)
+        Dim directoryPath As String = Path.GetDirectoryName(FilePath)
 
-        If Not Directory.Exists(d) Then
-            Directory.CreateDirectory(d)
+        If Not Directory.Exists(directoryPath) Then
+            Directory.CreateDirectory(directoryPath)
         End If
         Users = New ObservableDictionary(Of String, UserData)
         Me.RoleManager = roleManager
@@ -27,10 +27,10 @@ Public Class LocalUserManager
     Public Sub New(roleManager As ICrudManager(Of SpikemarkRole), filePath As String)
         Me.FilePath = filePath
 
-        Dim d As String = Path.GetDirectoryName(filePath)
+        Dim directoryPath As String = Path.GetDirectoryName(filePath)
 
-        If Not String.IsNullOrEmpty(d) AndAlso Not Directory.Exists(d) Then
-            Directory.CreateDirectory(d)
+        If Not String.IsNullOrEmpty(directoryPath) AndAlso Not Directory.Exists(directoryPath) Then
+            Directory.CreateDirectory(directoryPath)
         End If
         Users = New ObservableDictionary(Of String, UserData)
         Me.RoleManager = roleManager
@@ -69,17 +69,17 @@ Public Class LocalUserManager
     Public Sub LoadFromSource() Implements IUserManager.LoadFromSource
         If Not File.Exists(FilePath) Then Return
 
-        Dim text As String = File.ReadAllText(FilePath)
+        Dim json As String = File.ReadAllText(FilePath)
 
-        If String.IsNullOrWhiteSpace(text) Then
+        If String.IsNullOrWhiteSpace(json) Then
             Return
         End If
 
-        Dim array As List(Of UserData) =
-        JsonSerializer.Deserialize(Of List(Of UserData))(text)
+        Dim storedUsers As List(Of UserData) =
+        JsonSerializer.Deserialize(Of List(Of UserData))(json)
 
         Users.Clear()
-        For Each ud As UserData In array
+        For Each ud As UserData In storedUsers
             ud.Role = RoleManager.GetItemByName(ud.RoleName)
             Users.Add(ud.Name, ud)
         Next

@@ -66,18 +66,18 @@ Public Class MotorArmFirmwareUpdater
     _motor.Connection.Disconnect()
 
     ' Get hash code and number of chunks to send
-    Dim len As Double = Math.Ceiling(FileLen(_firmwarePath) / CHUNK_LEN)
-    ActivityLog.LogInfo("Arm Firmware Updater", String.Format("File {0} has {1} chunks", _firmwarePath, len))
+    Dim chunkCount As Double = Math.Ceiling(FileLen(_firmwarePath) / CHUNK_LEN)
+    ActivityLog.LogInfo("Arm Firmware Updater", String.Format("File {0} has {1} chunks", _firmwarePath, chunkCount))
     Dim hashCode As String = GetHashString()
     ActivityLog.LogInfo("Arm Firmware Updater", String.Format("File {0} is {1}", _firmwarePath, hashCode))
 
     ' Open TCP port and wait for Spikemark TCP Client to connect
     '**********************************************************
-    Dim listen As TcpListener
-    listen = New TcpListener(ipAddress, PORT)
+    Dim listener As TcpListener
+    listener = New TcpListener(ipAddress, PORT)
     Try
       ' Fails when the address is not one of this machine's interfaces, which is reported as -2.
-      listen.Start()
+      listener.Start()
     Catch ex As System.Net.Sockets.SocketException
       ActivityLog.LogError("Arm Firmware Updater", "Error -2: Spikemark IP address incorrect")
       If reconnect Then
@@ -93,44 +93,44 @@ Public Class MotorArmFirmwareUpdater
 
     Try
       ' TcpListener.AcceptSocket waits for connection by Spikemark TCP Client
-      clientSocket = listen.AcceptSocket()
+      clientSocket = listener.AcceptSocket()
 
       ' send first message over socket
-      Dim sndString As String = String.Format("{0},{1},", len, hashCode)
+      Dim sndString As String = String.Format("{0},{1},", chunkCount, hashCode)
       ' Header is "chunks,hash,", e.g. "4,<64 hex digits>,"; the reply is read but not checked.
       clientSocket.Send(Encoding.ASCII.GetBytes(sndString))
       clientSocket.Receive(receivebuf)
     Catch
       If clientSocket IsNot Nothing Then clientSocket.Close()
-      listen.Stop()
+      listener.Stop()
       Throw
     End Try
 
     ' Send File
-    Dim streamReader As FileStream = Nothing
+    Dim firmwareStream As FileStream = Nothing
     Try
       Dim buffer(CHUNK_LEN - 1) As Byte
-      streamReader = File.Open(_firmwarePath, FileMode.Open)
-      Dim chunkLen As Integer = streamReader.Read(buffer, 0, CHUNK_LEN)
+      firmwareStream = File.Open(_firmwarePath, FileMode.Open)
+      Dim chunkLen As Integer = firmwareStream.Read(buffer, 0, CHUNK_LEN)
       Do While chunkLen > 0
         clientSocket.Send(buffer, chunkLen, SocketFlags.None)
         ' Each chunk waits for the drive's reply before the next one is read, so only one is in
         ' flight.
         clientSocket.Receive(receivebuf)
-        chunkLen = streamReader.Read(buffer, 0, CHUNK_LEN)
+        chunkLen = firmwareStream.Read(buffer, 0, CHUNK_LEN)
       Loop
-      streamReader.Close()
+      firmwareStream.Close()
     Catch ex As Exception
       ' Send errors are only logged; the socket is still closed and 0 is returned.
       ActivityLog.LogError("Arm Firmware Updater", "Error sending file")
       ActivityLog.LogException(ex)
     Finally
-      If streamReader IsNot Nothing Then streamReader.Close()
+      If firmwareStream IsNot Nothing Then firmwareStream.Close()
     End Try
 
     ' Close and release socket
     clientSocket.Close()
-    listen.Stop()
+    listener.Stop()
 
     ' wait until the drive will recover the connection
     If reconnect Then

@@ -183,23 +183,23 @@ Public Class MovementCollection
 		Return ret
 	End Function
 
-	Private Sub RemoveMovement(oldOldMovement As OldMovement)
-		If oldOldMovement Is _firstOldMovement AndAlso oldOldMovement Is _lastOldMovement Then
+	Private Sub RemoveMovement(oldMovement As OldMovement)
+		If oldMovement Is _firstOldMovement AndAlso oldMovement Is _lastOldMovement Then
 			_firstOldMovement = Nothing
 			_lastOldMovement = Nothing
-		ElseIf oldOldMovement Is _firstOldMovement Then
-			_firstOldMovement = oldOldMovement.Next_
+		ElseIf oldMovement Is _firstOldMovement Then
+			_firstOldMovement = oldMovement.Next_
 			_firstOldMovement.Previous = _firstOldMovement
-			oldOldMovement.Previous = oldOldMovement
-			oldOldMovement.Next_ = oldOldMovement
-		ElseIf oldOldMovement Is _lastOldMovement Then
-			_lastOldMovement = oldOldMovement.Previous
+			oldMovement.Previous = oldMovement
+			oldMovement.Next_ = oldMovement
+		ElseIf oldMovement Is _lastOldMovement Then
+			_lastOldMovement = oldMovement.Previous
 			_lastOldMovement.Next_ = _lastOldMovement
-			oldOldMovement.Previous = oldOldMovement
-			oldOldMovement.Next_ = oldOldMovement
+			oldMovement.Previous = oldMovement
+			oldMovement.Next_ = oldMovement
 		Else
-			Dim prev As OldMovement = oldOldMovement.Previous
-			Dim nex As OldMovement = oldOldMovement.Next_
+			Dim prev As OldMovement = oldMovement.Previous
+			Dim nex As OldMovement = oldMovement.Next_
 
 			prev.Next_ = nex
 			nex.Previous = prev
@@ -310,20 +310,20 @@ Public Class MovementCollection
 	Public Sub Sort()
 		If Me.Count = 0 Then Return
 		' First move all the items
-		Dim l As Integer = 0
+		Dim targetIndex As Integer = 0
 		For Each movement As OldMovement In Me.GetSortedList()
 			' Earlier slots already hold the smaller IDs, so this movement's current index is
-			' always at or after l.
-			Me.MoveItem(Me.IndexOf(movement), l)
+			' always at or after targetIndex.
+			Me.MoveItem(Me.IndexOf(movement), targetIndex)
 
 			' Now correct the Previous of the item we just moved
-			If l > 0 Then
-				Me.Item(l).Previous = Me.Item(l - 1)
+			If targetIndex > 0 Then
+				Me.Item(targetIndex).Previous = Me.Item(targetIndex - 1)
 			Else
-				Me.Item(l).Previous = Me.Item(l)
+				Me.Item(targetIndex).Previous = Me.Item(targetIndex)
 			End If
 
-			l += 1
+			targetIndex += 1
 		Next
 
 		' Now correct all the Movement's Next
@@ -343,12 +343,12 @@ Public Class MovementCollection
 	End Sub
 
 	Public Sub MoveItem(oldIndex As Integer, newIndex As Integer)
-		Dim d As OldMovement = _moves.Item(oldIndex)
+		Dim movingItem As OldMovement = _moves.Item(oldIndex)
 		_moves.RemoveAt(oldIndex)
-		_moves.Insert(newIndex, d)
+		_moves.Insert(newIndex, movingItem)
 
 		' The constructor takes the new index before the old one.
-		RaiseEvent CollectionChanged(d, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Move, d, newIndex, oldIndex))
+		RaiseEvent CollectionChanged(movingItem, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Move, movingItem, newIndex, oldIndex))
 	End Sub
 
 	Public Function GetMovementByParent(parentOldMovement As OldMovement) As OldMovement Implements IMovementList.GetMovementByParent

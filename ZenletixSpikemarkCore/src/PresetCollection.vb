@@ -93,12 +93,12 @@ Public Class PresetCollection
 
     Public Sub RemoveAt(ByVal index As Integer) Implements IList(Of Preset).RemoveAt
         ' An out-of-range index throws here, before any state or handler is changed.
-        Dim o As Preset = _presets(index)
+        Dim removedPreset As Preset = _presets(index)
         _presets.RemoveAt(index)
-        RemoveHandler o.IsDirtyChanged, AddressOf HandlePresetIsDirtyChanged
-        RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, o))
-        RaiseEvent PresetRemoved(o)
-        ActivityLog.LogInfo(Me, $"Removed {o}")
+        RemoveHandler removedPreset.IsDirtyChanged, AddressOf HandlePresetIsDirtyChanged
+        RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, removedPreset))
+        RaiseEvent PresetRemoved(removedPreset)
+        ActivityLog.LogInfo(Me, $"Removed {removedPreset}")
         IsDirty = True
     End Sub
 

@@ -387,10 +387,10 @@ Public Class QuickCueManager
                     motorMovement.Position = newSpike
                 Next
             End If
-            Dim motormovement2 As MotorMovement = TryCast(movement, MotorMovement)
+            Dim motorMove As MotorMovement = TryCast(movement, MotorMovement)
             ' Only movements that are not group movements take this branch.
-            If motormovement2 IsNot Nothing And groupmovement Is Nothing Then
-                motormovement2.Position = newSpike
+            If motorMove IsNot Nothing And groupmovement Is Nothing Then
+                motorMove.Position = newSpike
             End If
         Next
         ' The spike replaces each movement's position object. The backing field is set directly,
@@ -415,12 +415,12 @@ Public Class QuickCueManager
                     motorMovement.Deceleration = Me.Acceleration
                 Next
             End If
-            Dim motormovement2 As MotorMovement = TryCast(movement, MotorMovement)
-            If motormovement2 IsNot Nothing And groupmovement Is Nothing Then
-                motormovement2.Position.Value = Me.Position
-                motormovement2.Speed = Me.Speed
-                motormovement2.Acceleration = Me.Acceleration
-                motormovement2.Deceleration = Me.Acceleration
+            Dim motorMove As MotorMovement = TryCast(movement, MotorMovement)
+            If motorMove IsNot Nothing And groupmovement Is Nothing Then
+                motorMove.Position.Value = Me.Position
+                motorMove.Speed = Me.Speed
+                motorMove.Acceleration = Me.Acceleration
+                motorMove.Deceleration = Me.Acceleration
             End If
         Next
     End Sub

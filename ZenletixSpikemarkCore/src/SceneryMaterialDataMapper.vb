@@ -18,66 +18,66 @@ Public Class SceneryMaterialDataMapper
     ''' <param name="item">The object item (SceneryMaterialData) to save to the .xml file</param>
     Public Sub Save(writer As XmlWriter, item As Object) Implements Persistence.IDataMapper.Save
         ' The item is expected to be a SceneryMaterialData.
-        Dim builder As SceneryMaterialData = item
+        Dim materialData As SceneryMaterialData = item
 
         ' A missing material file is written as an empty element rather than left out, so all six
         ' elements are always present. The element names must match those read in Create.
         writer.WriteStartElement("topMaterialFile")
-        If builder.TopMaterialFile Is Nothing Then
+        If materialData.TopMaterialFile Is Nothing Then
             writer.WriteValue("")
         Else
-            writer.WriteValue(builder.TopMaterialFile.FileName)
+            writer.WriteValue(materialData.TopMaterialFile.FileName)
         End If
         writer.WriteEndElement()
 
         writer.WriteStartElement("bottomMaterialFile")
-        If builder.BottomMaterialFile Is Nothing Then
+        If materialData.BottomMaterialFile Is Nothing Then
             writer.WriteValue("")
         Else
-            writer.WriteValue(builder.BottomMaterialFile.FileName)
+            writer.WriteValue(materialData.BottomMaterialFile.FileName)
         End If
         writer.WriteEndElement()
 
         writer.WriteStartElement("leftMaterialFile")
-        If builder.LeftMaterialFile Is Nothing Then
+        If materialData.LeftMaterialFile Is Nothing Then
             writer.WriteValue("")
         Else
-            writer.WriteValue(builder.LeftMaterialFile.FileName)
+            writer.WriteValue(materialData.LeftMaterialFile.FileName)
         End If
         writer.WriteEndElement()
 
         writer.WriteStartElement("rightMaterialFile")
-        If builder.RightMaterialFile Is Nothing Then
+        If materialData.RightMaterialFile Is Nothing Then
             writer.WriteValue("")
         Else
-            writer.WriteValue(builder.RightMaterialFile.FileName)
+            writer.WriteValue(materialData.RightMaterialFile.FileName)
         End If
         writer.WriteEndElement()
 
         writer.WriteStartElement("frontMaterialFile")
-        If builder.FrontMaterialFile Is Nothing Then
+        If materialData.FrontMaterialFile Is Nothing Then
             writer.WriteValue("")
         Else
-            writer.WriteValue(builder.FrontMaterialFile.FileName)
+            writer.WriteValue(materialData.FrontMaterialFile.FileName)
         End If
         writer.WriteEndElement()
 
         writer.WriteStartElement("backMaterialFile")
-        If builder.BackMaterialFile Is Nothing Then
+        If materialData.BackMaterialFile Is Nothing Then
             writer.WriteValue("")
         Else
-            writer.WriteValue(builder.BackMaterialFile.FileName)
+            writer.WriteValue(materialData.BackMaterialFile.FileName)
         End If
         writer.WriteEndElement()
 
         ' Dirty flags are cleared only after all six elements have been written, so if a write
         ' throws, the files stay marked as changed.
-        If builder.TopMaterialFile IsNot Nothing Then builder.TopMaterialFile.IsDirty = False
-        If builder.BottomMaterialFile IsNot Nothing Then builder.BottomMaterialFile.IsDirty = False
-        If builder.LeftMaterialFile IsNot Nothing Then builder.LeftMaterialFile.IsDirty = False
-        If builder.RightMaterialFile IsNot Nothing Then builder.RightMaterialFile.IsDirty = False
-        If builder.FrontMaterialFile IsNot Nothing Then builder.FrontMaterialFile.IsDirty = False
-        If builder.BackMaterialFile IsNot Nothing Then builder.BackMaterialFile.IsDirty = False
+        If materialData.TopMaterialFile IsNot Nothing Then materialData.TopMaterialFile.IsDirty = False
+        If materialData.BottomMaterialFile IsNot Nothing Then materialData.BottomMaterialFile.IsDirty = False
+        If materialData.LeftMaterialFile IsNot Nothing Then materialData.LeftMaterialFile.IsDirty = False
+        If materialData.RightMaterialFile IsNot Nothing Then materialData.RightMaterialFile.IsDirty = False
+        If materialData.FrontMaterialFile IsNot Nothing Then materialData.FrontMaterialFile.IsDirty = False
+        If materialData.BackMaterialFile IsNot Nothing Then materialData.BackMaterialFile.IsDirty = False
     End Sub
 
 #End Region 'Save
@@ -104,22 +104,22 @@ Public Class SceneryMaterialDataMapper
     Public Function Create(e As XElement, Optional owner As Object = Nothing) As Object Implements Persistence.IDataMapper.Create
         ' The scenery's existing material data is filled in place and returned. Unlike Save, this
         ' requires all six material files to exist.
-        Dim l As SceneryMaterialData = _scenery.SceneryMaterial
+        Dim materialData As SceneryMaterialData = _scenery.SceneryMaterial
 
-        XMLHelper.ParseString(l.TopMaterialFile.FileName, e.<topMaterialFile>.Value)
-        XMLHelper.ParseString(l.BottomMaterialFile.FileName, e.<bottomMaterialFile>.Value)
-        XMLHelper.ParseString(l.LeftMaterialFile.FileName, e.<leftMaterialFile>.Value)
-        XMLHelper.ParseString(l.RightMaterialFile.FileName, e.<rightMaterialFile>.Value)
-        XMLHelper.ParseString(l.FrontMaterialFile.FileName, e.<frontMaterialFile>.Value)
-        XMLHelper.ParseString(l.BackMaterialFile.FileName, e.<backMaterialFile>.Value)
+        XMLHelper.ParseString(materialData.TopMaterialFile.FileName, e.<topMaterialFile>.Value)
+        XMLHelper.ParseString(materialData.BottomMaterialFile.FileName, e.<bottomMaterialFile>.Value)
+        XMLHelper.ParseString(materialData.LeftMaterialFile.FileName, e.<leftMaterialFile>.Value)
+        XMLHelper.ParseString(materialData.RightMaterialFile.FileName, e.<rightMaterialFile>.Value)
+        XMLHelper.ParseString(materialData.FrontMaterialFile.FileName, e.<frontMaterialFile>.Value)
+        XMLHelper.ParseString(materialData.BackMaterialFile.FileName, e.<backMaterialFile>.Value)
         ' Values just read from the file are not user changes, so every file is marked clean.
-        l.TopMaterialFile.IsDirty = False
-        l.BottomMaterialFile.IsDirty = False
-        l.LeftMaterialFile.IsDirty = False
-        l.RightMaterialFile.IsDirty = False
-        l.FrontMaterialFile.IsDirty = False
-        l.BackMaterialFile.IsDirty = False
-        Return l
+        materialData.TopMaterialFile.IsDirty = False
+        materialData.BottomMaterialFile.IsDirty = False
+        materialData.LeftMaterialFile.IsDirty = False
+        materialData.RightMaterialFile.IsDirty = False
+        materialData.FrontMaterialFile.IsDirty = False
+        materialData.BackMaterialFile.IsDirty = False
+        Return materialData
     End Function
 
 #End Region 'Load

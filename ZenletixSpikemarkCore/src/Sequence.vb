@@ -58,8 +58,8 @@ Public Class Sequence
         Get
             ' The head of this tree must be a Cue, because DirectCast throws on any other
             ' type.
-            Dim sqStep = DirectCast(Me.GetHead(), Cue)
-            Return CDec(sqStep.CueNumber)
+            Dim headCue = DirectCast(Me.GetHead(), Cue)
+            Return CDec(headCue.CueNumber)
         End Get
     End Property
 

@@ -30,7 +30,7 @@ Public Class TrajectoryCalculation
 
         ' Start speed enters only the ramp. Example: distance 1000, start 0, top 100 and accel 50
         ' give a 2 s ramp over 100, then 900 / 100 = 9 s cruising, 11 s in all.
-        Dim accelDistance, accelTime, cruisingDistance, runningTime As Double
+        Dim accelDistance, accelTime, cruisingTime, runningTime As Double
         Dim totalDistance As Double
 
         'If top speed is zero return zero
@@ -52,19 +52,19 @@ Public Class TrajectoryCalculation
 
             ' Time from rest under constant acceleration, from d = a·t²/2: distance 100 at accel
             ' 50 gives 2 s. A negative ratio gives NaN, which is returned as 0.
-            Dim time2 As Double = Math.Sqrt(2 * totalDistance / accel)
-            If Double.IsNaN(time2) Then
+            Dim accelOnlyTime As Double = Math.Sqrt(2 * totalDistance / accel)
+            If Double.IsNaN(accelOnlyTime) Then
                 Return 0
             End If
 
-            Return time2
+            Return accelOnlyTime
         End If
 
-        'get cruising distance
-        cruisingDistance = Math.Abs((totalDistance - accelDistance) / topSpeed)
+        'get cruising time
+        cruisingTime = Math.Abs((totalDistance - accelDistance) / topSpeed)
 
         'get total running time
-        runningTime = cruisingDistance + accelTime
+        runningTime = cruisingTime + accelTime
 
         If Double.IsNaN(runningTime) Then
             Return 0
@@ -95,7 +95,7 @@ Public Class TrajectoryCalculation
         ' The accel ramp starts from rest and the decel ramp ends at rest. Example: distance 1000,
         ' speed 100 and accel = decel = 50 give 2 s and 100 each way, then (1000 - 200) / 100 = 8
         ' s cruising, 12 s total.
-        Dim accelDistance, accelTime, cruisingDistance, runningTime, decelDistance, decelTime As Double
+        Dim accelDistance, accelTime, cruisingTime, runningTime, decelDistance, decelTime As Double
         Dim topSpeed As Double
 
         'If top speed is zero return zero
@@ -126,11 +126,11 @@ Public Class TrajectoryCalculation
         'Find decel distance
         decelDistance = Math.Abs(CalculateRampDistance(0, decel, topSpeed))
 
-        'get cruising distance
-        cruisingDistance = Math.Abs((totalDistance - accelDistance - decelDistance) / topSpeed)
+        'get cruising time
+        cruisingTime = Math.Abs((totalDistance - accelDistance - decelDistance) / topSpeed)
 
         'get total running time
-        runningTime = cruisingDistance + accelTime + decelTime
+        runningTime = cruisingTime + accelTime + decelTime
 
         If Double.IsNaN(runningTime) Then
             Return 0
