@@ -185,7 +185,7 @@ Public Class Showstopper
             'Run the node values through freshness
             _nodes(i).CheckFreshness()
             ' 2 is Unknown, so an unknown report leaves the node's status as it is.
-            If status = 2 Then Continue For
+            If status = ShowstopperNode.ShowstopperNodeStatus.Unknown Then Continue For
             _nodes(i).Status = CType(status, ShowstopperNode.ShowstopperNodeStatus)
         Next
     End Sub

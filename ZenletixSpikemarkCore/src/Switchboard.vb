@@ -250,7 +250,7 @@ Public Class Switchboard
             Try
                 ' Disables further callbacks before disposing. Exceptions are ignored so Kill
                 ' still goes on to close the connection.
-                Me._sendMessagesTimer.Change(-1, -1)
+                Me._sendMessagesTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 Me._sendMessagesTimer.Dispose()
             Catch ex As Exception
 
