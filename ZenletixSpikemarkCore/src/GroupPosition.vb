@@ -249,7 +249,7 @@ Public Class GroupPosition
     ''' Only Add and Remove change the subscriptions. Every action still triggers a recalculation.
     ''' </summary>
     Private Sub HandleMotorsCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
-        'US1982: Handles the case when a motor is added to the group by listening 
+        'Handles the case when a motor is added to the group by listening 
         'for the collection changed event and wiring up child events at that time.
         If e.Action = NotifyCollectionChangedAction.Add Then
             For Each m As Motor In e.NewItems
