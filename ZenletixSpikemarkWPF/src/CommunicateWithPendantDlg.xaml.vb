@@ -47,14 +47,14 @@ Public Class CommunicateWithPendantDlg
 
         ' Whatever the DoWork handler set as e.Result is passed on as text. An exception from it
         ' is passed on by its message, since reading e.Result would rethrow it.
-        Dim l As String
+        Dim resultText As String
         If e.Error IsNot Nothing Then
-            l = e.Error.Message
+            resultText = e.Error.Message
         Else
-            l = e.Result.ToString()
+            resultText = e.Result.ToString()
         End If
 
-        RaiseEvent GetPenComResult(l)
+        RaiseEvent GetPenComResult(resultText)
 
     End Sub
 

@@ -67,9 +67,9 @@ Public Class GroupDriveStatsLogging
 
         _pbManager = pbManager
         ' The head of the given movement is read as a Cue only for its number in the title.
-        Dim c1 As Cue = CType(gMove.GetHead(), Cue)
+        Dim headCue As Cue = CType(gMove.GetHead(), Cue)
 
-        WindowTitle = String.Format("{0} cue {1}", gMove.Stagehand.Name, c1.CueNumber)
+        WindowTitle = String.Format("{0} cue {1}", gMove.Stagehand.Name, headCue.CueNumber)
 
         ' Create a new cue
         _c0 = New Cue(0)

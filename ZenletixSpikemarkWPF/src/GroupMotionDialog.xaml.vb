@@ -82,7 +82,7 @@ Public Class GroupMotionDialog
         sb.Append("The following motors have incompatible hardware for groups: ")
 
         ' Set once any motor is rejected, which decides whether the warning is shown.
-        Dim one As Boolean = False
+        Dim anyRejected As Boolean = False
 
         ' Loop through the selected motors, add them to the selected group, if not then return warning
         For Each sh As Stagehand In _motors
@@ -95,7 +95,7 @@ Public Class GroupMotionDialog
                 If group.MotorCanBeAdded(motor) = False Then
                     ' Each name is followed by a space, e.g. "...for groups: M1 M2 ".
                     sb.Append(String.Format("{0} ", motor.Name))
-                    one = True
+                    anyRejected = True
                 Else
                     ' Motors that pass are added at once, so a later rejection does not undo
                     ' earlier additions.
@@ -107,7 +107,7 @@ Public Class GroupMotionDialog
         Next
 
         ' Any time a motor isn't useable, notify the user
-        If one Then
+        If anyRejected Then
             MessageBox.Show(sb.ToString(), "Motors Skipped", MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.OK)
         End If
 

@@ -81,8 +81,8 @@ Class LoadCellConfigWindow
             ' Previews the edited settings against the current raw reading. For example, scale
             ' 0.5, raw 1001 and offset 0.25 give 500.75. The result is rounded to 4 decimals, away
             ' from zero.
-            Dim A = NewScalingFactor * _motor.LoadCell.RawValue + NewOffsetFactor
-            Return Math.Round(A, 4, MidpointRounding.AwayFromZero)
+            Dim unroundedValue = NewScalingFactor * _motor.LoadCell.RawValue + NewOffsetFactor
+            Return Math.Round(unroundedValue, 4, MidpointRounding.AwayFromZero)
         End Get
     End Property
 

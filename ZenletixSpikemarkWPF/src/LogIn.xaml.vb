@@ -62,9 +62,9 @@ Public Class LogIn
         End If
         SpikemarkCore.Show.Instance.ShowstopperNet.Disconnect()
 
-        Dim structCommand As New Commands.CueCommands.SoftStopCommand(SpikemarkCore.Show.Instance.Stagehands, SpikemarkCore.Show.Instance.PlaybackManager)
-        If structCommand.CanExecute(Nothing) Then
-            structCommand.Execute(Nothing)
+        Dim softStop As New Commands.CueCommands.SoftStopCommand(SpikemarkCore.Show.Instance.Stagehands, SpikemarkCore.Show.Instance.PlaybackManager)
+        If softStop.CanExecute(Nothing) Then
+            softStop.Execute(Nothing)
         End If
 
     End Sub

@@ -43,20 +43,20 @@ Public Class ResetPositionDialog
       Return String.Format("{0:###,###,##0.0#}", _newPosition)
     End Get
     Set(ByVal Value As String)
-      Dim tempVal As Double
+      Dim parsedPosition As Double
       Dim workingString As String
 
       ' A plain number is taken as typed. Any other text goes to the equation solver. A NaN result
       ' leaves the value unchanged and raises no notification.
-      If Double.TryParse(Value, tempVal) Then
-        _newPosition = tempVal
+      If Double.TryParse(Value, parsedPosition) Then
+        _newPosition = parsedPosition
       Else
         workingString = Value
-        tempVal = EquationSolver.Solve(workingString)
-        If Double.IsNaN(tempVal) Then
+        parsedPosition = EquationSolver.Solve(workingString)
+        If Double.IsNaN(parsedPosition) Then
           Return
         End If
-        _newPosition = tempVal
+        _newPosition = parsedPosition
       End If
 
       NotifyPropertyChanged("NewPosition")

@@ -48,17 +48,17 @@ Public Class SpikeSelectionDialog
         'Adds a new spike to the list
         Dim CurrentMotor As Motor = CType(DataContext, Motor)
         ' New spikes are all named "spike" and take the motor's current position as their value.
-        Dim tmpSpike = New Spike("spike", CurrentMotor.Position.Value)
-        CurrentMotor.Spikes.Add(tmpSpike)
+        Dim newSpike = New Spike("spike", CurrentMotor.Position.Value)
+        CurrentMotor.Spikes.Add(newSpike)
 
     End Sub
 
     Private Sub btnRemoveSpike_Click(sender As Object, e As RoutedEventArgs) Handles btnRemoveSpike.Click
 
-        Dim tmpSpike As Spike = CType(lstSpikes.SelectedItem, Spike)
-        If tmpSpike Is Nothing Then Return
-        tmpSpike.Name = ""
-        DirectCast(DataContext, Motor).Spikes.Remove(tmpSpike)
+        Dim removedSpike As Spike = CType(lstSpikes.SelectedItem, Spike)
+        If removedSpike Is Nothing Then Return
+        removedSpike.Name = ""
+        DirectCast(DataContext, Motor).Spikes.Remove(removedSpike)
 
     End Sub
 

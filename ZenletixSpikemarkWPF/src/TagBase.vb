@@ -15,7 +15,7 @@ Public Class TagBase
 #Region "Constants"
     Public Const DEFAULT_COLOR As String = "#FF8C00FF"
     Private Const LIGHT_TEXT_COLOR As String = "#FFFFFF"
-    Private Const DARK_TEXT_C0LOR As String = "#000000"
+    Private Const DARK_TEXT_COLOR As String = "#000000"
     Private Const LIGHT_BORDER_COLOR As String = "#999999"
     Private Const DARK_BORDER_COLOR As String = "#000000"
     ''' <summary>
@@ -69,8 +69,8 @@ Public Class TagBase
             ' BrushConverter validates the string. An invalid colour is logged and rejected,
             ' and the old colour stays.
             Try
-                Dim brush As New BrushConverter()
-                Dim tmp As SolidColorBrush = brush.ConvertFromString(value)
+                Dim converter As New BrushConverter()
+                Dim tmp As SolidColorBrush = converter.ConvertFromString(value)
             Catch ex As Exception
                 ActivityLog.LogError(Me, String.Format("Invalid color string {0}", value))
                 Return
@@ -107,7 +107,7 @@ Public Class TagBase
     ''' <summary> Gets a value indicating whether to show a black icon if tags selected. </summary>
     Public ReadOnly Property ShowBlackIcon As Visibility
         Get
-            If GetTextColor(Color) = DARK_TEXT_C0LOR Then
+            If GetTextColor(Color) = DARK_TEXT_COLOR Then
                 Return Visibility.Visible
             End If
 
@@ -126,7 +126,7 @@ Public Class TagBase
 
     Public Function GetTextColor(bgColor As String) As String
         ' sanity checks
-        If Not bgColor.StartsWith("#") Or Not (bgColor.Length <= 9 And bgColor.Length >= 7) Then Return DARK_TEXT_C0LOR
+        If Not bgColor.StartsWith("#") Or Not (bgColor.Length <= 9 And bgColor.Length >= 7) Then Return DARK_TEXT_COLOR
 
         Dim readyColor As String
         If bgColor.StartsWith("#") Then
@@ -144,7 +144,7 @@ Public Class TagBase
         ' this is most likely hacky
         Dim luminance As Double = (0.299 * R + 0.587 * G + 0.114 * B)
 
-        Return If(luminance > LUMINANCE_THRESHOLD, DARK_TEXT_C0LOR, LIGHT_TEXT_COLOR)
+        Return If(luminance > LUMINANCE_THRESHOLD, DARK_TEXT_COLOR, LIGHT_TEXT_COLOR)
     End Function
 
 #End Region

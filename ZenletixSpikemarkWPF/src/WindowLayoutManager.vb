@@ -178,16 +178,16 @@ Public Class WindowLayoutManager
             Dim internalPanels = windowKey.Descendants(XName.Get("internalPanels"))
             If internalPanels.Any Then
                 Dim panelKey = internalPanels.First
-                Dim tempDction As Integer = 0
+                Dim devicePanelWidth As Integer = 0
                 Dim modelWidth As Integer = 0
                 XMLHelper.ParseDouble(modelWidth, panelKey.Elements(XName.Get("stagehandModelWidth")).Value)
 
-                XMLHelper.ParseDouble(tempDction, panelKey.Elements(XName.Get("devicePanelWidth")).Value)
+                XMLHelper.ParseDouble(devicePanelWidth, panelKey.Elements(XName.Get("devicePanelWidth")).Value)
 
                 ' Both widths are used as star weights in the same way as the row heights, so
                 ' only their ratio is restored.
                 jogControl.StageModelColumn.Width = New GridLength(modelWidth, GridUnitType.Star)
-                jogControl.ShowstopperColumn.Width = New GridLength(tempDction, GridUnitType.Star)
+                jogControl.ShowstopperColumn.Width = New GridLength(devicePanelWidth, GridUnitType.Star)
 
                 Dim modelHeight As Integer = 0
                 Dim panelHeight As Integer = 0
@@ -410,11 +410,11 @@ Public Class WindowLayoutManager
                     writer.WriteStartElement("loadCellOrder")
                     ' Ids are written in list order. Load clears LoadCellSaveOrder and re-adds
                     ' them in this order, duplicates included.
-                    For Each LeadCell In .LoadCellSaveOrder
+                    For Each loadCellId In .LoadCellSaveOrder
                         writer.WriteStartElement("loadCellMotorId")
                         ' Guid.ToString gives the 36-character hyphenated form, which Load
                         ' passes to ParseGUID.
-                        writer.WriteValue(LeadCell.ToString)
+                        writer.WriteValue(loadCellId.ToString)
                         writer.WriteEndElement()
                     Next
 
