@@ -102,7 +102,7 @@ Public Class GroupDriveStatsLogging
 
         ' Empties the canvas before a new graph is built on it.
         StatsGraph.Children.RemoveRange(0, StatsGraph.Children.Count)
-        GraphModel = New DriveStatsGraph(CType(_pbManager, PlaybackManager), CType(mMove, MotorMovement), StatsGraph)
+        GraphModel = New DriveStatsGraph(CType(_pbManager, PlaybackManager), mMove, StatsGraph)
 
     End Sub
 

@@ -23,21 +23,21 @@ Public Class SelectionBoundsModel
 DependencyProperty.Register("Width",
  GetType(Double),
  GetType(SelectionBoundsModel),
- New PropertyMetadata(CType(0.0, Double), AddressOf OnWidthChanged))
+ New PropertyMetadata(0.0, AddressOf OnWidthChanged))
 
 
     Public Shared LengthProperty As DependencyProperty =
 DependencyProperty.Register("Length",
  GetType(Double),
  GetType(SelectionBoundsModel),
- New PropertyMetadata(CType(0.0, Double), AddressOf OnLengthChanged))
+ New PropertyMetadata(0.0, AddressOf OnLengthChanged))
 
 
     Public Shared HeightProperty As DependencyProperty =
 DependencyProperty.Register("Height",
  GetType(Double),
  GetType(SelectionBoundsModel),
- New PropertyMetadata(CType(0.0, Double), AddressOf OnHeightChanged))
+ New PropertyMetadata(0.0, AddressOf OnHeightChanged))
 
 
     ''' <summary>
@@ -47,21 +47,21 @@ DependencyProperty.Register("Height",
 DependencyProperty.Register("OffsetX",
  GetType(Double),
  GetType(SelectionBoundsModel),
- New PropertyMetadata(CType(0.0, Double), AddressOf OnOffsetXChanged))
+ New PropertyMetadata(0.0, AddressOf OnOffsetXChanged))
 
 
     Public Shared OffsetYProperty As DependencyProperty =
 DependencyProperty.Register("OffsetY",
  GetType(Double),
  GetType(SelectionBoundsModel),
- New PropertyMetadata(CType(0.0, Double), AddressOf OnOffsetYChanged))
+ New PropertyMetadata(0.0, AddressOf OnOffsetYChanged))
 
 
     Public Shared OffsetZProperty As DependencyProperty =
 DependencyProperty.Register("OffsetZ",
  GetType(Double),
  GetType(SelectionBoundsModel),
- New PropertyMetadata(CType(0.0, Double), AddressOf OnOffsetZChanged))
+ New PropertyMetadata(0.0, AddressOf OnOffsetZChanged))
 
 
     Public Sub New()

@@ -18,19 +18,19 @@ Public Class StageModel
        DependencyProperty.Register("Width",
                                    GetType(Double),
                                    GetType(StageModel),
-                                   New PropertyMetadata(CType(55.0, Double), AddressOf OnWidthChanged))
+                                   New PropertyMetadata(55.0, AddressOf OnWidthChanged))
 
     Public Shared DepthProperty As DependencyProperty =
        DependencyProperty.Register("Depth",
                                    GetType(Double),
                                    GetType(StageModel),
-                                   New PropertyMetadata(CType(30.0, Double), AddressOf OnDepthChanged))
+                                   New PropertyMetadata(30.0, AddressOf OnDepthChanged))
 
     Public Shared HeightProperty As DependencyProperty =
        DependencyProperty.Register("Height",
                                    GetType(Double),
                                    GetType(StageModel),
-                                   New PropertyMetadata(CType(0.5, Double), AddressOf OnHeightChanged))
+                                   New PropertyMetadata(0.5, AddressOf OnHeightChanged))
 
     ''' <summary>
     ''' No property has been set yet, so the mesh is built from the registered defaults of 55 x 0.5

@@ -207,7 +207,7 @@ Public Class WindowLayoutManager
         'Load non-singleton windows
         For Each windowKey In doc.Descendants(XName.Get("modelViewer"))
 
-            Dim stageControl = CType(CType(My.Application.MainWindow, MainWindow).StageVisualVM, ViewModels.StageVisuals.StageVisualManager)
+            Dim stageControl = CType(My.Application.MainWindow, MainWindow).StageVisualVM
 
             Dim modelWindow As New StageModelViewerNew
             XMLHelper.ParseDouble(modelWindow.Left, windowKey.Elements(XName.Get("left")).Value)
@@ -227,7 +227,7 @@ Public Class WindowLayoutManager
         ' order.
         For Each windowKey In doc.Descendants(XName.Get("modelAb3dViewer"))
 
-            Dim stageControl = CType(CType(My.Application.MainWindow, MainWindow).StageVisualVM, ViewModels.StageVisuals.StageVisualManager)
+            Dim stageControl = CType(My.Application.MainWindow, MainWindow).StageVisualVM
 
             Dim modelWindow As New StageModelViewerNew
             XMLHelper.ParseDouble(modelWindow.Left, windowKey.Elements(XName.Get("left")).Value)
@@ -453,16 +453,16 @@ Public Class WindowLayoutManager
                         If modelWindowAb3d IsNot Nothing Then
                             writer.WriteStartElement("modelAb3d")
                             writer.WriteStartElement("cameraDistance")
-                            writer.WriteValue(CDbl(modelWindowAb3d.Camera.Distance))
+                            writer.WriteValue(modelWindowAb3d.Camera.Distance)
                             writer.WriteEndElement()
                             writer.WriteStartElement("cameraHeading")
-                            writer.WriteValue(CDbl(modelWindowAb3d.Camera.Heading))
+                            writer.WriteValue(modelWindowAb3d.Camera.Heading)
                             writer.WriteEndElement()
                             writer.WriteStartElement("cameraAttitude")
-                            writer.WriteValue(CDbl(modelWindowAb3d.Camera.Attitude))
+                            writer.WriteValue(modelWindowAb3d.Camera.Attitude)
                             writer.WriteEndElement()
                             writer.WriteStartElement("cameraBank")
-                            writer.WriteValue(CDbl(modelWindowAb3d.Camera.Bank))
+                            writer.WriteValue(modelWindowAb3d.Camera.Bank)
                             writer.WriteEndElement()
                             writer.WriteStartElement("cameraOffset")
                             ' This writes the three components as text, which Load reads back
@@ -529,16 +529,16 @@ Public Class WindowLayoutManager
                     modelWindowAb3dViewer = CType(.CurrentView, StageModelControlActual)
 
                     writer.WriteStartElement("cameraDistance")
-                    writer.WriteValue(CDbl(modelWindowAb3dViewer.Camera.Distance))
+                    writer.WriteValue(modelWindowAb3dViewer.Camera.Distance)
                     writer.WriteEndElement()
                     writer.WriteStartElement("cameraHeading")
-                    writer.WriteValue(CDbl(modelWindowAb3dViewer.Camera.Heading))
+                    writer.WriteValue(modelWindowAb3dViewer.Camera.Heading)
                     writer.WriteEndElement()
                     writer.WriteStartElement("cameraAttitude")
-                    writer.WriteValue(CDbl(modelWindowAb3dViewer.Camera.Attitude))
+                    writer.WriteValue(modelWindowAb3dViewer.Camera.Attitude)
                     writer.WriteEndElement()
                     writer.WriteStartElement("cameraBank")
-                    writer.WriteValue(CDbl(modelWindowAb3dViewer.Camera.Bank))
+                    writer.WriteValue(modelWindowAb3dViewer.Camera.Bank)
                     writer.WriteEndElement()
                     writer.WriteStartElement("cameraOffset")
                     writer.WriteValue(modelWindowAb3dViewer.Camera.Offset.ToString)
