@@ -532,9 +532,7 @@ Public MustInherit Class BaseMotorSceneryController
         ' Quaternion multiplication is not commutative, so swapping the factors changes the result
         ' once more than one axis is non-zero. With only the Y provider set, the X and Z factors
         ' are identity and the product equals the Y rotation.
-        Dim rotationQuaternion As Quaternion = _rotationXQuaternion * _rotationYQuaternion * _rotationZQuaternion
-
-        Return rotationQuaternion
+        Return _rotationXQuaternion * _rotationYQuaternion * _rotationZQuaternion
     End Function
 
     Private Sub UpdateRotationX()
