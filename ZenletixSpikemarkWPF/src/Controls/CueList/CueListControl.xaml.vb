@@ -50,8 +50,7 @@ Partial Public Class CueListControl
             As System.Windows.Controls.TreeViewItem
         ' Only this control's own item containers are searched. Nested cues, or items without a
         ' container, give Nothing, and the scroll is skipped.
-        Dim element As TreeViewItem = TryCast(treeView.ItemContainerGenerator.ContainerFromItem(dataItem), TreeViewItem)
-        Return element
+        Return TryCast(treeView.ItemContainerGenerator.ContainerFromItem(dataItem), TreeViewItem)
     End Function
 
     Private Function GetADispatcher() As System.Windows.Threading.Dispatcher
