@@ -16,13 +16,13 @@ Public Class OpenGenericTypeDataTemplateSelector
 	''' </returns>
 	''' <param name="item">The data object for which to select the template.</param><param name="container">The data-bound object.</param>
 	Public Overrides Function SelectTemplate(ByVal item As Object, ByVal container As DependencyObject) As DataTemplate
-		Dim iC As FrameworkElement = TryCast(container, FrameworkElement)
+		Dim element As FrameworkElement = TryCast(container, FrameworkElement)
 		' Non-generic items, containers that are not FrameworkElements, and missing resources all
 		' give Nothing, which leaves the default template choice.
-		If item IsNot Nothing AndAlso iC IsNot Nothing AndAlso item.GetType().IsGenericType Then
-			Dim typeArguments As Type = item.GetType().GetGenericTypeDefinition()
-			Dim template As DataTemplateKey = New DataTemplateKey(typeArguments)
-			Return TryCast(iC.TryFindResource(template), DataTemplate)
+		If item IsNot Nothing AndAlso element IsNot Nothing AndAlso item.GetType().IsGenericType Then
+			Dim genericType As Type = item.GetType().GetGenericTypeDefinition()
+			Dim templateKey As DataTemplateKey = New DataTemplateKey(genericType)
+			Return TryCast(element.TryFindResource(templateKey), DataTemplate)
 		End If
 		Return Nothing
 	End Function

@@ -64,15 +64,15 @@ Public Class CueGridLogic
     Public Sub ExpandRow(ByVal rowHeaderData As Object)
         ' Dictionary.Item throws KeyNotFoundException if no row exists for rowHeaderData. Only the
         ' row's cells change, not its header.
-        Dim rowCelsl As List(Of IGridCell) = _rowCells.Item(rowHeaderData)
-        For Each cell As IGridCell In rowCelsl
+        Dim rowCells As List(Of IGridCell) = _rowCells.Item(rowHeaderData)
+        For Each cell As IGridCell In rowCells
             cell.IsExpanded = True
         Next
     End Sub
 
     Public Sub CollapseRow(ByVal rowHeaderData As Object)
-        Dim rowCelsl As List(Of IGridCell) = _rowCells.Item(rowHeaderData)
-        For Each cell As IGridCell In rowCelsl
+        Dim rowCells As List(Of IGridCell) = _rowCells.Item(rowHeaderData)
+        For Each cell As IGridCell In rowCells
             cell.IsExpanded = False
         Next
     End Sub
@@ -297,13 +297,13 @@ Public Class CueGridLogic
         ' Every cue starts as a candidate for an empty cell. Each of the stagehand's movements
         ' drops its cue from the list.
         Dim emptyRows As List(Of Cue) = _show.Cues.ToList
-        For Each cue As Movement In GetStagehandMovements(stagehand)
+        For Each movement As Movement In GetStagehandMovements(stagehand)
             'do this cue? check if there's a stagehand for it
-            If emptyRows.Contains(GetMovementCue(cue)) Then emptyRows.Remove(GetMovementCue(cue))
+            If emptyRows.Contains(GetMovementCue(movement)) Then emptyRows.Remove(GetMovementCue(movement))
 
             'make a cell if necessary
-            If Not cellFromMovement.ContainsKey(cue) Then
-                Dim cell As New MovementControl(cue, Me)
+            If Not cellFromMovement.ContainsKey(movement) Then
+                Dim cell As New MovementControl(movement, Me)
 
                 _cells.Add(cell)
                 _colCells.Item(cell.ColumnHeaderObject).Add(cell)
@@ -506,10 +506,10 @@ Public Class CueGridLogic
 
     'Connector control events
     Private Sub LinkAdded(ByVal link As CueLinks.BaseCueLink)
-        Dim cue As New LinkControl(link, Me)
+        Dim connector As New LinkControl(link, Me)
         ' A child cue holds one connector. A later link for the same cue replaces the earlier one.
         _rowConnectors.Remove(link.ChildCue)
-        _rowConnectors.Item(link.ChildCue) = cue
+        _rowConnectors.Item(link.ChildCue) = connector
     End Sub
 
     Private Sub CueRemoved(ByVal cue As Cue)

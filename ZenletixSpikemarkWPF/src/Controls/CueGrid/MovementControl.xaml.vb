@@ -122,11 +122,11 @@ Public Class MovementControl
             Me._positionTextChanged = False
             Dim txt As System.Windows.Controls.TextBox = DirectCast(sender, System.Windows.Controls.TextBox)
             Dim pos As New Zenletix.SpikemarkCore.Spikes.Spike
-            Dim dbl As Double
+            Dim typedValue As Double
             ' Parses with the current culture; empty or non-numeric text puts the box back to the
             ' movement's current value instead of committing.
-            If Double.TryParse(txt.Text, dbl) Then
-                pos.Value = dbl
+            If Double.TryParse(txt.Text, typedValue) Then
+                pos.Value = typedValue
                 ' A typed number replaces the position with a new Spike carrying only that Value,
                 ' unlike the increment path which edits Value on the existing position.
                 DirectCast(mv, Zenletix.SpikemarkCore.Movements.MotorMovement).Position = pos

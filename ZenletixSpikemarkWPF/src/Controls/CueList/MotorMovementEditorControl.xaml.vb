@@ -57,7 +57,7 @@ Partial Public Class MotorMovementEditorControl
         ' The slider is 50 wide in a 102-wide track. Checked moves it to the right half with the
         ' time colour, unchecked leaves it left with the speed colour, and null counts as
         ' unchecked.
-        Dim x As Integer = If(checked, 50, 0)
+        Dim sliderOffset As Integer = If(checked, 50, 0)
 
         Dim newColor As Color = If(Not checked,
                 DirectCast(FindResource("SpeedUnitsBackgroundColor"), Color),
@@ -66,7 +66,7 @@ Partial Public Class MotorMovementEditorControl
         group.Children.Add(New ScaleTransform())
         group.Children.Add(New SkewTransform())
         group.Children.Add(New RotateTransform())
-        group.Children.Add(New TranslateTransform(x, 0))
+        group.Children.Add(New TranslateTransform(sliderOffset, 0))
         slider.RenderTransform = group
         slider.Background = New SolidColorBrush(newColor)
     End Sub

@@ -283,9 +283,9 @@ Namespace Controls.Model_Parts
             }
             sphereModel.Freeze()
 
-            Dim mod2 As New Model3DGroup
-            mod2.Children.Add(lineModel)
-            mod2.Children.Add(sphereModel)
+            Dim spikeGroup As New Model3DGroup
+            spikeGroup.Children.Add(lineModel)
+            spikeGroup.Children.Add(sphereModel)
 
             Dim transformAll As New Transform3DGroup()
             Dim trnsLoc As New TranslateTransform3D(PositionOffset, 0, 0)
@@ -295,9 +295,9 @@ Namespace Controls.Model_Parts
             ' axis rather than its own base. Offset 3 with RotationY 90 ends at x 0, z -3.
             transformAll.Children.Add(trnsLoc)
             transformAll.Children.Add(trnsRot)
-            mod2.Transform = transformAll
-            mod2.Freeze()
-            Visual3DModel = mod2
+            spikeGroup.Transform = transformAll
+            spikeGroup.Freeze()
+            Visual3DModel = spikeGroup
 
 
         End Sub

@@ -26,7 +26,7 @@ Namespace Controls.OrbitControl
         End Sub
 
         Protected Overrides Sub OnUpdateModel()
-            Dim m1 As New BoxMesh() With {
+            Dim labelMesh As New BoxMesh() With {
                 .Depth = 0.01,
                 .Height = 0.5,
                 .Width = 0.5
@@ -45,7 +45,7 @@ Namespace Controls.OrbitControl
             Dim backMaterial As New DiffuseMaterial()
             backMaterial.Brush = labelDisplay
 
-            Dim modelVisual3D As New GeometryModel3D(m1.Geometry, backMaterial)
+            Dim labelModel As New GeometryModel3D(labelMesh.Geometry, backMaterial)
             Dim transformGroup As New Transform3DGroup
             ' Rotation is added before the translation, so the Y label turns about its own centre
             ' and the 0.75, 0.25 offset stays unrotated.
@@ -53,11 +53,11 @@ Namespace Controls.OrbitControl
                 transformGroup.Children.Add(New RotateTransform3D(New AxisAngleRotation3D(New Vector3D(0, 0, 1), 270)))
             End If
             transformGroup.Children.Add(New TranslateTransform3D(0.75, 0.25, 0)) 'move the label over to the middle of the object
-            modelVisual3D.Transform = transformGroup
+            labelModel.Transform = transformGroup
 
-            Dim mod2 As New GeometryModel3D
-            mod2.Geometry = _mesh
-            mod2.Material = New DiffuseMaterial(Fill)
+            Dim barModel As New GeometryModel3D
+            barModel.Geometry = _mesh
+            barModel.Material = New DiffuseMaterial(Fill)
 
             Dim transforms As New Transform3DGroup()
 
@@ -84,8 +84,8 @@ Namespace Controls.OrbitControl
             transforms.Children.Add(locXyz)
 
             Dim grp As New Model3DGroup()
-            grp.Children.Add(mod2)
-            grp.Children.Add(modelVisual3D)
+            grp.Children.Add(barModel)
+            grp.Children.Add(labelModel)
             grp.Transform = transforms
             Visual3DModel = grp
         End Sub
