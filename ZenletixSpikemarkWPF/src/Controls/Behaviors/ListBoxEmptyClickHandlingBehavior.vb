@@ -47,7 +47,7 @@ Public Class ListBoxEmptyClickHandlingBehavior
 
             If hitTestResult IsNot Nothing Then
                 ' Walks up from the hit visual to its item container; none means empty list space.
-                Dim item = ItemsControl.ContainerFromElement(lb, CType(hitTestResult.VisualHit, DependencyObject))
+                Dim item = ItemsControl.ContainerFromElement(lb, hitTestResult.VisualHit)
 
                 If TypeOf item IsNot ListBoxItem Then
                     e.Handled = True
