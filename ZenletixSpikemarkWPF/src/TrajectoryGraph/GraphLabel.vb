@@ -36,7 +36,7 @@ Namespace TrajectoryGraph
         ''' <summary>
         ''' Holds the panel made by Build. The setter raises no change notification.
         ''' </summary>
-        Public Property ato As UIElement
+        Public Property LabelElement As UIElement
             Get
                 Return _GraphLabel
             End Get
@@ -120,43 +120,43 @@ Namespace TrajectoryGraph
 
         Private Sub Build()
 
-            Dim trajectoryLine As New System.Windows.Controls.StackPanel() With {
+            Dim labelPanel As New System.Windows.Controls.StackPanel() With {
                 .Orientation = System.Windows.Controls.Orientation.Horizontal
             }
 
             Dim backBinding As New Binding("BackgroundColor") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(trajectoryLine, System.Windows.Controls.StackPanel.BackgroundProperty, backBinding)
+            BindingOperations.SetBinding(labelPanel, System.Windows.Controls.StackPanel.BackgroundProperty, backBinding)
 
             Dim marginBinding As New Binding("Margin") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(trajectoryLine, System.Windows.Controls.StackPanel.MarginProperty, marginBinding)
+            BindingOperations.SetBinding(labelPanel, System.Windows.Controls.StackPanel.MarginProperty, marginBinding)
 
             Dim visibilityBinding As New Binding("Visibility") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(trajectoryLine, System.Windows.Controls.StackPanel.VisibilityProperty, visibilityBinding)
+            BindingOperations.SetBinding(labelPanel, System.Windows.Controls.StackPanel.VisibilityProperty, visibilityBinding)
 
-            ' The panel shows tb1 (Label), then tb3 (Units, 1 unit gap), then tb2 (suffix). For
+            ' The panel shows labelBlock, then unitsBlock (1 unit gap), then suffixBlock. For
             ' example, Label "12" and Units "mm" on a speed label read as "12 mm/s" with a narrow
             ' gap.
-            Dim tb1 As New System.Windows.Controls.TextBlock() With {
+            Dim labelBlock As New System.Windows.Controls.TextBlock() With {
                 .FontSize = 10
             }
             Dim txtLabel As New Binding("Label") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(tb1, System.Windows.Controls.TextBlock.TextProperty, txtLabel)
+            BindingOperations.SetBinding(labelBlock, System.Windows.Controls.TextBlock.TextProperty, txtLabel)
             Dim txtColor As New Binding("Color") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(tb1, System.Windows.Controls.TextBlock.ForegroundProperty, txtColor)
+            BindingOperations.SetBinding(labelBlock, System.Windows.Controls.TextBlock.ForegroundProperty, txtColor)
 
             ' The units text shares Color with the value, so one Color change recolors the whole
             ' label.
-            Dim tb3 As New System.Windows.Controls.TextBlock() With {
+            Dim unitsBlock As New System.Windows.Controls.TextBlock() With {
             .FontSize = 10,
             .Margin = New Thickness(1, 0, 0, 0)
                 }
@@ -164,14 +164,14 @@ Namespace TrajectoryGraph
             Dim txtUnits As New Binding("Units") With {
             .Source = Me
                 }
-            BindingOperations.SetBinding(tb3, System.Windows.Controls.TextBlock.TextProperty, txtUnits)
+            BindingOperations.SetBinding(unitsBlock, System.Windows.Controls.TextBlock.TextProperty, txtUnits)
 
             Dim txtColorU As New Binding("Color") With {
             .Source = Me
                 }
-            BindingOperations.SetBinding(tb3, System.Windows.Controls.TextBlock.ForegroundProperty, txtColorU)
+            BindingOperations.SetBinding(unitsBlock, System.Windows.Controls.TextBlock.ForegroundProperty, txtColorU)
 
-            Dim tb2 As New System.Windows.Controls.TextBlock() With {
+            Dim suffixBlock As New System.Windows.Controls.TextBlock() With {
                 .FontSize = 10,
                 .Margin = New Thickness(0, 0, 0, 0)
             }
@@ -179,20 +179,20 @@ Namespace TrajectoryGraph
             Dim txtColor2 As New Binding("Color") With {
                 .Source = Me
             }
-            BindingOperations.SetBinding(tb2, System.Windows.Controls.TextBlock.ForegroundProperty, txtColor2)
+            BindingOperations.SetBinding(suffixBlock, System.Windows.Controls.TextBlock.ForegroundProperty, txtColor2)
 
             ' The suffix is plain text, not bound, so it stays fixed after construction.
             If IsSpeed Then
-                tb2.Text = "/s"
+                suffixBlock.Text = "/s"
             Else
-                tb2.Text = "s"
+                suffixBlock.Text = "s"
 
             End If
 
-            trajectoryLine.Children.Add(tb1)
-            trajectoryLine.Children.Add(tb3)
-            trajectoryLine.Children.Add(tb2)
-            ato = trajectoryLine
+            labelPanel.Children.Add(labelBlock)
+            labelPanel.Children.Add(unitsBlock)
+            labelPanel.Children.Add(suffixBlock)
+            LabelElement = labelPanel
         End Sub
         ''' <summary>
         ''' CallerMemberName supplies the property name, which must match the binding paths in

@@ -298,15 +298,15 @@ Namespace TrajectoryGraph
 
         Public ReadOnly Property AccelRampTextTranslation As Double
             Get
-                Dim old_offset As Integer
+                Dim textOffset As Integer
 
                 If (_accelRampTime >= TOP_OF_GRAPH) Then
-                    old_offset = 30
+                    textOffset = 30
                 Else
-                    old_offset = 20
+                    textOffset = 20
                 End If
 
-                Return (LEFT_OF_GRAPH + _accelRampTime * XScale) - TEXT_PADDING - old_offset
+                Return (LEFT_OF_GRAPH + _accelRampTime * XScale) - TEXT_PADDING - textOffset
             End Get
         End Property
 
