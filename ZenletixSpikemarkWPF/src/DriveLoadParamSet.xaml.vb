@@ -72,18 +72,18 @@ Partial Public Class DriveLoadParamSet : Inherits Window
 
     Private Sub ParamSetSelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         Try
-            Dim _comboBox As ComboBox = TryCast(sender, ComboBox)
-            If _comboBox Is Nothing Then
+            Dim comboBox As ComboBox = TryCast(sender, ComboBox)
+            If comboBox Is Nothing Then
                 Return
             End If
 
-            Dim _selectedValue As String = TryCast(_comboBox.SelectedValue, String)
-            If _selectedValue Is Nothing Then
+            Dim selectedValue As String = TryCast(comboBox.SelectedValue, String)
+            If selectedValue Is Nothing Then
                 Return
             End If
 
             ' This reverses the display mapping, e.g. "Set EV6 A" becomes "Set_EV6_A.xml".
-            Dim paramSetDirPath As String = IO.Path.Combine(My.Computer.FileSystem.CurrentDirectory, "DriveParameterSets", _selectedValue.Replace(" ", "_") & ".xml")
+            Dim paramSetDirPath As String = IO.Path.Combine(My.Computer.FileSystem.CurrentDirectory, "DriveParameterSets", selectedValue.Replace(" ", "_") & ".xml")
 
             ' Selecting a set only calls LoadParameterSet, and WriteParamSetToDrive runs only from
             ' Load Set.

@@ -37,11 +37,11 @@ Partial Public Class DriveStatsLogging : Inherits Window
     End Sub
 
     Private Sub SelectedMoveStatChanged(sender As Object, e As SelectionChangedEventArgs)
-        Dim _senderList As ListView = DirectCast(sender, ListView)
+        Dim listView As ListView = DirectCast(sender, ListView)
         ' SelectedIndex is -1 when the selection is cleared, and it is passed on unchanged.
-        Dim _selectedIdx As Integer = _senderList.SelectedIndex
+        Dim selectedIndex As Integer = listView.SelectedIndex
 
-        GraphModel.SelectNewDriveHistory(_selectedIdx)
+        GraphModel.SelectNewDriveHistory(selectedIndex)
     End Sub
 
     Private Sub HandleMouseMovedOverGraph(sender As Object, e As Input.MouseEventArgs)

@@ -134,16 +134,16 @@ Partial Public Class MoveToPositionDialog
 
                 ' Clamped to the motor's travel limits, e.g. 10 + 5 with MaxForward 12 gives 12,
                 ' and 10 - 15 with MinReverse -2 gives -2.
-                Dim inc = _motorMove.Position.Value + stepSize
-                If inc > _motorMove.Motor.Position.MaxForward Then
-                    inc = _motorMove.Motor.Position.MaxForward
+                Dim newPosition = _motorMove.Position.Value + stepSize
+                If newPosition > _motorMove.Motor.Position.MaxForward Then
+                    newPosition = _motorMove.Motor.Position.MaxForward
                 End If
 
-                If inc < _motorMove.Motor.Position.MinReverse Then
-                    inc = _motorMove.Motor.Position.MinReverse
+                If newPosition < _motorMove.Motor.Position.MinReverse Then
+                    newPosition = _motorMove.Motor.Position.MinReverse
                 End If
 
-                MotorMove.Position.Value = inc
+                MotorMove.Position.Value = newPosition
 
             End If
         End If

@@ -62,12 +62,12 @@ Implements IValueConverter
     ''' setter, or with no attribute, counts as authorized.
     ''' </summary>
     Public Function IsAuthorizedByPermission(ByVal propInfo As System.Reflection.PropertyInfo) As Boolean
-        Dim getter As System.Reflection.MethodInfo = propInfo.GetSetMethod()
-        If getter Is Nothing Then
+        Dim setter As System.Reflection.MethodInfo = propInfo.GetSetMethod()
+        If setter Is Nothing Then
             Return True
         Else
             Dim authAspect As AuthorizationAspect = _
-                DirectCast(Attribute.GetCustomAttribute(getter, _
+                DirectCast(Attribute.GetCustomAttribute(setter, _
                 GetType(AuthorizationAspect)), _
                 AuthorizationAspect)
 

@@ -84,16 +84,16 @@ Public Class VisualizerSelectionManager
             Case NotifyCollectionChangedAction.Add
                 ' Each new viewer gets every currently mapped model registered; models mapped
                 ' later reach it through RegisterModelWithEventManagers.
-                For Each _newItem As IEventManagerProvider In e.NewItems
-                    Me.InitializeRegistrations(_newItem.EventManager)
+                For Each newProvider As IEventManagerProvider In e.NewItems
+                    Me.InitializeRegistrations(newProvider.EventManager)
                 Next
             Case NotifyCollectionChangedAction.Remove
                 ' A removed viewer has every mapped model deregistered from its manager. Other
                 ' actions leave registrations as they are.
-                For Each _oldItem As IEventManagerProvider In e.OldItems
+                For Each oldProvider As IEventManagerProvider In e.OldItems
 #Disable Warning BC42016
                     For Each np As KeyValuePair(Of StagehandVM, DynamicSceneryController) In Me.StagehandModelMapper.StagehandToVisual
-                        DeregisterModelWithEventManager(np.Value, _oldItem.EventManager)
+                        DeregisterModelWithEventManager(np.Value, oldProvider.EventManager)
                     Next
 #Enable Warning BC42016
                 Next
