@@ -294,7 +294,7 @@ Namespace Converters
             Dim motorOffset As Double = CType(values(1), Double)
             Dim units As PositionUnits = CType(values(2), PositionUnits)
             Dim previewing As Boolean = CType(values(3), Boolean)
-            Dim eyePosition As OldCue = CType(values(4), OldCue)
+            Dim cue As OldCue = CType(values(4), OldCue)
 
             Dim position As Double
             If previewing Then
@@ -701,13 +701,13 @@ Namespace Converters
                 Return ""
             End If
 
-            Dim id As OldMovement = CType(value, OldMovement)
+            Dim movement As OldMovement = CType(value, OldMovement)
 
-            Dim IDstring As String = id.ID.ToString()
+            Dim IDstring As String = movement.ID.ToString()
             ' An ID equal to Double.MaxValue or Double.MinValue is shown as " MTP", with the
             ' leading space kept, giving "# MTP". Any other ID shows as "#" followed by its
             ' ToString, such as "#12".
-            If id.ID.Equals(Double.MaxValue) Or id.ID.Equals(Double.MinValue) Then
+            If movement.ID.Equals(Double.MaxValue) Or movement.ID.Equals(Double.MinValue) Then
                 IDstring = " MTP"
             End If
 

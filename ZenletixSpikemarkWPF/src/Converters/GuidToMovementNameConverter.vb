@@ -9,14 +9,14 @@ Public Class GuidToMovementNameConverter
     Public Function Convert(value As Object, targetType As Type, parameter As Object,
             culture As CultureInfo) As Object Implements IValueConverter.Convert
         ' The value must be a Guid. Any other non-Nothing type throws here.
-        Dim showChange As Guid = CType(value, Guid)
+        Dim stagehandId As Guid = CType(value, Guid)
         ' The stagehand is looked up on every conversion. An unknown id falls back to the generic
         ' "Stagehand Movements" heading. A rename shows only when the binding re-evaluates.
-        Dim sName As Stagehand = Show.Instance.Stagehands.GetById(showChange)
+        Dim stagehand As Stagehand = Show.Instance.Stagehands.GetById(stagehandId)
 
-        Return If(sName IsNot Nothing,
+        Return If(stagehand IsNot Nothing,
                   String.Format("{0} - Group Movement",
-                                sName.Name),
+                                stagehand.Name),
                   "Stagehand Movements")
     End Function
 

@@ -8,14 +8,14 @@ Public Class GuidToStagehandNameConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object,
             culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Dim showChange As Guid = CType(value, Guid)
+        Dim stagehandId As Guid = CType(value, Guid)
         ' The stagehand is looked up on every conversion. An unknown id falls back to the plain
         ' "Stagehands" label. A rename shows only when the binding re-evaluates.
-        Dim sName As Stagehand = Show.Instance.Stagehands.GetById(showChange)
+        Dim stagehand As Stagehand = Show.Instance.Stagehands.GetById(stagehandId)
 
-        Return If(sName IsNot Nothing,
+        Return If(stagehand IsNot Nothing,
                   String.Format("{0}",
-                                sName.Name),
+                                stagehand.Name),
                   "Stagehands")
     End Function
 
