@@ -59,7 +59,7 @@ Namespace Models
 
 #End Region
 
-#Region "Acconstructivene"
+#Region "Constructors"
 
         ''' <summary>
         ''' The collection created with the field gets no CollectionChanged handler here. Only

@@ -36,10 +36,10 @@ Namespace Models
             Return left.Id = right.Id
         End Operator
 
-        Public Shared Operator <>(lef As Tag(Of T), right As Tag(Of T))
+        Public Shared Operator <>(left As Tag(Of T), right As Tag(Of T))
 
             ' So Nothing <> Nothing returns True.
-            Return Not lef = right
+            Return Not left = right
         End Operator
     End Class
 End Namespace

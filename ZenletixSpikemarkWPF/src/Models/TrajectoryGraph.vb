@@ -194,11 +194,11 @@ Public Class TrajectoryGraph
     Public ReadOnly Property DecelDimensionLinePoints() As PointCollection
         Get
             Dim collection As New PointCollection
-            Dim accel1 As New Point(DecelRampTranslation, 170)
-            Dim accel2 As New Point(242, 170)
+            Dim decel1 As New Point(DecelRampTranslation, 170)
+            Dim decel2 As New Point(242, 170)
 
-            collection.Add(accel1)
-            collection.Add(accel2)
+            collection.Add(decel1)
+            collection.Add(decel2)
 
             Return collection
         End Get
