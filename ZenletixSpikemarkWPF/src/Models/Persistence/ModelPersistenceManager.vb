@@ -83,7 +83,7 @@ Namespace Models.Persistence
             For Each t As XElement In tags
                 ' These defaults are the starting values before the stored name and colour are
                 ' parsed in.
-                Dim newTag = New Tag(Of StagehandVM)("My Tag", "#FF8C00FF")
+                Dim newTag = New Tag(Of StagehandVM)("My Tag", TagBase.DEFAULT_COLOR)
                 XMLHelper.ParseString(newTag.Name, t.Elements(XName.Get("name")).Value)
                 XMLHelper.ParseString(newTag.Color, t.Elements(XName.Get("color")).Value)
 
