@@ -34,14 +34,14 @@ Public Class AuthEditModeController
     Private Function GetEditModeForProperty(ByVal prop As System.Reflection.PropertyInfo, ByVal currentPrincipal As SpikemarkPrincipal) As AuthUtilities.EditModeType
         Dim permissionAttribute = Attribute.GetCustomAttribute(prop, GetType(AuthPermissionAttribute))
         'Auth on the backing type gets overridden by the property if it exists.
-        Dim ObjEditMode = Attribute.GetCustomAttribute(BackingObject.GetType, GetType(AuthPermissionAttribute))
+        Dim typePermissionAttribute = Attribute.GetCustomAttribute(BackingObject.GetType, GetType(AuthPermissionAttribute))
 
         ' Example: a property with no attribute, on a type marked with one, uses the type's
         ' attribute; with neither, nothing restricts the property and the result is ReadWrite.
-        If permissionAttribute Is Nothing And ObjEditMode Is Nothing Then
+        If permissionAttribute Is Nothing And typePermissionAttribute Is Nothing Then
             Return AuthUtilities.EditModeType.ReadWrite
         Else
-            If permissionAttribute Is Nothing Then permissionAttribute = DirectCast(ObjEditMode, AuthPermissionAttribute)
+            If permissionAttribute Is Nothing Then permissionAttribute = DirectCast(typePermissionAttribute, AuthPermissionAttribute)
             ' No principal means the non-authorized edit mode.
             If currentPrincipal Is Nothing Then
                 'No current principal set, automatically use the non-auth member
