@@ -72,8 +72,8 @@ Public Class SecurableCheckbox : Inherits CheckBox
     Private Shared Sub OnPermissionChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
         'Set the Value of the IsEnable property.
-        Dim securableButton = TryCast(d, SecurableCheckbox)
-        If securableButton IsNot Nothing Then securableButton.UpdateIsEnabled()
+        Dim securableCheckbox = TryCast(d, SecurableCheckbox)
+        If securableCheckbox IsNot Nothing Then securableCheckbox.UpdateIsEnabled()
 
     End Sub
 

@@ -66,8 +66,8 @@ Public Class SecurableComboBox : Inherits ComboBox
     Private Shared Sub OnPermissionChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
         'Set the Value of the IsEnable property.
-        Dim securableButton = TryCast(d, SecurableComboBox)
-        If securableButton IsNot Nothing Then securableButton.UpdateIsEnabled()
+        Dim securableComboBox = TryCast(d, SecurableComboBox)
+        If securableComboBox IsNot Nothing Then securableComboBox.UpdateIsEnabled()
 
     End Sub
 

@@ -57,8 +57,8 @@ Public Class SecurableListbox : Inherits ListBox
     ''' </summary>
     Private Shared Sub OnPermissionNameChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         'Set the Value of the IsEnable property.
-        Dim securableButton = TryCast(d, SecurableListbox)
-        If securableButton IsNot Nothing Then securableButton.UpdateIsEnabled()
+        Dim securableListbox = TryCast(d, SecurableListbox)
+        If securableListbox IsNot Nothing Then securableListbox.UpdateIsEnabled()
 
     End Sub
 

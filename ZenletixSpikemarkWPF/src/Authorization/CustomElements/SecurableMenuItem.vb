@@ -52,8 +52,8 @@ Namespace Authorization.CustomElements
     Private Shared Sub OnPermissionNameChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
         'Set the Value of the IsEnable property.
-        Dim securableButton = TryCast(d, SecurableMenuItem)
-        If securableButton IsNot Nothing Then securableButton.UpdateIsEnabled()
+        Dim securableMenuItem = TryCast(d, SecurableMenuItem)
+        If securableMenuItem IsNot Nothing Then securableMenuItem.UpdateIsEnabled()
 
     End Sub
 

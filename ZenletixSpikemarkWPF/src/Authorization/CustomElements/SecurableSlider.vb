@@ -58,8 +58,8 @@ Public Class SecurableSlider : Inherits Slider
     Private Shared Sub OnPermissionNameChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
         'Set the Value of the IsEnable property.
-        Dim securableButton = TryCast(d, SecurableSlider)
-        If securableButton IsNot Nothing Then securableButton.UpdateIsEnabled()
+        Dim securableSlider = TryCast(d, SecurableSlider)
+        If securableSlider IsNot Nothing Then securableSlider.UpdateIsEnabled()
 
     End Sub
 

@@ -37,8 +37,8 @@ Public Class SecurableTextBoxPermissionable : Inherits TextBox
     Private Shared Sub OnPermissionNameChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
         'Set the Value of the IsEnable property.
-        Dim securableButton = TryCast(d, SecurableTextBoxPermissionable)
-        If securableButton IsNot Nothing Then securableButton.UpdateIsEnabled()
+        Dim securableTextBox = TryCast(d, SecurableTextBoxPermissionable)
+        If securableTextBox IsNot Nothing Then securableTextBox.UpdateIsEnabled()
 
     End Sub
 
