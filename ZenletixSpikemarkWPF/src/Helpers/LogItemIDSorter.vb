@@ -8,14 +8,14 @@ Namespace Helpers
 Public Class LogItemIDSorter
     Implements IComparer
 
-    Public Function Compare(ByVal x1 As Object, ByVal y1 As Object) As Integer Implements System.Collections.IComparer.Compare
+    Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
         ' Nothing sorts before any item.
-        If x1 Is Nothing Then Return -1
-        If y1 Is Nothing Then Return 1
+        If x Is Nothing Then Return -1
+        If y Is Nothing Then Return 1
         ' Every other item must be a LogItem, or CType throws here.
-        Dim tI As ZENLETIX.Logging.LogItem = CType(x1, ZENLETIX.Logging.LogItem)
-        Dim oI As ZENLETIX.Logging.LogItem = CType(y1, ZENLETIX.Logging.LogItem)
-        Return tI.ID.CompareTo(oI.ID)
+        Dim xItem As ZENLETIX.Logging.LogItem = CType(x, ZENLETIX.Logging.LogItem)
+        Dim yItem As ZENLETIX.Logging.LogItem = CType(y, ZENLETIX.Logging.LogItem)
+        Return xItem.ID.CompareTo(yItem.ID)
     End Function
 
 End Class
@@ -26,16 +26,16 @@ End Class
 Public Class LogItemMessageSorter
     Implements IComparer
 
-    Public Function Compare(ByVal x1 As Object, ByVal y1 As Object) As Integer Implements System.Collections.IComparer.Compare
-        If x1 Is Nothing Then Return -1
-        If y1 Is Nothing Then Return 1
-        Dim tI As ZENLETIX.Logging.LogItem = CType(x1, ZENLETIX.Logging.LogItem)
-        Dim oI As ZENLETIX.Logging.LogItem = CType(y1, ZENLETIX.Logging.LogItem)
-        If tI.Message <> oI.Message Then
-            Return tI.Message.CompareTo(oI.Message)
+    Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
+        If x Is Nothing Then Return -1
+        If y Is Nothing Then Return 1
+        Dim xItem As ZENLETIX.Logging.LogItem = CType(x, ZENLETIX.Logging.LogItem)
+        Dim yItem As ZENLETIX.Logging.LogItem = CType(y, ZENLETIX.Logging.LogItem)
+        If xItem.Message <> yItem.Message Then
+            Return xItem.Message.CompareTo(yItem.Message)
         Else
             ' Equal messages fall back to ID so their order stays fixed.
-            Return tI.ID.CompareTo(oI.ID)
+            Return xItem.ID.CompareTo(yItem.ID)
         End If
     End Function
 
@@ -47,16 +47,16 @@ End Class
 Public Class LogItemSeveritySorter
     Implements IComparer
 
-    Public Function Compare(ByVal x1 As Object, ByVal y1 As Object) As Integer Implements System.Collections.IComparer.Compare
-        If x1 Is Nothing Then Return -1
-        If y1 Is Nothing Then Return 1
-        Dim tI As ZENLETIX.Logging.LogItem = CType(x1, ZENLETIX.Logging.LogItem)
-        Dim oI As ZENLETIX.Logging.LogItem = CType(y1, ZENLETIX.Logging.LogItem)
-        If tI.Severity <> oI.Severity Then
+    Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
+        If x Is Nothing Then Return -1
+        If y Is Nothing Then Return 1
+        Dim xItem As ZENLETIX.Logging.LogItem = CType(x, ZENLETIX.Logging.LogItem)
+        Dim yItem As ZENLETIX.Logging.LogItem = CType(y, ZENLETIX.Logging.LogItem)
+        If xItem.Severity <> yItem.Severity Then
             ' Severities are ordered by the text of ToString, not by their value.
-            Return tI.Severity.ToString.CompareTo(oI.Severity.ToString)
+            Return xItem.Severity.ToString.CompareTo(yItem.Severity.ToString)
         Else
-            Return tI.ID.CompareTo(oI.ID)
+            Return xItem.ID.CompareTo(yItem.ID)
         End If
     End Function
 
@@ -68,16 +68,16 @@ End Class
 Public Class LogItemSubjectSorter
     Implements IComparer
 
-    Public Function Compare(ByVal x1 As Object, ByVal y1 As Object) As Integer Implements System.Collections.IComparer.Compare
-        If x1 Is Nothing Then Return -1
-        If y1 Is Nothing Then Return 1
-        Dim tI As ZENLETIX.Logging.LogItem = CType(x1, ZENLETIX.Logging.LogItem)
-        Dim oI As ZENLETIX.Logging.LogItem = CType(y1, ZENLETIX.Logging.LogItem)
+    Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
+        If x Is Nothing Then Return -1
+        If y Is Nothing Then Return 1
+        Dim xItem As ZENLETIX.Logging.LogItem = CType(x, ZENLETIX.Logging.LogItem)
+        Dim yItem As ZENLETIX.Logging.LogItem = CType(y, ZENLETIX.Logging.LogItem)
         ' String.Equals also compares Nothing subjects without a call on either one.
-        If Not String.Equals(tI.Subject, oI.Subject) Then
-            Return String.Compare(tI.Subject, oI.Subject)
+        If Not String.Equals(xItem.Subject, yItem.Subject) Then
+            Return String.Compare(xItem.Subject, yItem.Subject)
         Else
-            Return tI.ID.CompareTo(oI.ID)
+            Return xItem.ID.CompareTo(yItem.ID)
         End If
     End Function
 
