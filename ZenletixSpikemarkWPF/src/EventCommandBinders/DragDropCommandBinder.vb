@@ -24,14 +24,14 @@ Public Class DragDropCommandBinder
     End Function
 
     Private Shared Sub OnDropCommandChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-        Dim tb = TryCast(d, UIElement)
-        If tb Is Nothing Then Return
+        Dim element = TryCast(d, UIElement)
+        If element Is Nothing Then Return
 
         ' Removing before adding keeps a single subscription when the command changes. Setting
         ' Nothing detaches it.
-        RemoveHandler tb.Drop, AddressOf OnDrop
+        RemoveHandler element.Drop, AddressOf OnDrop
         If e.NewValue IsNot Nothing Then
-            AddHandler tb.Drop, AddressOf OnDrop
+            AddHandler element.Drop, AddressOf OnDrop
         End If
     End Sub
 
@@ -72,12 +72,12 @@ Public Class DragDropCommandBinder
     End Function
 
     Private Shared Sub OnDropCommandHandledEventsTooChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-        Dim tb = TryCast(d, UIElement)
-        If tb Is Nothing Then Return
+        Dim element = TryCast(d, UIElement)
+        If element Is Nothing Then Return
 
-        tb.RemoveHandler(UIElement.DropEvent, DropHandledEventsTooHandler)
+        element.RemoveHandler(UIElement.DropEvent, DropHandledEventsTooHandler)
         ' The third argument, True, is what admits events already marked handled.
-        If e.NewValue IsNot Nothing Then tb.AddHandler(UIElement.DropEvent, DropHandledEventsTooHandler, True)
+        If e.NewValue IsNot Nothing Then element.AddHandler(UIElement.DropEvent, DropHandledEventsTooHandler, True)
     End Sub
 
     Private Shared Sub OnDropHandledEventsToo(ByVal sender As Object, ByVal e As DragEventArgs)
@@ -107,12 +107,12 @@ Public Class DragDropCommandBinder
     End Function
 
     Private Shared Sub OnDragEnterCommandChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-        Dim tb = TryCast(d, UIElement)
-        If tb Is Nothing Then Return
+        Dim element = TryCast(d, UIElement)
+        If element Is Nothing Then Return
 
-        RemoveHandler tb.DragEnter, AddressOf OnDragEnter
+        RemoveHandler element.DragEnter, AddressOf OnDragEnter
         If e.NewValue IsNot Nothing Then
-            AddHandler tb.DragEnter, AddressOf OnDragEnter
+            AddHandler element.DragEnter, AddressOf OnDragEnter
         End If
     End Sub
 
@@ -140,12 +140,12 @@ Public Class DragDropCommandBinder
     End Function
 
     Private Shared Sub OnDragLeaveCommandChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-        Dim tb = TryCast(d, UIElement)
-        If tb Is Nothing Then Return
+        Dim element = TryCast(d, UIElement)
+        If element Is Nothing Then Return
 
-        RemoveHandler tb.DragLeave, AddressOf OnDragLeave
+        RemoveHandler element.DragLeave, AddressOf OnDragLeave
         If e.NewValue IsNot Nothing Then
-            AddHandler tb.DragLeave, AddressOf OnDragLeave
+            AddHandler element.DragLeave, AddressOf OnDragLeave
         End If
     End Sub
 

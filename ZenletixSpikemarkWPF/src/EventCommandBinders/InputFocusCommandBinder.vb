@@ -24,14 +24,14 @@ Namespace EventCommandBinders
         End Function
 
         Private Shared Sub OnGotFocusCommandChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-            Dim tb = TryCast(d, UIElement)
-            If tb Is Nothing Then Return
+            Dim element = TryCast(d, UIElement)
+            If element Is Nothing Then Return
 
             ' Removing first keeps a single subscription when the command is replaced. Removing a
             ' handler that was never added does nothing, and setting Nothing detaches it.
-            RemoveHandler tb.GotFocus, AddressOf OnGotFocus
+            RemoveHandler element.GotFocus, AddressOf OnGotFocus
             If e.NewValue IsNot Nothing Then
-                AddHandler tb.GotFocus, AddressOf OnGotFocus
+                AddHandler element.GotFocus, AddressOf OnGotFocus
             End If
         End Sub
 
@@ -85,12 +85,12 @@ Namespace EventCommandBinders
         End Function
 
         Private Shared Sub OnLostFocusCommandChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-            Dim tb = TryCast(d, UIElement)
-            If tb Is Nothing Then Return
+            Dim element = TryCast(d, UIElement)
+            If element Is Nothing Then Return
 
-            RemoveHandler tb.LostFocus, AddressOf OnLostFocus
+            RemoveHandler element.LostFocus, AddressOf OnLostFocus
             If e.NewValue IsNot Nothing Then
-                AddHandler tb.LostFocus, AddressOf OnLostFocus
+                AddHandler element.LostFocus, AddressOf OnLostFocus
             End If
         End Sub
 
