@@ -68,7 +68,7 @@ Public Class DeleteSequenceStepCommand
         ' Move the sequence step into the sequence
         Dim step1 As SequenceStep = CType(t.Executee, SequenceStep)
         step1.Executor = Nothing
-        CType(t, Triggers.BaseTrigger).Executees.Remove(step1)
+        t.Executees.Remove(step1)
         dep.Children.Add(step1)
         dep.Children.Remove(stp)
         step1.Executor = dep

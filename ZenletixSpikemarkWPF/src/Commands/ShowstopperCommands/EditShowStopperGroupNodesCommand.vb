@@ -28,7 +28,7 @@ Namespace Commands.ShowstopperCommands
             ' Only the list view gets the shared ShowstopperModel as its DataContext.
             wnd.groupNodeLsv.DataContext = ViewModels.ModelManager.Instance.ShowstopperModel
             ' Modal, so this call blocks until the editor closes.
-            CType(wnd, ShowstopperGroupNodeEditor).ShowDialog()
+            wnd.ShowDialog()
         End Sub
     End Class
 End Namespace

@@ -11,7 +11,7 @@ Namespace Commands.StagehandCommands
         Public Sub New(ByVal mtr As Motor)
             _mtr = mtr
             ' Listening to the motor lets bound controls re-query CanExecute when its state moves.
-            AddHandler CType(_mtr, Motor).PropertyChanged, AddressOf HandleMotorPropertyChanged
+            AddHandler _mtr.PropertyChanged, AddressOf HandleMotorPropertyChanged
         End Sub
 
         Protected Overrides Function SecureCanExecute(ByVal parameter As Object) As Boolean

@@ -24,8 +24,8 @@ Namespace Commands.StagehandCommands
             Dim flag As Boolean
             ' Cells come from motors selected directly plus every child of selected groups. A
             ' motor selected both ways is listed twice.
-            Dim loadCells As List(Of LoadCell) = CType((From motor In Me._selectionManager.SelectedStagehands.OfType(Of MotorVM)() Select motor.BackingMotor.LoadCell).ToList(), List(Of LoadCell))
-            Dim groupLoadCells As List(Of LoadCell) = CType((From grp In Me._selectionManager.SelectedStagehands.OfType(Of MotorGroupVM)() From child In grp.BackingMotorGroup.Motors Select child.LoadCell).ToList(), List(Of LoadCell))
+            Dim loadCells As List(Of LoadCell) = (From motor In Me._selectionManager.SelectedStagehands.OfType(Of MotorVM)() Select motor.BackingMotor.LoadCell).ToList()
+            Dim groupLoadCells As List(Of LoadCell) = (From grp In Me._selectionManager.SelectedStagehands.OfType(Of MotorGroupVM)() From child In grp.BackingMotorGroup.Motors Select child.LoadCell).ToList()
             loadCells.AddRange(groupLoadCells)
             ' An empty selection, or groups with no motors, leaves the list empty and disables the
             ' command.
@@ -40,8 +40,8 @@ Namespace Commands.StagehandCommands
         <AuthorizationAspect(PermissionName:="Toggle Load Alarms")>
         Protected Overrides Sub SecureExecute(ByVal parameter As Object)
             ActivityLog.LogInfo(Me, "Execute")
-            Dim loadCells As List(Of LoadCell) = CType((From motor In Me._selectionManager.SelectedStagehands.OfType(Of MotorVM)() Select motor.BackingMotor.LoadCell).ToList(), List(Of LoadCell))
-            Dim groupLoadCells As List(Of LoadCell) = CType((From grp In Me._selectionManager.SelectedStagehands.OfType(Of MotorGroupVM)() From child In grp.BackingMotorGroup.Motors Select child.LoadCell).ToList(), List(Of LoadCell))
+            Dim loadCells As List(Of LoadCell) = (From motor In Me._selectionManager.SelectedStagehands.OfType(Of MotorVM)() Select motor.BackingMotor.LoadCell).ToList()
+            Dim groupLoadCells As List(Of LoadCell) = (From grp In Me._selectionManager.SelectedStagehands.OfType(Of MotorGroupVM)() From child In grp.BackingMotorGroup.Motors Select child.LoadCell).ToList()
             loadCells.AddRange(groupLoadCells)
             For Each Item As LoadCell In loadCells
                 ' Every collected cell receives the result of ToggleAlarmsValue, which is called
