@@ -66,12 +66,12 @@ Public Class DeleteSequenceStepCommand
 
         ' if there is only one trigger, move it into the parent step and delete this step
         ' Move the sequence step into the sequence
-        Dim step1 As SequenceStep = CType(t.Executee, SequenceStep)
-        step1.Executor = Nothing
-        t.Executees.Remove(step1)
-        dep.Children.Add(step1)
+        Dim nextStep As SequenceStep = CType(t.Executee, SequenceStep)
+        nextStep.Executor = Nothing
+        t.Executees.Remove(nextStep)
+        dep.Children.Add(nextStep)
         dep.Children.Remove(stp)
-        step1.Executor = dep
+        nextStep.Executor = dep
         dep.RenumberSteps()
       End If
     End If

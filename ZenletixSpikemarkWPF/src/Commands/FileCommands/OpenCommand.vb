@@ -100,8 +100,8 @@ Namespace Commands.FileCommands
         ''' </summary>
         Public Sub OpenFileWithName(filename As String)
             Try
-                Dim _disk As Disk
-                _disk = New Disk(filename, _show)
+                Dim disk As Disk
+                disk = New Disk(filename, _show)
                 ' Disk.Load restores the window layout, web server and stagehand model settings
                 ' from the file.
                 Dim settings As New List(Of ISettings)
@@ -112,7 +112,7 @@ Namespace Commands.FileCommands
                 Dim modelPersistence As New ModelPersistenceManager(_stagehandSource)
                 settings.Add(modelPersistence)
 
-                _disk.Load(settings)
+                disk.Load(settings)
 
                 For Each w In My.Application.Windows
                     Dim sm As StageModelViewer = TryCast(w, StageModelViewer)
@@ -122,9 +122,9 @@ Namespace Commands.FileCommands
 
                 ' Reconnects the stage controllers after loading. If connect-all cannot run, this
                 ' is only logged.
-                Dim go As New ConnectAllStagehandsCommand
-                If go.CanExecute(Nothing) Then
-                    go.Execute(Nothing)
+                Dim connectAll As New ConnectAllStagehandsCommand
+                If connectAll.CanExecute(Nothing) Then
+                    connectAll.Execute(Nothing)
                 Else
                     ActivityLog.LogInfo(Me, "Can't execute connect all")
                 End If

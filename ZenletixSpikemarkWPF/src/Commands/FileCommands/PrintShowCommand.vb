@@ -59,8 +59,8 @@ Namespace Commands.FileCommands
             txt.FontStyle = FontStyles.Italic
 
 
-            Dim fp = New Paragraph(txt)
-            doc.Blocks.Add(fp)
+            Dim titlePara = New Paragraph(txt)
+            doc.Blocks.Add(titlePara)
 
             'Add the print date
             Dim printDatePara = New Paragraph(New Run(Date.Now.ToLongDateString & " at " & Date.Now.ToShortTimeString))
@@ -68,12 +68,12 @@ Namespace Commands.FileCommands
 
 
             'Add the number of stagehands
-            Dim pp = New Paragraph(New Run("Number of stagehands :  " & _show.Stagehands.Count.ToString))
-            doc.Blocks.Add(pp)
+            Dim stagehandCountPara = New Paragraph(New Run("Number of stagehands :  " & _show.Stagehands.Count.ToString))
+            doc.Blocks.Add(stagehandCountPara)
 
             'Add the number of cues
-            Dim pp2 = New Paragraph(New Run("Number of cues :  " & _show.Cues.Count.ToString))
-            doc.Blocks.Add(pp2)
+            Dim cueCountPara = New Paragraph(New Run("Number of cues :  " & _show.Cues.Count.ToString))
+            doc.Blocks.Add(cueCountPara)
 
             'Add a Version stamp...
             doc.Blocks.Add(New Paragraph(New Run("Spikemark Version : " & My.Application.Info.Version.ToString)))

@@ -21,7 +21,7 @@ Namespace Commands.StagehandCommands
         End Sub
 
         Protected Overrides Function SecureCanExecute(ByVal parameter As Object) As Boolean
-            Dim flag As Boolean
+            Dim hasLoadCells As Boolean
             ' Cells come from motors selected directly plus every child of selected groups. A
             ' motor selected both ways is listed twice.
             Dim loadCells As List(Of LoadCell) = (From motor In Me._selectionManager.SelectedStagehands.OfType(Of MotorVM)() Select motor.BackingMotor.LoadCell).ToList()
@@ -30,11 +30,11 @@ Namespace Commands.StagehandCommands
             ' An empty selection, or groups with no motors, leaves the list empty and disables the
             ' command.
             If loadCells.Count < 1 Then
-                flag = False
+                hasLoadCells = False
             Else
-                flag = True
+                hasLoadCells = True
             End If
-            Return flag
+            Return hasLoadCells
         End Function
 
         <AuthorizationAspect(PermissionName:="Toggle Load Alarms")>

@@ -23,21 +23,21 @@ Namespace Commands.StagehandCommands
         ''' detected drive. The nested order means nothing is read from a Nothing motor.
         ''' </summary>
         Protected Overrides Function SecureCanExecute(parameter As Object) As Boolean
-            Dim flag As Boolean
+            Dim canTune As Boolean
             If Me.MotorObserved Is Nothing Then
-                flag = False
+                canTune = False
             Else
                 If Me.MotorObserved.Connection.Status <> ConnectionState.Connected Then
-                    flag = False
+                    canTune = False
                 Else
                     If Not Me.MotorObserved.HardwareInfo.CanReset Then
-                        flag = False
+                        canTune = False
                     Else
-                        flag = Me.MotorObserved.Drive.DriveDetected
+                        canTune = Me.MotorObserved.Drive.DriveDetected
                     End If
                 End If
             End If
-            Return flag
+            Return canTune
         End Function
 
         ''' <summary>

@@ -48,25 +48,25 @@ Public Class DuplicateStagehandCommand
 
         ' A group is also a Motor, so it is copied only as a group. A stagehand matching none of
         ' the types is skipped without notice.
-        For Each pos In toDuplicate
+        For Each stagehand In toDuplicate
 
-            If TypeOf pos Is Motor AndAlso Not TypeOf pos Is MotorGroup Then
-                Show.Instance.Stagehands.AddNewMotor(CType(pos, Motor), False)
+            If TypeOf stagehand Is Motor AndAlso Not TypeOf stagehand Is MotorGroup Then
+                Show.Instance.Stagehands.AddNewMotor(CType(stagehand, Motor), False)
             End If
-            If TypeOf pos Is MotorGroup Then
-                Show.Instance.Stagehands.AddNewMotorGroup(CType(pos, MotorGroup), False)
+            If TypeOf stagehand Is MotorGroup Then
+                Show.Instance.Stagehands.AddNewMotorGroup(CType(stagehand, MotorGroup), False)
             End If
-            If TypeOf pos Is Fx Then
-                Show.Instance.Stagehands.AddNewFx(CType(pos, Fx), False)
+            If TypeOf stagehand Is Fx Then
+                Show.Instance.Stagehands.AddNewFx(CType(stagehand, Fx), False)
             End If
-            If TypeOf pos Is ModbusEffect Then
-                Show.Instance.Stagehands.AddNewModbusEffect(CType(pos, ModbusEffect), False)
+            If TypeOf stagehand Is ModbusEffect Then
+                Show.Instance.Stagehands.AddNewModbusEffect(CType(stagehand, ModbusEffect), False)
             End If
-            If TypeOf pos Is Messenger Then
-                Show.Instance.Stagehands.AddNewMessenger(CType(pos, Messenger), False)
+            If TypeOf stagehand Is Messenger Then
+                Show.Instance.Stagehands.AddNewMessenger(CType(stagehand, Messenger), False)
             End If
-            If TypeOf pos Is OSCStagehand Then
-                Show.Instance.Stagehands.AddNewOSCStagehand(CType(pos, OSCStagehand), False)
+            If TypeOf stagehand Is OSCStagehand Then
+                Show.Instance.Stagehands.AddNewOSCStagehand(CType(stagehand, OSCStagehand), False)
             End If
         Next
     End Sub

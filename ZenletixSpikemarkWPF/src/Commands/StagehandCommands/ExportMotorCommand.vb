@@ -47,13 +47,13 @@ Public Class ExportMotorCommand : Inherits BaseMotorCommand
 
         If Not dialog.ShowDialog() = DialogResult.OK Then Return
 
-        Dim motors As Integer = 0
+        Dim exportCount As Integer = 0
 
         ' Only MotorVM selections are exported. Other stagehands are skipped and not counted.
         For Each stageHand In SelectionManager.SelectedStagehands
-            Dim stagehand2 = TryCast(stageHand, MotorVM)
-            If stagehand2 IsNot Nothing Then
-                Dim motor = CType(stagehand2.BackingStagehand, Motor)
+            Dim motorVm = TryCast(stageHand, MotorVM)
+            If motorVm IsNot Nothing Then
+                Dim motor = CType(motorVm.BackingStagehand, Motor)
 
                 ActivityLog.Instance.AddLogItem(New LogItem(Me, "Executed", TraceEventType.Information))
                 ' The path is the chosen folder plus the motor name and ".mtr". Two motors with
@@ -64,12 +64,12 @@ Public Class ExportMotorCommand : Inherits BaseMotorCommand
 
                 ldr.Save()
 
-                motors += 1
+                exportCount += 1
             End If
         Next
 
         ' Counts saved motors only. For example, 3 motors and 1 group selected reports 3.
-        MsgBox($"Exported {motors} motor files to {dialog.SelectedPath}")
+        MsgBox($"Exported {exportCount} motor files to {dialog.SelectedPath}")
     End Sub
 
     Private Sub HandleAuthPropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)

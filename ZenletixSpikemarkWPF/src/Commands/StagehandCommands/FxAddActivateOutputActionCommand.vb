@@ -13,11 +13,11 @@ Public Class FxAddActivateOutputActionCommand
 
     Public Overrides Sub Execute(param As Object)
         ActivityLog.LogInfo("Fx Add Activate Output Command", "Execute")
-        Dim output As Integer = CInt(param)
+        Dim input As Integer = CInt(param)
 
         ' Only this action is built with the selected effect itself. The integer is passed to
         ' AddInputAction as the input slot.
-        Me.SelectedFx.AddInputAction(output, New ActivateOutputFxAction(Me.SelectedFx))
+        Me.SelectedFx.AddInputAction(input, New ActivateOutputFxAction(Me.SelectedFx))
     End Sub
 End Class
 End Namespace

@@ -15,8 +15,8 @@ Public Class FxAddDisableOutActionCommand
         ' The entry is logged before the conversion, so a failing parameter still leaves an
         ' Execute record.
         ActivityLog.LogInfo("Fx Add Disable Output Command", "Execute")
-        Dim output As Integer = CInt(param)
-        Me.SelectedFx.AddInputAction(output, New DisableFXOutputAction())
+        Dim input As Integer = CInt(param)
+        Me.SelectedFx.AddInputAction(input, New DisableFXOutputAction())
     End Sub
 
 End Class

@@ -14,9 +14,9 @@ Public Class FxAddSoftStopActionCommand
         ' The entry is logged before CInt runs, so an unconvertible parameter still records
         ' Execute before throwing.
         ActivityLog.LogInfo("Fx Add Soft Stop Command", "Execute")
-        Dim output As Integer = CInt(param)
+        Dim input As Integer = CInt(param)
 
-        Me.SelectedFx.AddInputAction(output, New SoftStopStagehandFxAction())
+        Me.SelectedFx.AddInputAction(input, New SoftStopStagehandFxAction())
     End Sub
 End Class
 End Namespace

@@ -35,8 +35,8 @@ Public Class RemoveFxActionCommand
         ActivityLog.LogInfo("Remove Fx Action Command", "Execute")
         ' Execute doesn't recheck the type. Callers that skip CanExecute get InvalidCastException
         ' for anything other than IFXAction.
-        Dim input As IFXAction = CType(param, IFXAction)
-        Me.SelectedFx.RemoveInputAction(input)
+        Dim action As IFXAction = CType(param, IFXAction)
+        Me.SelectedFx.RemoveInputAction(action)
     End Sub
 End Class
 End Namespace

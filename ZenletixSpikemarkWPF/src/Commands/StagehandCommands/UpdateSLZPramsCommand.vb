@@ -39,8 +39,8 @@ Public Class UpdateSLZPramsCommand
 
             ' Field order is opcode, the literal 1, forward position, forward speed, reverse
             ' position, reverse speed, for example "<opcode>,1,5000,200,-3000,150".
-            Dim opcde As String = String.Format("{0},1,{1},{2},{3},{4}", MotorOpcodes.SET_SPEED_LIMITED_ZONE_PARAMS, u_pos, u_fwdSpeed, u_revPos, u_rawrevSpeed)
-            mot.Connection.IssueRequestNow(opcde)
+            Dim request As String = String.Format("{0},1,{1},{2},{3},{4}", MotorOpcodes.SET_SPEED_LIMITED_ZONE_PARAMS, u_pos, u_fwdSpeed, u_revPos, u_rawrevSpeed)
+            mot.Connection.IssueRequestNow(request)
 
             ActivityLog.LogInfo("Update SLZ Params", "Executed command")
         End If
