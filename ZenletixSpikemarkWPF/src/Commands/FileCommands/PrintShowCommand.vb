@@ -256,8 +256,7 @@ Namespace Commands.FileCommands
                     thingsAdded.Add(CreateSteppedRow(stepName, msg))
                 End If
                 If TypeOf goable Is BaseTrigger Then
-                    Dim thingsAdded2 = CreateTriggerRows(CType(goable, BaseTrigger))
-                    thingsAdded.AddRange(thingsAdded2)
+                    thingsAdded.AddRange(CreateTriggerRows(CType(goable, BaseTrigger)))
 
                 End If
 
@@ -296,8 +295,7 @@ Namespace Commands.FileCommands
                 ' The triggered item must be a SequenceStep. Its rows are built by recursing into
                 ' CreateStepRows, so a chain of triggers that leads back to an earlier step would
                 ' never end.
-                Dim trigSqRows = CreateStepRows(CType(trigger.Executee, SequenceStep))
-                triggerRows.AddRange(trigSqRows)
+                triggerRows.AddRange(CreateStepRows(CType(trigger.Executee, SequenceStep)))
             End If
             Return triggerRows
         End Function
