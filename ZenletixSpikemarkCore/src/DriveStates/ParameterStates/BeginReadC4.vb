@@ -13,7 +13,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for C4")
             ' The raw drive value is stored as it was received.
-            _drive.C4.RawDriveValue = CInt(response.Register1Response)
+            _drive.C4.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 

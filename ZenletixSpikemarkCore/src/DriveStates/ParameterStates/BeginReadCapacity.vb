@@ -13,7 +13,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for motor capacity")
             ' The raw drive value is stored as it was received.
-            _drive.Capacity.RawDriveValue = CInt(response.Register1Response)
+            _drive.Capacity.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 

@@ -14,7 +14,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for control Method")
             ' The raw drive value is stored as it was received.
-            _drive.ControlMethod.RawDriveValue = CInt(response.Register1Response)
+            _drive.ControlMethod.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 

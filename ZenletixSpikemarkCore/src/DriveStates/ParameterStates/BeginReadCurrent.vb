@@ -14,7 +14,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for rated current")
             ' The raw drive value is stored as it was received.
-            _drive.Current.RawDriveValue = CInt(response.Register1Response)
+            _drive.Current.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 

@@ -16,7 +16,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for encoder PPR")
             ' The raw drive value is stored as it was received.
-            _drive.EncoderResolution.RawDriveValue = CInt(response.Register1Response)
+            _drive.EncoderResolution.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 

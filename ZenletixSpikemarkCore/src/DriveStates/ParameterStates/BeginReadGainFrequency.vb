@@ -15,7 +15,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for gain frequency")
             ' The raw drive value is stored as it was received.
-            _drive.GainFrequency.RawDriveValue = CInt(response.Register1Response)
+            _drive.GainFrequency.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 

@@ -15,7 +15,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for overspeed detection")
             ' The raw drive value is stored as it was received.
-            _drive.OverspeedDetection.RawDriveValue = CInt(response.Register1Response)
+            _drive.OverspeedDetection.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 

@@ -16,7 +16,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for PLC")
             ' The raw drive value is stored as it was received.
-            _drive.PLC.RawDriveValue = CInt(response.Register1Response)
+            _drive.PLC.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 

@@ -14,7 +14,7 @@ Namespace DriveStates.ParameterStates
         Protected Overrides Sub ResponseReady(response As FastStatusModbusResponse)
             ActivityLog.LogInfo(Me, $"Read {response.Register1Response} for motor poles")
             ' The raw drive value is stored as it was received.
-            _drive.Poles.RawDriveValue = CInt(response.Register1Response)
+            _drive.Poles.RawDriveValue = response.Register1Response
             TransitionToNextState()
         End Sub
 
