@@ -94,7 +94,7 @@ Public Class MessengerMovement
     ''' newExecutor is ignored. The copy gets a new Guid but keeps the same device.
     ''' </summary>
     Public Overrides Function Duplicate(Optional newExecutor As IGoable = Nothing) As IGoable
-        Dim newGoable As MessengerMovement = New MessengerMovement(DirectCast(Me._messenger, Messenger))
+        Dim newGoable As MessengerMovement = New MessengerMovement(Me._messenger)
         newGoable.CopyFrom(Me)
         Return newGoable
     End Function

@@ -269,7 +269,7 @@ Namespace Movements
     End Function
 
     Public Function GetSLZAbortSpeed(targetPosition As Double) As Double
-      Return CDbl(Motor.GetSLZAbortSpeed(GetPreviousPosition, targetPosition))
+      Return Motor.GetSLZAbortSpeed(GetPreviousPosition, targetPosition)
     End Function
 
     Public Overrides Sub CopyFrom(anotherOldMovement As IGoable)

@@ -95,7 +95,7 @@ Public Class OSCMessengerMovement
     ''' newExecutor is ignored. The copy gets a new Guid but keeps the same device.
     ''' </summary>
     Public Overrides Function Duplicate(Optional newExecutor As IGoable = Nothing) As IGoable
-        Dim newGoable As OSCMessengerMovement = New OSCMessengerMovement(DirectCast(Me._OSCMessenger, OSCStagehand))
+        Dim newGoable As OSCMessengerMovement = New OSCMessengerMovement(Me._OSCMessenger)
         newGoable.CopyFrom(Me)
         Return newGoable
     End Function
