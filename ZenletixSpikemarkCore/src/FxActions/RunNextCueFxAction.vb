@@ -27,7 +27,7 @@ Public Class RunNextCueFxAction
         End If
 
 
-        _nextCue = CType(Show.Instance.CueSelectionManager.CurrentCue.NextCue, Cue)
+        _nextCue = Show.Instance.CueSelectionManager.CurrentCue.NextCue
         If _nextCue Is Nothing Then
             ActivityLog.Instance.AddLogItem(New LogItem(Me, "Didn't run the next cue because there isn't a next cue.", TraceEventType.Information))
             Return
