@@ -41,8 +41,7 @@ Namespace InputTriggers.Actions
             If msg.IsNumericArgument(0) Then
                 Double.TryParse(msg.Arguments(0).Data.ToString, data)
             End If
-            Dim values As New ActionData(msg.GetContainer(2), "", msg.GetContainer(4), "", data, "")
-            Return values
+            Return New ActionData(msg.GetContainer(2), "", msg.GetContainer(4), "", data, "")
         End Function
     End Class
 End Namespace
