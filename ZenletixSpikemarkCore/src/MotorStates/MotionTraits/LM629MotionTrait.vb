@@ -75,10 +75,9 @@ Public Class LM629MotionTrait
 
     Public Overrides Function GetGroupJogNoAccelMessage(direction As Integer, _
             newSpeed As Double) As String
-        Dim s As String = String.Format("{0},1,{1},{2}", _
+        Return String.Format("{0},1,{1},{2}", _
             MotorOpcodes.GROUP_JOG_NO_ACCEL, direction, _
             _motor.Speed.ConvertSpeedToMotorUnits(newSpeed))
-        Return s
     End Function
 
     Public Overrides Sub VelocityJogNoAccel(direction As Integer, _
@@ -90,10 +89,9 @@ Public Class LM629MotionTrait
 
     Public Overrides Function GetVelocityJogNoAccelMessage(direction As Integer, _
             newSpeed As Double) As String
-        Dim s As String = String.Format("{0},1,{1},{2}", _
+        Return String.Format("{0},1,{1},{2}", _
             MotorOpcodes.VELOCITY_JOG_NO_ACCEL, direction, _
             _motor.Speed.ConvertSpeedToMotorUnits(newSpeed))
-        Return s
     End Function
 
     Protected Overrides Sub SendBeginVelocityJogSequence(jogOpcode As String, _

@@ -155,10 +155,9 @@ Public Class PMDMotionTrait
         If direction < 1 Then
             newSpeed *= -1.0
         End If
-        Dim s As String = String.Format("{0},1,{1},{2}", _
+        Return String.Format("{0},1,{1},{2}", _
             opcode, direction, _
             _motor.Speed.ConvertSpeedToMotorUnits(newSpeed))
-        Return s
     End Function
 
 End Class
