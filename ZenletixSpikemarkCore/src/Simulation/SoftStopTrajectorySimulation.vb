@@ -131,13 +131,11 @@ Public Class SoftStopTrajectorySimulation
 	End Property
 
 	Public Function GetConstantSpeedStartPosition() As Double Implements ITrajectorySimulation.GetConstantSpeedStartPosition
-		Dim ret As Double
-		Return ret
+		Return 0
 	End Function
 
 	Public Function GetConstantSpeedStartTimeMS() As Integer Implements ITrajectorySimulation.GetConstantSpeedStartTimeMS
-		Dim ret As Integer
-		Return ret
+		Return 0
 	End Function
 End Class
 End Namespace
