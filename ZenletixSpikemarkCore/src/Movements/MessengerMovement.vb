@@ -100,9 +100,9 @@ Public Class MessengerMovement
     End Function
 
     Protected Overrides Function RecursivePreviousNodeSearchCriteriaMatch(other As BaseGoable) As Boolean
-        Dim mgmt As MessengerMovement = TryCast(other, MessengerMovement)
-        If mgmt Is Nothing Then Return False
-        Return mgmt.Messenger Is Me.Messenger
+        Dim otherMovement As MessengerMovement = TryCast(other, MessengerMovement)
+        If otherMovement Is Nothing Then Return False
+        Return otherMovement.Messenger Is Me.Messenger
     End Function
 
     Private Sub MessengerStateChanged()

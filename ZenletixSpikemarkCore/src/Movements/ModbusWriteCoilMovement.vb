@@ -101,10 +101,10 @@ Public Class ModbusWriteCoilMovement
     End Function
 
     Protected Overrides Function RecursivePreviousNodeSearchCriteriaMatch(other As BaseGoable) As Boolean
-        Dim mgmt As ModbusWriteCoilMovement = TryCast(other, ModbusWriteCoilMovement)
-        If mgmt Is Nothing Then Return False
+        Dim otherMovement As ModbusWriteCoilMovement = TryCast(other, ModbusWriteCoilMovement)
+        If otherMovement Is Nothing Then Return False
         ' Matches by reference, so only movements for this same effect instance count.
-        Return mgmt.ModbusEffect Is Me.ModbusEffect
+        Return otherMovement.ModbusEffect Is Me.ModbusEffect
     End Function
 
 

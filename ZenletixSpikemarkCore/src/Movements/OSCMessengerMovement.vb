@@ -101,10 +101,10 @@ Public Class OSCMessengerMovement
     End Function
 
     Protected Overrides Function RecursivePreviousNodeSearchCriteriaMatch(other As BaseGoable) As Boolean
-        Dim mgmt As OSCMessengerMovement = TryCast(other, OSCMessengerMovement)
-        If mgmt Is Nothing Then Return False
+        Dim otherMovement As OSCMessengerMovement = TryCast(other, OSCMessengerMovement)
+        If otherMovement Is Nothing Then Return False
         ' Matches by reference, so only movements for this same OSCStagehand count.
-        Return mgmt.OSCStagehand Is Me.OSCStagehand
+        Return otherMovement.OSCStagehand Is Me.OSCStagehand
     End Function
 
     Private Sub MessengerStateChanged()
