@@ -33,13 +33,13 @@ Namespace InputTriggers.Actions
 			Dim motorMove As MotorMovement = Me.GetMotorMove(DirectCast(param, ActionData))
 
 			' The old value is captured before the write, so the log can show both values.
-			Dim tempValue As Double = motorMove.Acceleration
+			Dim orig As Double = motorMove.Acceleration
 
 			' CheckOSCArguments ensures a numeric first argument, so Data is not NaN for lack of a
 			' value. No range check is made here.
 			motorMove.Acceleration = DirectCast(param, ActionData).Data
 
-			ActivityLog.LogTrace("OSC Input Trigger", $"Changed {motorMove} acceleration from {tempValue} to {motorMove.Acceleration}")
+			ActivityLog.LogTrace("OSC Input Trigger", $"Changed {motorMove} acceleration from {orig} to {motorMove.Acceleration}")
 
 			' The reply reads the property back, so the sender sees whatever value the movement
 			' stored.

@@ -34,13 +34,13 @@ Namespace InputTriggers.Actions
 			Dim motorMove As MotorMovement = Me.GetMotorMove(DirectCast(param, ActionData))
 
 			' The old value is captured before Position is replaced, for the log line.
-			Dim tempValue As Double = motorMove.Position.Value
+			Dim orig As Double = motorMove.Position.Value
 
 			' Replaces the whole Position spike with a new unnamed one. The old spike's Factor and
 			' Offset stay with the old object.
 			motorMove.Position = New Spike("", DirectCast(param, ActionData).Data)
 
-			ActivityLog.LogTrace("OSC Input Trigger", $"Changed {motorMove} position from {tempValue} to {motorMove.Position.Value}")
+			ActivityLog.LogTrace("OSC Input Trigger", $"Changed {motorMove} position from {orig} to {motorMove.Position.Value}")
 
 			' Reports the Value of the newly created spike.
 			Return New OSCResponseMessage(True) With {.Data = motorMove.Position.Value}

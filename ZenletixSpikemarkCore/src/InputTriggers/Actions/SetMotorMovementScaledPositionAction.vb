@@ -32,13 +32,13 @@ Namespace InputTriggers.Actions
 			' Data already holds the product of the two arguments packed below.
 			Dim motorMove As MotorMovement = Me.GetMotorMove(DirectCast(param, ActionData))
 
-			Dim tempValue As Double = motorMove.Position.Value
+			Dim orig As Double = motorMove.Position.Value
 
 			' The whole spike is replaced with a new unnamed one, as in
 			' SetMotorMovementPositionAction.
 			motorMove.Position = New Spike("", DirectCast(param, ActionData).Data)
 
-			ActivityLog.LogTrace("OSC Input Trigger", $"Changed {motorMove} position from {tempValue} to {motorMove.Position.Value}")
+			ActivityLog.LogTrace("OSC Input Trigger", $"Changed {motorMove} position from {orig} to {motorMove.Position.Value}")
 
 			' Reports the scaled value that was stored, not the raw first argument.
 			Return New OSCResponseMessage(True) With {.Data = motorMove.Position.Value}

@@ -31,12 +31,12 @@ Namespace InputTriggers.Actions
 			Dim motorMove As MotorMovement = Me.GetMotorMove(DirectCast(param, ActionData))
 
 			' The old value is captured before the write, so the log can show both values.
-			Dim tempValue As Double = motorMove.Speed
+			Dim orig As Double = motorMove.Speed
 
 			' The value is written as sent; no limit is applied here.
 			motorMove.Speed = DirectCast(param, ActionData).Data
 
-			ActivityLog.LogTrace("OSC Input Trigger", $"Changed {motorMove} speed from {tempValue} to {motorMove.Speed}")
+			ActivityLog.LogTrace("OSC Input Trigger", $"Changed {motorMove} speed from {orig} to {motorMove.Speed}")
 
 			' Reports the speed read back after the write.
 			Return New OSCResponseMessage(True) With {.Data = motorMove.Speed}
