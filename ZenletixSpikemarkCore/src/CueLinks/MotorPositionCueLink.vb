@@ -78,11 +78,11 @@ Namespace CueLinks
             End Get
             Set(ByVal value As Double)
                 If Not Math.Abs(value - _position) < 0.001 Then
-                    Dim tempMax As Double = MotorToWatch.Position.MaxForward
-                    Dim tempMin As Double = MotorToWatch.Position.MinReverse
-                    Dim tempVal As Double = If(value > tempMax, tempMax, value)
-                    tempVal = If(tempVal < tempMin, tempMin, tempVal)
-                    _position = tempVal
+                    Dim maxForward As Double = MotorToWatch.Position.MaxForward
+                    Dim minReverse As Double = MotorToWatch.Position.MinReverse
+                    Dim clampedPosition As Double = If(value > maxForward, maxForward, value)
+                    clampedPosition = If(clampedPosition < minReverse, minReverse, clampedPosition)
+                    _position = clampedPosition
                     NotifyPropertyChanged("Position")
                     IsDirty = True
                 End If
