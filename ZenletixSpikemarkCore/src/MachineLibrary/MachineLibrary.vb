@@ -149,8 +149,8 @@ Public Class MachineLibrary
         End Try
     End Sub
 
-    Private Function GetUserLibraryElements(xDock As Xml.Linq.XDocument) As IEnumerable(Of Xml.Linq.XElement)
-        Return xDock.Descendants(Xml.Linq.XName.Get("library"))
+    Private Function GetUserLibraryElements(xDoc As Xml.Linq.XDocument) As IEnumerable(Of Xml.Linq.XElement)
+        Return xDoc.Descendants(Xml.Linq.XName.Get("library"))
     End Function
 
     Private Function GetEmmbededLibrary() As Xml.Linq.XDocument
@@ -181,10 +181,10 @@ Public Class MachineLibrary
     End Sub
 
     Private Sub LoadEmbeddedDefaultLibrary()
-        Dim xDock = GetEmmbededLibrary()
-        If xDock Is Nothing Then Return
+        Dim xDoc = GetEmmbededLibrary()
+        If xDoc Is Nothing Then Return
 
-        Load(xDock)
+        Load(xDoc)
     End Sub
 
 End Class
