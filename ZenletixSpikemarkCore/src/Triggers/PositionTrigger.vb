@@ -171,22 +171,22 @@ Public Class PositionTrigger
             ' position: watching 100, positions 99.8 then 100.2 fire on 100.2.
             If e.PropertyName = "Value" Then
                 Dim newPosition As Double = _motor.Position.Value
-                Dim ds As String = ""
+                Dim direction As String = ""
                 ' A motor already beyond the watch position in its direction of travel fires on
                 ' the first position update.
                 If _motor.IsRunningForward AndAlso newPosition >= _watchPosition Then
                     _triggerHappened = True
-                    ds = "forward"
+                    direction = "forward"
                 ElseIf _motor.IsRunningReverse AndAlso newPosition <= _watchPosition Then
                     _triggerHappened = True
-                    ds = "reverse"
+                    direction = "reverse"
                 End If
                 ' _triggerHappened is not cleared here, so later updates in either direction reach
                 ' this check. _didLoad holds DoLoad to one call.
                 If _triggerHappened And Not _executedGoable And Not _didLoad Then
                     _didLoad = True
                     _executionStrategy.DoLoad()
-                    ActivityLog.LogInfo(Me, $"Triggered at position {newPosition} while watching for {_watchPosition } in the {ds} direction")
+                    ActivityLog.LogInfo(Me, $"Triggered at position {newPosition} while watching for {_watchPosition } in the {direction} direction")
                 End If
             End If
         End If
