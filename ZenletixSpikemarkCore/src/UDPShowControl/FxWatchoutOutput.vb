@@ -90,13 +90,13 @@ Namespace UDPShowControl
 
             'WatchoutPosition is read/write variable in all the Watchout master Stagehands
             ' In Fxs, it is additionally a synthetic property
-            Dim wp As Integer
+            Dim watchoutPosition As Integer
 
             ' Inputs go above the low four bits and Outputs are added into them. For example,
             ' Inputs 3 and Outputs 5 give 3 << 4 = 48, plus 5 = 53.
-            wp = _fx.Inputs
-            wp = wp << 4
-            wp += _fx.Outputs
+            watchoutPosition = _fx.Inputs
+            watchoutPosition = watchoutPosition << 4
+            watchoutPosition += _fx.Outputs
             ' Elapsed ms since the previous Update. _lastUpdateMS starts at 0, so the first value
             ' is the tick itself. For example, ticks 1000 then 1040 give 40.
             _updateRateMS = tickMS - _lastUpdateMS
@@ -108,7 +108,7 @@ Namespace UDPShowControl
             ' Tokens absent from the pattern are simply skipped. Unknown tokens stay in the text
             ' as written.
             output = output.Replace("{name}", OutputName)
-            output = output.Replace("{position}", wp)
+            output = output.Replace("{position}", watchoutPosition)
             output = output.Replace("{transition}", _updateRateMS)
             output = output.Replace("{nl}", vbNewLine)
 
