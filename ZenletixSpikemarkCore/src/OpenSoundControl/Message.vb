@@ -251,9 +251,9 @@ Namespace OpenSoundControl
         Private Sub ParseResponseString(msg As Byte())
             ' Parse address
             If msg Is Nothing Then Exit Sub
-            Dim tmp As Byte() = GetMessageChunk(msg, 0)
-            Me.Address = System.Text.Encoding.ASCII.GetString(tmp)
-            msg = msg.Skip(tmp.Length).ToArray
+            Dim addressBytes As Byte() = GetMessageChunk(msg, 0)
+            Me.Address = System.Text.Encoding.ASCII.GetString(addressBytes)
+            msg = msg.Skip(addressBytes.Length).ToArray
 
             'Remove null values
             msg = TrimLeadingNull(msg)
@@ -271,51 +271,51 @@ Namespace OpenSoundControl
             End If
             msg = msg.Skip(byteIndex).ToArray()
 
-            Dim returnBytes() As Byte = New Byte() {}
+            Dim argumentBytes() As Byte = New Byte() {}
             ' Starts at 1 to step over the leading ",".
             For cpt = 1 To typeTag.Length - 1
-                Dim b As Integer = 0
+                Dim argumentSize As Integer = 0
                 If typeTag(cpt) = I_BYTE Then
-                    returnBytes = GetLeadingBytes(msg)
+                    argumentBytes = GetLeadingBytes(msg)
                     ' A truncated number ends parsing, and arguments already added are kept.
-                    If returnBytes.Length < 4 Then Exit Sub
+                    If argumentBytes.Length < 4 Then Exit Sub
                     ' OSC numbers are big-endian; the bytes are reversed so BitConverter reads
                     ' them correctly on a little-endian machine.
-                    Me.AddIntArgument(BitConverter.ToInt32(returnBytes.Reverse.ToArray, 0)).RawBytes = returnBytes
-                    b = 4
+                    Me.AddIntArgument(BitConverter.ToInt32(argumentBytes.Reverse.ToArray, 0)).RawBytes = argumentBytes
+                    argumentSize = 4
                 ElseIf typeTag(cpt) = F_BYTE Then
-                    returnBytes = GetLeadingBytes(msg)
-                    If returnBytes.Length < 4 Then Exit Sub
-                    Me.AddFloatArgument(BitConverter.ToSingle(returnBytes.Reverse.ToArray, 0)).RawBytes = returnBytes
-                    b = 4
+                    argumentBytes = GetLeadingBytes(msg)
+                    If argumentBytes.Length < 4 Then Exit Sub
+                    Me.AddFloatArgument(BitConverter.ToSingle(argumentBytes.Reverse.ToArray, 0)).RawBytes = argumentBytes
+                    argumentSize = 4
                 ElseIf typeTag(cpt) = S_BYTE Then
-                    returnBytes = GetMessageChunk(msg, 0)
-                    Me.AddStringArgument(System.Text.Encoding.ASCII.GetString(returnBytes)).RawBytes = returnBytes
+                    argumentBytes = GetMessageChunk(msg, 0)
+                    Me.AddStringArgument(System.Text.Encoding.ASCII.GetString(argumentBytes)).RawBytes = argumentBytes
 
                     ' Strings use the same rule as the type tag: length plus terminator, rounded
                     ' up to a multiple of 4.
-                    b = returnBytes.Length + 1
-                    If b Mod 4 = 1 Then
-                        b += 3
-                    ElseIf b Mod 4 = 2 Then
-                        b += 2
-                    ElseIf b Mod 4 = 3 Then
-                        b += 1
+                    argumentSize = argumentBytes.Length + 1
+                    If argumentSize Mod 4 = 1 Then
+                        argumentSize += 3
+                    ElseIf argumentSize Mod 4 = 2 Then
+                        argumentSize += 2
+                    ElseIf argumentSize Mod 4 = 3 Then
+                        argumentSize += 1
                     End If
                 ElseIf typeTag(cpt) = Asc(BLOB_CHAR) Then
-                    returnBytes = GetLeadingBytes(msg)
-                    If returnBytes.Length < 4 Then Exit Sub
-                    Dim blobSize As Integer = BitConverter.ToInt32(returnBytes.Reverse.ToArray, 0)
+                    argumentBytes = GetLeadingBytes(msg)
+                    If argumentBytes.Length < 4 Then Exit Sub
+                    Dim blobSize As Integer = BitConverter.ToInt32(argumentBytes.Reverse.ToArray, 0)
                     If blobSize < 0 OrElse msg.Length - 4 < blobSize Then Exit Sub
                     Me.AddBlobArgument(msg.Skip(4).Take(blobSize).ToArray())
                     ' Size field plus data, rounded up to a multiple of 4.
-                    b = 4 + blobSize
-                    If b Mod 4 <> 0 Then b += 4 - (b Mod 4)
+                    argumentSize = 4 + blobSize
+                    If argumentSize Mod 4 <> 0 Then argumentSize += 4 - (argumentSize Mod 4)
                 End If
 
-                returnBytes = New Byte() {}
-                ' A tag other than i, f, s or b leaves b at 0, so it consumes no bytes.
-                msg = msg.Skip(b).ToArray()
+                argumentBytes = New Byte() {}
+                ' A tag other than i, f, s or b leaves argumentSize at 0, so it consumes no bytes.
+                msg = msg.Skip(argumentSize).ToArray()
             Next
         End Sub
         ''' <summary>
