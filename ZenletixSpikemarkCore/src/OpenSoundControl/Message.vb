@@ -346,7 +346,7 @@ Namespace OpenSoundControl
                 End If
 
                 ' We've found the end of the chunk
-                If current = &H0 Then
+                If current = NULL_BYTE Then
                     found = True
                 End If
             Loop
@@ -363,7 +363,7 @@ Namespace OpenSoundControl
             Do While Not found
                 If index >= msg.Length Then
                     found = True
-                ElseIf msg(index) = &H0 Then
+                ElseIf msg(index) = NULL_BYTE Then
                     index += 1
                 Else
                     found = True

@@ -12,7 +12,7 @@ Public Class BlobArgument
 
     Public Overrides ReadOnly Property TargetType As Char
         Get
-            Return "b"c
+            Return Message.BLOB_CHAR
         End Get
     End Property
 

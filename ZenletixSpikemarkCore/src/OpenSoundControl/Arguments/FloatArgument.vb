@@ -12,7 +12,7 @@ Public Class FloatArgument
 
     Public Overrides ReadOnly Property TargetType As Char
         Get
-            Return "f"c
+            Return Message.FLOAT_CHAR
         End Get
     End Property
 

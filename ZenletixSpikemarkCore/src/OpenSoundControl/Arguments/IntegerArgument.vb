@@ -12,7 +12,7 @@ Public Class IntegerArgument
 
     Public Overrides ReadOnly Property TargetType As Char
         Get
-            Return "i"c
+            Return Message.INT_CHAR
         End Get
     End Property
 

@@ -14,7 +14,7 @@ Public Class StringArgument
 
     Public Overrides ReadOnly Property TargetType As Char
         Get
-            Return "s"c
+            Return Message.STRING_CHAR
         End Get
     End Property
 
