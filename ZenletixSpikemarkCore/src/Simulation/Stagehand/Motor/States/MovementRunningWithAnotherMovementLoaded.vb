@@ -51,7 +51,7 @@ Public Class MovementRunningWithAnotherMovementLoaded
             Return StagehandSim.GenerateResponse(MotorOpcodes.LOAD_TRAJECTORY_WITHOUT_ACCEL, Stagehand.ErrorCode.AP_OO_RANGE)
         End If
 
-        msSpeed = msSpeed * 3906.25
+        msSpeed = msSpeed * MotorSim.SAMPLES_PER_SECOND
 
         _loadedTrajectorySimBuilder.SetPreviousTrajectory(_trajectorySimulation).SetSpeed(msSpeed).SetTargetPosition(pos)
         Return StagehandSim.GenerateResponse(MotorOpcodes.LOAD_TRAJECTORY_WITHOUT_ACCEL, Stagehand.ErrorCode.NONE)
@@ -78,9 +78,9 @@ Public Class MovementRunningWithAnotherMovementLoaded
 
         ' Accel takes the factor twice: 1 becomes 15258789.0625, while a speed of 2 becomes
         ' 7812.5.
-        msAccel = msAccel * 3906.25 * 3906.25
-        msDecel = msDecel * 3906.25 * 3906.25
-        msSpeed = msSpeed * 3906.25
+        msAccel = msAccel * MotorSim.SAMPLES_PER_SECOND * MotorSim.SAMPLES_PER_SECOND
+        msDecel = msDecel * MotorSim.SAMPLES_PER_SECOND * MotorSim.SAMPLES_PER_SECOND
+        msSpeed = msSpeed * MotorSim.SAMPLES_PER_SECOND
 
         _loadedTrajectorySimBuilder.SetPreviousTrajectory(_trajectorySimulation).SetAccel(msAccel).SetDecel(msDecel).SetSpeed(msSpeed).SetTargetPosition(msPosition)
 
