@@ -4,14 +4,14 @@ Namespace PosiStageNet
 ''' construction; every other value can be changed later.
 ''' </summary>
 Public Class Tracker
-    Public Sub New(ByVal i As UInt16)
+    Public Sub New(ByVal id As UInt16)
         ' Trackers built without a name are called "Motor".
-        Me.New(i, "Motor")
+        Me.New(id, "Motor")
     End Sub
 
-    Public Sub New(ByVal i As UInt16, ByVal n As String)
-        _ID = i
-        Name = n
+    Public Sub New(ByVal id As UInt16, ByVal trackerName As String)
+        _ID = id
+        Name = trackerName
     End Sub
 
     Public Property Name As String
