@@ -85,19 +85,19 @@ Public Class PMDMotionTrait
 
     Public Overrides Function GetGroupJogNoAccelMessage(direction As Integer, _
         newSpeed As Double) As String
-        Return SendVelocityNoAccelCommand( _
+        Return GetVelocityNoAccelMessage( _
             MotorOpcodes.GROUP_JOG_NO_ACCEL, direction, newSpeed)
     End Function
 
     Public Overrides Sub VelocityJogNoAccel(direction As Integer, _
         newSpeed As Double)
-        _motor.Connection.IssueRequestNow(SendVelocityNoAccelCommand( _
+        _motor.Connection.IssueRequestNow(GetVelocityNoAccelMessage( _
             MotorOpcodes.VELOCITY_JOG_NO_ACCEL, direction, newSpeed))
     End Sub
 
     Public Overrides Function GetVelocityJogNoAccelMessage(direction As Integer, _
             newSpeed As Double) As String
-        Return SendVelocityNoAccelCommand( _
+        Return GetVelocityNoAccelMessage( _
             MotorOpcodes.VELOCITY_JOG_NO_ACCEL, direction, newSpeed)
     End Function
 
@@ -150,7 +150,7 @@ Public Class PMDMotionTrait
     ''' Builds the message without sending it. Any direction below 1 negates the speed, so direction
     ''' 0 with 5 converts -5, and the direction is still sent as its own field.
     ''' </summary>
-    Private Function SendVelocityNoAccelCommand(ByVal opcode As String, _
+    Private Function GetVelocityNoAccelMessage(ByVal opcode As String, _
             ByVal direction As Integer, ByVal newSpeed As Double) As String
         If direction < 1 Then
             newSpeed *= -1.0
