@@ -450,7 +450,7 @@ Public Class MotorDataMapper
 
             Dim m_positionUnits = .Position.Units
             XMLHelper.ParseEnum(m_positionUnits, e.Elements("positionUnits").Value)
-            .Position.Units = CType(m_positionUnits, PositionUnits)
+            .Position.Units = m_positionUnits
 
             XMLHelper.ParseDouble(.Position.MaxForward, e.Elements("maxFwdPosition").Value)
             XMLHelper.ParseDouble(.Position.MinReverse, e.Elements("minRevPosition").Value)
@@ -505,7 +505,7 @@ Public Class MotorDataMapper
                 ' constructor's value.
                 Dim m_style = .Scenery.WagonStyle
                 XMLHelper.ParseEnum(m_style, e.Elements("wagonStyle").Value)
-                .Scenery.WagonStyle = CType(m_style, WagonType)
+                .Scenery.WagonStyle = m_style
 
                 XMLHelper.ParseDouble(.Scenery.WagonSizeX, e.Elements("wagonSizeX").Value)
                 XMLHelper.ParseDouble(.Scenery.WagonSizeY, e.Elements("wagonSizeY").Value)
@@ -540,7 +540,7 @@ Public Class MotorDataMapper
             XMLHelper.ParseDouble(.LoadCell.AuxWeightThreshold, e.Elements("ldAuxWeight").Value)
             Dim m_units = .LoadCell.Units
             XMLHelper.ParseEnum(m_units, e.Elements("ldUnits").Value)
-            .LoadCell.Units = CType(m_units, LoadCellUnits)
+            .LoadCell.Units = m_units
 
             ' The axis type is boxed as Object for ParseEnum and cast back to AxisTypes
             ' afterwards.

@@ -100,7 +100,7 @@ Namespace Persistence.Common
 
             ' The port is parsed through an Integer local and then assigned back to the
             ' connection.
-            Dim port = CType(osdc.Port, Integer)
+            Dim port = osdc.Port
             XMLHelper.ParseInteger(port, e.Elements("port").Value)
             osdc.Port = port
 

@@ -114,7 +114,7 @@ Public Class UDPShowControlDataMapper
             ' are gone on the next save.
             Dim st As Stagehand = Show.Stagehands.GetById(ID)
             If st IsNot Nothing Then
-                Dim mout As BaseStagehandCommunicationOutput = DirectCast(controller.InsertOrRenameOutput(st, name), BaseStagehandCommunicationOutput)
+                Dim mout As BaseStagehandCommunicationOutput = controller.InsertOrRenameOutput(st, name)
                 ParseBoolean(mout.IsActive, oE.Elements(XName.Get("active", "")).Value)
             End If
 
