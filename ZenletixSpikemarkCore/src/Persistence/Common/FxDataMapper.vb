@@ -88,8 +88,7 @@ Namespace Persistence.Common
         Public Function Load(ByVal e As System.Xml.Linq.XElement) As Fx Implements IFxDataMapper.Load
             ' This is the typed entry point. Create is private and is otherwise reachable only
             ' through IDataMapper.
-            Dim fxItem As Fx = CType(Create(e), Fx)
-            Return fxItem
+            Return CType(Create(e), Fx)
         End Function
 
         ''' <summary>

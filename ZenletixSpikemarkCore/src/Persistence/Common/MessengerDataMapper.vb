@@ -53,8 +53,7 @@ Namespace Persistence.Common
         ''' </summary>
         ''' <param name="e">The xml data to be loaded from.</param>
         Public Function Load(ByVal e As System.Xml.Linq.XElement) As Messenger Implements IMessengerDataMapper.Load
-            Dim m As Messenger = CType(Create(e), Messenger)
-            Return m
+            Return CType(Create(e), Messenger)
         End Function
 
         ''' <summary>

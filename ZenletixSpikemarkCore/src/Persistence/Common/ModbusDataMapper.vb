@@ -61,8 +61,7 @@ Namespace Persistence.Common
         ''' </summary>
         ''' <param name="e">The xml data to be loaded from.</param>
         Public Function Load(ByVal e As System.Xml.Linq.XElement) As ModbusEffect Implements IModbusDataMapper.Load
-            Dim effect As ModbusEffect = CType(Create(e), ModbusEffect)
-            Return effect
+            Return CType(Create(e), ModbusEffect)
         End Function
 
         ''' <summary>
