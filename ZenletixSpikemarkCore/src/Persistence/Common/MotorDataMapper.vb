@@ -532,7 +532,7 @@ Public Class MotorDataMapper
             'that assumption if the tag is not found, so that the original - and incorrect - applied logic
             'can be reproduced, with the exception that the behaviors will be conditional on units being
             'set in Newtons only. Otherwise, future behaviors based on unamended defaults might not be
-            'intended by users. See WOR-346.
+            'intended by users.
             XMLHelper.ParseDouble(.LoadCell.ScalingFactor, e.Elements("ldScaling").Value)
             XMLHelper.ParseDouble(.LoadCell.OffsetFactor, e.Elements("ldOffset").Value)
             XMLHelper.ParseDouble(.LoadCell.UnderweightThreshold, e.Elements("ldUnderweight").Value)
