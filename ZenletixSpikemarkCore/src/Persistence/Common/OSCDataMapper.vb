@@ -103,26 +103,26 @@ Namespace Persistence.Common
             Dim oscName As String
             ' Only the first oscConnection element is used.
             If connectionQuery.Count > 0 Then
-                Dim X As XElement = connectionQuery.First
+                Dim connectionElement As XElement = connectionQuery.First
 
                 Dim addr As String = ""
-                XMLHelper.ParseString(addr, X.Elements("address").Value)
+                XMLHelper.ParseString(addr, connectionElement.Elements("address").Value)
                 ' The port is parsed inside the same Try, so an unparseable address also leaves
                 ' the port at its default.
                 Try
                     osc.Connection.RemoteAddress = Net.IPAddress.Parse(addr)
 
                     ' We don't use the set connection because the osc controller address triggers are connected to the connection
-                    XMLHelper.ParseInteger(osc.Connection.Port, X.Elements("port").Value)
+                    XMLHelper.ParseInteger(osc.Connection.Port, connectionElement.Elements("port").Value)
 
                 Catch ex As FormatException
                     ZENLETIX.Logging.ActivityLog.LogWarn(Me, "Unable to parse OSC remote address and port while reading file.")
                 End Try
 
-                XMLHelper.ParseInteger(osc.UpdateDataIntervalMs, X.Elements("updateIntervalMS").Value)
+                XMLHelper.ParseInteger(osc.UpdateDataIntervalMs, connectionElement.Elements("updateIntervalMS").Value)
 
                 Dim shouldSend As Boolean = Nothing
-                XMLHelper.ParseBoolean(shouldSend, X.Elements("isSending").Value)
+                XMLHelper.ParseBoolean(shouldSend, connectionElement.Elements("isSending").Value)
                 ' Sending starts during load when the file recorded it as sending.
                 If shouldSend Then
                     osc.Connection.StartSendingMessages()
@@ -142,11 +142,11 @@ Namespace Persistence.Common
                 'skip the rest of this node if no stagehand is found because
                 'that control is not available yet.
                 If st IsNot Nothing Then
-                    Dim vocOutput = CType(osc.InsertOrRenameOutput(st, oscName), OpenSoundControl.MotorPositionOSCOutput)
+                    Dim oscOutput = CType(osc.InsertOrRenameOutput(st, oscName), OpenSoundControl.MotorPositionOSCOutput)
 
-                    XMLHelper.ParseBoolean(vocOutput.IsActive, node.Elements("active").Value)
-                    XMLHelper.ParseString(vocOutput.Address, node.Elements("address").Value)
-                    XMLHelper.ParseSingle(vocOutput.Scaling, node.Elements("scale").Value)
+                    XMLHelper.ParseBoolean(oscOutput.IsActive, node.Elements("active").Value)
+                    XMLHelper.ParseString(oscOutput.Address, node.Elements("address").Value)
+                    XMLHelper.ParseSingle(oscOutput.Scaling, node.Elements("scale").Value)
                 End If
             Next
 

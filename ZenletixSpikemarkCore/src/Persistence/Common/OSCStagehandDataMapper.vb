@@ -87,28 +87,28 @@ Namespace Persistence.Common
 
             ' The ID is parsed first because the constructor takes it.
             Dim stagehand As OSCStagehand = New OSCStagehand(idTemp)
-            Dim osdc As OSCStagehandConnection = CType(stagehand.Connection, OSCStagehandConnection)
+            Dim connection As OSCStagehandConnection = CType(stagehand.Connection, OSCStagehandConnection)
 
             XMLHelper.ParseString(stagehand.Name, e.Elements("name").Value)
 
-            XMLHelper.ParseString(osdc.Address, e.Elements("ipAddress").Value)
+            XMLHelper.ParseString(connection.Address, e.Elements("ipAddress").Value)
 
             Dim autoRepair As Boolean
             If Boolean.TryParse(e.Elements("autoRepair").Value, autoRepair) Then
-                osdc.IsAutoReconnect = autoRepair
+                connection.IsAutoReconnect = autoRepair
             End If
 
             ' The port is parsed through an Integer local and then assigned back to the
             ' connection.
-            Dim port = osdc.Port
+            Dim port = connection.Port
             XMLHelper.ParseInteger(port, e.Elements("port").Value)
-            osdc.Port = port
+            connection.Port = port
 
 
             ' Cleared after parsing, so values set while loading do not mark the stagehand as
             ' changed.
             stagehand.IsDirty = False
-            osdc.IsDirty = False
+            connection.IsDirty = False
 
             Return stagehand
         End Function

@@ -12,10 +12,10 @@ Public Class ShowstopperDataMapper
     Public Property ShowstopperNodeMapper As IShowstopperNodeDataMapper Implements IShowstopperDataMapper.ShowstopperNodeMapper
 
     Public Sub Save(writer As XmlWriter, item As Object) Implements IDataMapper.Save
-        Dim showstoppers As Showstopper = TryCast(item, Showstopper)
+        Dim showstopper As Showstopper = TryCast(item, Showstopper)
         ' Nothing or any item that is not a Showstopper writes no elements.
-        If showstoppers IsNot Nothing Then
-            For Each showstopperItem In showstoppers.Nodes
+        If showstopper IsNot Nothing Then
+            For Each showstopperItem In showstopper.Nodes
                 writer.WriteStartElement("showstopperNode")
                 ShowstopperNodeMapper.Save(writer, showstopperItem.Value)
                 writer.WriteEndElement()
@@ -28,18 +28,18 @@ Public Class ShowstopperDataMapper
     End Function
 
     Private Function Create(e As XElement, Optional owner As Object = Nothing) As Object Implements IDataMapper.Create
-        Dim showstoppers As New Showstopper
+        Dim showstopper As New Showstopper
 
         Dim stE As IEnumerable(Of XElement) = e.Descendants(XName.Get("showstopperNode", ""))
         For Each oE As XElement In stE
             Dim s As ShowstopperNode = ShowstopperNodeMapper.Load(oE)
             ' Nodes are keyed by Id, so a later node with a duplicate Id replaces the earlier one.
-            showstoppers.Nodes(s.Id) = s
+            showstopper.Nodes(s.Id) = s
         Next
 
-        showstoppers.IsDirty = False
+        showstopper.IsDirty = False
 
-        Return showstoppers
+        Return showstopper
     End Function
 
 End Class
