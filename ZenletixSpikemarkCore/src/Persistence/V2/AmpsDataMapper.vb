@@ -6,7 +6,7 @@ Public Class AmpsDataMapper : Implements IAmpDataMapper
         writer.WriteStartElement("Value")
         ' The stored number is amp.Value divided by OUTPUT_CURRENT_CONVERSION. Create passes the
         ' stored number to the Amperage constructor as it is.
-        writer.WriteValue(amp.Value / CDbl(MitsubishiConversions.OUTPUT_CURRENT_CONVERSION))
+        writer.WriteValue(amp.Value / MitsubishiConversions.OUTPUT_CURRENT_CONVERSION)
         writer.WriteEndElement()
 
         writer.WriteStartElement("TimeStamp")

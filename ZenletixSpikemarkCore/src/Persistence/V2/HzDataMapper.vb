@@ -13,7 +13,7 @@ Namespace Persistence.V2
             writer.WriteStartElement("Value")
             ' The stored value is hz.Value divided by the conversion constant; if the constant
             ' were 10, an internal 600 would be written as 60.
-            writer.WriteValue(hz.Value / Convert.ToDouble(MitsubishiConversions.OUTPUT_FREQUECY_CONVERSION))
+            writer.WriteValue(hz.Value / MitsubishiConversions.OUTPUT_FREQUECY_CONVERSION)
             writer.WriteEndElement()
 
             writer.WriteStartElement("TimeStamp")

@@ -182,7 +182,7 @@ Namespace Persistence.V2
             XMLHelper.ParseDouble(debounce, e.Descendants("debounce").Value)
             XMLHelper.ParseGUID(hand, e.Descendants("stagehand").Value)
 
-            Dim exitaction = New DeactivateStagehandFxAction(DirectCast(Show.Stagehands.GetById(hand), Stagehand))
+            Dim exitaction = New DeactivateStagehandFxAction(Show.Stagehands.GetById(hand))
 
             exitaction.IsDirty = False
 
