@@ -43,19 +43,19 @@ Public Class ActivateFxOutputDataMapper : Implements IFxActionDataMapper
         XMLHelper.ParseDouble(db, e.Descendants(XName.Get("debounce", "")).Value)
         Dim stg As Guid
         XMLHelper.ParseGUID(stg, e.Descendants(XName.Get("stagehand", "")).Value)
-        Dim port As Integer
-        XMLHelper.ParseInteger(port, e.Descendants(XName.Get("output", "")).Value)
+        Dim outputNumber As Integer
+        XMLHelper.ParseInteger(outputNumber, e.Descendants(XName.Get("output", "")).Value)
 
         ' The stagehand found by ID must be an Fx; any other stagehand type throws
         ' InvalidCastException.
-        Dim output = New ActivateOutputFxAction(CType(Show.Stagehands.GetById(stg), Fx), port, True)
+        Dim action = New ActivateOutputFxAction(CType(Show.Stagehands.GetById(stg), Fx), outputNumber, True)
 
-        output.IsDirty = False
-        If output IsNot Nothing Then
-            output.DebounceSeconds = db
+        action.IsDirty = False
+        If action IsNot Nothing Then
+            action.DebounceSeconds = db
         End If
 
-        Return output
+        Return action
 
     End Function
 

@@ -68,26 +68,26 @@ Namespace Persistence.V2
 
             Dim spikeNode = e.Descendants("spike")
             Dim fxSpike As New FxSpike
-            Dim tmp As Object
+            Dim output As Object
 
             ' Each output goes through a boxed Object for ParseEnum and is narrowed back with
             ' CInt.
-            tmp = fxSpike.Output1
+            output = fxSpike.Output1
             ' First throws if the record has no spike element.
-            XMLHelper.ParseEnum(tmp, spikeNode.First.Elements("output1").Value)
-            fxSpike.Output1 = CInt(tmp)
+            XMLHelper.ParseEnum(output, spikeNode.First.Elements("output1").Value)
+            fxSpike.Output1 = CInt(output)
 
-            tmp = fxSpike.Output2
-            XMLHelper.ParseEnum(tmp, spikeNode.First.Elements("output2").Value)
-            fxSpike.Output2 = CInt(tmp)
+            output = fxSpike.Output2
+            XMLHelper.ParseEnum(output, spikeNode.First.Elements("output2").Value)
+            fxSpike.Output2 = CInt(output)
 
-            tmp = fxSpike.Output3
-            XMLHelper.ParseEnum(tmp, spikeNode.First.Elements("output3").Value)
-            fxSpike.Output3 = CInt(tmp)
+            output = fxSpike.Output3
+            XMLHelper.ParseEnum(output, spikeNode.First.Elements("output3").Value)
+            fxSpike.Output3 = CInt(output)
 
-            tmp = fxSpike.Output4
-            XMLHelper.ParseEnum(tmp, spikeNode.First.Elements("output4").Value)
-            fxSpike.Output4 = CInt(tmp)
+            output = fxSpike.Output4
+            XMLHelper.ParseEnum(output, spikeNode.First.Elements("output4").Value)
+            fxSpike.Output4 = CInt(output)
 
             fxMovement.Position = fxSpike
 

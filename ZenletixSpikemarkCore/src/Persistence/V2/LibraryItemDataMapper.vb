@@ -44,9 +44,9 @@ Namespace Persistence.V2
             ' call.
             XMLHelper.ParseString(machineItem.Name, e.Elements("name").Value)
 
-            Dim thumbPath = machineItem.Thumbnail
-            XMLHelper.ParseByteArray(thumbPath, e.Elements("thumbnail").Value)
-            machineItem.Thumbnail = thumbPath
+            Dim thumbnail = machineItem.Thumbnail
+            XMLHelper.ParseByteArray(thumbnail, e.Elements("thumbnail").Value)
+            machineItem.Thumbnail = thumbnail
 
             Return machineItem
         End Function

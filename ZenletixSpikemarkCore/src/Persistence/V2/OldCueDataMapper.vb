@@ -87,11 +87,11 @@ Namespace Persistence.V2
             GroupMoveMapper.Show = Show
             GroupMoveMapper.MotorMoveMapper.Show = Show
 
-            Dim c As Double = 0
+            Dim cueID As Double = 0
             ' Value is the first matching element's text, or Nothing when the element is absent.
-            XMLHelper.ParseDouble(c, e.Elements("id").Value)
+            XMLHelper.ParseDouble(cueID, e.Elements("id").Value)
 
-            Dim oCue As New OldCue(Show.OldCues, c)
+            Dim oCue As New OldCue(Show.OldCues, cueID)
 
             XMLHelper.ParseString(oCue.Description, e.Elements("description").Value)
             XMLHelper.ParseString(oCue.Color, e.Elements("colour").Value)
@@ -182,16 +182,16 @@ Namespace Persistence.V2
             XMLHelper.ParseDouble(debounce, e.Descendants("debounce").Value)
             XMLHelper.ParseGUID(hand, e.Descendants("stagehand").Value)
 
-            Dim exitaction = New DeactivateStagehandFxAction(Show.Stagehands.GetById(hand))
+            Dim action = New DeactivateStagehandFxAction(Show.Stagehands.GetById(hand))
 
-            exitaction.IsDirty = False
+            action.IsDirty = False
 
-            If Not exitaction Is Nothing Then
-                exitaction.DebounceSeconds = debounce
+            If Not action Is Nothing Then
+                action.DebounceSeconds = debounce
             End If
 
 
-            Return exitaction
+            Return action
 
         End Function
 
@@ -242,17 +242,17 @@ Namespace Persistence.V2
 
             ' The stored stagehand must be an Fx. DirectCast throws InvalidCastException for any
             ' other type.
-            Dim exitaction = New DisableFXOutputAction(DirectCast(Me.Show.Stagehands.GetById(hand), Fx),
+            Dim action = New DisableFXOutputAction(DirectCast(Me.Show.Stagehands.GetById(hand), Fx),
                     outputnumber)
 
-            exitaction.IsDirty = False
+            action.IsDirty = False
 
-            If Not exitaction Is Nothing Then
-                exitaction.DebounceSeconds = debounce
+            If Not action Is Nothing Then
+                action.DebounceSeconds = debounce
             End If
 
 
-            Return exitaction
+            Return action
 
         End Function
 
