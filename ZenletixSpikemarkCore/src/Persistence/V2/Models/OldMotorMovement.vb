@@ -516,8 +516,7 @@ Public Class OldMotorMovement : Inherits OldMovement
         acl = If(acl Is Nothing, Acceleration, acl)
         dcl = If(dcl Is Nothing, Deceleration, dcl)
         targetPosition = If(targetPosition Is Nothing, Position.Value, targetPosition)
-        Dim time = TrajectoryCalculation.CalculateTotalRunningTime(prevPosition, targetPosition.Value, spd.Value, acl.Value, dcl.Value)
-        Return time
+        Return TrajectoryCalculation.CalculateTotalRunningTime(prevPosition, targetPosition.Value, spd.Value, acl.Value, dcl.Value)
     End Function
 
     ''' <summary>
