@@ -439,8 +439,8 @@ Namespace Persistence.V2.Models
             Dim haveAllUnLoaded As Boolean = True
             Dim haveAllRunning As Boolean = True
 
-            For Each OldMovement As OldMovement In _movements
-                Select Case OldMovement.Status
+            For Each movement As OldMovement In _movements
+                Select Case movement.Status
                     Case = MovementStateEnum.faulted
                         ' One faulted child decides the result, whatever the others are.
                         Return MovementStateEnum.faulted
@@ -455,7 +455,7 @@ Namespace Persistence.V2.Models
                         haveAllRunning = False
                 End Select
 
-                If OldMovement.Status = MovementStateEnum.complete Then
+                If movement.Status = MovementStateEnum.complete Then
                     haveAllLoaded = False
                     haveAllUnLoaded = False
                 Else
@@ -463,23 +463,23 @@ Namespace Persistence.V2.Models
                 End If
 
                 'any move of status unloaded can kill the possibility we're complete
-                If OldMovement.Status = MovementStateEnum.unloaded Then
+                If movement.Status = MovementStateEnum.unloaded Then
                     haveAllLoaded = False
                     haveAllComplete = False
                 End If
 
                 'any move of status loaded is enough to make us at least partially loaded
-                If OldMovement.Status = MovementStateEnum.loaded Then
+                If movement.Status = MovementStateEnum.loaded Then
                     haveAnyLoaded = True
                     haveAllComplete = False
                     haveAllUnLoaded = False
                 End If
 
-                If OldMovement.Status = MovementStateEnum.partiallyLoaded Then
+                If movement.Status = MovementStateEnum.partiallyLoaded Then
                     haveAllLoaded = False
                 End If
 
-                If OldMovement.Status <> MovementStateEnum.inactive Then
+                If movement.Status <> MovementStateEnum.inactive Then
                     'this is an active movement
                     haveAllInactive = False
                 End If

@@ -69,9 +69,9 @@ Public Class OldPreset
     ''' </summary>
     Public ReadOnly Property MotorParagraph As String
         Get
-            Dim values As Integer = PresetSequence.Cues.Count
+            Dim cueCount As Integer = PresetSequence.Cues.Count
             Dim pres As New StringBuilder
-            For x As Integer = 0 To values - 1
+            For x As Integer = 0 To cueCount - 1
                 pres.Append("Step ")
                 pres.Append(x + 1)
                 pres.Append(":")
@@ -195,7 +195,7 @@ Public Class OldPreset
             ' A circular sequence adds a final pseudo-step. With 3 cues it reads "Step 4: Repeat".
             If PresetSequence.CircularSequence Then
                 pres.Append("Step ")
-                pres.Append(values + 1)
+                pres.Append(cueCount + 1)
                 pres.Append(": Repeat")
                 pres.Append(ControlChars.CrLf)
                 pres.Append(ControlChars.CrLf)
