@@ -94,7 +94,7 @@ Namespace Persistence.V3
             ' A new spike is built, and only its four outputs are read from the file, taken from
             ' the first spike element. First throws if there is no spike element.
             Dim fxSpk = New FxSpike
-            With CType(fxSpk, FxSpike)
+            With fxSpk
                 XMLHelper.ParseEnum(.Output1, spikeElt.First.<output1>.Value)
                 XMLHelper.ParseEnum(.Output2, spikeElt.First.<output2>.Value)
                 XMLHelper.ParseEnum(.Output3, spikeElt.First.<output3>.Value)

@@ -47,8 +47,8 @@ Namespace Persistence.V3
             Dim presetGUID As Guid
             ' Element returns Nothing for a missing child, so the sequenceID, id, name, notes and
             ' color tags must all be present.
-            ParseGUID(sequenceGUID, CStr(e.Element("sequenceID").Value))
-            ParseGUID(presetGUID, CStr(e.Element("id").Value))
+            ParseGUID(sequenceGUID, e.Element("sequenceID").Value)
+            ParseGUID(presetGUID, e.Element("id").Value)
 
             '//set sequence
             Dim livingSequence As Sequence = Nothing
@@ -70,9 +70,9 @@ Namespace Persistence.V3
             End If
 
             Dim PST As New Preset(presetGUID, livingSequence)
-            ParseString(PST.Description, CStr(e.Element("name").Value))
-            ParseString(PST.Notes, CStr(e.Element("notes").Value))
-            ParseString(PST.Color, CStr(e.Element("color").Value))
+            ParseString(PST.Description, e.Element("name").Value)
+            ParseString(PST.Notes, e.Element("notes").Value)
+            ParseString(PST.Color, e.Element("color").Value)
             PST.IsDirty = False
 
 
