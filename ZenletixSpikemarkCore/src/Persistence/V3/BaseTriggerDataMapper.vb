@@ -249,11 +249,11 @@ Namespace Persistence.V3
         ''' </summary>
         Protected Function LoadBaseTriggerStuff(ByVal e As System.Xml.Linq.XElement) As Object
 
-            Dim msrgName As String = e.<strategy>.Value
+            Dim strategyName As String = e.<strategy>.Value
             XMLHelper.ParseGUID(_guid, e.<guid>.Value)
 
             Dim trig As BaseTrigger
-            Select Case msrgName
+            Select Case strategyName
 
                 Case "Chained"
                     trig = CreateChainedTrigger()

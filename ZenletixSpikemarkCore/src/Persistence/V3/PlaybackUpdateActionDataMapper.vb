@@ -11,49 +11,49 @@ Public Class PlaybackUpdateActionDataMapper
     Property Show As Show Implements IPlaybackUpdateActionDataMapper.Show
 
     Public Sub Save(writer As Xml.XmlWriter, item As Object) Implements IDataMapper.Save
-        Dim trigger = DirectCast(item, PlaybackUpdateAction)
+        Dim action = DirectCast(item, PlaybackUpdateAction)
 
         writer.WriteStartElement("playbackActionId")
-        writer.WriteValue(trigger.Guid.ToString)
+        writer.WriteValue(action.Guid.ToString)
         writer.WriteEndElement()
 
         writer.WriteStartElement("playbackNumber")
-        If trigger.TargetPlayback Is Nothing Then
+        If action.TargetPlayback Is Nothing Then
             ' When there is no target playback, the number is written as 0, and loading looks up 0
             ' like any other number.
             writer.WriteValue(0)
         Else
-            writer.WriteValue(trigger.TargetPlayback.Number)
+            writer.WriteValue(action.TargetPlayback.Number)
         End If
         writer.WriteEndElement()
 
 		writer.WriteStartElement("settingToChange")
-        If trigger.SetActionableName Is Nothing Then
+        If action.SetActionableName Is Nothing Then
             writer.WriteValue("")
         Else
-            writer.WriteValue(trigger.SetActionableName)
+            writer.WriteValue(action.SetActionableName)
         End If
         writer.WriteEndElement()
 
 		writer.WriteStartElement("settingValue")
-        If trigger.SetPropertyValue Is Nothing Then
+        If action.SetPropertyValue Is Nothing Then
             writer.WriteValue("")
         Else
-            writer.WriteValue(trigger.SetPropertyValue)
+            writer.WriteValue(action.SetPropertyValue)
         End If
         writer.WriteEndElement()
 
         writer.WriteStartElement("settingType")
-        If trigger.SetPropertyType Is Nothing Then
+        If action.SetPropertyType Is Nothing Then
             writer.WriteValue("")
         Else
             ' Only FullName is stored; on load the type is looked up in mscorlib, the calling
             ' assembly and then the other loaded assemblies.
-            writer.WriteValue(trigger.SetPropertyType.FullName)
+            writer.WriteValue(action.SetPropertyType.FullName)
         End If
         writer.WriteEndElement()
 
-        trigger.IsDirty = False
+        action.IsDirty = False
     End Sub
 
     Public Function Load(e As Xml.Linq.XElement, executor As IGoable) As PlaybackUpdateAction Implements IPlaybackUpdateActionDataMapper.Load
@@ -72,7 +72,7 @@ Public Class PlaybackUpdateActionDataMapper
 
         Dim playback = Show.PlaybackManager.GetPlaybackByNumber(playbackNumber)
 
-        Dim trigger As PlaybackUpdateAction = New PlaybackUpdateAction(playback, actionId)
+        Dim action As PlaybackUpdateAction = New PlaybackUpdateAction(playback, actionId)
 
         ' Any failure while reading, resolving, converting or applying the setting is swallowed.
         ' The action is still created and attached, just without the setting.
@@ -91,19 +91,19 @@ Public Class PlaybackUpdateActionDataMapper
             settingTypedValue = Convert.ChangeType(settingValue, settingType, System.Globalization.CultureInfo.InvariantCulture)
 
             'apply the setting
-            trigger.SetProperty(settingName, settingTypedValue)
+            action.SetProperty(settingName, settingTypedValue)
 
         Catch ex As Exception
 
         End Try
 
         'add to father  at creation time
-        trigger.Executor = _executor
+        action.Executor = _executor
         ' Create depends on the executor that Load stores, so loading must go through Load.
-        _executor.Executees.Add(trigger)
+        _executor.Executees.Add(action)
 
-        trigger.IsDirty = False
-        Return trigger
+        action.IsDirty = False
+        Return action
     End Function
 
     Private Shared Function ResolveType(name As String) As Type

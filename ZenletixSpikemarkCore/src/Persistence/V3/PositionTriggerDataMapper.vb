@@ -44,10 +44,10 @@ Public Class PositionTriggerDataMapper
         ParseDouble(pos, e.Elements("watchPosition").Value)
         trigger.WatchPosition = pos
 
-        Dim moInst As Guid
-        ParseGUID(moInst, e.Elements("watchMotor").Value)
+        Dim motorID As Guid
+        ParseGUID(motorID, e.Elements("watchMotor").Value)
 
-        trigger.Motor = Show.Stagehands.GetById(moInst)
+        trigger.Motor = Show.Stagehands.GetById(motorID)
 
         trigger.IsDirty = False
         Return trigger

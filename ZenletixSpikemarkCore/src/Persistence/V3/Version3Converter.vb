@@ -357,21 +357,21 @@ Public Class Version3Converter
         Next
 
         Dim watchoutElementList = xDoc...<watchout>
-        Dim wtchtControl As WatchoutController
+        Dim watchoutControl As WatchoutController
         ' Only the first watchout element is used. The same applies to the UDP, PSN, OSC and
         ' showstopper elements.
         If (watchoutElementList.Any) Then
-            wtchtControl = WatchoutMapper.Load(watchoutElementList.First)
+            watchoutControl = WatchoutMapper.Load(watchoutElementList.First)
         End If
 
         'Bring over the settings from this controller
-        If Not wtchtControl Is Nothing Then
+        If Not watchoutControl Is Nothing Then
             ' The show's controller copies its settings from the loaded one. It resumes sending
             ' only if the loaded controller was sending.
-            Dim wasSending As Boolean = wtchtControl.Connection.IsSending
-            wtchtControl.Connection.StopSendingMessages()
+            Dim wasSending As Boolean = watchoutControl.Connection.IsSending
+            watchoutControl.Connection.StopSendingMessages()
 
-            Show.Instance.WatchoutController.CopyFrom(wtchtControl)
+            Show.Instance.WatchoutController.CopyFrom(watchoutControl)
 
             If wasSending Then Show.Instance.WatchoutController.Connection.StartSendingMessages()
         End If

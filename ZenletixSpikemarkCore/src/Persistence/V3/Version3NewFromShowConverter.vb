@@ -114,8 +114,8 @@ Namespace Persistence.V3
             End With
             ' Stagehands are added in a fixed order: motors, effects, messengers, OSC stagehands,
             ' Modbus effects, then groups. Entries a mapper returns Nothing for are skipped.
-            For Each cueXML In xDoc...<motor>
-                Dim motor = MotorMapper.Load(cueXML)
+            For Each element In xDoc...<motor>
+                Dim motor = MotorMapper.Load(element)
                 If motor IsNot Nothing Then
                     ' The simulator flag is set before adding. Messengers and OSC stagehands are
                     ' added without it.
@@ -123,41 +123,41 @@ Namespace Persistence.V3
                     Show.Instance.Stagehands.Add(motor)
                 End If
             Next
-            For Each cueXML In xDoc...<fx>
-                Dim fx = FxMapper.Load(cueXML)
+            For Each element In xDoc...<fx>
+                Dim fx = FxMapper.Load(element)
                 If fx IsNot Nothing Then
                     fx.IsSimulating = IsSimulating
                     Show.Instance.Stagehands.Add(fx)
                 End If
             Next
-            For Each cueXML In xDoc...<messenger>
-                Dim msg = MsgMapper.Load(cueXML)
+            For Each element In xDoc...<messenger>
+                Dim msg = MsgMapper.Load(element)
                 If msg IsNot Nothing Then
                     Show.Instance.Stagehands.Add(msg)
                 End If
             Next
-            For Each cueXML In xDoc...<oscStagehand>
-                Dim msg = OSCStagehandMapper.Load(cueXML)
-                If msg IsNot Nothing Then
-                    Show.Instance.Stagehands.Add(msg)
+            For Each element In xDoc...<oscStagehand>
+                Dim osc = OSCStagehandMapper.Load(element)
+                If osc IsNot Nothing Then
+                    Show.Instance.Stagehands.Add(osc)
                 End If
             Next
-            For Each cueXML In xDoc...<modbusEffect>
-                Dim msg = ModbusMapper.Load(cueXML)
-                If msg IsNot Nothing Then
-                    msg.IsSimulating = IsSimulating
-                    Show.Instance.Stagehands.Add(msg)
+            For Each element In xDoc...<modbusEffect>
+                Dim modbus = ModbusMapper.Load(element)
+                If modbus IsNot Nothing Then
+                    modbus.IsSimulating = IsSimulating
+                    Show.Instance.Stagehands.Add(modbus)
                 End If
             Next
-            For Each cueXML In xDoc...<motorGroup>
-                Dim Group = MotorGroupMapper.Load(cueXML)
+            For Each element In xDoc...<motorGroup>
+                Dim Group = MotorGroupMapper.Load(element)
                 If Group IsNot Nothing Then
                     Group.IsSimulating = IsSimulating
                     Show.Instance.Stagehands.Add(Group)
                 End If
             Next
-            For Each cueXML In xDoc...<fxaction>
-                FxActionMapper.Load(cueXML)
+            For Each element In xDoc...<fxaction>
+                FxActionMapper.Load(element)
             Next
             ' Only the first showstopperNet element is used; any further ones are ignored.
             Dim stoppers = xDoc...<showstopperNet>
@@ -167,9 +167,9 @@ Namespace Persistence.V3
             End If
             ' Likewise only the first showstopper element is used, and it replaces the show's
             ' showstopper.
-            Dim show2stoppers = xDoc...<showstopper>
-            If show2stoppers.Any Then
-                Dim stopper = AddressableEStopMapper.Create(show2stoppers.First(), Nothing)
+            Dim showstoppers = xDoc...<showstopper>
+            If showstoppers.Any Then
+                Dim stopper = AddressableEStopMapper.Create(showstoppers.First(), Nothing)
                 Show.Instance.ChangeShowstopper(stopper)
             End If
             Dim oscInputTriggerExists = xDoc.Descendants("oscInputTrigger").Any
