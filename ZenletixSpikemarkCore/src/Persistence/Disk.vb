@@ -266,11 +266,11 @@ Public Class Disk
 
 #Region "Helpers"
     Private Function CreateWriter() As XmlWriter
-        Dim x As New XmlWriterSettings
-        x.Indent = True
+        Dim writerSettings As New XmlWriterSettings
+        writerSettings.Indent = True
         ' Closing the writer also closes the file it opened.
-        x.CloseOutput = True
-        CreateWriter = XmlWriter.Create(FileName, x)
+        writerSettings.CloseOutput = True
+        CreateWriter = XmlWriter.Create(FileName, writerSettings)
     End Function
 
     Private Sub CheckForFile()
@@ -338,15 +338,15 @@ Public Class Disk
     ''' leaves _version as it was, which is V3 for a fresh Disk.
     ''' </summary>
     Private Sub SetVersion(ByVal xDoc As XDocument)
-        Dim t As Double = 0
-        t.ParseDouble(xDoc.Descendants(XName.Get("version")).Value)
-        If t.Equals(0) Then
+        Dim versionNumber As Double = 0
+        versionNumber.ParseDouble(xDoc.Descendants(XName.Get("version")).Value)
+        If versionNumber.Equals(0) Then
             _version = SaveVersion.Unknown
-        ElseIf t.Equals(1.1) Then
+        ElseIf versionNumber.Equals(1.1) Then
             _version = SaveVersion.V1
-        ElseIf t.Equals(2) Then
+        ElseIf versionNumber.Equals(2) Then
             _version = V2Node.V2_VERSION
-        ElseIf t.Equals(3) Then
+        ElseIf versionNumber.Equals(3) Then
             _version = V3Node.V3_VERSION
         End If
     End Sub
