@@ -71,8 +71,8 @@ Namespace Persistence.V3
             XMLHelper.ParseGUID(moveID, e.Elements("moveID").Value)
 
             ' The effect is resolved by modbusEffectID only; modbusEffectName is not read back.
-            Dim ps As Stagehand = Show.Stagehands.GetById(modbusEffectID)
-            Dim movement As New ModbusWriteCoilMovement(ps, moveID)
+            Dim stagehand As Stagehand = Show.Stagehands.GetById(modbusEffectID)
+            Dim movement As New ModbusWriteCoilMovement(stagehand, moveID)
 
             Dim positionElement = e.Descendants("spike")
 

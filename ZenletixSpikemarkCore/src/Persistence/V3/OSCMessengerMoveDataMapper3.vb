@@ -51,15 +51,15 @@ Namespace Persistence.V3
         End Function
 
         Function Create(e As XElement, Optional owner As Object = Nothing) As Object Implements IDataMapper.Create
-            Dim smId As Guid
-            ParseGUID(smId, e.Elements("messengerID").Value)
+            Dim messengerID As Guid
+            ParseGUID(messengerID, e.Elements("messengerID").Value)
 
             Dim moveId As Guid
             ParseGUID(moveId, e.Elements("moveID").Value)
 
-            Dim sm = Show.Stagehands.GetById(smId)
+            Dim messenger = Show.Stagehands.GetById(messengerID)
 
-            Dim move = New OSCMessengerMovement(sm, moveId)
+            Dim move = New OSCMessengerMovement(messenger, moveId)
 
             ' Only the message of the first spike element is read back; the spike id written by
             ' Save is not used here.
