@@ -17,7 +17,7 @@ Public Class OSCMessageSpike
     Public Sub New(ByVal name As String, ByVal msg As Message)
         MyBase.New(name, 0)
         _oscMessage = msg
-        se = Guid.NewGuid
+        _id = Guid.NewGuid
     End Sub
 
     Private _messageString As String

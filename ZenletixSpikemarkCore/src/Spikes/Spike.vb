@@ -11,7 +11,7 @@ Namespace Spikes
 
         Public Sub New(ByVal g As Guid)
             Me.New()
-            se = g
+            _id = g
         End Sub
 
         Public Sub New()
@@ -30,7 +30,7 @@ Namespace Spikes
             _valueStrategy.Value = position
             AddHandler _valueStrategy.PropertyChanged, New PropertyChangedEventHandler(AddressOf HandleStrategyPropertyChanged)
 
-            se = Guid.NewGuid
+            _id = Guid.NewGuid
         End Sub
 
         Protected _name As String
@@ -162,15 +162,15 @@ Namespace Spikes
         ''' The spike's identity. Setting ID neither marks the spike dirty nor raises a
         ''' notification.
         ''' </summary>
-        Protected se As Guid
+        Protected _id As Guid
 
         Public Property ID As Guid
             Get
-                Return se
+                Return _id
             End Get
 
             Set(value As Guid)
-                se = value
+                _id = value
             End Set
         End Property
 
