@@ -387,13 +387,13 @@ Partial Public MustInherit Class BaseGoable
         Return Nothing
     End Function
 
-    Public Overridable Function GetMotorSpeedScalingFacto() As Double Implements IGoable.GetMotorSpeedScalingFacto
+    Public Overridable Function GetMotorSpeedScalingFactor() As Double Implements IGoable.GetMotorSpeedScalingFactor
         If Executor Is Nothing Then
             Return 1
         Else
             ' The head supplies the factor 1, and every other item takes its executor's value
             ' unless it overrides this.
-            Return Executor.GetMotorSpeedScalingFacto
+            Return Executor.GetMotorSpeedScalingFactor
         End If
     End Function
 

@@ -70,7 +70,7 @@ Public Interface IGoable
     Function GetChildrenOfType(Of T As BaseGoable)() As IEnumerable(Of T)
     Function GetAncestorsOfType(Of T As BaseGoable)(goable As T) As IEnumerable(Of T)
     Function GetBranchesWithoutMyExecutor() As IEnumerable(Of IEnumerable(Of IGoable))
-    Function GetMotorSpeedScalingFacto() As Double
+    Function GetMotorSpeedScalingFactor() As Double
 
     ''' <summary>
     ''' These two compute state and total time as if childToIgnore were absent, so a removal can

@@ -159,7 +159,7 @@ Public Class PlaybackGoTrigger
         Return New PlaybackGoTrigger(_playback, newExecutor, duplicateExectuee, New IndependentExecutionStrategy(duplicateExectuee))
     End Function
 
-    Public Overrides Function GetMotorSpeedScalingFacto() As Double
+    Public Overrides Function GetMotorSpeedScalingFactor() As Double
         ' Playback speed is a percentage: 50 gives a factor of 0.5.
         Return Playback.Speed / 100.0
     End Function

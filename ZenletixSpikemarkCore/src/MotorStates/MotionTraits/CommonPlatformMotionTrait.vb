@@ -55,7 +55,7 @@ Public MustInherit Class CommonPlatformMotionTrait
         Dim decel As Double = move.Deceleration
         ' The scaled speed is clamped to 0..Speed.Max before conversion. For example, with Max 10
         ' and a scaled speed of 12, 10 is sent.
-        Dim speed As Double = move.Speed * move.GetMotorSpeedScalingFacto()
+        Dim speed As Double = move.Speed * move.GetMotorSpeedScalingFactor()
         If (speed < 0) Then speed = 0
         If (speed > _motor.Speed.Max) Then speed = _motor.Speed.Max
         ' Field order is accel, speed, position, decel, then a trailing 0. GenerateTrajectory

@@ -36,7 +36,7 @@ Public Class PMDMotionTrait
 
     Public Overrides Sub LoadTrajectoryWithAnotherRunning(move As Movements.MotorMovement)
         ' Same clamp as the base LoadTrajectory: the scaled speed is limited to 0..Speed.Max.
-        Dim speed As Double = move.Speed * move.GetMotorSpeedScalingFacto()
+        Dim speed As Double = move.Speed * move.GetMotorSpeedScalingFactor()
         If speed < 0 Then speed = 0
         If speed > _motor.Speed.Max Then speed = _motor.Speed.Max
 
