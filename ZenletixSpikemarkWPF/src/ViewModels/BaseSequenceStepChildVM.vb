@@ -37,15 +37,15 @@ Namespace ViewModels
 
         Public Property BorderBrush As Brush
             Get
-                Dim brush0 As Brush
+                Dim result As Brush
                 ' A Nothing border brush falls back to the shared default, so setting Nothing
                 ' restores the default.
                 If Me._borderBrush Is Nothing Then
-                    brush0 = BaseGoableVM.DefaultStagehandBorderBrush
+                    result = BaseGoableVM.DefaultStagehandBorderBrush
                 Else
-                    brush0 = Me._borderBrush
+                    result = Me._borderBrush
                 End If
-                Return brush0
+                Return result
             End Get
             Set(value As Brush)
                 ' This compares references, so a different brush instance of the same colour still
@@ -90,13 +90,13 @@ Namespace ViewModels
 
         Public ReadOnly Property TotalTimeVisibility As Visibility
             Get
-                Dim visibility0 As Visibility
+                Dim result As Visibility
                 If Not Me.IsLastNonTriggerSequenceStepChild Then
-                    visibility0 = Visibility.Collapsed
+                    result = Visibility.Collapsed
                 Else
-                    visibility0 = Visibility.Visible
+                    result = Visibility.Visible
                 End If
-                Return visibility0
+                Return result
             End Get
         End Property
 
@@ -109,13 +109,13 @@ Namespace ViewModels
 
         Public ReadOnly Property SequenceStepNumberVisibility As Visibility
             Get
-                Dim visibility0 As Visibility
+                Dim result As Visibility
                 If Not Me.IsFirstNonTriggerSequenceStepChild Then
-                    visibility0 = Visibility.Collapsed
+                    result = Visibility.Collapsed
                 Else
-                    visibility0 = Visibility.Visible
+                    result = Visibility.Visible
                 End If
-                Return visibility0
+                Return result
             End Get
         End Property
 
@@ -181,20 +181,20 @@ Namespace ViewModels
         ''' </summary>
         Public Overridable ReadOnly Property StepNumber As Integer
             Get
-                Dim stepNumber0 As Integer
+                Dim result As Integer
                 Dim executor As SequenceStep = TryCast(Me.BackingGoable.Executor, SequenceStep)
                 If executor IsNot Nothing Then
-                    stepNumber0 = executor.StepNumber
+                    result = executor.StepNumber
                 Else
-                    Dim executor0 As GroupMovement = TryCast(Me.BackingGoable.Executor, GroupMovement)
-                    If executor0 Is Nothing Then
-                        stepNumber0 = 0
+                    Dim groupExecutor As GroupMovement = TryCast(Me.BackingGoable.Executor, GroupMovement)
+                    If groupExecutor Is Nothing Then
+                        result = 0
                     Else
-                        executor = TryCast(executor0.Executor, SequenceStep)
-                        stepNumber0 = If(executor Is Nothing, 0, executor.StepNumber)
+                        executor = TryCast(groupExecutor.Executor, SequenceStep)
+                        result = If(executor Is Nothing, 0, executor.StepNumber)
                     End If
                 End If
-                Return stepNumber0
+                Return result
             End Get
         End Property
 
@@ -206,43 +206,43 @@ Namespace ViewModels
 
         Public Overridable ReadOnly Property CueLabel As String
             Get
-                Dim cueLabel0 As String
+                Dim result As String
                 ' Empty when the head is not a Cue, e.g. CueNumber 4 gives "Cue #4".
                 Dim head As Cue = TryCast(Me.BackingGoable.GetHead(), Cue)
                 If head Is Nothing Then
-                    cueLabel0 = ""
+                    result = ""
                 Else
-                    cueLabel0 = String.Format("Cue #{0}", head.CueNumber)
+                    result = String.Format("Cue #{0}", head.CueNumber)
                 End If
-                Return cueLabel0
+                Return result
             End Get
         End Property
 
         Public Overridable ReadOnly Property CueDescription As String
             Get
-                Dim cueDescription0 As String
+                Dim result As String
                 Dim head As Cue = TryCast(Me.BackingGoable.GetHead(), Cue)
                 If head Is Nothing Then
-                    cueDescription0 = ""
+                    result = ""
                 Else
-                    cueDescription0 = head.Description
+                    result = head.Description
                 End If
-                Return cueDescription0
+                Return result
             End Get
         End Property
 
         Public Overridable ReadOnly Property PlaybackColor As Brush
             Get
-                Dim brush0 As Brush
+                Dim result As Brush
                 ' Nothing when no PlaybackGoTrigger is found. Playback.Color must be a string
                 ' BrushConverter accepts, such as "#FF0000" or a named colour.
                 Dim goTrigger As PlaybackGoTrigger = Me.BackingGoable.GetExecutorOfType(Of PlaybackGoTrigger)(Me.BackingGoable)
                 If goTrigger Is Nothing Then
-                    brush0 = Nothing
+                    result = Nothing
                 Else
-                    brush0 = DirectCast((New BrushConverter()).ConvertFromString(goTrigger.Playback.Color), Brush)
+                    result = DirectCast((New BrushConverter()).ConvertFromString(goTrigger.Playback.Color), Brush)
                 End If
-                Return brush0
+                Return result
             End Get
         End Property
 

@@ -35,12 +35,12 @@ Public Class CueVM
   Private _presets As PresetCollection
 
   Private Const LIGHT_TEXT_COLOR As String = "#FFFFFF"
-  Private Const DARK_TEXT_C0LOR As String = "#000000"
+  Private Const DARK_TEXT_COLOR As String = "#000000"
 
   Private Const LUMINANCE_THRESHOLD As Integer = 175
 
   Private Shared ReadOnly LIGHT_TEXT_COLOR_BRUSH As SolidColorBrush = New SolidColorBrush(CType(ColorConverter.ConvertFromString(LIGHT_TEXT_COLOR), Windows.Media.Color))
-  Private Shared ReadOnly DARK_TEXT_COLOR_BRUSH As SolidColorBrush = New SolidColorBrush(CType(ColorConverter.ConvertFromString(DARK_TEXT_C0LOR), Windows.Media.Color))
+  Private Shared ReadOnly DARK_TEXT_COLOR_BRUSH As SolidColorBrush = New SolidColorBrush(CType(ColorConverter.ConvertFromString(DARK_TEXT_COLOR), Windows.Media.Color))
 
 #End Region
 
@@ -554,7 +554,7 @@ Public Class CueVM
     End If
     If e.Action = NotifyCollectionChangedAction.Remove Then
       For Each removedPlayback As Playback In e.OldItems
-        Dim pbtVM = PlaybackGoTriggerVMs.FirstOrDefault(Function(pbtVM1) pbtVM1.BackingPlayback Is removedPlayback)
+        Dim pbtVM = PlaybackGoTriggerVMs.FirstOrDefault(Function(vm) vm.BackingPlayback Is removedPlayback)
         If Not pbtVM Is Nothing Then
           PlaybackGoTriggerVMs.Remove(pbtVM)
           pbtVM.Dispose()
@@ -569,7 +569,7 @@ Public Class CueVM
       For Each pbt As PlaybackGoTrigger In e.NewItems
         ' A trigger added to the cue is attached to the existing view model for its playback
         ' rather than added as a new entry.
-        Dim pbtVM = PlaybackGoTriggerVMs.FirstOrDefault(Function(pbtVM1) pbtVM1.BackingPlayback Is pbt.Playback)
+        Dim pbtVM = PlaybackGoTriggerVMs.FirstOrDefault(Function(vm) vm.BackingPlayback Is pbt.Playback)
         If Not pbtVM Is Nothing Then
           pbtVM.BackingPlaybackGoTrigger = pbt
         End If
@@ -577,7 +577,7 @@ Public Class CueVM
     End If
     If e.Action = NotifyCollectionChangedAction.Remove Then
       For Each pbt As PlaybackGoTrigger In e.OldItems
-        Dim pbtVM = PlaybackGoTriggerVMs.FirstOrDefault(Function(pbtVM1) pbtVM1.BackingPlayback Is pbt.Playback)
+        Dim pbtVM = PlaybackGoTriggerVMs.FirstOrDefault(Function(vm) vm.BackingPlayback Is pbt.Playback)
         If Not pbtVM Is Nothing Then
           ' The view model stays in the list after its trigger is removed, because it belongs to
           ' the playback and not to the trigger.

@@ -184,15 +184,15 @@ Namespace ViewModels
                 End If
                 ' Unlike CurrentPosition, the limit also covers every motor inside each selected
                 ' group. A group whose members differ therefore shows the varies marker.
-                Dim val1 = SelectedStagehands.OfType(Of MotorVM)().Select(Function(motor) motor.BackingMotor.Position).ToList
+                Dim positions = SelectedStagehands.OfType(Of MotorVM)().Select(Function(motor) motor.BackingMotor.Position).ToList
 
-                Dim val2 = SelectedStagehands.OfType(Of MotorGroupVM).SelectMany(Function(grp) grp.BackingMotorGroup.Motors, Function(grp, child) child.Position).ToList
+                Dim groupMemberPositions = SelectedStagehands.OfType(Of MotorGroupVM).SelectMany(Function(grp) grp.BackingMotorGroup.Motors, Function(grp, child) child.Position).ToList
 
                 ' Direct motors come first, then group members; a motor that is both selected and
                 ' in a selected group appears twice.
-                val1.AddRange(val2)
+                positions.AddRange(groupMemberPositions)
 
-                Dim dbl As Double? = GetDoubleValue("MaxForward", GetType(Position), val1, val1.Count, 0.0, 0.001)
+                Dim dbl As Double? = GetDoubleValue("MaxForward", GetType(Position), positions, positions.Count, 0.0, 0.001)
 
 
                 If dbl.HasValue Then

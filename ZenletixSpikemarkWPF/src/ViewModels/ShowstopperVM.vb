@@ -320,7 +320,7 @@ Namespace ViewModels
                         'we have a newly loaded group node
                         AddNewGroupNode(myName)
                         ' This relies on AddNewGroupNode appending the new group last.
-                        Dim newDroup As TreeNode(Of IShowstopperNodeVM) = Me.NodeGroups(Me.NodeGroups.Count - 1)
+                        Dim newGroup As TreeNode(Of IShowstopperNodeVM) = Me.NodeGroups(Me.NodeGroups.Count - 1)
 
                         If parentName <> "Head" Then
                             Dim groupParent As TreeNode(Of IShowstopperNodeVM)
@@ -328,12 +328,12 @@ Namespace ViewModels
                             If Not groupParent Is Nothing Then
                                 ' The group is taken out of the root before it is placed under its
                                 ' parent group.
-                                Tree.Remove(newDroup)
-                                groupParent.Add(newDroup)
-                                groupParent.MoveTo(orderId, newDroup)
+                                Tree.Remove(newGroup)
+                                groupParent.Add(newGroup)
+                                groupParent.MoveTo(orderId, newGroup)
                             End If
                         Else
-                            Tree.MoveTo(orderId, newDroup)
+                            Tree.MoveTo(orderId, newGroup)
                         End If
 
                     ElseIf myName <> "" And myId >= 0 And parentName <> "Head" Then
