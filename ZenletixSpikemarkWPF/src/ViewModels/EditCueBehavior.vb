@@ -18,8 +18,7 @@ Public Class EditCueBehavior
     ' against it.
     Dim dlg As New CueNumberDialog(cueCRUD) With {.Owner = My.Application.MainWindow}
     'return value of dialog
-    Dim result = dlg.ShowDialog().Value
-    Return result
+    Return dlg.ShowDialog().Value
   End Function
 End Class
 End Namespace

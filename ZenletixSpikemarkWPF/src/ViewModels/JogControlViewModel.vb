@@ -460,8 +460,7 @@ Namespace ViewModels
         ''' the Quick Cue manager to reflect the newly selected stagehands.
         ''' </summary>
         Private Sub SelectedStagehandsChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
-            Dim listTemp = StagehandVM.GetStagehands(Me.SelectionManager.SelectedStagehands)
-            Dim identityStagehandList As IdentityStagehandList = New IdentityStagehandList(listTemp, MotorGroupProvider)
+            Dim identityStagehandList As IdentityStagehandList = New IdentityStagehandList(StagehandVM.GetStagehands(Me.SelectionManager.SelectedStagehands), MotorGroupProvider)
 
             ' If the chain throws, the head of the chain (the empty selection handler) becomes
             ' current. The quick cue below is rebuilt either way.
