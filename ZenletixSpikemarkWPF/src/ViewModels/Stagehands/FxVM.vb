@@ -84,8 +84,7 @@ Public Class FxVM
     Public Overrides ReadOnly Property StagehandStateBrush As System.Windows.Media.Brush
         Get
             ' The state's runtime type selects the brush.
-            Dim stateBrush As System.Windows.Media.Brush = Zenletix.SpikemarkWPF.Resources.StagehandBrushes.FxStateIcons(BackingFx.FxState.GetType())
-            Return stateBrush
+            Return Zenletix.SpikemarkWPF.Resources.StagehandBrushes.FxStateIcons(BackingFx.FxState.GetType())
         End Get
     End Property
 

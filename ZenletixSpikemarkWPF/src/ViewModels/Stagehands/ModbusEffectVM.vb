@@ -46,8 +46,7 @@ Namespace ViewModels.Stagehands
             Get
                 ' The state's runtime type is the lookup key, so each concrete state class needs
                 ' an entry in ModbusStateIcons.
-                Dim stateBrush As Brush = Zenletix.SpikemarkWPF.Resources.StagehandBrushes.ModbusStateIcons(BackingModbusEffect.State.GetType())
-                Return stateBrush
+                Return Zenletix.SpikemarkWPF.Resources.StagehandBrushes.ModbusStateIcons(BackingModbusEffect.State.GetType())
             End Get
         End Property
 

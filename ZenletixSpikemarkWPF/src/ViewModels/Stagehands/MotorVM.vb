@@ -195,8 +195,7 @@ Public Class MotorVM
     Public Overrides ReadOnly Property StagehandStateBrush() As Brush
         Get
             ' Every motor state type needs an entry in MotorStateIcons.
-            Dim key = StagehandBrushes.MotorStateIcons.Item(BackingMotor.State.GetType())
-            Return key
+            Return StagehandBrushes.MotorStateIcons.Item(BackingMotor.State.GetType())
         End Get
     End Property
 
@@ -225,8 +224,7 @@ Public Class MotorVM
     Public ReadOnly Property StateColorBrush() As Brush
         Get
             ' A new brush is built on every read, using the scenery opacity at that moment.
-            Dim brush As New SolidColorBrush(StateColor) With {.Opacity = Scenery.Opacity}
-            Return brush
+            Return New SolidColorBrush(StateColor) With {.Opacity = Scenery.Opacity}
         End Get
     End Property
 
