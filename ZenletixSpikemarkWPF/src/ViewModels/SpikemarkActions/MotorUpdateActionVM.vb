@@ -91,8 +91,7 @@ Namespace ViewModels.SpikemarkActions
         End Property
 
         Public Overrides Function GetEditorVM() As BaseGoableEditorVM
-            Dim retVM As New MotorUpdateActionEditorVM(Me)
-            Return retVM
+            Return New MotorUpdateActionEditorVM(Me)
         End Function
 
         ''' <summary>
