@@ -643,7 +643,7 @@ ExitSimply:
             If spikeVm IsNot Nothing Then
                 ' motor view model
                 Dim motorViewModel As ViewModels.Stagehands.MotorVM = _vm.BackingMotorVm
-                Dim spike As SpikemarkCore.Spikes.Spike = CType(spikeVm.BackingSpike, SpikemarkCore.Spikes.Spike)
+                Dim spike As SpikemarkCore.Spikes.Spike = spikeVm.BackingSpike
                 Dim backing = motorViewModel.BackingMotor
                 If backing.Spikes.Contains(spike) Then
                     backing.Spikes.Remove(spike)
