@@ -483,8 +483,8 @@ Public Class ConsoleManagerVM
             Return False
         End If
 
-        If intValue < 0 Or intValue > 128 Then
-            EstopIdError = $"E-Stop ID must be between 0 and {128}."
+        If intValue < 0 Or intValue > SpikemarkCore.Showstopper.MAX_NODES Then
+            EstopIdError = $"E-Stop ID must be between 0 and {SpikemarkCore.Showstopper.MAX_NODES}."
             Return False
         End If
 

@@ -507,7 +507,7 @@ Public Class CueVM
 
     ' Perceived brightness from weighted RGB. Yellow (255,255,0) gives about 226, which is above
     ' 175, so it gets dark text. Mid grey (128,128,128) gives 128, so it gets light text.
-    If (r * 0.299 + g * 0.587 + b * 0.114) > 175 Then
+    If (r * 0.299 + g * 0.587 + b * 0.114) > LUMINANCE_THRESHOLD Then
       Return DARK_TEXT_COLOR_BRUSH
     Else
       Return LIGHT_TEXT_COLOR_BRUSH

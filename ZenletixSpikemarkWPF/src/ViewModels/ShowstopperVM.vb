@@ -161,7 +161,7 @@ Namespace ViewModels
 
             AllNodes.Clear()
 
-            For i As Integer = 0 To 128 'no more than that many nodes
+            For i As Integer = 0 To SpikemarkCore.Showstopper.MAX_NODES 'no more than that many nodes
 
                 Dim node As New ShowstopperNodeVM(i)
 
