@@ -120,7 +120,7 @@ Namespace MotorStates
         ''' </summary>
         Public Overrides Sub BeginLoadMovement(move As Movement)
 
-            ' IDC-180 Properly invalidate the position value before doing any comparisons.
+            ' Properly invalidate the position value before doing any comparisons.
             move.Position.InvalidateValue()
 
             'Check to see if overlimited
