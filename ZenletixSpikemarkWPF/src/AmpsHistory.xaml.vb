@@ -417,10 +417,10 @@ Public Class AmpsHistory
         ' 10..190.
         _graphXMax = CanvasGraph.Width - MARGIN
         _graphYMax = CanvasGraph.Height - MARGIN
-        Dim toRotoGeo As Geometry = New LineGeometry(New Point(0, _graphYMax), New Point(CanvasGraph.Width, _graphYMax))
+        Dim baselineGeo As Geometry = New LineGeometry(New Point(0, _graphYMax), New Point(CanvasGraph.Width, _graphYMax))
 
         Dim geo As GeometryGroup = New GeometryGroup()
-        geo.Children.Add(toRotoGeo)
+        geo.Children.Add(baselineGeo)
 
         ' X ticks run every MSTEP px, from 20 to 590.
         For step1 As Double = _graphXMin + MSTEP To CanvasGraph.Width - MARGIN Step MSTEP
@@ -542,10 +542,10 @@ Public Class AmpsHistory
 
         _graphHzXMax = FrequencyGraph.Width - MARGIN
         _graphHzYMax = FrequencyGraph.Height - MARGIN
-        Dim toRotoGeo As Geometry = New LineGeometry(New Point(0, _graphHzYMax), New Point(FrequencyGraph.Width, _graphHzYMax))
+        Dim baselineGeo As Geometry = New LineGeometry(New Point(0, _graphHzYMax), New Point(FrequencyGraph.Width, _graphHzYMax))
 
         Dim geo As GeometryGroup = New GeometryGroup()
-        geo.Children.Add(toRotoGeo)
+        geo.Children.Add(baselineGeo)
 
         For step1 As Double = _graphHzXMin + MSTEP To FrequencyGraph.Width - MARGIN Step MSTEP
             geo.Children.Add(New LineGeometry(New Point(step1, _graphHzYMax - 5), New Point(step1, _graphHzYMax + 5)))

@@ -411,17 +411,17 @@ Public Class AnalyzeGroupMovement
         Me._maxAmpLine = New ObservableCollection(Of Amperage)
         Me._maxHzLine = New ObservableCollection(Of Hertz)
 
-        Dim _cakendCaps = New ObservableCollection(Of Amperage)
-        Dim _cakendHz = New ObservableCollection(Of Hertz)
+        Dim allAmps = New ObservableCollection(Of Amperage)
+        Dim allHz = New ObservableCollection(Of Hertz)
 
         ' Every saved run of the selected motor goes into one pool; with no runs both max lines
         ' end up empty.
         For Each runHistory In Me.SelectedMove.DriveHistory.ToList()
-            _cakendCaps = New ObservableCollection(Of Amperage)(_cakendCaps.Concat(runHistory.AmpDataPoints))
-            _cakendHz = New ObservableCollection(Of Hertz)(_cakendHz.Concat(runHistory.HertzDataPoints))
+            allAmps = New ObservableCollection(Of Amperage)(allAmps.Concat(runHistory.AmpDataPoints))
+            allHz = New ObservableCollection(Of Hertz)(allHz.Concat(runHistory.HertzDataPoints))
         Next
         'Then order by position
-        Dim orderedCaps = New ObservableCollection(Of Amperage)(_cakendCaps.OrderBy(Function(x) x.Position))
+        Dim orderedCaps = New ObservableCollection(Of Amperage)(allAmps.OrderBy(Function(x) x.Position))
 
         'ok sort by position then find max at each pos
 
@@ -437,7 +437,7 @@ Public Class AnalyzeGroupMovement
             Me._maxAmpLine.Add(runMax)
         Next
 
-        Dim orderedHz = New ObservableCollection(Of Hertz)(_cakendHz.OrderBy(Function(x) x.Position))
+        Dim orderedHz = New ObservableCollection(Of Hertz)(allHz.OrderBy(Function(x) x.Position))
         For Each conentHz In From n In orderedHz Group By n.Position Into Count(), Itemss = Group
             Dim runMax = New Hertz(Integer.MinValue, Date.Now, 0)
             For Each rr In conentHz.Itemss

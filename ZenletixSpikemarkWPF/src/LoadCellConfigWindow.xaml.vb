@@ -176,14 +176,14 @@ Class LoadCellConfigWindow
     End Sub
 
     Private Sub ScaleWizard_Click(sender As Object, e As RoutedEventArgs)
-        Dim scaleStager = New LoadCellScalingWizard(_motor)
+        Dim scalingWizard = New LoadCellScalingWizard(_motor)
         ' ShowDialog returns a nullable Boolean. Only True applies the result, so cancelling or
         ' closing the wizard leaves the fields unchanged.
-        If scaleStager.ShowDialog Then
+        If scalingWizard.ShowDialog Then
             ' The scale keeps 12 decimals because it multiplies the raw reading, which magnifies
             ' rounding. The offset keeps 4, matching the preview.
-            NewScalingFactor = Math.Round(scaleStager.NewScale.Item1, 12, MidpointRounding.AwayFromZero)
-            NewOffsetFactor = Math.Round(scaleStager.NewScale.Item2, 4, MidpointRounding.AwayFromZero)
+            NewScalingFactor = Math.Round(scalingWizard.NewScale.Item1, 12, MidpointRounding.AwayFromZero)
+            NewOffsetFactor = Math.Round(scalingWizard.NewScale.Item2, 4, MidpointRounding.AwayFromZero)
         End If
     End Sub
 End Class

@@ -133,12 +133,12 @@ Public Class StateTrigger
     End Function
 
     Public Overrides Sub CopyFrom(otherGoable As IGoable)
-        Dim otherZipTrigger As StateTrigger = TryCast(otherGoable, StateTrigger)
-        If otherZipTrigger Is Nothing Then
+        Dim otherStateTrigger As StateTrigger = TryCast(otherGoable, StateTrigger)
+        If otherStateTrigger Is Nothing Then
             Return
         End If
         ' Only WatchState is copied. WatchGoable stays as it is.
-        WatchState = otherZipTrigger.WatchState
+        WatchState = otherStateTrigger.WatchState
     End Sub
 
     Public Overrides Function Duplicate(Optional newExecutor As IGoable = Nothing) As IGoable

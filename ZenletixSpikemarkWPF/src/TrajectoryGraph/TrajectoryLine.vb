@@ -318,16 +318,16 @@ Public Class TrajectoryLine
     ''' so only styles, texts, margins and Children are set here.
     ''' </summary>
     Private Sub Build()
-        Dim speedCrossingBackground As SolidColorBrush = Brushes.CornflowerBlue
+        Dim speedUnitsBackground As SolidColorBrush = Brushes.CornflowerBlue
         Try
             ' CType throws InvalidCastException if the resource is not a SolidColorBrush. Only
             ' NullReferenceException is caught here.
-            speedCrossingBackground = CType(Application.Current.FindResource("SpeedUnitsBackgroundBrush"), SolidColorBrush)
+            speedUnitsBackground = CType(Application.Current.FindResource("SpeedUnitsBackgroundBrush"), SolidColorBrush)
         Catch ex As NullReferenceException
-            speedCrossingBackground = Brushes.CornflowerBlue
+            speedUnitsBackground = Brushes.CornflowerBlue
         End Try
         ' Set graph line style elements
-        TrapezoidalLine.Color = speedCrossingBackground
+        TrapezoidalLine.Color = speedUnitsBackground
         If TrajectoryGraphModel.DoesSLZAbort Then
             SLZAbortRectangle.Color = Brushes.Red
             SLZAbortRectangle.MakeHatched(Brushes.Red)

@@ -145,8 +145,8 @@ Namespace Persistence.V2
 
                     ' The first matching type wins and is written under its own element name. A
                     ' child of none of these types is skipped without any output.
-                    Dim mechanicalMovement = TryCast(child, MotorMovement)
-                    If mechanicalMovement IsNot Nothing Then
+                    Dim motorMove = TryCast(child, MotorMovement)
+                    If motorMove IsNot Nothing Then
                         .WriteStartElement("motorMovement")
                         MotorMoveMapper.Save(writer, child)
                         .WriteEndElement()

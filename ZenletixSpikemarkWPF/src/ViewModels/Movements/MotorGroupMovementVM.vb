@@ -91,8 +91,8 @@ Public Class MotorGroupMovementVM
                 If vm IsNot Nothing Then
                     ' CType throws InvalidCastException if the provider returns a view model that
                     ' is not a MotorVM.
-                    Dim design As New OldMotorMovementVM(CType(child, OldMotorMovement), CType(vm, MotorVM), AuthProvider)
-                    ChildrenVm.Add(design)
+                    Dim childVm As New OldMotorMovementVM(CType(child, OldMotorMovement), CType(vm, MotorVM), AuthProvider)
+                    ChildrenVm.Add(childVm)
                 End If
             End If
         Next
