@@ -1,5 +1,5 @@
 ' Stand-in for the ZENLETIX.DataStructures library (not available): the module of collection
-' extension methods. The three parts only import it (ConsoleControl.xaml.vb) and call none of
+' extension methods. The three parts only import it (ControlDevicesPopOut.xaml.vb) and call none of
 ' its methods, so it holds none.
 Namespace ZENLETIX.DataStructures
 
