@@ -162,8 +162,9 @@ Public Class WebServer
             .EnableWhiteList = _lockDown}
 
         _httpServer = New NancyHost(nancyUri, _bootstrapper, nancyConfig)
-        ' The port must match WebSocketHost in the proxy configuration.
-        _socketServer = New WebSocketServer("ws://0.0.0.0:8082")
+        ' The socket server listens only on loopback, so clients reach it through the proxy and its
+        ' whitelist. The port must match WebSocketHost in the proxy configuration.
+        _socketServer = New WebSocketServer("ws://127.0.0.1:8082")
         ' Handshakes arrive through the proxy rather than straight from the client, so this lets
         ' the server accept forwarded requests.
         _socketServer.AllowForwardedRequest = True

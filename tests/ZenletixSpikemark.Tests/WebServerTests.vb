@@ -216,6 +216,22 @@ Public Class WebServerTests
         Assert.Equal(stoppedAt, _motor.Position.Value)
     End Sub
 
+    ''' <summary>
+    ''' The websocket backend takes connections on loopback only, so another address of this
+    ''' machine cannot pass by the proxy and its whitelist.
+    ''' </summary>
+    <Fact>
+    Public Sub TheWebsocketBackendRefusesConnectionsFromOutsideLoopback()
+        Dim outside = NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().
+            SelectMany(Function(n) n.GetIPProperties().UnicastAddresses).Select(Function(u) u.Address).
+            FirstOrDefault(Function(a) a.AddressFamily = AddressFamily.InterNetwork AndAlso Not IPAddress.IsLoopback(a))
+        Assert.NotNull(outside)
+        Using client As New TcpClient()
+            Assert.Throws(Of SocketException)(Sub() client.Connect(outside, 8082))
+        End Using
+        Connect("/Motor", New ConcurrentQueue(Of JObject))
+    End Sub
+
     <Fact>
     Public Sub StopServerClosesThePortsAndANewStartServesAgain()
         Connect("/Motor", New ConcurrentQueue(Of JObject))
