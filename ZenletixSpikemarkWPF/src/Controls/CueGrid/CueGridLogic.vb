@@ -56,7 +56,7 @@ Public Class CueGridLogic
                 End If
 
                 _show = value
-                AttachToShow(_show)
+                If _show IsNot Nothing Then AttachToShow(_show)
             End If
         End Set
     End Property
