@@ -686,10 +686,11 @@ Public Class CueGridLogic
             XMLHelper.ParseGUID(guidVar, col.Elements(Xml.Linq.XName.Get("stagehand")).Value)
             XMLHelper.ParseDouble(indexVar, col.Elements(Xml.Linq.XName.Get("index")).Value)
 
-            ' The column whose stagehand matches the GUID takes the saved Index. The list is
-            ' re-sorted once at the end.
+            ' The column whose stagehand matches the GUID takes the saved Index. A stagehand with
+            ' no column in the grid is skipped. The list is re-sorted once at the end.
             Dim stagehand As Stagehand = Show.Instance.Stagehands.GetById(guidVar)
-            GetColumnByKey(stagehand).Index = indexVar
+            Dim column As Column = GetColumnByKey(stagehand)
+            If column IsNot Nothing Then column.Index = indexVar
         Next
 
         'expand all cells, then collapse cells by IsExpanded state.
