@@ -66,8 +66,8 @@ Namespace Controls.Model_Parts
             MultiBind(waysLmt, {mtrVm.BackingMotor, mtrVm.BackingMotor, mtrVm.BackingMotor, mtrVm}, PositionOffsetProperty, _fwdLimitModel, mtrLmtLocConv)
             ' The track and selection frame use the same converter and inputs as the forward
             ' limit, so their length always equals that limit's offset.
-            MultiBind(waysLmt, mtrVm.BackingMotor, StraightTrackModel.LengthProperty, _trackModel, mtrLmtLocConv)
-            MultiBind(waysLmt, mtrVm.BackingMotor, SelectionBoundsModel.LengthProperty, _selectionBounds, mtrLmtLocConv)
+            MultiBind(waysLmt, {mtrVm.BackingMotor, mtrVm.BackingMotor, mtrVm.BackingMotor, mtrVm}, StraightTrackModel.LengthProperty, _trackModel, mtrLmtLocConv)
+            MultiBind(waysLmt, {mtrVm.BackingMotor, mtrVm.BackingMotor, mtrVm.BackingMotor, mtrVm}, SelectionBoundsModel.LengthProperty, _selectionBounds, mtrLmtLocConv)
 
             Bind(mtrVm, WagonModelBase.LengthProperty, _wagonModel, Nothing, "Scenery", "WagonSizeX")
             Bind(mtrVm, WagonModelBase.HeightProperty, _wagonModel, Nothing, "Scenery", "WagonSizeY")
