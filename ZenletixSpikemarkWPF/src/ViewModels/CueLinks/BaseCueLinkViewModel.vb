@@ -62,7 +62,8 @@ Public MustInherit Class BaseCueLinkViewModel
         Me.ParentCueViewModel = parentVm
         Me.ChildCueViewModel = childVm
         ' This runs before the resource colours are read and before the gradient stops exist.
-        ' Until CreateGradientBrush has run, ChangeBackgroundColor leaves the brush alone.
+        ' Until CreateGradientBrush has run, ChangeBackgroundColor and StartAnimatedBackground
+        ' leave the brush alone.
         Call UpdateStatusProperties()
 
         AddHandler _backingLink.PropertyChanged, AddressOf HandelBackingLinkPropertyChanged
@@ -375,6 +376,7 @@ Public MustInherit Class BaseCueLinkViewModel
     End Sub
 
     Protected Overridable Sub StartAnimatedBackground()
+        If _backgroundAnimation Is Nothing Then Exit Sub
         ' The stops and the storyboard are touched only through the dispatcher. Invoke blocks
         ' until this has run.
         GetADispatcher().Invoke(Sub()
