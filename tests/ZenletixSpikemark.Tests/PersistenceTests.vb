@@ -180,6 +180,25 @@ Public Class PersistenceTests
         Assert.Same(back.Position, strategy.StartingValueProvider)
     End Sub
 
+    <Fact>
+    Public Sub SceneryConversionMapperReadsBackTheSceneryItSaved()
+        Dim motor = Show.Instance.Stagehands.AddNewMotor()
+        motor.Scenery.WagonStyle = WagonType.winch
+        motor.Scenery.WagonSizeX = 4
+        motor.Scenery.WagonOriginX = 1
+        motor.Scenery.TrackOrientationY = 30
+        Dim doc As New XDocument
+        Using writer = doc.CreateWriter()
+            writer.WriteStartElement("motor")
+            Call New SceneryDataConversionMapper().Save(writer, motor.Scenery)
+            writer.WriteEndElement()
+        End Using
+
+        Dim back = New SceneryDataConversionMapper().Load(doc.Root, Show.Instance.Stagehands.AddNewMotor())
+
+        Assert.Equal({30.0, 1.0}, {back.TrackOrientationY, back.WagonOriginX})
+    End Sub
+
     ''' <summary>
     ''' Duplicate Stagehand adds a copy of the selected motor through AddNewMotor without its address.
     ''' </summary>

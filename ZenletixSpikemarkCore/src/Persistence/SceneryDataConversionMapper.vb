@@ -4,8 +4,9 @@ Imports System.Windows.Media.Media3D
 
 Namespace Persistence
 ''' <summary>
-''' Writes scenery in sceneryVersion 2 layout. On load it converts older records: sizes become
-''' positive, stored orientation moves to track orientation, and cart origins are recomputed.
+''' Writes scenery in sceneryVersion 2 layout. On load it converts older records (those without
+''' sceneryVersion): sizes become positive, stored orientation moves to track orientation, and
+''' cart origins are recomputed.
 ''' </summary>
 Public Class SceneryDataConversionMapper
     Implements ISceneryDataMapper
@@ -113,6 +114,9 @@ Public Class SceneryDataConversionMapper
         ' Fills the motor's existing Scenery in place and returns that same object; no new Scenery
         ' is created.
         Dim s As Scenery = Me._motor.Scenery
+        ' A record with sceneryVersion (as Save writes it) is already converted and is read as
+        ' written, so its track orientation and origin are not converted a second time.
+        If Not String.IsNullOrEmpty(e.<sceneryVersion>.Value) Then Return New SceneryDataMapper3().Load(e, Me._motor)
         XMLHelper.ParseEnum(s.WagonStyle, e.<wagonStyle>.Value)
         Dim wagonSizeX As Double
         XMLHelper.ParseDouble(wagonSizeX, e.<wagonSizeX>.Value)
