@@ -160,12 +160,12 @@ ExitSimply:
         Private _decel As Double
 
         ''' <summary>
-        ''' While connected, only the hardware version being simulated decides this. Otherwise the
-        ''' stagehand's reported support for asymmetric acceleration decides it.
+        ''' While a simulated motor is connected, only the hardware version being simulated decides
+        ''' this. Otherwise the stagehand's reported support for asymmetric acceleration decides it.
         ''' </summary>
         Public ReadOnly Property DecelerationEnabled As Boolean
             Get
-                If _backingStagehandVm.BackingMotor.Connection.Status = SpikemarkCore.ConnectionState.Connected Then
+                If _backingStagehandVm.BackingMotor.IsSimulating AndAlso _backingStagehandVm.BackingMotor.Connection.Status = SpikemarkCore.ConnectionState.Connected Then
                     Return _backingStagehandVm.BackingMotor.SimulatingHardwareVersion = SpikemarkCore.StagehandHardware.StagehandHardwareInfo.ASYMMETRIC_ACCEL_DECEL_HARDWARE_VERSION
                 ElseIf _backingStagehandVm.BackingStagehand.HardwareInfo.SupportsAsymmetricAcceleration Then
                     Return True
