@@ -56,11 +56,12 @@ Public Class ExitCommand
         ActivityLog.LogInfo(Me, "Exit 1")
         Dim saveDialog As New SaveandExitDialog()
         saveDialog.ShowDialog()
-        ' Cancel keeps the application running. Any other result exits, and the show is saved
-        ' first only for Save.
+        ' Cancel, or Save with the Save As dialog cancelled, keeps the application running. Any
+        ' other result exits, and the show is saved first only for Save.
         If saveDialog.SaveResult <> SaveandExitDialog.SaveChanges.Cancel Then
             If saveDialog.SaveResult = SaveandExitDialog.SaveChanges.Save Then
                 SaveShow()
+                If String.IsNullOrEmpty(_show.FileName) Then Return
             End If
             GracefulShutdown()
         End If
@@ -73,6 +74,7 @@ Public Class ExitCommand
         If saveDialog.SaveResult <> SaveChangesDialog.SaveChanges.Cancel Then
             If saveDialog.SaveResult = SaveChangesDialog.SaveChanges.Save Then
                 SaveShow()
+                If String.IsNullOrEmpty(_show.FileName) Then Return
             End If
             GracefulShutdown()
         End If
@@ -120,7 +122,8 @@ Public Class ExitCommand
     Private Sub SaveShow()
         Dim save As New SaveCommand(_show, _stagehandSource)
         ' Falls back to Save As whenever SaveCommand reports that it cannot execute. Save As runs
-        ' without its own CanExecute check.
+        ' without its own CanExecute check. A cancelled Save As leaves the file name empty, and
+        ' a Save chosen in the save dialogs then stays running instead of shutting down.
         If save.CanExecute(Nothing) Then
             save.Execute(Nothing)
         Else
