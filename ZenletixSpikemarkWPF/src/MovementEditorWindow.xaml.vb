@@ -40,9 +40,9 @@ Public Class MovementEditorWindow
                 _goableEditorVM.BackingGoableVM.IsEditing = False
             End If
             _goableEditorVM = value
-            movementEditor.Content = _goableEditorVM.GetEditorControl()
+            movementEditor.Content = _goableEditorVM?.GetEditorControl()
             DataContext = _goableEditorVM
-            Title = _goableEditorVM.WindowTitle
+            Title = If(_goableEditorVM?.WindowTitle, "")
             If _goableEditorVM IsNot Nothing AndAlso _goableEditorVM.BackingGoableVM IsNot Nothing Then
                 _goableEditorVM.BackingGoableVM.IsEditing = True
             End If
@@ -60,11 +60,11 @@ Public Class MovementEditorWindow
 
     Private Sub HandlePreviewKeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles Me.PreviewKeyDown
         ' ENTER in a text box saves the editor's changes.
-        If Content.SaveChangesOnReturnKeyPressCmd.CanExecute(e) Then Content.SaveChangesOnReturnKeyPressCmd.Execute(e)
+        If Content?.SaveChangesOnReturnKeyPressCmd.CanExecute(e) Then Content.SaveChangesOnReturnKeyPressCmd.Execute(e)
         If e.Key <> System.Windows.Input.Key.Escape Then Return
 
         ' cancel the changes and close the editor on ESC
-        Content.CancelChangesCmd.Execute(Nothing)
+        Content?.CancelChangesCmd.Execute(Nothing)
         Close()
     End Sub
 
