@@ -62,12 +62,15 @@ Public Class WindowLayoutManager
             Dim modelRowHeightPercentage As Double
             XMLHelper.ParseDouble(modelRowHeightPercentage, windowKey.Elements(XName.Get("modelRowHeight")).Value)
             modelRowHeightPercentage = If(modelRowHeightPercentage > 1, 0.5, modelRowHeightPercentage)
-            XMLHelper.ParseDouble(modelRowHeightPercentage, windowKey.Elements(XName.Get("inspectorColumnWidth")).Value)
-            modelRowHeightPercentage = If(modelRowHeightPercentage > 1, 0.2, modelRowHeightPercentage)
+            ' Save writes the inspector column's pixel width, so it is taken here as a share of
+            ' the window width restored above.
+            Dim inspectorColumnPercentage As Double
+            XMLHelper.ParseDouble(inspectorColumnPercentage, windowKey.Elements(XName.Get("inspectorColumnWidth")).Value)
+            inspectorColumnPercentage = If(inspectorColumnPercentage / wnd.Width > 1, 0.2, inspectorColumnPercentage / wnd.Width)
             ' GridLengthConverter turns a Double into a pixel length, replacing the star width
             ' set for this column above. For example, 0.2 on a 1600-wide window gives 320
             ' pixels.
-            wnd.InspectorColumn.Width = New GridLengthConverter().ConvertFrom(modelRowHeightPercentage * wnd.Width)
+            wnd.InspectorColumn.Width = New GridLengthConverter().ConvertFrom(inspectorColumnPercentage * wnd.Width)
             ' This receives the whole document rather than windowKey. Its data sits in the
             ' showstopperTree element that Save nests inside mainWindow.
             ModelManager.Instance.ShowstopperModel.Load(doc)
