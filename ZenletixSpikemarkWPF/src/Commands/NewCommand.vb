@@ -19,8 +19,8 @@ Namespace Commands
 			If Instance.IsDirty Then
 				Dim saveChangedDialog As SaveChangesDialog = New SaveChangesDialog
 				saveChangedDialog.ShowDialog()
-				' After saving, the show is cleared whether or not the save completed. A cancelled
-				' prompt matches neither branch and keeps the show.
+				' After saving, the show is cleared unless it still has no file name (Save As was
+				' cancelled). A cancelled prompt matches neither branch and keeps the show.
 				If saveChangedDialog.SaveResult = SaveChangesDialog.SaveChanges.SaveChanges Then
 					If BrararenCommands.Instance.SaveCmd.CanExecute(Nothing) Then
 						BrararenCommands.Instance.SaveCmd.Execute(Nothing)
@@ -28,6 +28,7 @@ Namespace Commands
 						BrararenCommands.Instance.SaveAsCmd.Execute(Nothing)
 					End If
 
+					If String.IsNullOrEmpty(Instance.FileName) Then Return
 					Instance.ClearShow()
 				End If
 				If saveChangedDialog.SaveResult = SaveChangesDialog.SaveChanges.Discard Then

@@ -30,13 +30,14 @@ Namespace Commands
                 End If
                 If saveChangedDialog.SaveResult = SaveChangesDialog.SaveChanges.SaveChanges Then
                     ' Save is tried first and Save As is the fallback. The open dialog follows
-                    ' either way, whether or not the save actually completed.
+                    ' unless the show still has no file name (Save As was cancelled).
                     If BrararenCommands.Instance.SaveCmd.CanExecute(Nothing) Then
                         BrararenCommands.Instance.SaveCmd.Execute(Nothing)
                     Else
                         BrararenCommands.Instance.SaveAsCmd.Execute(Nothing)
                     End If
 
+                    If String.IsNullOrEmpty(Show.Instance.FileName) Then Return
                     DisplayOpenDlg()
                 End If
             Else
