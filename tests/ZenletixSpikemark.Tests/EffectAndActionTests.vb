@@ -95,15 +95,19 @@ Public Class EffectAndActionTests
 #Region "Fx input actions"
     ''' <summary>
     ''' The Fx unit behind the effect's simulated connection: it reports the input bits the test
-    ''' sets and answers everything else as the simulated unit does.
+    ''' sets, answers every request with "E-Stop" while its e-stop is held, and answers everything
+    ''' else as the simulated unit does.
     ''' </summary>
     Private Class FxUnit
         Inherits Simulation.Stagehand.FX.FxSim
 
         Public Property InputBits As Integer
+        Public Property EStop As Boolean
 
         Public Overrides Sub ProcessRequest(request As String)
-            If request.Split(","c)(0) = FxOpcodes.READ_ALL_INPUTS Then
+            If EStop Then
+                NotifyRequestProcessed("E-Stop;")
+            ElseIf request.Split(","c)(0) = FxOpcodes.READ_ALL_INPUTS Then
                 NotifyRequestProcessed(GenerateResponse(FxOpcodes.READ_ALL_INPUTS, InputBits))
             Else
                 MyBase.ProcessRequest(request)
@@ -129,6 +133,27 @@ Public Class EffectAndActionTests
         Assert.True(WaitFor(Function() fx.Output2State = Stagehand.SwitchState.Activated), $"input {fx.Input1State}, output {fx.Output2State}")
         unit.InputBits = 0
         Assert.True(WaitFor(Function() fx.Output2State = Stagehand.SwitchState.Clear), $"input {fx.Input1State}, output {fx.Output2State}")
+    End Sub
+
+    ''' <summary>
+    ''' The link to an e-stopped Fx unit drops and comes back while the stop is still held: the
+    ''' unit stays e-stopped, and only the release returns it to Idle.
+    ''' </summary>
+    <Fact>
+    Public Sub FxStaysEStoppedThroughALostLinkUntilTheStopIsReleased()
+        Dim fx = Show.Instance.Stagehands.AddNewFx()
+        Dim unit As New FxUnit()
+        DirectCast(fx.Connection, Simulation.Connection.SimConnection).Simulator = unit
+        Assert.True(WaitFor(Function() fx.FxState.StateName = "Idle"), fx.FxState.StateName)
+        unit.EStop = True
+        Assert.True(WaitFor(Function() fx.FxState.StateName = "EStopped"), fx.FxState.StateName)
+
+        fx.Connection.Disconnect()
+        fx.Connection.Connect()
+        Threading.Thread.Sleep(300)
+        Assert.Equal("EStopped", fx.FxState.StateName)
+        unit.EStop = False
+        Assert.True(WaitFor(Function() fx.FxState.StateName = "Idle"), fx.FxState.StateName)
     End Sub
 #End Region
 

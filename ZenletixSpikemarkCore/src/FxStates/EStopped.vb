@@ -1,12 +1,16 @@
 Namespace FxStates
 ''' <summary>
-''' A repeated stop signal is ignored here.
+''' A repeated stop signal is ignored here, and so is a closed or restored link: the unit stays
+''' stopped until the stop is released.
 ''' </summary>
 Public Class EStopped
   Inherits FxState
 
   Public Sub New(ByVal fx As Fx)
     MyBase.New(fx)
+  End Sub
+
+  Public Overrides Sub NetworkClosed()
   End Sub
 
   Public Overrides Sub EStopChanged(ByVal stopped As Boolean)
