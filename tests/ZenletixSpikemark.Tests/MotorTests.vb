@@ -39,6 +39,28 @@ Public Class MotorTests
         Assert.True(WaitFor(Function() m.IsIdle), m.State.StateName)
     End Sub
 
+    ''' <summary>
+    ''' Two motors selected together in the stagehand jog manager: both jog at the paddle's speed
+    ''' and both stop at the end of the jog.
+    ''' </summary>
+    <Fact>
+    Public Sub JoggingTwoSelectedMotorsMovesAndStopsBoth()
+        Dim a = NewIdleMotor()
+        Dim b = NewIdleMotor()
+        Dim startA = a.Position.Value, startB = b.Position.Value
+        Dim states = Function() $"{a.State.StateName} at {a.Position.Value}, {b.State.StateName} at {b.Position.Value}"
+        Dim jog As New StagehandJogManager()
+        jog.SelectedStagehands = New ObjectModel.ObservableCollection(Of Stagehand) From {a, b}
+        jog.PrepJog()
+        jog.StartJog(128)
+        Assert.True(WaitFor(Function()
+                                jog.ChangeJogSpeed(255)
+                                Return a.Position.Value > startA + 50 AndAlso b.Position.Value > startB + 50
+                            End Function), states())
+        jog.EndJog()
+        Assert.True(WaitFor(Function() a.IsIdle AndAlso b.IsIdle AndAlso a.Speed.Value = 0 AndAlso b.Speed.Value = 0), states())
+    End Sub
+
     <Fact>
     Public Sub SoftStopEndsARunningMovementShortOfItsTarget()
         Dim m = NewIdleMotor()

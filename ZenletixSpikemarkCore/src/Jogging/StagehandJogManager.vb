@@ -5,8 +5,8 @@ Imports Zenletix.SpikemarkCore.MotorStates
 
 Namespace Jogging
     ''' <summary>
-    ''' Selection precedence is the first Motor in SelectedStagehands, then the first MotorGroup,
-    ''' then the multi path. Every public jog call follows that same order.
+    ''' A lone selected Motor takes the motor path and a lone MotorGroup the group path; a selection
+    ''' of several stagehands takes the multi path. Every public jog call follows that same order.
     ''' </summary>
     <Obsolete("This class is being deprecated. Consider other IJogManager implementations that are more specific for each use case.")>
     Public Class StagehandJogManager
@@ -82,17 +82,19 @@ Namespace Jogging
         Private _JoggingPositions As List(Of Position)
 
         ''' <summary>
-        ''' FirstOrDefault on a Nothing source throws ArgumentNullException, so SelectedStagehands
-        ''' must not be Nothing when this is read.
+        ''' Nothing when several stagehands are selected. SelectedStagehands must not be Nothing when
+        ''' this is read, or reading it throws.
         ''' </summary>
         Public ReadOnly Property SelectedMotor As Motor
             Get
+                If SelectedStagehands.Count > 1 Then Return Nothing
                 Return DirectCast(SelectedStagehands.FirstOrDefault(Function(stagehand) TypeOf stagehand Is Motor), Motor)
             End Get
         End Property
 
         Public ReadOnly Property SelectedGroup As MotorGroup
             Get
+                If SelectedStagehands.Count > 1 Then Return Nothing
                 Return DirectCast(SelectedStagehands.FirstOrDefault(Function(stagehand) TypeOf stagehand Is MotorGroup), MotorGroup)
             End Get
         End Property
