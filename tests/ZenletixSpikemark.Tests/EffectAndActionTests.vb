@@ -155,6 +155,19 @@ Public Class EffectAndActionTests
         unit.EStop = False
         Assert.True(WaitFor(Function() fx.FxState.StateName = "Idle"), fx.FxState.StateName)
     End Sub
+
+    ''' <summary>
+    ''' An Fx made inactive stays inactive when its link drops and comes back.
+    ''' </summary>
+    <Fact>
+    Public Sub InactiveFxStaysInactiveThroughALostLink()
+        Dim fx = Show.Instance.Stagehands.AddNewFx()
+        Assert.True(WaitFor(Function() fx.FxState.StateName = "Idle"), fx.FxState.StateName)
+        fx.Active = False
+        fx.Connection.Disconnect()
+        fx.Connection.Connect()
+        Assert.False(fx.Active, fx.FxState.StateName)
+    End Sub
 #End Region
 
 #Region "Motor actions"

@@ -18,6 +18,13 @@ Public Class Inactive
   End Sub
 
   ''' <summary>
+  ''' Empty so that a closed link does not pull an inactive unit into Disconnected, from where a
+  ''' reconnect would make it active again.
+  ''' </summary>
+  Public Overrides Sub NetworkClosed()
+  End Sub
+
+  ''' <summary>
   ''' Empty so that an e-stop does not pull an inactive unit into EStop.
   ''' </summary>
   Public Overrides Sub EStopChanged(ByVal stopped As Boolean)
