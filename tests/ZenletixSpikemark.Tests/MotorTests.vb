@@ -142,6 +142,18 @@ Public Class MotorTests
     End Sub
 
     ''' <summary>
+    ''' The link drops and comes back while the e-stop is held: the motor stays e-stopped.
+    ''' </summary>
+    <Fact>
+    Public Sub EStopHeldThroughALostLinkStaysAnEStop()
+        Dim m As New Motor()
+        m.State.EStopChanged(True)
+        m.State.NetworkClosed()
+        m.State.NetworkConnected()
+        Assert.Same(m.States(MotorState.MotorStateEnum.EStop), m.State)
+    End Sub
+
+    ''' <summary>
     ''' As the Load Cells menu's Alarms Off and Alarms On commands pass False and True.
     ''' </summary>
     <Fact>

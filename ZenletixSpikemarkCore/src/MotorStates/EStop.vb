@@ -1,12 +1,16 @@
 Namespace MotorStates
     ''' <summary>
-    ''' E-stop fault. It is left only when the stop is released.
+    ''' E-stop fault. It is left only when the stop is released, also across a closed and restored
+    ''' link.
     ''' </summary>
     Public Class EStop
         Inherits FaultedStateBase
 
         Public Sub New(motor As Motor)
             MyBase.New(motor)
+        End Sub
+
+        Public Overrides Sub NetworkClosed()
         End Sub
 
         Public Overrides Sub EStopChanged(stopped As Boolean)
