@@ -135,8 +135,7 @@ Public Class SceneryDataConversionMapper
 
         'first load orientation values prior to 2.0.80
         XMLHelper.ParseDouble(s.TrackOrientationX, e.<wagonOrientationX>.Value)
-        ' Load fills TrackOrientation from the wagonOrientation elements. The trackOrientation
-        ' elements written by Save are not read here.
+        ' An older record keeps the track orientation in its wagonOrientation elements.
         XMLHelper.ParseDouble(s.TrackOrientationY, e.<wagonOrientationY>.Value)
         XMLHelper.ParseDouble(s.TrackOrientationZ, e.<wagonOrientationZ>.Value)
 
