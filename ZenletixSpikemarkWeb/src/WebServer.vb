@@ -177,10 +177,21 @@ Public Class WebServer
         _proxyServer = New TcpProxyServer(config)
 
         ' The two backends start before the proxy, so the proxy never relays to a listener that is
-        ' not up yet.
-        _httpServer.Start()
-        _socketServer.Start()
-        _proxyServer.Start()
+        ' not up yet. A listener that cannot start (its port taken) closes the others again and
+        ' leaves the server Disabled, so StartServer can try again.
+        Try
+            _httpServer.Start()
+            _socketServer.Start()
+            _proxyServer.Start()
+        Catch ex As Exception
+            ActivityLog.Instance.AddLogItem(New LogItem("Web Server", $"Could not start: {ex.Message}", TraceEventType.Error))
+            _httpServer.Stop()
+            _socketServer.Stop()
+            _proxyServer.Dispose()
+            IsStarting = False
+            ServerStatus = ServerStates.Disabled
+            Return
+        End Try
 
         Pendant.Enabled = True
         ServerStatus = ServerStates.Enabled
@@ -203,8 +214,8 @@ Public Class WebServer
     End Sub
 
     Public Sub StartServer()
-        ' IsStarting is reset only by StopServer. It stays True while the server runs, so repeated
-        ' calls start no second thread.
+        ' IsStarting is reset by StopServer, or when a listener cannot start. It stays True while
+        ' the server runs, so repeated calls start no second thread.
         If Not IsStarting Then
             IsStarting = True
             ServerStatus = ServerStates.Starting

@@ -254,6 +254,20 @@ Public Class WebServerTests
         Assert.Single(updates.Where(Function(m) CStr(m("Action")) = "UpdateMotorName"))
     End Sub
 
+    <Fact>
+    Public Sub AStartWhosePortIsTakenLeavesTheServerDisabledAndALaterStartServes()
+        WebServer.Instance.StopServer()
+        Dim blocker As New TcpListener(IPAddress.Loopback, _port)
+        blocker.Start()
+        WebServer.Instance.StartServer()
+        Assert.True(WaitFor(Function() Not WebServer.Instance.IsStarting), "still starting")
+        Assert.Equal(WebServer.ServerStates.Disabled, WebServer.Instance.ServerStatus)
+        blocker.Stop()
+
+        StartServer()
+        Assert.Equal(_motor.ID.ToString(), CStr(PostStagehand(_motor.ID)("ID")))
+    End Sub
+
     ''' <summary>
     ''' An Fx output picked through the index page's Fx form (its id followed by the output number)
     ''' stays the pendant's selection, so the pendant's disconnect on /Motor disconnects that Fx.
