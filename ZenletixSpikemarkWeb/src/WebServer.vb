@@ -319,8 +319,7 @@ Public Class WebServer
     ''' <summary>
     ''' Only Add and Remove are handled here; Replace, Move and Reset do nothing. A full clear
     ''' reaches the clients through StagehandCollectionReset instead. Motors added here are
-    ''' registered without their existing spikes. Only spikes added afterwards are tracked, through
-    ''' Spikes.CollectionChanged.
+    ''' registered with their existing spikes, and removed ones are unregistered with theirs.
     ''' </summary>
     Private Sub HandleStagehandCollectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs)
         If e.Action = Specialized.NotifyCollectionChangedAction.Add Then
@@ -329,11 +328,11 @@ Public Class WebServer
 
                 Dim g As Zenletix.SpikemarkCore.MotorGroup = TryCast(sh, Zenletix.SpikemarkCore.MotorGroup)
                 If g IsNot Nothing Then
-                    RegisterMotorGroup(g)
+                    RegisterMotorGroup(g, True)
                 End If
                 Dim m As Zenletix.SpikemarkCore.Motor = TryCast(sh, Zenletix.SpikemarkCore.Motor)
                 If m IsNot Nothing AndAlso g Is Nothing Then
-                    RegisterMotor(m)
+                    RegisterMotor(m, True)
                 End If
                 Dim fx As Zenletix.SpikemarkCore.Fx = TryCast(sh, Zenletix.SpikemarkCore.Fx)
                 If fx IsNot Nothing Then
@@ -343,20 +342,20 @@ Public Class WebServer
         End If
 
         ' Handlers are detached before the client removal is sent. For a group, its child motors
-        ' are detached too.
+        ' are detached too, and clients are told that the spikes are gone.
         If e.Action = Specialized.NotifyCollectionChangedAction.Remove Then
             For Each item In e.OldItems
                 Dim sh As Zenletix.SpikemarkCore.Stagehand = CType(item, Zenletix.SpikemarkCore.Stagehand)
 
                 Dim g As Zenletix.SpikemarkCore.MotorGroup = TryCast(sh, Zenletix.SpikemarkCore.MotorGroup)
                 If g IsNot Nothing Then
-                    UnregisterMotorGroup(g)
+                    UnregisterMotorGroup(g, True)
                     MotorGroupServices.RemoveGroup(g.ID)
                 End If
 
                 Dim m As Zenletix.SpikemarkCore.Motor = TryCast(sh, Zenletix.SpikemarkCore.Motor)
                 If m IsNot Nothing AndAlso g Is Nothing Then
-                    UnregisterMotor(m)
+                    UnregisterMotor(m, True)
                     ' The grouped flag is looked up in the show at the moment of removal.
                     MotorServices.RemoveMotor(m.ID, _show.Stagehands.GetGroupMotorFromChildMotor(m) IsNot Nothing)
                 End If
@@ -434,6 +433,7 @@ Public Class WebServer
     End Sub
 
     Private Sub ChildMotorRemoved(motor As Zenletix.SpikemarkCore.Motor)
+        UnregisterMotor(motor, True)
         MotorGroupServices.RemoveChildMotor(motor.ID)
     End Sub
 

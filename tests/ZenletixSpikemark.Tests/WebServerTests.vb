@@ -255,6 +255,20 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub RemovingAMotorFromTheShowRemovesItsSpikesFromTheClients()
+        Dim spike As New Spikes.Spike("Mark", 100)
+        _motor.Spikes.Add(spike)
+        Dim updates As New ConcurrentQueue(Of JObject)
+        Connect("/Spike", updates)
+
+        Show.Instance.Stagehands.Remove(_motor)
+        spike.Value = 200
+        Assert.True(WaitFor(Function() Has(updates, "RemoveSpike", Function(m) CStr(m("Id")) = spike.ID.ToString())), "no RemoveSpike")
+        Threading.Thread.Sleep(300)
+        Assert.False(Has(updates, "UpdateSpikeValue"), "the removed spike still updates")
+    End Sub
+
+    <Fact>
     Public Sub AStartWhosePortIsTakenLeavesTheServerDisabledAndALaterStartServes()
         WebServer.Instance.StopServer()
         Dim blocker As New TcpListener(IPAddress.Loopback, _port)
