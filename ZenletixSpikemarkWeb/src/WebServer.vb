@@ -438,6 +438,7 @@ Public Class WebServer
     End Sub
 
     Private Sub ChildMotorAdded(motor As Zenletix.SpikemarkCore.Motor)
+        RegisterMotor(motor, True)
         MotorGroupServices.AddChildMotor(Zenletix.SpikemarkCore.Show.Instance.Stagehands.GetGroupMotorFromChildMotor(motor).ID, New SimpleMotor(motor))
     End Sub
 

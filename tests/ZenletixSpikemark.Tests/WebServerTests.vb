@@ -269,6 +269,22 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub AMotorMovedIntoAGroupAndBackSendsEachNameChangeOnce()
+        Dim group = Show.Instance.Stagehands.OfType(Of MotorGroup)().Single()
+        Dim updates As New ConcurrentQueue(Of JObject)
+        Connect("/Motor", updates)
+
+        group.AddMotorFromShowToGroup(_motor)
+        _motor.Name = "Grouped"
+        Assert.True(WaitFor(Function() Has(updates, "UpdateMotorName", Function(m) CStr(m("Name")) = "Grouped")), "no name update in the group")
+        group.MoveMotorToShow(_motor)
+        _motor.Name = "Alone"
+        Assert.True(WaitFor(Function() Has(updates, "UpdateMotorName", Function(m) CStr(m("Name")) = "Alone")), "no name update back in the show")
+        Threading.Thread.Sleep(300)
+        Assert.Single(updates.Where(Function(m) CStr(m("Name")) = "Alone"))
+    End Sub
+
+    <Fact>
     Public Sub AStartWhosePortIsTakenLeavesTheServerDisabledAndALaterStartServes()
         WebServer.Instance.StopServer()
         Dim blocker As New TcpListener(IPAddress.Loopback, _port)
