@@ -116,6 +116,17 @@ Public Class PersistenceTests
     End Sub
 
     <Fact>
+    Public Sub OldShowOpenedAsNewKeepsItsOscInputTrigger()
+        Dim port = Show.Instance.OSCTrigger.TriggerConnection.Port + 1
+        Dim old = Path.Combine(_dir, "Old.avs")
+        Call <show><version>2</version><oscInputTrigger><triggerPort><%= port %></triggerPort></oscInputTrigger></show>.Save(old)
+
+        Call New Disk(old, Show.Instance).LoadNewFromShow(New List(Of ISettings) From {New Disk.EmptySettings})
+
+        Assert.Equal(port, Show.Instance.OSCTrigger.TriggerConnection.Port)
+    End Sub
+
+    <Fact>
     Public Sub VersionTwoFileIsConvertedIntoCuesWithSequences()
         Dim motorId = Guid.NewGuid()
         Dim move = Function(pos As Integer) <motorMovement><motorID><%= motorId %></motorID><speed>3</speed><accel>2</accel>

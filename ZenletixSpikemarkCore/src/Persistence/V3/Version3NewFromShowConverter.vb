@@ -173,6 +173,8 @@ Namespace Persistence.V3
                 Show.Instance.ChangeShowstopper(stopper)
             End If
             Dim oscInputTriggerExists = xDoc.Descendants("oscInputTrigger").Any
+            ' Only the first oscInputTrigger element is read, into the show's own trigger.
+            If oscInputTriggerExists Then OSCInputTrigger.Create(xDoc...<oscInputTrigger>.First(), Nothing)
             ' Settings run after all stagehands are in place, and each gets the whole document. An
             ' empty list loads no settings.
             For Each setting In settings
