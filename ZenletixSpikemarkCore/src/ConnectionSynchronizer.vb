@@ -100,8 +100,8 @@ Public Class ConnectionSynchronizer
     End Sub
 
     Private Sub HandleMotorsCollectionChanged(sender As Object, e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
-        ' Only Add and Remove are handled. Reset, Replace and Move leave the dictionary
-        ' unchanged.
+        ' Add and Remove update the dictionary. Replace and Reset (which gives no OldItems)
+        ' rebuild it from motor.Motors. Move leaves it unchanged.
         If e.Action = System.Collections.Specialized.NotifyCollectionChangedAction.Add Then
             For Each m As Object In e.NewItems
                 Me.MotorAddedToCollection(CType(m, Motor))
@@ -110,6 +110,8 @@ Public Class ConnectionSynchronizer
             For Each m As Object In e.OldItems
                 Me.MotorRemovedFromCollection(CType(m, Motor))
             Next
+        ElseIf e.Action = System.Collections.Specialized.NotifyCollectionChangedAction.Replace OrElse e.Action = System.Collections.Specialized.NotifyCollectionChangedAction.Reset Then
+            Me.RebuildSyncsDict()
         End If
     End Sub
 

@@ -125,4 +125,20 @@ Public Class DriveAndConnectionTests
         End Try
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' A motor cleared out of a group and then disconnected never reports synchronized again; it
+    ''' must not hold back the group's next synchronized message.
+    ''' </summary>
+    <Fact>
+    Public Sub SynchronizerForgetsMotorsClearedFromTheGroup()
+        Dim group = Show.Instance.Stagehands.AddNewMotorGroup(False)
+        Dim m = NewIdleMotor()
+        group.Motors.Add(m)
+        Dim sync As New ConnectionSynchronizer(group)
+        group.Motors.Clear()
+        m.Connection.Disconnect()
+        sync.SendSameSynchronizedMessageToAll("go")
+        Assert.Equal("go", sync.GetSyncedMessage(Nothing))
+    End Sub
 End Class
