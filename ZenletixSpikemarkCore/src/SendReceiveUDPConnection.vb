@@ -49,12 +49,12 @@ Public Class SendReceiveUDPConnection
         UDPError = False
     End Sub
 
-    Public Sub IssueRequest(request As String, Optional ip As String = "255.255.255.255", Optional sendPort As Integer = 1120)
+    Public Sub IssueRequest(request As String, Optional ip As String = Nothing, Optional sendPort As Integer = 1120)
         Try
             Dim msg() As Byte
             msg = Text.Encoding.ASCII.GetBytes(request)
-            ' Sends to the stored Address on sendPort.
-            _socket.Send(msg, msg.Length, MyBase.Address, sendPort)
+            ' Sends to ip, or to the stored Address when no ip is given, on sendPort.
+            _socket.Send(msg, msg.Length, If(ip, MyBase.Address), sendPort)
             UDPError = False
         Catch ex As Exception
             ' A failed send leaves this fixed status string and raises UDPError.

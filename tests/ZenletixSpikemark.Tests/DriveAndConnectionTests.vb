@@ -141,4 +141,19 @@ Public Class DriveAndConnectionTests
         sync.SendSameSynchronizedMessageToAll("go")
         Assert.Equal("go", sync.GetSyncedMessage(Nothing))
     End Sub
+
+    <Fact>
+    Public Sub UdpRequestGoesToTheAddressTheCallerGives()
+        Using target As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            target.Client.ReceiveTimeout = 2000
+            Dim con As New SendReceiveUDPConnection("::1", 0)
+            Try
+                con.IssueRequest("ping", "127.0.0.1", CType(target.Client.LocalEndPoint, IPEndPoint).Port)
+                Assert.False(con.UDPError)
+                Assert.Equal("ping", Text.Encoding.ASCII.GetString(target.Receive(Nothing)))
+            Finally
+                con.UDPSocket.Close()
+            End Try
+        End Using
+    End Sub
 End Class
