@@ -108,6 +108,7 @@ Public Class MotorArmFirmwareUpdater
 
     ' Send File
     Dim firmwareStream As FileStream = Nothing
+    Dim result As Integer = 0
     Try
       Dim buffer(CHUNK_LEN - 1) As Byte
       firmwareStream = File.Open(_firmwarePath, FileMode.Open)
@@ -121,9 +122,10 @@ Public Class MotorArmFirmwareUpdater
       Loop
       firmwareStream.Close()
     Catch ex As Exception
-      ' Send errors are only logged; the socket is still closed and 0 is returned.
-      ActivityLog.LogError("Arm Firmware Updater", "Error sending file")
+      ' A send error is logged and reported as -3 once the socket is closed.
+      ActivityLog.LogError("Arm Firmware Updater", "Error -3: Error sending file")
       ActivityLog.LogException(ex)
+      result = -3
     Finally
       If firmwareStream IsNot Nothing Then firmwareStream.Close()
     End Try
@@ -138,7 +140,7 @@ Public Class MotorArmFirmwareUpdater
       _motor.Connection.Connect()
     End If
 
-    Return 0
+    Return result
 
   End Function
 

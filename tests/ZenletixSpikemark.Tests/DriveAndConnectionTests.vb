@@ -156,4 +156,36 @@ Public Class DriveAndConnectionTests
             End Try
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The test plays an Arm drive at 127.0.0.1 that takes the header and first chunk, then drops.
+    ''' </summary>
+    <Fact>
+    Public Sub ArmFirmwareUpdateReportsADriveThatDropsMidTransfer()
+        Dim m = NewIdleMotor()
+        m.Connection.Disconnect()
+        Dim firmware = IO.Path.GetTempFileName()
+        IO.File.WriteAllBytes(firmware, New Byte(2999) {})
+        Try
+            Dim update = Task.Run(Function() New MotorArmFirmwareUpdater(m, firmware).Update())
+            Dim drive As TcpClient = Nothing
+            Assert.True(WaitFor(Function()
+                                    Try
+                                        drive = New TcpClient("127.0.0.1", 8067)
+                                    Catch ex As SocketException
+                                    End Try
+                                    Return drive IsNot Nothing
+                                End Function, 5))
+            Dim buf(299) As Byte
+            drive.GetStream().Read(buf, 0, buf.Length)
+            drive.GetStream().Write(buf, 0, 1)
+            drive.GetStream().Read(buf, 0, buf.Length)
+            drive.Client.LingerState = New LingerOption(True, 0)
+            drive.Close()
+            Assert.True(update.Wait(10000))
+            Assert.Equal(-3, update.Result)
+        Finally
+            IO.File.Delete(firmware)
+        End Try
+    End Sub
 End Class
