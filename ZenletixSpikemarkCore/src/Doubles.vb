@@ -57,8 +57,9 @@ Public Class Doubles
 
 
     Public Shared Function IsLessThan(left As Double, right As Double, Optional threshold As Double = 0.01) As Boolean
-        ' Tolerant in the other direction: 1.005 against 1.0 is True with the 0.01 default.
-        Return (left < right + threshold)
+        ' Strict like IsGreaterThan: left must be below right by more than threshold, so equal
+        ' values, or 1.005 against 1.0 with the 0.01 default, are not less.
+        Return (left < right - threshold)
     End Function
 
     Public Shared Function IsZero(num As Double) As Boolean

@@ -232,4 +232,16 @@ Public Class MotorTests
         Assert.Equal(65.0, cell.ScaledValue)
     End Sub
 
+    ''' <summary>
+    ''' The strict comparisons agree: a value equal to another, or within the threshold of it,
+    ''' is neither less nor greater.
+    ''' </summary>
+    <Fact>
+    Public Sub EqualValuesAreNeitherStrictlyLessNorGreater()
+        Assert.False(Doubles.IsGreaterThan(5.0, 5.0))
+        Assert.False(Doubles.IsLessThan(5.0, 5.0))
+        Assert.False(Doubles.IsLessThan(5.0, 4.995))
+        Assert.True(Doubles.IsLessThan(4.9, 5.0))
+    End Sub
+
 End Class
