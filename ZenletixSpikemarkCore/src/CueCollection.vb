@@ -206,6 +206,10 @@ Public Class CueCollection
     Public Sub Clear() Implements ICollection(Of Cue).Clear
         ActivityLog.LogInfo(Me, "Resetting")
         For Each clearedCue In _cues
+            ' As in RemoveAt, a loaded or running cue is soft-stopped before it leaves the collection.
+            If clearedCue.State.IsLoaded Or clearedCue.State.IsPartiallyLoaded Or clearedCue.State.IsRunning Then
+                clearedCue.SoftStop()
+            End If
             RemoveHandler clearedCue.PropertyChanged, AddressOf HandleCuePropertyChanged
             RemoveHandler clearedCue.IsDirtyChanged, AddressOf HandleCueIsDirtyChanged
         Next

@@ -43,6 +43,21 @@ Public Class CueTests
     End Sub
 
     <Fact>
+    Public Sub ClearingTheCuesSoftStopsARunningCue()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue = AddMoveCue(pb, motor, 8, 2)
+        Show.Instance.PlaybackManager.LoadCue(cue)
+        pb.Go()
+        WaitUntilUnderWay(cue, motor)
+
+        Show.Instance.Cues.Clear()
+
+        Assert.True(WaitFor(Function() Not cue.State.IsRunning AndAlso motor.Speed.Value = 0), $"cue {cue.Status}")
+        Assert.True(motor.Position.Value < 7, $"motor ran on to {motor.Position.Value}")
+    End Sub
+
+    <Fact>
     Public Sub StoppedCueFaultsUntilItsMotorRestsThenRunsAgain()
         Dim motor = AddMotor()
         Dim pb = Show.Instance.PlaybackManager.AddPlayback()
