@@ -259,6 +259,10 @@ Public Class CueCollection
         If newItem Is Nothing Then Return
 
         Dim oldItem As Cue = _cues(index)
+        ' As in RemoveAt, a loaded or running cue is soft-stopped before it leaves the collection.
+        If oldItem.State.IsLoaded Or oldItem.State.IsPartiallyLoaded Or oldItem.State.IsRunning Then
+            oldItem.SoftStop()
+        End If
         _cues(index) = newItem
         RemoveHandler oldItem.PropertyChanged, AddressOf HandleCuePropertyChanged
         RemoveHandler oldItem.IsDirtyChanged, AddressOf HandleCueIsDirtyChanged
