@@ -67,6 +67,8 @@ Namespace Models
         ''' </summary>
         Public Sub New()
             MyBase.New(False)
+            _activeTags = New List(Of Tag(Of StagehandVM))()
+            _activeFilters = New List(Of Filter(Of StagehandVM))()
         End Sub
 
         ''' <summary>
