@@ -61,9 +61,9 @@ Public MustInherit Class BaseCueLinkViewModel
         _backingLink = backingLink
         Me.ParentCueViewModel = parentVm
         Me.ChildCueViewModel = childVm
-        ' This runs before the resource colours are read and before the gradient stops exist.
-        ' Until CreateGradientBrush has run, ChangeBackgroundColor and StartAnimatedBackground
-        ' leave the brush alone.
+        ' This runs before the resource colours are read and before the gradient stops exist, so
+        ' it sets only the accent colour: until CreateGradientBrush has run, ChangeBackgroundColor
+        ' and StartAnimatedBackground leave the brush alone.
         Call UpdateStatusProperties()
 
         AddHandler _backingLink.PropertyChanged, AddressOf HandelBackingLinkPropertyChanged
@@ -86,6 +86,9 @@ Public MustInherit Class BaseCueLinkViewModel
         ' This must come after the colours are read, because every stop starts with
         ' _idleBackgroundColor.
         Call CreateGradientBrush()
+        ' The status colours are applied to the new brush once the dispatcher runs this, after the
+        ' subclass constructor has set the fields that GetLinkTime reads.
+        GetADispatcher().BeginInvoke(New Action(AddressOf UpdateStatusProperties))
     End Sub
 
     Public ReadOnly Property BackingLink() As BaseCueLink
