@@ -668,8 +668,11 @@ Public Class CueGridLogic
         NotifyPropertyChanged("RowConnectors")
     End Sub
     Private Sub ShowLinkCollectionReset()
-        ' Clears placeholders as well as links. None are recreated here.
+        ' Every link is gone, so each cue row gets its placeholder back.
         _rowConnectors.Clear()
+        For Each r As Row In _rows
+            _rowConnectors.Item(r.Header.Data) = New EmptyLinkControl(r.Header.Data, Me)
+        Next
         NotifyPropertyChanged("RowConnectors")
     End Sub
 
