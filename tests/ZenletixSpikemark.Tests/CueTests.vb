@@ -20,14 +20,22 @@ Public Class CueTests
         Assert.True(IsAt(motor, 2), $"motor at {motor.Position.Value}")
     End Sub
 
-    <Fact>
-    Public Sub SoftStopOfRunningCueStopsItsMotors()
-        Dim motor = AddMotor()
-        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+    ''' <summary>
+    ''' Loads and runs a cue that moves the motor slowly to 8, until the move is under way.
+    ''' </summary>
+    Private Shared Function StartSlowMoveCue(pb As Playback, motor As Motor) As Cue
         Dim cue = AddMoveCue(pb, motor, 8, 2)
         Show.Instance.PlaybackManager.LoadCue(cue)
         pb.Go()
         WaitUntilUnderWay(cue, motor)
+        Return cue
+    End Function
+
+    <Fact>
+    Public Sub SoftStopOfRunningCueStopsItsMotors()
+        Dim motor = AddMotor()
+        Dim pb = Show.Instance.PlaybackManager.AddPlayback()
+        Dim cue = StartSlowMoveCue(pb, motor)
 
         pb.SoftStop()
 
@@ -46,10 +54,7 @@ Public Class CueTests
     Public Sub ClearingTheCuesSoftStopsARunningCue()
         Dim motor = AddMotor()
         Dim pb = Show.Instance.PlaybackManager.AddPlayback()
-        Dim cue = AddMoveCue(pb, motor, 8, 2)
-        Show.Instance.PlaybackManager.LoadCue(cue)
-        pb.Go()
-        WaitUntilUnderWay(cue, motor)
+        Dim cue = StartSlowMoveCue(pb, motor)
 
         Show.Instance.Cues.Clear()
 
@@ -61,10 +66,7 @@ Public Class CueTests
     Public Sub StoppedCueFaultsUntilItsMotorRestsThenRunsAgain()
         Dim motor = AddMotor()
         Dim pb = Show.Instance.PlaybackManager.AddPlayback()
-        Dim cue = AddMoveCue(pb, motor, 8, 2)
-        Show.Instance.PlaybackManager.LoadCue(cue)
-        pb.Go()
-        WaitUntilUnderWay(cue, motor)
+        Dim cue = StartSlowMoveCue(pb, motor)
         pb.SoftStop()
 
         Show.Instance.PlaybackManager.LoadCue(cue)
